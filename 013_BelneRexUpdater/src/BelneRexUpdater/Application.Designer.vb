@@ -1,0 +1,15 @@
+Namespace BelneRexUpdater
+
+    Friend Class Application
+        Inherits Global.System.Windows.Application
+
+        Friend ReadOnly Property Info() As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+            <Global.System.Diagnostics.DebuggerHidden()>
+            Get
+                Return New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly())
+            End Get
+        End Property
+
+    End Class
+
+End Namespace

@@ -1,0 +1,10 @@
+namespace DotNetKit
+{
+    /// <summary>
+    /// Resolves the value of an ini key.
+    /// </summary>
+    public interface IIniFileParserHelper
+    {
+        string ReadProperty(string key);
+    }
+}

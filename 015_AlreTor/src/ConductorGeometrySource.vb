@@ -1,0 +1,13 @@
+''' <summary>
+''' Suspension sources are 0 to 2 and Tension sources 3 to 7.
+''' </summary>
+Public Enum ConductorGeometrySource
+    SuspensionIString
+    SuspensionVString
+    SuspensionYString
+    TensionFrontAttachment
+    TensionBackAttachment
+    TensionJumper
+    TensionPilot
+    TensionSupportPoint
+End Enum
