@@ -14,29 +14,29 @@ namespace Tekla.Technology.Akit {
 		public Hashtable Objects => objects;
 
         static Hashtable objects = new Hashtable();
-        static Domain intDomain = new Domain(ValueType.IntegerValue, null, null, "intDomain");
-		static Domain doubleDomain = new Domain(ValueType.RealValue, null, null, "doubleDomain");
-		static Domain stringDomain = new Domain(ValueType.TextValue, null, null, "stringDomain");
-		static Domain pointerDomain = new Domain(ValueType.PointerValue, null, null, "pointerDomain");
-		static Domain nameDomain = new Domain(ValueType.NameValue, null, null, "nameDomain");
-		static Domain functionDomain = new Domain(ValueType.ProcedureValue, null, null, "functionDomain");
-		static Domain pfunctionDomain = new Domain(ValueType.ProcedurePointerValue, null, null, "pfunctionDomain");
+        static Domain intDomain = new Domain(ValueType.Int, null, null, "intDomain");
+		static Domain doubleDomain = new Domain(ValueType.Double, null, null, "doubleDomain");
+		static Domain stringDomain = new Domain(ValueType.String, null, null, "stringDomain");
+		static Domain pointerDomain = new Domain(ValueType.Pointer, null, null, "pointerDomain");
+		static Domain nameDomain = new Domain(ValueType.Name, null, null, "nameDomain");
+		static Domain functionDomain = new Domain(ValueType.Function, null, null, "functionDomain");
+		static Domain pfunctionDomain = new Domain(ValueType.Pfunction, null, null, "pfunctionDomain");
 		/// <summary>
 		/// The trailing null appears to end the keyword list, as in entryDomainList.
 		/// </summary>
 		static string[] booleanDomainKeywords = { Dac.False, Dac.True, Dac.Nil };
-		static Domain booleanDomain = new Domain(ValueType.LogicalValue, booleanDomainKeywords, null, "booleanDomain");
+		static Domain booleanDomain = new Domain(ValueType.Keyword, booleanDomainKeywords, null, "booleanDomain");
 		/// <summary>
 		/// These two text domains are keyed by the LANGUAGE and ENTRY attribute ids, so an ENTRY
 		/// value is a pair of language name and text.
 		/// </summary>
-		static Domain tmpDomain_000000 = new Domain(ValueType.TextValue, null, Daa.Language, "tmpDomain_000000");
-		static Domain tmpDomain_000001 = new Domain(ValueType.TextValue, null, Daa.Entry, "tmpDomain_000001");
+		static Domain tmpDomain_000000 = new Domain(ValueType.String, null, Daa.Language, "tmpDomain_000000");
+		static Domain tmpDomain_000001 = new Domain(ValueType.String, null, Daa.Entry, "tmpDomain_000001");
 		/// <summary>
 		/// The trailing null appears to end the element list of the list domain.
 		/// </summary>
 		static Domain[] entryDomainList = { tmpDomain_000000, tmpDomain_000001, null };
-		static Domain entryDomain = new Domain(ValueType.ListValue, entryDomainList, null, "entryDomain");
+		static Domain entryDomain = new Domain(ValueType.Tuple, entryDomainList, null, "entryDomain");
         /// <summary>
         /// LANGUAGE and ENTRY are declared in the same order as the reader pairs them: the n-th
         /// LANGUAGE value belongs to the n-th ENTRY value.
