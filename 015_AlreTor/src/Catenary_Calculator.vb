@@ -1,5 +1,7 @@
 Imports System.Windows.Media.Media3D
 
+' Repeats ConductorGeometryMode.vb, ConductorPointRole.vb, ConductorGeometrySource.vb and GeometryModels.vb (built from there):
+#If False Then
 Public Enum ConductorGeometryMode
     GapSpan
     Tension
@@ -46,6 +48,7 @@ Public Class ConductorGeometryResult
     Public Property Samples As New List(Of ConductorGeometrySample)
     Public Property Paths As New List(Of ConductorGeometryPath)
 End Class
+#End If
 
 Public NotInheritable Class ConductorGeometryCalculator
 
@@ -59,7 +62,7 @@ Public NotInheritable Class ConductorGeometryCalculator
             ValidateInputs(arm, clearanceIndex, attachmentPanel, direction)
 
             Select Case mode
-                Case ConductorGeometryMode.GapSpan
+                Case ConductorGeometryMode.Suspension
                     ResolveSuspension(arm, clearanceIndex, attachmentPanel, direction, result)
                 Case ConductorGeometryMode.Tension
                     ResolveTension(arm, clearanceIndex, attachmentPanel, direction, result)

@@ -12,7 +12,6 @@ Partial Public Class Pat_IFC_Member
     ''' <summary>
     ''' Compared against squared lengths, so any vector shorter than about 1e-6 is treated as zero.
     ''' </summary>
-    Private Const dI As Double = 1.0E-12
 
     Private Function GetConnectedMember(ByVal TowerIFCMembers As List(Of Pat_IFC_Member),
                                         ByVal MemberConnections As List(Of IFCMemConnect),

@@ -9,7 +9,6 @@ Partial Public Class Pat_IFC_Member
     ''' Tolerance on squared lengths: 1e-12 squared means vectors shorter than 1e-6 are treated
     ''' as zero.
     ''' </summary>
-    Private Const dI As Double = 0.000000000001
 
     ''' <summary>
     ''' Selects the most appropriate thrust/axial direction for the given IFC segment.

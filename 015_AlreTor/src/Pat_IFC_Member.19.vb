@@ -24,6 +24,7 @@ Partial Public Class Pat_IFC_Member
         ITPO
         OTPI
         OTPO
+        None
     End Enum
 
 End Class

@@ -12,7 +12,6 @@ Partial Public Class Pat_IFC_Member
     Private Dp As Pat_IFC_Member
     Private DQ As Pat_IFC_Member
 
-    Const dI As Double = 0.000000000001
 
     Private dn As ht
 

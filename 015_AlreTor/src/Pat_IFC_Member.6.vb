@@ -529,13 +529,13 @@ Partial Public Class Pat_IFC_Member
 	''' <summary>
 	''' Klont einen Satz von Ansichtsankern; Verweise auf das Quellbauteil werden auf das Zielbauteil umgelenkt.
 	''' </summary>
-	Private Shared Function CloneViewAnchorSet(ByVal SourceViewAnchors As BelneRex.ViewAnchorDefinitionSet, ByVal SourceMember As Pat_IFC_Member, ByVal TargetMember As Pat_IFC_Member, Optional ByVal MemberMapper As Func(Of Pat_IFC_Member, Pat_IFC_Member) = Nothing) As BelneRex.ViewAnchorDefinitionSet
+	Private Shared Function CloneViewAnchorSet(ByVal SourceViewAnchors As SpecialSurfaceViewAnchors, ByVal SourceMember As Pat_IFC_Member, ByVal TargetMember As Pat_IFC_Member, Optional ByVal MemberMapper As Func(Of Pat_IFC_Member, Pat_IFC_Member) = Nothing) As SpecialSurfaceViewAnchors
 		If SourceViewAnchors Is Nothing Then Return Nothing
 
 		' One dictionary per set keeps anchors that are shared between Point1 to Point3 shared in
 		' the clone.
-		Dim ClonedAnchors As New Dictionary(Of BelneRex.ViewAnchorDefinition, BelneRex.ViewAnchorDefinition)
-		Return New BelneRex.ViewAnchorDefinitionSet With {
+		Dim ClonedAnchors As New Dictionary(Of SpecialSurfacePointAnchor, SpecialSurfacePointAnchor)
+		Return New SpecialSurfaceViewAnchors With {
 			.Point1 = CloneViewAnchor(SourceViewAnchors.Point1, SourceMember, TargetMember, ClonedAnchors, MemberMapper),
 			.Point2 = CloneViewAnchor(SourceViewAnchors.Point2, SourceMember, TargetMember, ClonedAnchors, MemberMapper),
 			.Point3 = CloneViewAnchor(SourceViewAnchors.Point3, SourceMember, TargetMember, ClonedAnchors, MemberMapper)
@@ -545,13 +545,13 @@ Partial Public Class Pat_IFC_Member
 	''' <summary>
 	''' Klont einen Ansichtsanker rekursiv; bereits geklonte Anker werden wiederverwendet.
 	''' </summary>
-	Private Shared Function CloneViewAnchor(ByVal Source As BelneRex.ViewAnchorDefinition, ByVal SourceMember As Pat_IFC_Member, ByVal TargetMember As Pat_IFC_Member, ByVal ClonedAnchors As Dictionary(Of BelneRex.ViewAnchorDefinition, BelneRex.ViewAnchorDefinition), Optional ByVal MemberMapper As Func(Of Pat_IFC_Member, Pat_IFC_Member) = Nothing) As BelneRex.ViewAnchorDefinition
+	Private Shared Function CloneViewAnchor(ByVal Source As SpecialSurfacePointAnchor, ByVal SourceMember As Pat_IFC_Member, ByVal TargetMember As Pat_IFC_Member, ByVal ClonedAnchors As Dictionary(Of SpecialSurfacePointAnchor, SpecialSurfacePointAnchor), Optional ByVal MemberMapper As Func(Of Pat_IFC_Member, Pat_IFC_Member) = Nothing) As SpecialSurfacePointAnchor
 		If Source Is Nothing Then Return Nothing
 
-		Dim ExistingClone As BelneRex.ViewAnchorDefinition = Nothing
+		Dim ExistingClone As SpecialSurfacePointAnchor = Nothing
 		If ClonedAnchors.TryGetValue(Source, ExistingClone) Then Return ExistingClone
 
-		Dim Clone As New BelneRex.ViewAnchorDefinition
+		Dim Clone As New SpecialSurfacePointAnchor
 		' The clone is registered before its children are cloned. A cycle among anchors then
 		' resolves to this clone instead of recursing without end.
 		ClonedAnchors(Source) = Clone

@@ -19,7 +19,6 @@ Partial Public Class Pat_IFC_Member
     ''' <summary>
     ''' Compared against squared lengths, so a vector counts as zero when its length is below 1e-6.
     ''' </summary>
-    Private Const GeometryTolerance As Double = 1.0E-12
 
 #End Region
 
@@ -52,7 +51,7 @@ Partial Public Class Pat_IFC_Member
         Dim _AxisDirection As Vector3D = _LineEnd - _LineStart
 
         ' A zero-length or non-finite line has no direction to project onto.
-        If Not IsFiniteVector(_AxisDirection) OrElse _AxisDirection.LengthSquared < GeometryTolerance Then
+        If Not IsFiniteVector(_AxisDirection) OrElse _AxisDirection.LengthSquared < Tolerance Then
             Return False
         End If
 
@@ -64,7 +63,7 @@ Partial Public Class Pat_IFC_Member
 
         ' An offset direction parallel to the line has no perpendicular part and cannot define a
         ' side.
-        If Not IsFiniteVector(_OffsetPerpendicular) OrElse _OffsetPerpendicular.LengthSquared < GeometryTolerance Then
+        If Not IsFiniteVector(_OffsetPerpendicular) OrElse _OffsetPerpendicular.LengthSquared < Tolerance Then
             Return False
         End If
 
@@ -104,7 +103,7 @@ Partial Public Class Pat_IFC_Member
 
         Dim _AxisDirection As Vector3D = _Segment.EndP - _Segment.StartP
 
-        If Not IsFiniteVector(_AxisDirection) OrElse _AxisDirection.LengthSquared < GeometryTolerance Then
+        If Not IsFiniteVector(_AxisDirection) OrElse _AxisDirection.LengthSquared < Tolerance Then
             Return False
         End If
 
@@ -112,16 +111,16 @@ Partial Public Class Pat_IFC_Member
 
         Dim _SourceDirection As Vector3D = _Segment.FlangeE_DirVector
 
-        If Not IsFiniteVector(_SourceDirection) OrElse _SourceDirection.LengthSquared < GeometryTolerance Then
+        If Not IsFiniteVector(_SourceDirection) OrElse _SourceDirection.LengthSquared < Tolerance Then
             _SourceDirection = _Segment.FlangeA_DirVector
         End If
 
-        If Not IsFiniteVector(_SourceDirection) OrElse _SourceDirection.LengthSquared < GeometryTolerance Then
+        If Not IsFiniteVector(_SourceDirection) OrElse _SourceDirection.LengthSquared < Tolerance Then
             _SourceDirection = _Segment.FlangeB_DirVector
         End If
 
         _OffsetDirection = GetPerpendicularUnitVector(_SourceDirection, _AxisDirection)
-        Return IsFiniteVector(_OffsetDirection) AndAlso _OffsetDirection.LengthSquared >= GeometryTolerance
+        Return IsFiniteVector(_OffsetDirection) AndAlso _OffsetDirection.LengthSquared >= Tolerance
 
     End Function
 
@@ -141,7 +140,7 @@ Partial Public Class Pat_IFC_Member
         ' A non-finite preferred direction is treated as absent.
         Dim _ReferenceDirection As Vector3D = If(IsFiniteVector(_Preferred), _Preferred, Nothing)
 
-        If _ReferenceDirection.LengthSquared < GeometryTolerance Then
+        If _ReferenceDirection.LengthSquared < Tolerance Then
             ' Uses global Y when the axis runs along X, otherwise global X. This keeps the
             ' fallback from being parallel to the axis.
             _ReferenceDirection = If(Math.Abs(_Axis.Y) < 0.000001 AndAlso Math.Abs(_Axis.Z) < 0.000001,
@@ -153,7 +152,7 @@ Partial Public Class Pat_IFC_Member
 
         ' The preferred direction was parallel to the axis. Example: axis (1,0,0) and preferred
         ' (2,0,0) leave zero here, so the method falls back to (0,1,0).
-        If Not IsFiniteVector(_ReferenceDirection) OrElse _ReferenceDirection.LengthSquared < GeometryTolerance Then
+        If Not IsFiniteVector(_ReferenceDirection) OrElse _ReferenceDirection.LengthSquared < Tolerance Then
             _ReferenceDirection = If(Math.Abs(_Axis.Y) < 0.000001 AndAlso Math.Abs(_Axis.Z) < 0.000001,
                                      New Vector3D(0, 1, 0),
                                      New Vector3D(1, 0, 0))
@@ -162,7 +161,7 @@ Partial Public Class Pat_IFC_Member
 
         ' Only non-zero vectors are normalized, so a degenerate result stays zero and does not
         ' become NaN.
-        If IsFiniteVector(_ReferenceDirection) AndAlso _ReferenceDirection.LengthSquared >= GeometryTolerance Then
+        If IsFiniteVector(_ReferenceDirection) AndAlso _ReferenceDirection.LengthSquared >= Tolerance Then
             _ReferenceDirection.Normalize()
         End If
 

@@ -22,6 +22,8 @@ Partial Public Class Pat_IFC_Member
 
     Private Const DefaultDecimalLimit As Decimal = 50D
 
+' Repeats properties of Pat_IFC_Member.vb (built from there):
+#If False Then
     Public Property StartX As Decimal
 
     Public Property StartY As Decimal
@@ -40,6 +42,7 @@ Partial Public Class Pat_IFC_Member
 
     Public Property IsFlangeABSwapped As Boolean
     Public Property IsHorizontalFlangeDown As Boolean
+#End If
 
     ''' <summary>
     ''' Builds an ordinal sort key for position labels. "SPECIAL" in any case gives "0" and comes

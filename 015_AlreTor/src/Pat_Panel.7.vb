@@ -484,7 +484,7 @@ Partial Public Class Pat_Panel
                     'This view is found
                     Dim newView As New Pat_View(n1, n2, n3, 0, True)
                     newView.Name = strings.gD
-                    newView.SetPointSources(PatViewPointSource.FromNode(ViewNodes(0)), PatViewPointSource.FromNode(ViewNodes(1)), PatViewPointSource.FromNode(ViewNodes(2)))
+                    newView.SetViewSources(PatViewPointSource.Node(ViewNodes(0)), PatViewPointSource.Node(ViewNodes(1)), PatViewPointSource.Node(ViewNodes(2)))
                     GP_DefaultViews.Add(newView)
 
                 End If

@@ -16,7 +16,7 @@ Partial Public Class CreatePLS
     ''' <summary>
     ''' Accumulates across calls to GetFixedSupportNodes, and nothing here clears it.
     ''' </summary>
-    Private ReadOnly _nodeNames As List(Of String)
+    Private ReadOnly _nodeNames As New List(Of String)
 
 
 #End Region

@@ -56,7 +56,7 @@ Partial Public Class CreatePLS
             ' the name check on the next line keeps them from being added twice.
             If _xlSecondaryNodes.Cell(i, 18).Value = 0 AndAlso (GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.NotAdded Or GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.InProcess) Then
                 GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.InProcess
-                If Not GlobalProperties.G_SecondaryNodesList.Any(Function(o) o.NodeNum = CStr(_xlSecondaryNodes.Cell(i, 1).Value)) Then
+                If Not GlobalProperties.G_SecondaryNodesList.Any(Function(o) o.JointLabel = CStr(_xlSecondaryNodes.Cell(i, 1).Value)) Then
                     GlobalProperties.G_SecondaryNodesList.Add(New SecondaryNodes(CStr(_xlSecondaryNodes.Cell(i, 1).Value), CStr(_xlSecondaryNodes.Cell(i, 2).Value), CStr(_xlSecondaryNodes.Cell(i, 3).Value), CStr(_xlSecondaryNodes.Cell(i, 4).Value),
                                                                                CDec(_xlSecondaryNodes.Cell(i, 16).Value), CDec(_xlSecondaryNodes.Cell(i, 17).Value), CDec(_xlSecondaryNodes.Cell(i, 18).Value),
                                                                                CDec(_xlSecondaryNodes.Cell(i, 5).Value), CDec(_xlSecondaryNodes.Cell(i, 6).Value), CStr(_xlSecondaryNodes.Cell(i, 7).Value)))
@@ -198,7 +198,7 @@ Partial Public Class CreatePLS
                 _nodeReport.AppendLine(StringTable.GetString57())
             End If
             _nodeReport.AppendLine(String.Format(StringTable.GetString35(), _xlSecondaryNodes.Cell(i, 16).Value, _xlSecondaryNodes.Cell(i, 17).Value, _xlSecondaryNodes.Cell(i, 18).Value, _xlSecondaryNodes.Cell(i, 6).Value))
-            _nodeReport.AppendLine(String.Format(StringTable.GetString36(), A(StringTable.GetString37(), CStr(_xlSecondaryNodes.Cell(i, 2).Value))))
+            _nodeReport.AppendLine(String.Format(StringTable.GetString36(), LookupCode(StringTable.GetString37(), CStr(_xlSecondaryNodes.Cell(i, 2).Value))))
             _nodeReport.AppendLine(String.Format(StringTable.GetString42(), _xlSecondaryNodes.Cell(i, 3).Value, _xlSecondaryNodes.Cell(i, 4).Value, _xlSecondaryNodes.Cell(i, 5).Value))
         Next
     End Sub
@@ -215,8 +215,8 @@ Partial Public Class CreatePLS
             ' Columns are written in the order 1, 2, 4, 5, 3. Column 9 is divided by 100, so 75 is
             ' written as 0.75.
             _angleReport.AppendLine(CStr(StringTable.GetString5() & _xlAngleGroups.Cell(j, 1).Value & StringTable.GetString25() & _xlAngleGroups.Cell(j, 2).Value & StringTable.GetString25() & _xlAngleGroups.Cell(j, 4).Value & StringTable.GetString25() & _xlAngleGroups.Cell(j, 5).Value &
-                          StringTable.GetString25() & _xlAngleGroups.Cell(j, 3).Value & StringTable.GetString26() & A(StringTable.GetString61(), CStr(_xlAngleGroups.Cell(j, 6).Value)) & StringTable.GetString27() & A(StringTable.GetString62(), CStr(_xlAngleGroups.Cell(j, 7).Value)) &
-                          StringTable.GetString27() & A(StringTable.GetString63(), CStr(_xlAngleGroups.Cell(j, 8).Value)) & StringTable.GetString27() & _xlAngleGroups.Cell(j, 9).Value / 100))
+                          StringTable.GetString25() & _xlAngleGroups.Cell(j, 3).Value & StringTable.GetString26() & LookupCode(StringTable.GetString61(), CStr(_xlAngleGroups.Cell(j, 6).Value)) & StringTable.GetString27() & LookupCode(StringTable.GetString62(), CStr(_xlAngleGroups.Cell(j, 7).Value)) &
+                          StringTable.GetString27() & LookupCode(StringTable.GetString63(), CStr(_xlAngleGroups.Cell(j, 8).Value)) & StringTable.GetString27() & _xlAngleGroups.Cell(j, 9).Value / 100))
         Next
         ' Runs only for the last combination, and only when there is more than one.
         If FirstTowCombAngSheet IsNot Nothing AndAlso GlobalTowerCombCount > 1 And TowerCombID = GlobalTowerCombCount Then
@@ -259,8 +259,8 @@ Partial Public Class CreatePLS
             ' Same line format as the current combination's loop, so both files' sections match.
             For j As Integer = 1 To FirstCombAngCount 'Adding Angle Groups
                 _firstCombAngleReport.AppendLine(CStr(StringTable.GetString5() & FirstTowCombAngSheet.Cell(j, 1).Value & StringTable.GetString25() & FirstTowCombAngSheet.Cell(j, 2).Value & StringTable.GetString25() & FirstTowCombAngSheet.Cell(j, 4).Value & StringTable.GetString25() & FirstTowCombAngSheet.Cell(j, 5).Value &
-                          StringTable.GetString25() & FirstTowCombAngSheet.Cell(j, 3).Value & StringTable.GetString26() & A(StringTable.GetString61(), CStr(FirstTowCombAngSheet.Cell(j, 6).Value)) & StringTable.GetString27() & A(StringTable.GetString62(), CStr(FirstTowCombAngSheet.Cell(j, 7).Value)) &
-                          StringTable.GetString27() & A(StringTable.GetString63(), CStr(FirstTowCombAngSheet.Cell(j, 8).Value)) & StringTable.GetString27() & FirstTowCombAngSheet.Cell(j, 9).Value / 100))
+                          StringTable.GetString25() & FirstTowCombAngSheet.Cell(j, 3).Value & StringTable.GetString26() & LookupCode(StringTable.GetString61(), CStr(FirstTowCombAngSheet.Cell(j, 6).Value)) & StringTable.GetString27() & LookupCode(StringTable.GetString62(), CStr(FirstTowCombAngSheet.Cell(j, 7).Value)) &
+                          StringTable.GetString27() & LookupCode(StringTable.GetString63(), CStr(FirstTowCombAngSheet.Cell(j, 8).Value)) & StringTable.GetString27() & FirstTowCombAngSheet.Cell(j, 9).Value / 100))
             Next
             ' False overwrites the file. It is written as the head (sb), the new angle section,
             ' then the tail (sb1). Without the marker, the whole file is kept and the section is

@@ -40,7 +40,7 @@ Public Class IFCDetailingRulesWindow
 		Try
 			_mainViewModel.OpenSupportMailDraft()
 		Catch ex As Exception
-			AppGlobals.LoggerFor(NameOf(FeedbackDialog)).Error(ex, String.Format(AppStrings.ErrorFeedbackDraftOpen, My.Application.Info.Version, ex.Message))
+			AppGlobals.LoggerFor("FeedbackDialog").Error(ex, String.Format(AppStrings.ErrorFeedbackDraftOpen, My.Application.Info.Version, ex.Message))
 			MessageBox.Show(Me, AppStrings.ErrorFeedbackDraftOpenUserMessage, AppStrings.ErrorTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
 		End Try
 	End Sub

@@ -92,10 +92,6 @@ Partial Public Class MainWindow
                 .ProgressBarStyle = ProgressBarStyle.ProgressBar
             }
 
-    Friend WithEvents RibBtnDefaultColor As Fluent.MenuItem
-    Friend WithEvents RibBtnBandedColor As Fluent.MenuItem
-    Friend WithEvents RibBtnBmTrColor As Fluent.MenuItem
-    Friend WithEvents RibBtnPatGenColor As Fluent.MenuItem
 #End Region
 
 #Region "Public Subs and Functions"

@@ -21,19 +21,6 @@ Partial Public Class MainWindow
 
 #End Region
 
-    Friend WithEvents ChkClearance As CheckBox
-    Friend WithEvents RibBtnClearanceDwg As Fluent.ToggleButton
-    Friend WithEvents RibBtnTowerComb As Fluent.DropDownButton
-    Friend WithEvents MainView3D As HelixToolkit.Wpf.SharpDX.Viewport3DX
-    Friend WithEvents BillBoardJointErrors As HelixToolkit.Wpf.SharpDX.BillboardTextModel3D
-    Friend WithEvents MainFlyOutInput As MahApps.Metro.Controls.Flyout
-    Friend WithEvents TabSlopes As TabItem
-    Friend WithEvents ChkExtensions As CheckBox
-    Friend WithEvents TabPanels As TabItem
-    Friend WithEvents TabExtensions As TabItem
-    Friend WithEvents FlyOutAdditionalInputs As MahApps.Metro.Controls.Flyout
-    Friend WithEvents FlyOutTowCombInputs As MahApps.Metro.Controls.Flyout
-    Friend WithEvents FlyOutExtnAddlInputs As MahApps.Metro.Controls.Flyout
 
 #Region "Toolbar - Menu click events"
 

@@ -28,9 +28,6 @@ Partial Public Class MainWindow
 
     Private Property BlockHandlers As Boolean
 
-    Friend WithEvents RibBtnSplitIFC As Fluent.SplitButton
-    Friend WithEvents MetroTabControl As MetroAnimatedTabControl
-    Friend WithEvents PanelStackContainer As StackPanel
 
     Private Function ResolveDesignOutputFile(ByVal AlertUser As Boolean) As Boolean
 

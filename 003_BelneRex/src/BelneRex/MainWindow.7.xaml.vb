@@ -28,8 +28,6 @@ Namespace BelneRex
 Partial Public Class MainWindow
     Inherits Fluent.RibbonWindow
 
-    Friend WithEvents TxtSlopes, TxtExtnSlopes As NumericUpDown
-    Friend WithEvents GridSlopes, GridExtnSlopes As DataGrid
     Private Sub CmbShape_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
         If BlockHandlers Or AppGlobals.ViewModel Is Nothing Then Return
         ' On a square tower, every slope's web lengths are forced to equal their thicknesses. The

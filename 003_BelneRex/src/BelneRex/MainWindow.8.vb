@@ -16,26 +16,6 @@ Partial Public Class MainWindow
     ''' One pair of node combos and a length and angle box per arm side; UpdateClearanceNodes picks
     ''' the set by Symb.
     ''' </summary>
-    Friend WithEvents CmbHzC2 As ComboBox
-    Friend WithEvents CmbHzC3 As ComboBox
-    Friend WithEvents TxtHzCLen As TextBox
-    Friend WithEvents TxtHzCAng As TextBox
-    Friend WithEvents CmbLCAC2 As ComboBox
-    Friend WithEvents CmbLCAC3 As ComboBox
-    Friend WithEvents TxtLCACLen As TextBox
-    Friend WithEvents TxtLCACAng As TextBox
-    Friend WithEvents CmbRCAC2 As ComboBox
-    Friend WithEvents CmbRCAC3 As ComboBox
-    Friend WithEvents TxtRCACLen As TextBox
-    Friend WithEvents TxtRCACAng As TextBox
-    Friend WithEvents CmbBCAC2 As ComboBox
-    Friend WithEvents CmbBCAC3 As ComboBox
-    Friend WithEvents TxtBCACLen As TextBox
-    Friend WithEvents TxtBCACAng As TextBox
-    Friend WithEvents CmbFCAC2 As ComboBox
-    Friend WithEvents CmbFCAC3 As ComboBox
-    Friend WithEvents TxtFCACLen As TextBox
-    Friend WithEvents TxtFCACAng As TextBox
 #End Region
 
 #Region "Model Building"

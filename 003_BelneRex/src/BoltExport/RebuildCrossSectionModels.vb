@@ -32,13 +32,13 @@ Friend NotInheritable Class MemberClosure
         closureComplete = isClosureComplete
     End Sub
 
-    Friend ReadOnly Property AffectedMembers As IReadOnlyList(Of Pat_IFC_Member)
+    Friend ReadOnly Property AffectedMembers As IReadOnlyList(Of Pat_IFC_Member) Implements MemberTopology.SolveCallback.AffectedMembers
         Get
             Return affectedMemberList
         End Get
     End Property
 
-    Friend ReadOnly Property IsClosureComplete As Boolean
+    Friend ReadOnly Property IsClosureComplete As Boolean Implements MemberTopology.SolveCallback.IsClosureComplete
         Get
             Return closureComplete
         End Get

@@ -35,7 +35,7 @@ Partial Public Class MainPWindow
     Private Function TryApplyMembers(ghostNodeIds As HashSet(Of Integer), ByRef message As String, Optional excludedIds As HashSet(Of Integer) = Nothing, Optional newNodesText As IList(Of String) = Nothing) As Boolean
         Dim idMap As New Dictionary(Of Integer, Integer)()
 
-        If Not TryApplyGhostNodesToMemberList(ghostNodeIds, idMap, message, excludedIds) Then
+        If Not EnsureFramingNodesDoNotHaveRadialSupports(ghostNodeIds, idMap, message, excludedIds) Then
             Return False
         End If
 

@@ -421,7 +421,7 @@ Partial Public Class MainPWindow
 
         ' The command is stored before the save prompt, so it is known even when the prompt ends
         ' the function early.
-        Last_PatGen_Command = ApplicationCommands.New
+        Last_PatGen_Command = ApplicationCommands.[New]
 
         ' Wird verwendet um unnötige Messagebox zu vermeiden; Zeigt ob man in der Ribbon-Button Funktion ist oder nicht
         In_Middle_Of_a_Function = True

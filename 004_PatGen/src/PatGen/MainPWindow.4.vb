@@ -123,7 +123,7 @@ Partial Public Class MainPWindow
         Try
             ' A cancel ends quietly with no message, while any other error is shown in a message
             ' box. The cleanup below runs in every case.
-            Await DoCreateSplitNode(ResourceHeaders.CreateNode.CreateIntermediate, data)
+            Await SplitMember_CmdUserCtrl_2(ResourceHeaders.CreateNode.CreateIntermediate, data)
         Catch ex As OperationCanceledException
             'Do nothing
         Catch ex As Exception
@@ -164,7 +164,7 @@ Partial Public Class MainPWindow
         RibBtnSplitCreateNodes.Command = PCommands.CmdCrossNode
 
         Try
-            Await DoCreateSplitNode(ResourceHeaders.CreateNode.CreateCross, data)
+            Await SplitMember_CmdUserCtrl_2(ResourceHeaders.CreateNode.CreateCross, data)
         Catch ex As OperationCanceledException
             'Do nothing
         Catch ex As Exception
@@ -200,7 +200,7 @@ Partial Public Class MainPWindow
         RibBtnSplitCreateNodes.Command = PCommands.CmdXRefNode
 
         Try
-            Await DoCreateSplitNode(ResourceHeaders.CreateNode.CreateXRef, data)
+            Await SplitMember_CmdUserCtrl_2(ResourceHeaders.CreateNode.CreateXRef, data)
         Catch ex As OperationCanceledException
             'Do nothing
         Catch ex As Exception

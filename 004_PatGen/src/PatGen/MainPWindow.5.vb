@@ -18,7 +18,7 @@ Partial Public Class MainPWindow
     ''' Runs a reference-node command and leaves the Create Nodes split button showing this variant,
     ''' so a later click on the button repeats it.
     ''' </summary>
-    Private Async Sub RibBtnSplitCreate_Node_Executed()
+    Private Async Sub RibBtnSplitCreate_Node_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         ' The flag is checked and set before the first Await. While a command is awaiting, this
         ' guard drops any other ribbon command instead of queuing it.
         If In_Middle_Of_a_Function Then
@@ -42,7 +42,7 @@ Partial Public Class MainPWindow
         RibBtnSplitCreateNodes.Command = PCommands.CmdYRefNode
         Try
             ' The header text also goes to the operation, so the two stay the same string.
-            Await CmdRefNode(StringTable.GetString599(), PatMng)
+            Await SplitMember_CmdUserCtrl_2(StringTable.GetString599(), PatMng)
         Catch vbEx As OperationCanceledException
         Catch ex As Exception
             ' A cancelled command is caught silently above. Only other failures reach this message
@@ -83,7 +83,7 @@ Partial Public Class MainPWindow
         RibBtnSplitCreateNodes.KeyTip = StringTable.GetString676()
         RibBtnSplitCreateNodes.Command = PCommands.CmdZRefNode
         Try
-            Await CmdRefNode(StringTable.GetString674(), PatMng)
+            Await SplitMember_CmdUserCtrl_2(StringTable.GetString674(), PatMng)
         Catch vbEx As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetString134())
@@ -108,7 +108,7 @@ Partial Public Class MainPWindow
 
         Dim PatMng = CreateUndoSnapshot()
         Try
-            Await CmdDeleteNode(PatMng)
+            Await BtnCopyMember_Click(PatMng)
         Catch vbEx As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetString134())
@@ -140,7 +140,7 @@ Partial Public Class MainPWindow
         RibBtnSplitCreateMembers.KeyTip = StringTable.GetString681()
         RibBtnSplitCreateMembers.Command = PCommands.CmdMemberWithNode
         Try
-            Await LoadMemberAsync(StringTable.GetString107())
+            Await BtnAddmember_Click(StringTable.GetString107())
         Catch vbEx As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetString134())
@@ -169,7 +169,7 @@ Partial Public Class MainPWindow
         RibBtnSplitCreateMembers.KeyTip = StringTable.GetString684()
         RibBtnSplitCreateMembers.Command = PCommands.CmdCrossWithoutNode
         Try
-            Await LoadMemberAsync(StringTable.GetString115())
+            Await BtnAddmember_Click(StringTable.GetString115())
         Catch vbEx As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetString134())
@@ -191,7 +191,7 @@ Partial Public Class MainPWindow
 
         Dim PatMng = CreateUndoSnapshot()
         Try
-            Await RefreshViewAsync()
+            Await EditMem_B_Click(Nothing, Nothing)
         Catch vbEx As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetString134())
@@ -213,7 +213,7 @@ Partial Public Class MainPWindow
 
         Dim PatMng = CreateUndoSnapshot()
         Try
-            Await SyncMembersAsync()
+            Await DeleteMembersAsync()
         Catch vbEx As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetString134())

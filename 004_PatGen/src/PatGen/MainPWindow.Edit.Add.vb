@@ -22,7 +22,7 @@ Partial Public Class MainPWindow
         Try
             ' A cancelled operation ends quietly. Any other failure is shown, and the Finally
             ' block still runs.
-            Await ReadConfigAsync()
+            Await HideMembersAsync()
         Catch ex As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetCaption())
@@ -73,7 +73,7 @@ Partial Public Class MainPWindow
             Exit Sub
         End If
         Try
-            Await ExportAsync()
+            Await EditEffectiveLengthAsync()
         Catch ex As OperationCanceledException
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, StringTable.GetCaption())
@@ -299,7 +299,7 @@ Partial Public Class MainPWindow
                 SaveChanges = False
                 ' Ghost nodes are recorded in NodesText and displayed, but are not passed to
                 ' AddNewNodes.
-                If Not Dialog.IsGhost Then AddNewNodes(NodeNames, Context)
+                If Not Dialog.IsGhost Then ValidatePanelFrameConnectivityBeforeAddition(NodeNames, Context)
             End If
         End If
     End Function

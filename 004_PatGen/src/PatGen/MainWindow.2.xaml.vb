@@ -29,7 +29,7 @@ Partial Public Class MainPWindow
         ' لو مافي عقد مختارة، لا داعي نكمل
         ' نجمّع العقد من الأسماء اللي تم اختيارها أثناء المودة
         Dim nodes As New List(Of Pat_Node)
-        For Each name In _selectedNodeNames
+        For Each name As String In _selectedNodeNames
             Dim TargetName = name
             ' Names with no matching node are dropped silently.
             Dim exist = CADPanel.AllNodes.FirstOrDefault(Function(x) x.Name = TargetName)
@@ -40,7 +40,7 @@ Partial Public Class MainPWindow
             MsgBox(StringTable.GetString706())
             Exit Function
         End If
-        CopySelectedMembersAssignSurfacesAsync(nodes, AddMode)
+        RunFramingNodesDeleteAction(nodes, AddMode)
     End Function
 
 

@@ -34,7 +34,7 @@ Partial Public Class MainPWindow
         _selectionTcs = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
 
         ' Register cancellation callback
-        _selectionCancellation.Token.Register(Sub() CancelSelection())
+        _selectionCancellation.Token.Register(Sub() CancelPendingSelection12())
 
         RefreshScene()
         ViewModel.StatusBarText = StringTable.GetString713()
@@ -346,7 +346,7 @@ Partial Public Class MainPWindow
         _selectionTcs = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
 
         ' Register cancellation callback
-        _selectionCancellation.Token.Register(Sub() CancelSelection())
+        _selectionCancellation.Token.Register(Sub() CancelPendingSelection13())
 
         RefreshScene()
         ViewModel.StatusBarText = StringTable.GetString717()

@@ -24,7 +24,7 @@ Partial Public Class MainPWindow
         _selectionTcs = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
 
         Dim token As Threading.CancellationToken = _selectionCancellation.Token
-        token.Register(AddressOf Cancel_Selection)
+        token.Register(AddressOf CancelPendingSelection7)
 
         Me.RefreshScene()
         ViewModel.StatusBarText = StringTable.GetString719()
@@ -65,7 +65,7 @@ Partial Public Class MainPWindow
             TaskCreationOptions.RunContinuationsAsynchronously)
 
         Dim token As Threading.CancellationToken = Me._selectionCancellation.Token
-        token.Register(AddressOf Cancel_Selection)
+        token.Register(AddressOf CancelPendingSelection8)
 
         Me.RefreshScene()
         ViewModel.StatusBarText = StringTable.GetString720()
@@ -80,7 +80,7 @@ Partial Public Class MainPWindow
             TaskCreationOptions.RunContinuationsAsynchronously)
 
         token = Me._selectionCancellation.Token
-        token.Register(AddressOf Cancel_Selection)
+        token.Register(AddressOf CancelPendingSelection9)
         Me.RefreshScene()
         ViewModel.StatusBarText = StringTable.GetString721()
         Await Me._selectionTcs.Task
@@ -94,7 +94,7 @@ Partial Public Class MainPWindow
         Me._selectionTcs = New TaskCompletionSource(Of Boolean)(
             TaskCreationOptions.RunContinuationsAsynchronously)
         token = Me._selectionCancellation.Token
-        token.Register(AddressOf Cancel_Selection)
+        token.Register(AddressOf CancelPendingSelection10)
         Me.RefreshScene()
         ViewModel.StatusBarText = StringTable.GetString722()
         Await Me._selectionTcs.Task
@@ -213,7 +213,7 @@ Partial Public Class MainPWindow
         _selectionTcs = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
 
         Dim token As Threading.CancellationToken = _selectionCancellation.Token
-        token.Register(AddressOf Cancel_Selection)
+        token.Register(AddressOf CancelPendingSelection11)
 
         Me.RefreshScene()
         ViewModel.StatusBarText = StringTable.GetString728()

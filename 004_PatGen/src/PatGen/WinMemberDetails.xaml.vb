@@ -564,7 +564,7 @@ Partial Public Class WinMemberDetails
         Me.HasStagedChanges = False
 
         Try
-            Me.ParentWin.ApplyReorderedGroups(orderedGroupNumbers)
+            Me.ParentWin.ApplyMemberSelection(orderedGroupNumbers)
         Catch ex As Exception
             MessageBox.Show(ex.Message, TextInfo.Common_Error, MessageBoxButton.OK, MessageBoxImage.Error)
         Finally

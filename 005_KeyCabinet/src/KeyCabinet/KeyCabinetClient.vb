@@ -39,7 +39,7 @@ Public Class KeyCabinetClient
     ''' Set by every ActivateLicense call and read by DisplayOtpForm, so the OTP dialog is owned by
     ''' the window of the latest activation.
     ''' </summary>
-    Private _OtpOwner As Window
+    Private _OtpOwner As Object ' Object, not Window, so the client loads where WPF is missing (LicenseTool under Mono).
     Dim _ApplicationName As String 'The name of the application for which you want to get the latest version
     Dim _ReleaseManifestUrl As String 'The url from where we will be able to download the latest version file
 

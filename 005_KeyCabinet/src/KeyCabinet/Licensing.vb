@@ -17,6 +17,10 @@ Public Enum LicenseState
     Terminated
     Expired
     Invalid
+    ''' <summary>
+    ''' The state BelneRex's activation window sends with a non-trial request.
+    ''' </summary>
+    Free
 End Enum
 
 ''' <summary>
@@ -25,6 +29,10 @@ End Enum
 Public Enum LicenseType
     Trial
     Full
+    ''' <summary>
+    ''' The name BelneRex's activation window gives the full (365-day) licence.
+    ''' </summary>
+    Annual = Full
 End Enum
 
 ''' <summary>
@@ -69,6 +77,22 @@ Public Enum LicenseStatus
     LICENSE_TRANSFER_REQUEST_PLACED
     LICENSE_DOES_NOT_EXIST_NO_INTERNET
     LICENSE_CONNECTIVITY_FAILED
+    ''' <summary>
+    ''' Names BelneRex's activation window uses for the statuses above; its comments give their
+    ''' numbers (17, 18, 19, 20 and 30).
+    ''' </summary>
+    AccountExpiredCannotConfirm30DayTrial = EMAILID_VERIFICATION_FAILED
+    AccountExpiredNeedsRenewal = LICENSE_ACTIVATION_FAILED
+    AccountInProcessAlreadyHasValidKey = FULL_ACTIVE
+    NewLicenseIssued = FULL_CLAIMED
+    AccountInProcessAlreadyHas30DayTrial = LICENSE_TRANSFER_REQUEST_PLACED
+    ''' <summary>
+    ''' Statuses PatGen's start tells apart; the client itself sets none of them.
+    ''' </summary>
+    RefuseFromServer = 33
+    TransmissionError
+    TokenExpired1
+    TokenExpired2
 End Enum
 
 ''' <summary>
@@ -84,6 +108,8 @@ Friend Enum LicenseServiceFailureKind
     HttpError
     InvalidResponse
     UnexpectedError
+    Blocked
+    Unreachable
 End Enum
 
 End Namespace

@@ -74,6 +74,7 @@ Module Geometry
 
         SortAngleGroups = CBool(Args(11))
         DesignMembers = CBool(Args(12))
+        ExportOptions.ReadArgs(Args)
 
         ' Defaults are set first so the settings file below only overrides the colours it lists.
         AlreTor.DefaultValues.SetDefaultMemberColors(MemColorList)

@@ -20,7 +20,7 @@ Partial Public Class Tower
 
     Private Sub WriteReport()
 
-        SortedWindLevels = (From Level In WindLevels Order By Level.RowIndex).ToList
+        SortedWindLevels = (From Level In WindLevels Order By Level.WRow).ToList
         FillPanelSheet(FrontSheet0, 0)
         FillPanelSheet(FrontSheet30, 30)
         FillPanelSheet(FrontSheet45, 45)

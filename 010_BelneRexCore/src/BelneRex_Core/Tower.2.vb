@@ -39,10 +39,10 @@ Partial Public Class Tower
             ' First the ghost context is asked for its own counterpart of the node. If it has
             ' none, the node's position in the primary context's member list is used instead, with
             ' a bounds check in case the ghost's list is shorter.
-            Dim candidateNode As Pat_Node = assemblyArm.Node(primaryPatNode)
+            Dim candidateNode As Pat_Node = assemblyArm.MapNode(primaryPatNode)
 
             If candidateNode Is Nothing Then
-                Dim nodeIndex As Integer = contextFilter.Context.GetMemberNodeIndex(primaryPatNode)
+                Dim nodeIndex As Integer = contextFilter.Context.IndexOfNode(primaryPatNode)
                 If nodeIndex >= 0 AndAlso nodeIndex < assemblyArm.BasicNodes.Count Then
                     candidateNode = assemblyArm.BasicNodes(nodeIndex)
                 End If
@@ -251,8 +251,8 @@ Partial Public Class Tower
             End If
             ' The status moves from ToAdd to Added only after panel members are exported and
             ' before the report is filled.
-            If IsOptiTower AndAlso GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.ToAdd Then
-                GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.Added
+            If IsOptiTower AndAlso GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.InProcess Then
+                GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.Done
             End If
             RunTimedStep(StringTable.GetText54(), AddressOf FillReport)
             If ExportOptions.OO Then
@@ -411,7 +411,7 @@ Partial Public Class Tower
         _endElevation = 0
         ' For example, 4 slopes gives a _rowCursor of 14.
         _rowCursor = SlopeCount + 10
-        _dimensionType = If(Worksheet.Cell(4, 13).Value = StringTable.GetText111() Or Worksheet.Cell(4, 13).Value = StringTable.GetText0(), DimensionType.Relative, DimensionType.Absolute)
+        _dimensionType = If(Worksheet.Cell(4, 13).Value = StringTable.GetText111() Or Worksheet.Cell(4, 13).Value = StringTable.GetText0(), DimensionType.BackToBack, DimensionType.CenterToCenter)
         RowCount = Worksheet.LastRowUsed().RowNumber()
         ' _endElevation stays 0 when no row in column A contains the marker. The first matching
         ' row wins.

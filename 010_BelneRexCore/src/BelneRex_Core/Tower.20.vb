@@ -15,7 +15,7 @@ Partial Public Class Tower
     ''' contains the GetText246 text get dimensions, members and a title. Other views are found by
     ''' SNum and get members, a section tag and view arrows.
     ''' </summary>
-    Private Sub DrawView(ByVal p As Panel, ByVal q As Panel, ByVal r As Panel, ByVal s As Panel, ByVal t As Panel, ByVal ViewName As String, ByVal ViewNum As Integer, ByVal pAutoCadOp As LineWriter, Optional ByVal SecondaryViewName As String = "", Optional ByVal GridNum As Integer = 0, Optional ByVal OriginXOffset As Decimal = 0, Optional ByVal DrawMultipleViews As Boolean = False)
+    Private Sub WritePanelInternalMembers(ByVal p As Panel, ByVal q As Panel, ByVal r As Panel, ByVal s As Panel, ByVal t As Panel, ByVal ViewName As String, ByVal ViewNum As Integer, ByVal pAutoCadOp As LineWriter, Optional ByVal SecondaryViewName As String = "", Optional ByVal GridNum As Integer = 0, Optional ByVal OriginXOffset As Decimal = 0, Optional ByVal DrawMultipleViews As Boolean = False)
         Dim GridXOffset, GridYOffset As Decimal
         Dim arrow_orig_X, arrow_orig_Y, arrow_orig_Z As Decimal
         Dim arrow_end_X, arrow_end_Y, arrow_end_Z As Decimal

@@ -4,7 +4,6 @@ Imports Resources
 
 Namespace BelneRex_Core
     Partial Public Class Tower
-        Public Property PLSData As CreatePLS
 
         Private Sub BuildTowerPanels()
 

@@ -84,7 +84,7 @@ Partial Public Class Tower
                         ' The unit text depends on UnitSystem: MKS picks one string and any other
                         ' system picks the other.
                         ReportSheet2.Cell(rowCounter, 8).FormulaA1 =
-                            String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.MKS, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
+                            String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.Metric, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
                         k = k + 1
                         rowCounter = rowCounter + 1
                     End If
@@ -121,7 +121,7 @@ Partial Public Class Tower
                             ReportSheet2.Cell(rowCounter, 7).Value =
                                 If(_slopes(i).panels(j).LeftIP.Members(l).Symm = Localization.StringTable.GetText164(), 2, 1)
                             ReportSheet2.Cell(rowCounter, 8).FormulaA1 =
-                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.MKS, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
+                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.Metric, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
                             k = k + 1
                             rowCounter = rowCounter + 1
                         End If
@@ -201,7 +201,7 @@ Partial Public Class Tower
                                     String.Format(Localization.StringTable.CachedText567(), MaterialSheet.Name, MaterialRow, ReportSheet2.Name, rowCounter, ReportSheet2.Name, rowCounter, MaterialSheet.Name, MaterialRow, MainSheet.Name, BaseFactor)
                                 ReportSheet2.Cell(rowCounter, 7).Value = If(.LeftArm.Members(l).Symm = Localization.StringTable.GetText164(), 2, 1)
                                 ReportSheet2.Cell(rowCounter, 8).FormulaA1 =
-                                    String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.MKS, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
+                                    String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.Metric, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
                                 k = k + 1
                                 rowCounter = rowCounter + 1
                             End If
@@ -244,7 +244,7 @@ Partial Public Class Tower
                                 ReportSheet2.Cell(rowCounter, 7).Value = _slopes(i).panels(j).BackArm.Members(l).MultFactor / 2
                             End If
                             ReportSheet2.Cell(rowCounter, 8).FormulaA1 =
-                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.MKS, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
+                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.Metric, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
                             k = k + 1
                             rowCounter = rowCounter + 1
                         End If
@@ -290,7 +290,7 @@ Partial Public Class Tower
                             ReportSheet2.Cell(rowCounter, 6).FormulaA1 =
                                 String.Format(Localization.StringTable.CachedText567(), MaterialSheet.Name, MaterialRow, ReportSheet2.Name, rowCounter, ReportSheet2.Name, rowCounter, MaterialSheet.Name, MaterialRow, MainSheet.Name, BaseFactor)
                             ReportSheet2.Cell(rowCounter, 8).FormulaA1 =
-                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.MKS, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
+                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.Metric, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
                             k = k + 1
                             rowCounter = rowCounter + 1
                         End If
@@ -329,7 +329,7 @@ Partial Public Class Tower
                             ReportSheet2.Cell(rowCounter, 7).Value =
                                 If(_slopes(i).panels(j).LeftIP_Arm.Members(l).Symm = Localization.StringTable.GetText164(), 2, 1)
                             ReportSheet2.Cell(rowCounter, 8).FormulaA1 =
-                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.MKS, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
+                                String.Format(Localization.StringTable.CachedText568(), rowCounter, rowCounter, rowCounter, If(UnitSystem = Pat_Enums.UnitSystemEnum.Metric, Localization.StringTable.CachedText570(), Localization.StringTable.CachedText569()))
                             k = k + 1
                             rowCounter = rowCounter + 1
                         End If

@@ -45,7 +45,7 @@ Namespace BelneRex_Core
       Private Label As String
       Private Tag As String
 
-      Private _plsExporter As CreatePLS
+      Private _plsExporter As New CreatePLS
       Private _inputWorkbook As XLWorkbook
       Private _outputWorkbook As XLWorkbook
       Private _isExporting As Boolean

@@ -95,11 +95,11 @@ Friend NotInheritable Class DrawingWriter
 
         Dim folderText = FormatFolder(folder)
         ' Output order: script header, then the quoted folder, then one wrapped block per item.
-        writer.A(ReadEmbeddedText())
-        writer.A(Resources.StringTable.GetCachedString1051() & QuoteText(folderText) & Resources.StringTable.GetCachedString1052())
+        writer.Append(ReadEmbeddedText())
+        writer.Append(Resources.StringTable.GetCachedString1051() & QuoteText(folderText) & Resources.StringTable.GetCachedString1052())
 
         For Each description In descriptions
-            writer.A(WrapLines(description))
+            writer.Append(WrapLines(description))
         Next
 
     End Sub

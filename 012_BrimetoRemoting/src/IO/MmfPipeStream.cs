@@ -68,7 +68,7 @@ namespace Brimeto.Remoting.IO
                 mem.Reserve<byte>(blocksSize, out blocksOffsetA, out _);
                 mem.Reserve<int>(blockCount, out blockLengthsOffsetB, out _);
                 mem.Reserve<byte>(blocksSize, out blocksOffsetB, out _);
-                totalSize = mem.Length;
+                totalSize = mem.EndOffset;
 
                 reserved0 = 0;
                 reserved1 = 0;

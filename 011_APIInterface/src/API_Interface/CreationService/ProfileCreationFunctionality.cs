@@ -412,7 +412,7 @@ namespace API_Interface.CreationService
                 // returns true, its first returned id is used, and the result stays 0 if the list
                 // is empty.
                 if (!MyJob.Q3AccessFunc(ref tmpInt, "2|CreateElm3D", 1, fakeBkz))
-                    createParentID = Syleza_API.Profile_FuncionalityLayer.CreateElm3D(1, intCst, dblCst, txtCst, planeCst, pointsCst, 0);
+                    createParentID = (int)Syleza_API.Profile_FuncionalityLayer.CreateElm3D(1, intCst, dblCst, txtCst, planeCst, pointsCst, 0);
                 else if (tmpInt.Count > 0) createParentID = tmpInt[0];
 
                 if (fakeBkz < 0) MyJob.CstRemove(-fakeBkz, 20240419, 20240420);
@@ -447,7 +447,7 @@ namespace API_Interface.CreationService
                 List<int> tmpInt = new List<int>();
                 // Type 0 selects a profile. The plate path uses 1.
                 if (!MyJob.Q3AccessFunc(ref tmpInt, "2|CreateElm3D", 0, fakeBkz))
-                    createParentID = Syleza_API.Profile_FuncionalityLayer.CreateElm3D(0, txtCst, intCst, dblCst, planeCst, pointsCst, 0);
+                    createParentID = (int)Syleza_API.Profile_FuncionalityLayer.CreateElm3D(0, intCst, dblCst, txtCst, planeCst, pointsCst, 0);
                 else if (tmpInt.Count > 0) createParentID = tmpInt[0];
 
                 if (fakeBkz < 0) MyJob.CstRemove(-fakeBkz, 20240419, 20240420);

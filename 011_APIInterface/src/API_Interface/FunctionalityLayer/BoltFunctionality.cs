@@ -166,13 +166,13 @@ namespace API_Interface.FunctionalityLayer
             // This integer attribute is read through Profile_FuncionalityLayer, not
             // Bolt_FuncionalityLayer as the string and double attributes are.
             if (!MyJob.Q3AccessFunc(ref IntegerIndexValue, "GetIntegerAttByIndex", BoltIdentNumber, Index))
-                IntegerIndexValue = Syleza_API.Profile_FuncionalityLayer.GetIntegerAttByIndex(BoltIdentNumber, Index);
+                IntegerIndexValue = (int)Syleza_API.Profile_FuncionalityLayer.GetIntegerAttByIndex(BoltIdentNumber, Index);
         }
 
         public void GetIndexedDoubleValue(int BoltIdentNumber, int Index)
         {
             if (!MyJob.Q3AccessFunc(ref DoubleIndexValue, "GetDoubleAttByIndex", BoltIdentNumber, Index))
-                DoubleIndexValue = Syleza_API.Bolt_FuncionalityLayer.GetDoubleAttByIndex(BoltIdentNumber, Index);
+                DoubleIndexValue = (double)Syleza_API.Bolt_FuncionalityLayer.GetDoubleAttByIndex(BoltIdentNumber, Index);
         }
         #endregion
     }

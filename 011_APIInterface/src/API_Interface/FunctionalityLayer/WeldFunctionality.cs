@@ -217,7 +217,7 @@ namespace API_Interface.FunctionalityLayer
             // The result lands in IntegerIndexValue; the previous value stays until one of the two
             // reads assigns it.
             if (!MyJob.Q3AccessFunc(ref IntegerIndexValue, "GetIntegerAttByIndex", WeldIdentNumber, Index))
-                IntegerIndexValue = Syleza_API.Weld_FuncionalityLayer.GetIntegerAttByIndex(WeldIdentNumber, Index);
+                IntegerIndexValue = (int)Syleza_API.Weld_FuncionalityLayer.GetIntegerAttByIndex(WeldIdentNumber, Index);
         }
 
 
@@ -256,7 +256,7 @@ namespace API_Interface.FunctionalityLayer
         {
             // The result lands in DoubleIndexValue.
             if (!MyJob.Q3AccessFunc(ref DoubleIndexValue, "GetDoubleAttByIndex", WeldIdentNumber, Index))
-                DoubleIndexValue = Syleza_API.Weld_FuncionalityLayer.GetDoubleAttByIndex(WeldIdentNumber, Index);
+                DoubleIndexValue = (double)Syleza_API.Weld_FuncionalityLayer.GetDoubleAttByIndex(WeldIdentNumber, Index);
         }
 
 

@@ -90,6 +90,8 @@ namespace API_Interface.Geometry
         Global = 1,
         /// <summary>Local coordinates.</summary>
         Local = 2,
+        /// <summary>Global and local coordinates mixed.</summary>
+        Mixed = 3,
     }
 
     /// <summary>

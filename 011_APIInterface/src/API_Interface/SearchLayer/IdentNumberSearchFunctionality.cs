@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Syleza;
-using Syleza_API;
 using Syleza.Core;
 using Syleza.Core.Layer;
 using API_Interface.FunctionalityLayer;

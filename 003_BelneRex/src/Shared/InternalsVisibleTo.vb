@@ -1,0 +1,2 @@
+' The part's tests reach its Friend classes (tests/BelneRex.Tests).
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("BelneRex.Tests")>

@@ -1,0 +1,78 @@
+Imports ClosedXML.Excel
+Imports BelneRex_Core
+
+Namespace Global.App
+
+''' <summary>
+''' The run options of the output program and the counters and lists that carry from one tower
+''' combination to the next (missing from the first commit; members as the Tower code uses them).
+''' The options start off; ReadArgs takes those that BelneRex passes after the first thirteen
+''' arguments.
+''' </summary>
+Public NotInheritable Class ExportOptions
+
+    ' ---- Output files requested by BelneRex (arguments 13 to 17) ----
+    ''' <summary>Argument 13, the 2D drawing script: the drawing (split) file of GenerateReportFiles.</summary>
+    Public Shared FoldSplit As Boolean
+    ''' <summary>Argument 14, the 3D script: the member file of GenerateReportFiles.</summary>
+    Public Shared FoldStress As Boolean
+    ''' <summary>Argument 17: a .tow file for every tower combination, not only the first.</summary>
+    Public Shared OV As Boolean
+
+    ' ---- Options of the tower output ----
+    Public Shared OO As Boolean
+    Public Shared OP As Boolean
+    Public Shared OS As Boolean
+    Public Shared ANGLMODELN As Boolean
+    Public Shared ShowKL_R As Boolean
+    Public Shared OptMClassKLR As Boolean
+    Public Shared SkipExcludedClass As Boolean
+    Public Shared ResizeBOM As Boolean
+    Public Shared CBProp As Boolean
+    Public Shared UseUIClearances As Boolean
+    Public Shared DrawOptiTowerNodes As Boolean
+    Public Shared show_ExtensionBased_Ang_Grp_Name As Boolean
+    Public Shared show_Ang_Grp_second_sheet As Boolean
+    Public Shared show_reorder_Ang_Grp As Boolean
+
+    ''' <summary>The number of tower combinations of the run: with one, every run writes its .tow file.</summary>
+    Public Shared ReadOnly Property Ol As Integer
+        Get
+            Return Geometry.GlobalTowerCombCount
+        End Get
+    End Property
+    ''' <summary>The combination whose angle groups go to the second angle sheet.</summary>
+    Public Shared SecondTowerCombID As Integer
+    Public Shared AngleInfoWSSecond As IXLWorksheet
+
+    ' ---- Counters and lists shared by the tower combinations of one run ----
+    Public Shared OverLappingPanel As Integer
+    Public Shared FacePointNodeCount As Integer
+    Public Shared PrimAuxNodesCount As Integer
+    Public Shared CrossGirderNodeCount As Integer
+    Public Shared BodySlopeNodeCount As Integer
+    Public Shared UniquePatterns As New List(Of Slope)
+    Public Shared ExtnAnglesData As New List(Of Slope)
+    Public Shared ExtnPanelsBySlope As New Dictionary(Of String, List(Of Panel))
+    Public Shared ExtensionPanels As New Dictionary(Of String, List(Of Panel))
+    Public Shared ExtnRegnNewIDTypesDict As New Dictionary(Of String, Integer)
+    Public Shared TowerRegionExtnRowNos As New Dictionary(Of String, Integer)
+    Public Shared ExtensionMemberCounts As New Dictionary(Of String, Integer)
+    Public Shared ExtensionGroupCounts1 As New Dictionary(Of String, Integer)
+    Public Shared ExtensionGroupCounts2 As New Dictionary(Of String, Integer)
+    Public Shared ExtensionGroupCounts3 As New Dictionary(Of String, Integer)
+    Public Shared OI As New Dictionary(Of String, Integer)
+    Public Shared dictMatSec As New Dictionary(Of String, String)
+
+    ''' <summary>
+    ''' Reads arguments 13 to 17 (2D script, 3D script, 2D DXF, 3D DXF, individual .tow files) where
+    ''' they are given. The DXF files (15, 16) are not written by this program.
+    ''' </summary>
+    Public Shared Sub ReadArgs(ByVal args As String())
+        If args.Length > 13 Then FoldSplit = CBool(args(13))
+        If args.Length > 14 Then FoldStress = CBool(args(14))
+        If args.Length > 17 Then OV = CBool(args(17))
+    End Sub
+End Class
+
+End Namespace
