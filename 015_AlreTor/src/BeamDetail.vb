@@ -13,7 +13,7 @@ Public Class BeamDetail
     ''' <summary>
     ''' View and Reverse are not set by the constructor; they default to Web and not reversed.
     ''' </summary>
-    Public Property View As ProfileView = ProfileView.Web
+    Public Property View As ProfileView = ProfileView.Front
     Public Property Reverse As Boolean = False
     Public Sub New(pos As Integer, desc As String, profile As String, mat As String, _start As Point3D, _end As Point3D)
         PositionNumber = pos

@@ -123,7 +123,7 @@ Partial Public Class Pat_IFC_Member
         ' "B1"/"Top" and "b1"/"TOP" in the same design group collide.
         Dim nameGroups = sourceMap.Keys.GroupBy(
         Function(x) _
-            Tuple.Create(Of String, String, Object)(x.Name?.ToLower(), x.Surface?.ToLower(), If(x.DesignGroupData?.Name?.ToLower(), CObj(x.DesignGroupData)))
+            Tuple.Create(Of String, String, Object)(x.Name?.ToLower(), x.Surface?.ToLower(), If(x.DesignGroupData?.GroupName?.ToLower(), CObj(x.DesignGroupData)))
         )
         If nameGroups.Any(Function(x) x.Count() > 1) Then
             Throw New InvalidOperationException(hd.ij.Fw())
@@ -501,7 +501,7 @@ Partial Public Class Pat_IFC_Member
             Dim py As Decimal = sourcePoint.y
             Dim pz As Decimal = sourcePoint.z
             ' The node offset is added before projecting onto the parent line.
-            Dim offset As Point3 = GetOffsetAtNode(parent, connection.ConnectionNode)
+            Dim offset As Point3 = GetOffsetPointAtNode(parent, connection.ConnectionNode)
             px = px + offset.x
             py = py + offset.y
             pz = pz + offset.z

@@ -309,7 +309,7 @@ Partial Public Class Pat_IFC_Member
                     ' members with no profile here keeps those reads off Nothing.
                     If connectedMember.DesignGroupData?.TGProfile Is Nothing Then Continue For
 
-                    If Pat_IFC_Member.IsBackToBackPair(connectedMember, sideNode) Then Continue For
+                    If Me.IsBackToBackPair(connectedMember, sideNode) Then Continue For
 
                     If Me.IsExcludedConnection(side = hd.ij.ea(), connectedMember) Then Continue For
 

@@ -223,7 +223,7 @@ Partial Public Class Pat_IFC_Member
         ' freshly constructed value stands.
         If StartIFCMemConnect.Any Then
 
-            vA = GetStartEndThicknessNVerticalOffset(memEndPoint.StartPoint,
+            vA = CalculateThicknessDirection(memEndPoint.StartPoint,
                                                      TowerIFCMembers,
                                                      _collectionItems,
                                                      _memberResolver,
@@ -234,7 +234,7 @@ Partial Public Class Pat_IFC_Member
 
         If EndIFCMemConnect.Any Then
 
-            vQ = GetStartEndThicknessNVerticalOffset(memEndPoint.EndPoint,
+            vQ = CalculateThicknessDirection(memEndPoint.EndPoint,
                                                         TowerIFCMembers,
                                                         _collectionItems,
                                                         _memberResolver,

@@ -477,7 +477,7 @@ Partial Public Class Pat_IFC_Member
         Dim ConnectedMemberClassSplit() As String = _ConnectedMember_MClass.Split(New String() {vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Dim ConnectedMemberClassList As List(Of String) = (From Port In ConnectedMemberClassSplit Select Port.Trim).Where(Function(Port) Port <> "").ToList
 
-        For Each GroupName In ToCheckMemberClassList
+        For Each GroupName As String In ToCheckMemberClassList
             For Each Memb In ConnectedMemberClassList
                 If InStr(GroupName, Memb, vbTextCompare) > 0 OrElse InStr(Memb, GroupName, vbTextCompare) > 0 Then
                     AreMemberGroupTypeEligibleForConnectedSearch = True

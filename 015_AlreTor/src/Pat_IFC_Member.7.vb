@@ -185,10 +185,10 @@ Partial Public Class Pat_IFC_Member
     ''' </summary>
     Public Property SylezaMarkNo As Integer
         Get
-            Return dK
+            Return _SylezaMarkNo
         End Get
         Set(value As Integer)
-            dK = value
+            _SylezaMarkNo = value
             OnPropertyChanged(SylezaHelper.PROP_SYLEZA_MARK_NO)
         End Set
     End Property
@@ -485,7 +485,7 @@ Partial Public Class Pat_IFC_Member
         ' Anything other than BasedOnPanelID, including BasedOnSurface, uses the surface-only
         ' rule.
         Select Case _AssignmentType
-            Case SylezaMemberFamilyAssignmentType.BasedOnPanelID
+            Case SylezaMemberFamilyAssignmentType.Type2
                 Return GetSylezaMemberFamily(_PanelID, _MemSurface, _MemDirection, _MClass)
             Case Else
                 Return GetSylezaMemberFamily(_MemSurface, _MemDirection, _MClass)
@@ -531,7 +531,7 @@ Partial Public Class Pat_IFC_Member
         If isSpecialSurface AndAlso NormalizeSpecialSurfaceFamily(surfaceValue) = SylezaHelper.BEAM Then Return 5
 
         ' Everything not caught above gets the surface-only family.
-        Return GetSylezaMemberFamily(_AssignmentType:=SylezaMemberFamilyAssignmentType.BasedOnSurface,
+        Return GetSylezaMemberFamily(_AssignmentType:=SylezaMemberFamilyAssignmentType.Type1,
                                     _PanelID:=_PanelID,
                                     _MemSurface:=_MemSurface,
                                     _MemDirection:=_MemDirection,

@@ -354,7 +354,7 @@ Partial Public Class Pat_IFC_Member
         ' never Nothing afterwards.
         _Materialized.OrderNodesArray = (If(OrderNodesArray, Array.Empty(Of Pat_Node))).Select(Function(_Node) CloneNodeIfAny(_Node)).ToArray
 
-        _Materialized.SubMembers = If(SubMembers Is Nothing, Nothing, SubMembers.Select(Function(_SubMember) _SubMember.CreateMaterialization()).ToList)
+        _Materialized.SubMembers = If(SubMembers Is Nothing, Nothing, SubMembers.Select(Function(_SubMember) _SubMember.Clone()).ToList)
 
         _Materialized.DesignGroupData = If(DesignGroupData Is Nothing, Nothing, DesignGroupData.Clone)
         _Materialized.KL_R_Profile = If(KL_R_Profile Is Nothing, Nothing, KL_R_Profile.Clone)

@@ -432,7 +432,7 @@ Partial Public Class Pat_IFC_Member
                 offsets = New Dictionary(Of Pat_IFC_Member, Vector3D)()
                 For Each member As Pat_IFC_Member In group
                     Dim copy As Pat_IFC_Member = copies(member)
-                    Dim offset As Vector3D = copy.a(True)
+                    Dim offset As Vector3D = copy.GetEndFlangeVector(True)
                     If Not A(offset) OrElse offset.LengthSquared <= Tolerance Then
                         Return
                     End If

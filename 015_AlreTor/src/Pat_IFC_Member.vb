@@ -733,8 +733,8 @@ Partial Public Class Pat_IFC_Member
         Dim _StartSegStartPoint As Point3 = If(AS_StartPoint IsNot Nothing, New Point3(AS_StartPoint), New Point3(StartX, StartY, StartZ, _A))
         Dim _EndSegEndPoint As Point3 = If(AS_EndPoint IsNot Nothing, New Point3(AS_EndPoint), New Point3(EndX, EndY, EndZ, _A))
 
-        Dim _AnalysisSTO As AnalysisStorageObject = Nothing
-        Dim _AnalysisETO As AnalysisStorageObject = Nothing
+        Dim _AnalysisSTO As SegmentConnection = Nothing
+        Dim _AnalysisETO As SegmentConnection = Nothing
 
         ' These are cleared before the connection lookups so that, if any later step throws,
         ' values from an earlier run do not survive. -1 and an empty name mean no connected flange
@@ -744,13 +744,13 @@ Partial Public Class Pat_IFC_Member
         EndConnectedFlangeAngle_UDA = -1
         EndConnectedFlangeName_UDA = _A
 
-        Me.GetConnectingMemberDetail(TowerIFCMembers, StartIFCMemConnect, PG_StartNode, _AnalysisSTO, GetOppMem)
-        Me.GetConnectingMemberDetail(TowerIFCMembers, EndIFCMemConnect, PG_EndNode, _AnalysisETO, GetOppMem)
-        Dim _StartOffset = Me.UpdateOffsetMemberEndPoints(_StartSegStartPoint, _AnalysisSTO)
-        Dim _EndOffset = Me.UpdateOffsetMemberEndPoints(_EndSegEndPoint, _AnalysisETO)
+        Me.TryFindConnectedSegment(TowerIFCMembers, StartIFCMemConnect, PG_StartNode, _AnalysisSTO, GetOppMem)
+        Me.TryFindConnectedSegment(TowerIFCMembers, EndIFCMemConnect, PG_EndNode, _AnalysisETO, GetOppMem)
+        Dim _StartOffset = Me.ProjectOntoConnection(_StartSegStartPoint, _AnalysisSTO)
+        Dim _EndOffset = Me.ProjectOntoConnection(_EndSegEndPoint, _AnalysisETO)
         ' The start and end calls pass the same two offsets in swapped order.
-        Dim _StartCenteratedOffset = Me.UpdateHipEdgeCenteratedEndPoints(_StartOffset, _EndOffset, _AnalysisSTO)
-        Dim _EndCenteratedOffset = Me.UpdateHipEdgeCenteratedEndPoints(_EndOffset, _StartOffset, _AnalysisETO)
+        Dim _StartCenteratedOffset = Me.ResolveFlangePoint(_StartOffset, _EndOffset, _AnalysisSTO)
+        Dim _EndCenteratedOffset = Me.ResolveFlangePoint(_EndOffset, _StartOffset, _AnalysisETO)
 
         Me.StartX = _StartCenteratedOffset.FinalPoint.x
         Me.StartY = _StartCenteratedOffset.FinalPoint.y

@@ -140,7 +140,7 @@ Partial Public Class Pat_Panel
                   .Point1 = FindNode(fG, NodeNameEnum.DefaultName, False)
                   .Point2 = FindNode(fJ, NodeNameEnum.DefaultName, False)
                   ' NCF, ARM and HSE panels close the view face on fN. Others use fH.
-                  .Point3 = FindNode(If(PanelType.Contains(NCF) Or PanelType = ARM Or PanelType = HSE, fN, fH), NodeNameEnum.DefaultName, False)
+                  .Point3 = FindNode(If(PanelType.Contains(NCF) Or PanelType = Pat_Common.ARM Or PanelType = HSE, fN, fH), NodeNameEnum.DefaultName, False)
                End With
                If Pat_Math.CheckValuesAreSame(sX, sY, sZ, sB, sn.Point1X, sn.Point1Y, sn.Point1Z, sn.Point1B) Then
                   Return DuplicatedView
@@ -388,7 +388,7 @@ Partial Public Class Pat_Panel
             Dim connectJunc As Boolean = (PanelType.Contains(BFS) And Not IsLongDirection) Or IsAuxilary
             With sn
                .Point1 = FindNode(fJ, NodeNameEnum.DefaultName, False)
-               If PanelType = BFID Or PanelType = ARM Then
+               If PanelType = BFID Or PanelType = Pat_Common.ARM Then
                   .Point2 = FindNode(fN, NodeNameEnum.DefaultName, False)
                   .Point3 = FindNode(dH & If(connectJunc, PCH, FVT), NodeNameEnum.DefaultName, False)
                Else

@@ -487,7 +487,7 @@ Partial Public Class Pat_Panel
             QuadMembers = SortMembers(QuadMembers)
             QuadSubMembers = SortMembers(QuadSubMembers)
             DSymmMembers = SortMembers(DSymmMembers)
-            IFC_Members = SortMembers(IFC_Members)
+            IFC_Members = SortIFCMembers(IFC_Members)
         End If
     End Sub
 

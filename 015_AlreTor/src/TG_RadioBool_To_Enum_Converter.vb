@@ -8,7 +8,7 @@ Public Class TG_RadioBool_To_Enum_Converter
     ''' </summary>
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         If value Is Nothing Then
-            Return parameter.Equals(Pat_Arm.Clearance.Deviation.Default)
+            Return parameter.Equals(Pat_Enums.DeviationEnum.Default)
         End If
         Return value?.Equals(parameter)
     End Function

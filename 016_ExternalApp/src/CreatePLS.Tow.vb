@@ -33,6 +33,27 @@ Partial Public Class CreatePLS
     End Sub
 
     ''' <summary>
+    ''' Reads the primary nodes of the node sheet (column 1 name, 2 symmetry, 3 to 5 X, Y, Z, 6
+    ''' displacement). The first combination lists them all; every combination adds to its body
+    ''' extension those from its EndZ up to 0, the same range AddSecondaryNodesForTOW takes, with the
+    ''' Z = 0 nodes marked as common diaphragm nodes and kept out of the primary list.
+    ''' </summary>
+    Public Sub AddPrimaryNodesForTOW(ByVal _xlPrimaryNodes As IXLWorksheet)
+        Dim lastRow As Integer = If(_xlPrimaryNodes.LastRowUsed Is Nothing, 0, _xlPrimaryNodes.LastRowUsed.RowNumber)
+        For i As Integer = 1 To lastRow
+            Dim z As Decimal = CDec(_xlPrimaryNodes.Cell(i, 5).Value)
+            Dim node As New PrimaryNodes(CStr(_xlPrimaryNodes.Cell(i, 1).Value), CStr(_xlPrimaryNodes.Cell(i, 2).Value), CDec(_xlPrimaryNodes.Cell(i, 3).Value),
+                                         CDec(_xlPrimaryNodes.Cell(i, 4).Value), z, CStr(_xlPrimaryNodes.Cell(i, 6).Value), PLSDesign.EmptyIntString, PLSDesign.EmptyIntString) With {.IsCommonDiaNode = (z = 0)}
+            If TowerCombID = 1 Then GlobalProperties.G_PrimaryNodesList.Add(node)
+            If TowerCombID < 1 OrElse TowerCombID > GlobalProperties.G_FamilyManagerList.Count Then Continue For
+            Dim panel As ExtensionData = GlobalProperties.G_FamilyManagerList(TowerCombID - 1).Panel
+            If panel Is Nothing OrElse z > 0 OrElse z < panel.EndZ Then Continue For
+            panel.UniqueNodesList.Add(node)
+            If z < 0 Then panel.PrimaryNodesList.Add(node)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Writes this combination's .tow file from the node, member and angle-group blocks built by
     ''' AddSecondaryNodesForTOW, AddAngleMembersForTOW and AddAngleGroupsForTOW, then the fixed
     ''' supports. The first combination also writes the companion files (angle, steel and bolt

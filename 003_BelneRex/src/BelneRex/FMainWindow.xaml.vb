@@ -7,7 +7,6 @@ Imports API_Interface
 Imports API_Interface.FunctionalityLayer
 Imports API_Interface.Geometry
 Imports AlreTor
-Imports ookii = Ookii.Dialogs.WPF
 Imports Serilog
 Imports KeyCabinet
 Imports MahApps.Metro

@@ -107,8 +107,8 @@ Partial Public Class IFCDependencyGraphWindow
 					_Children(ifcDependencyExpansionNode2.ParentId.Value).Add(ifcDependencyExpansionNode2)
 				End If
 			Next
-			Dim num As Integer = _Snapshot.Nodes.Count(Function(ByVal c) c.IsRoot)
-			Dim num2 As Integer = _Snapshot.Nodes.Count(Function(ByVal c) c.CalculationPassCount > 0)
+			Dim num As Integer = _Snapshot.Nodes.AsEnumerable().Count(Function(ByVal c) c.IsRoot)
+			Dim num2 As Integer = _Snapshot.Nodes.AsEnumerable().Count(Function(ByVal c) c.CalculationPassCount > 0)
 			SummaryText.Text = If(num2 > 0, String.Format(SummaryWithCalculationsFormat, num, num2, _Nodes.Count, _Snapshot.TotalMemberCount), String.Format(SummaryFormat, num, _Nodes.Count, _Snapshot.TotalMemberCount))
 			CapturedText.Text = String.Format(CapturedAtFormat, _Snapshot.CapturedAt.ToLocalTime())
 			' Large snapshots open with only the roots and their direct children visible.

@@ -11,11 +11,6 @@ Partial Public Class IFCViewerWindow
 
     Private Const BackmarkLineThickness As Double = 0.8
 
-    Friend WithEvents IFCFlangesGroup As HelixToolkit.Wpf.SharpDX.GroupModel3D
-    Friend WithEvents WireFrameGroup As HelixToolkit.Wpf.SharpDX.GroupModel3D
-    Friend WithEvents IFCBoltHoleFillGroup As HelixToolkit.Wpf.SharpDX.GroupModel3D
-    Friend WithEvents IFCBoltHoleWireGroup As HelixToolkit.Wpf.SharpDX.GroupModel3D
-    Friend WithEvents BackmarkGroup As HelixToolkit.Wpf.SharpDX.GroupModel3D
 
     Private Sub OnViewModelPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
         ' Changes that arrive before the window is loaded are ignored.
@@ -33,7 +28,7 @@ Partial Public Class IFCViewerWindow
             Else
                 Dispatcher.Invoke(Sub() RebuildAllModels())
             End If
-        ElseIf e.PropertyName = NameOf(AlreTor.Pat_ProjectSettings.ShowBackmarkLinesForAllMembers) Then
+        ElseIf e.PropertyName = NameOf(MainViewModel.ShowBackmarkLinesForAllMembers) Then
             ' This skips the change while the toggle is being synced, so the sync is not applied
             ' to every member a second time.
             If _IsSyncingGlobalBackmarkToggle Then Exit Sub

@@ -25,7 +25,7 @@ Namespace BelneRex
         ''' OnApplyCompleted shows. Only lane 0 picks the selection; other lanes only add to the
         ''' lane count in the status text.
         ''' </summary>
-        Private Sub ApplyTopologyResult(ByVal operation As OperationPlan, ByVal changeSet As MemberChangeSet)
+        Private Sub ApplyTopologyResult(ByVal operation As OperationPlan, ByVal changeSet As MemberTopology.MemberChangeSet)
             Dim outputNodeIDs As IReadOnlyList(Of String)
             Dim addedMembers As IReadOnlyList(Of Pat_IFC_Member)
             Dim resultMembers As List(Of Pat_IFC_Member)
@@ -105,7 +105,7 @@ Namespace BelneRex
             ' exactly that many added members, the first added members with a non-blank key are
             ' taken instead. For example, a split that matched only one node selects the first two
             ' keyed added members.
-            expectedCount = If(operation.Kind = IFCMemberTopologyOperationKind.JoinMembers, 1, 2)
+            expectedCount = If(operation.Kind = IFCMemberTopologyOperationKind.Merge, 1, 2)
             If resultMembers.Count <> expectedCount Then
                 resultMembers = addedMembers.Where(
                     Function(m As Pat_IFC_Member) Not String.IsNullOrWhiteSpace(m.Key)).Take(expectedCount).ToList()
@@ -119,7 +119,7 @@ Namespace BelneRex
                     String.Format(ResourceStrings.TopologyLanesFormat(), extraLaneCount),
                     String.Empty)
 
-            If operation.Kind = IFCMemberTopologyOperationKind.JoinMembers Then
+            If operation.Kind = IFCMemberTopologyOperationKind.Merge Then
                 Dim joinedMember As Pat_IFC_Member = resultMembers.FirstOrDefault()
 
                 If AppGlobals.ViewModel IsNot Nothing Then

@@ -10,6 +10,7 @@ Imports HelixToolkit.Wpf.SharpDX
 Imports AlreTor
 Imports PatGen
 Imports SharpDX
+Imports MemberTopology
 
 Namespace BelneRex
 Partial Public Class IFCViewerWindow

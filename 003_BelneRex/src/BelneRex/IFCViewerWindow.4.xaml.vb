@@ -446,7 +446,7 @@ Partial Public Class IFCViewerWindow
 
         Return OrderedMembers
     End Function
-    Private Sub ApplyMemberInputChanges(selectedMember As Pat_IFC_Member, changeSet As MemberChangeSet)
+    Private Sub ApplyMemberInputChanges(selectedMember As Pat_IFC_Member, changeSet As RuleCatalog.MemberChangeSet)
         If selectedMember IsNot Nothing AndAlso changeSet IsNot Nothing Then
             Dim FlangeDirection As Pat_IFC_Member.Flange = ConvertToFlangeDirection(selectedMember.UI_FlangeDirection)
             ' A change is recorded when the UI value differs from the held value, or when the
@@ -489,7 +489,7 @@ Partial Public Class IFCViewerWindow
             End If
         End If
     End Sub
-    Private Sub ApplySectionProfileToGroup(selectedMember As Pat_IFC_Member, changeSet As MemberChangeSet)
+    Private Sub ApplySectionProfileToGroup(selectedMember As Pat_IFC_Member, changeSet As RuleCatalog.MemberChangeSet)
 
         If selectedMember?.DesignGroupData IsNot Nothing Then
             If AppGlobals.ViewModel?.AllAngleProfilesList IsNot Nothing AndAlso
@@ -522,7 +522,7 @@ Partial Public Class IFCViewerWindow
     ''' With the symmetry box unchecked, the list holds only the selected member, so nothing is
     ''' copied.
     ''' </summary>
-    Private Sub PropagateMemberChanges(selectedMember As Pat_IFC_Member, changeSet As MemberChangeSet)
+    Private Sub PropagateMemberChanges(selectedMember As Pat_IFC_Member, changeSet As RuleCatalog.MemberChangeSet)
         If selectedMember Is Nothing OrElse changeSet Is Nothing Then Exit Sub
 
         Dim movedField = changeSet.GetFields(selectedMember)

@@ -38,7 +38,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
     ''' members whose value actually changes are recorded, so a repeated apply adds nothing to
     ''' changes. A null changes set returns before any member is edited.
     ''' </summary>
-    Private Sub ApplyMultiSelectionChanges(changes As MemberChangeSet)
+    Private Sub ApplyMultiSelectionChanges(changes As RuleCatalog.MemberChangeSet)
         If changes Is Nothing Then Return
         Dim members As List(Of Pat_IFC_Member) = GetMembersWithSymmetry(SelectedMembers)
         If Not members.Any() Then Return
@@ -245,7 +245,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
         If Not AppGlobals.ViewModel.CheckNonRedundantSymmetryMemberLengthDifference Then
             members = members.Where(Function(m) DelegateCache.SharedInstance.IsDesignated(m)).ToList()
         End If
-        Dim symmetryGroups As List(Of List(Of Pat_IFC_Member)) = OffsetSolver.A(members) _
+        Dim symmetryGroups As List(Of List(Of Pat_IFC_Member)) = OffsetSolver.FindSymmetryFamilies(members) _
             .OrderBy(Function(l) DelegateCache.SharedInstance.FirstMemberBaseName(l)) _
             .ThenBy(Function(l) DelegateCache.SharedInstance.FirstMemberDirection(l)) _
             .ToList()

@@ -11,7 +11,6 @@ Namespace BelneRex
 Partial Public Class IFCViewerWindow
     Inherits Fluent.RibbonWindow
 
-    Private _contentLoaded As Boolean
 
     ''' <summary>
     ''' Both entry points run the same full refresh.

@@ -536,23 +536,6 @@ Partial Public Class IFCViewerWindow
         End If
     End Sub
 
-    Friend WithEvents IFCMemberSearchComboBox As Fluent.ComboBox
-    Friend WithEvents IFCContextMenu As ContextMenu
-    Friend WithEvents CtxShowBackmarkMenuItem As MenuItem
-    Friend WithEvents CtxSwapFlangeMenuItem As MenuItem
-    Friend WithEvents CtxIsolateMenuItem As MenuItem
-    Friend WithEvents CtxHideMenuItem As MenuItem
-    Friend WithEvents IFCBoltHoleGroup As GroupModel3D
-    Friend WithEvents SingleIsolateCheckBox As CheckBox
-    Friend WithEvents MultiSelectionTitleText As TextBlock
-    Friend WithEvents MultiShowBackmarkCheckBox As CheckBox
-    Friend WithEvents MultiSwapFlangeCheckBox As CheckBox
-    Friend WithEvents MultiIsolateCheckBox As CheckBox
-    Friend WithEvents BtnMergeMembers As Button
-    Friend WithEvents BtnDivideMember As Button
-    Friend WithEvents MoveConnectionOffsetInput As NumericUpDown
-    Friend WithEvents BtnMoveConnection As Button
-    Friend WithEvents TopologyOperationStatusText As TextBlock
 
 End Class
 End Namespace

@@ -805,7 +805,7 @@ Namespace BelneRex
             ''' This is a shallow copy. The Polygon3D fields, the plane list, the arm panels and the
             ''' event handlers are shared with the original rather than duplicated.
             ''' </summary>
-            Public Function Clone() As Object Implements ICloneable.Clone
+            Public Shadows Function Clone() As Object Implements ICloneable.Clone
                 Return MemberwiseClone()
             End Function
 

@@ -10,7 +10,6 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' While true, every handler here returns without touching counts or the save state.
     ''' </summary>
-    Private Property BlockHandlers As Boolean
 
 #Region "TowerCombinations Datagrid Delete Related - Special to here"
 

@@ -20,7 +20,7 @@ Partial Public Class MainWindow
     ''' Builds the input for the selected tower variant and records the prior canonical members,
     ''' replay map, replay context and pending IDs so RestoreProjection can return to them.
     ''' </summary>
-    Private Function CreateIncrementalInput(ByVal topologySnapshot As MemberChangeSet, ByVal projectedMembers As IEnumerable(Of Pat_IFC_Member)) As CanonicalMemberSet
+    Private Function CreateIncrementalInput(ByVal topologySnapshot As RuleCatalog.MemberChangeSet, ByVal projectedMembers As IEnumerable(Of Pat_IFC_Member)) As CanonicalMemberSet
         Dim targetVariantKey As String = GetSelectedTowerId()
         Dim context As New CanonicalMemberSet(targetVariantKey, _mirilioInputSession.GetWorkingTopology(targetVariantKey), projectedMembers, AppGlobals.ViewModel.TowerIFCMembers, topologySnapshot)
         ' ToList copies the pending IDs, so RestoreProjection can refill the live list after
@@ -38,7 +38,7 @@ Partial Public Class MainWindow
         Return context
     End Function
 
-    Private Function ToModelInput(ByVal context As CanonicalMemberSet) As MemberChangeSet
+    Private Function ToModelInput(ByVal context As CanonicalMemberSet) As RuleCatalog.MemberChangeSet
         If context Is Nothing Then Throw New ArgumentNullException(Resources2.ResourceStrings.ContextArgumentName())
         Return context.BuildVariantInputs(AppGlobals.ViewModel.AllAngleProfilesList)
     End Function
@@ -133,7 +133,7 @@ Partial Public Class MainWindow
             Dim incrementalSnapshot As CalculationPlan = Nothing
             Try
                 Dim calculationState As New CalculationState()
-                Dim modelProjection As MemberChangeSet = ToModelInput(projectionContext)
+                Dim modelProjection As RuleCatalog.MemberChangeSet = ToModelInput(projectionContext)
                 ' Live tower members are switched to canonical members before CalculateCore; if it
                 ' throws, the catch puts the projected members back.
                 ReplaceTowerMembers(projectionContext.CanonicalMembers)
@@ -189,7 +189,7 @@ Partial Public Class MainWindow
         Return Resources2.ResourceStrings.EmptyValue()
     End Function
 
-    Private Shared Sub LogChangedMembers(ByVal changes As MemberChangeSet)
+    Private Shared Sub LogChangedMembers(ByVal changes As RuleCatalog.MemberChangeSet)
         For Each member As Pat_IFC_Member In changes.ChangedMembers
             DebugLog.WriteDebug(AppGlobals.LoggerFor(Resources2.ResourceStrings.ChangedMembersLogContext()), Resources2.ResourceStrings.ChangedMemberTemplate(), New Object() {member.Name, member.TopologyNodeID, changes.GetFields(member).ToString(), changes.GetOffsetFields(member).ToString(), member.IsAutoAxisStartOffsetEnabled, member.UI_AxisStartOffset, member.IsAutoAxisEndOffsetEnabled, member.UI_AxisEndOffset, member.IsAutoStartThicknessOffsetEnabled, member.UI_StartThicknessOffset, member.IsAutoEndThicknessOffsetEnabled, member.UI_EndThicknessOffset, member.UI_AngleSection, member.IsFlangeABSwapped})
         Next

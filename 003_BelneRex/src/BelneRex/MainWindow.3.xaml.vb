@@ -11,7 +11,6 @@ Namespace BelneRex
         Inherits Fluent.RibbonWindow
 
         Private Property TowerPanels As List(Of MainViewModel.PanelGrid)
-        Private Property BlockHandlers As Boolean
 
         Private Sub ReplaceTowerMembers(members As IEnumerable(Of Pat_IFC_Member))
             If AppGlobals.ViewModel?.TowerIFCMembers Is Nothing Then Return

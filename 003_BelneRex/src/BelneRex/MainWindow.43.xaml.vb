@@ -7,7 +7,6 @@ Namespace BelneRex
 Partial Public Class MainWindow
     Inherits RibbonWindow
 
-    Private Property TowerPanels As List(Of MainViewModel.PanelGrid)
 
     Private Sub AssignMemberNames(memberInfos As List(Of MainViewModel.MemberInfo))
         Dim i As Integer = 0

@@ -9,7 +9,6 @@ Partial Public Class MainWindow
     ''' The order of the list matters, because the panel used for width is the list neighbour of the
     ''' first matching panel.
     ''' </summary>
-    Private Property TowerPanels As List(Of MainViewModel.PanelGrid)
 
 #Region "Create Panels"
     ''' <summary>

@@ -26,7 +26,6 @@ Partial Public Class MainWindow
 
     Private _BodyNodePickSession As BodyNodePickSession
 
-    Private Property BlockHandlers As Boolean
 
 
     Private Function ResolveDesignOutputFile(ByVal AlertUser As Boolean) As Boolean

@@ -41,7 +41,7 @@ Partial Public Class MainWindow
         Private ReadOnly _memberInputs As New Dictionary(Of Pat_IFC_Member, MemberDesignSettings)(IdentityComparer(Of Pat_IFC_Member).Instance)
         Private ReadOnly _memberDesignGroups As New Dictionary(Of Pat_IFC_Member, DesignGroup)(IdentityComparer(Of Pat_IFC_Member).Instance)
         Private ReadOnly _memberOffsets As New Dictionary(Of Pat_IFC_Member, Tuple(Of Decimal?, Decimal?))(IdentityComparer(Of Pat_IFC_Member).Instance)
-        Private ReadOnly _variantInputBuilder As New MemberChangeSet()
+        Private ReadOnly _variantInputBuilder As New RuleCatalog.MemberChangeSet()
         ''' <summary>
         ''' Maps a transform result NodeID to the NodeIDs of its sources. Lookups ignore case.
         ''' </summary>
@@ -156,7 +156,7 @@ Partial Public Class MainWindow
         ''' A null topology, canonical list or projected list becomes empty. Only changes must be
         ''' supplied.
         ''' </summary>
-        Friend Sub New(variantName As String, topology As ImportBatch, canonical As IEnumerable(Of Pat_IFC_Member), projected As IEnumerable(Of Pat_IFC_Member), changes As MemberChangeSet)
+        Friend Sub New(variantName As String, topology As ImportBatch, canonical As IEnumerable(Of Pat_IFC_Member), projected As IEnumerable(Of Pat_IFC_Member), changes As RuleCatalog.MemberChangeSet)
             PriorPendingChangedNodeIDs = New List(Of String)().AsReadOnly()
             If changes Is Nothing Then
                 Throw New ArgumentNullException(Resources2.ResourceStrings.ChangesParameterName())
@@ -273,7 +273,7 @@ Partial Public Class MainWindow
             Next
         End Sub
 
-        Friend Function BuildVariantInputs(anglesSource As IEnumerable(Of AnglesDB)) As MemberChangeSet
+        Friend Function BuildVariantInputs(anglesSource As IEnumerable(Of AnglesDB)) As RuleCatalog.MemberChangeSet
             ' Restores first, so that previousInputs reflect the snapshot and not any edits made
             ' since.
             RestoreMemberStates()
@@ -282,7 +282,7 @@ Partial Public Class MainWindow
             ConnectionBuilder.RunWithOffsetRestore(CanonicalMembers, Sub() StoreVariantInputs(CanonicalMembers, anglesSource), True)
             ' Works on a clone, so repeated calls never add to the changes recorded at
             ' construction.
-            Dim result As MemberChangeSet = _variantInputBuilder.Clone()
+            Dim result As RuleCatalog.MemberChangeSet = _variantInputBuilder.Clone()
             For Each member As Pat_IFC_Member In CanonicalMembers
                 Dim currentInput As MemberDesignSettings = ConnectionBuilder.CreateMemberData(member)
                 ' Adds each member's difference between the restored snapshot and the stored

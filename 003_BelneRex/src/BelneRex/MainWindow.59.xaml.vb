@@ -45,7 +45,7 @@ Partial Public Class MainWindow
 
             ' Reuse a pattern load that is already running so the pattern loads only once.
             ' Awaiting it keeps the later steps from running before the load finishes.
-            If _StartupPatternLoadTask Is Nothing Then _StartupPatternLoadTask = RunAsync(False)
+            If _StartupPatternLoadTask Is Nothing Then _StartupPatternLoadTask = LoadCalculationLibraryAsync(False)
             Await _StartupPatternLoadTask
 
             ' This flag stays set if the load throws, because control jumps straight to the Catch.
@@ -178,7 +178,7 @@ Partial Public Class MainWindow
 #Region "File"
 
     Private Async Sub CmdFileNew_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        Await RunAsync(True)
+        Await LoadCalculationLibraryAsync(True)
     End Sub
 
     Private Async Sub CmdFileUpdate_Executed(sender As Object, e As ExecutedRoutedEventArgs)
@@ -206,7 +206,7 @@ Partial Public Class MainWindow
         End If
 
         ' The pattern reruns whatever the user did in the dialog.
-        Await RunAsync(True)
+        Await LoadCalculationLibraryAsync(True)
 
     End Sub
 

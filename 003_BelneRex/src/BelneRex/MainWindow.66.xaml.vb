@@ -44,15 +44,6 @@ Partial Public Class IFCViewerWindow
     ''' </summary>
     Private _IsUpdatingMemberTopologyUI As Boolean
 
-    Friend WithEvents IFCViewPort As Viewport3DX
-    Friend WithEvents SingleMemberInputsGrid As System.Windows.Controls.Grid
-    Friend WithEvents AngleSectionComboBox As System.Windows.Controls.ComboBox
-    Friend WithEvents MultiMemberInputsPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents MultiHideCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents BtnApply As System.Windows.Controls.Button
-    Friend WithEvents ApplyForSymmetryMembersCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents MemberTopologyPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents AdditionalDetailsExpander As System.Windows.Controls.Expander
 
     Private Function FindTextBoxInTemplate(comboBox As System.Windows.Controls.ComboBox) As System.Windows.Controls.TextBox
         If comboBox Is Nothing Then

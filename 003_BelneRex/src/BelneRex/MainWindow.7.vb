@@ -18,7 +18,7 @@ Partial Class MainWindow
         If Member?.SpecialSurfaceViewAnchors IsNot Nothing Then
             ' One visited set is shared by all three roots, so an anchor reachable from Point1 and
             ' Point2 is processed only once.
-            Dim VisitedAnchors As New HashSet(Of Anchors.SurfaceAnchor)(IdentityComparer(Of Anchors.SurfaceAnchor).Instance)
+            Dim VisitedAnchors As New HashSet(Of SurfaceAnchors.SpecialSurfacePointAnchor)(IdentityComparer(Of SurfaceAnchors.SpecialSurfacePointAnchor).Instance)
             AddSpecialSurfaceAnchorEdges(Graph, Member, Member.SpecialSurfaceViewAnchors.Point1, ScopeMembers, VisitedAnchors)
             AddSpecialSurfaceAnchorEdges(Graph, Member, Member.SpecialSurfaceViewAnchors.Point2, ScopeMembers, VisitedAnchors)
             AddSpecialSurfaceAnchorEdges(Graph, Member, Member.SpecialSurfaceViewAnchors.Point3, ScopeMembers, VisitedAnchors)
@@ -27,9 +27,9 @@ Partial Class MainWindow
 
     Private Shared Sub AddSpecialSurfaceAnchorEdges(ByVal Graph As MemberDependencyGraph,
                                                     ByVal Member As Pat_IFC_Member,
-                                                    ByVal Anchor As Anchors.SurfaceAnchor,
+                                                    ByVal Anchor As SurfaceAnchors.SpecialSurfacePointAnchor,
                                                     ByVal ScopeMembers As HashSet(Of Pat_IFC_Member),
-                                                    ByVal VisitedAnchors As HashSet(Of Anchors.SurfaceAnchor))
+                                                    ByVal VisitedAnchors As HashSet(Of SurfaceAnchors.SpecialSurfacePointAnchor))
         ' The identity set stops the recursion on anchors that refer back to each other. It also
         ' makes an anchor shared between several roots contribute only once. Anchors that are
         ' equal but distinct instances are still each walked.

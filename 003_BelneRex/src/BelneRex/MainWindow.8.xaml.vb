@@ -11,7 +11,6 @@ Partial Public Class MainWindow
     Inherits Fluent.RibbonWindow
 
 #Region "Local Variables"
-    Private Property BlockHandlers As Boolean
 #End Region
 
 #Region "PanelSelected"

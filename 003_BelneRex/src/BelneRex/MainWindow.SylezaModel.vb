@@ -14,7 +14,6 @@ Partial Public Class MainWindow
 
 #Region "Variables"
 
-    Private Property TowerPanels As List(Of MainViewModel.PanelGrid)
 
     Partial Private Class SylezaProjectOpener
         Public Window As MainWindow

@@ -312,7 +312,7 @@ Partial Public Class MainWindow
         Return operation
     End Function
 
-    Private Shared Function CollectReplayNodeEntries(plan As OperationPlan, changes As MemberChangeSet) As IEnumerable(Of NodeInput)
+    Private Shared Function CollectReplayNodeEntries(plan As OperationPlan, changes As MemberTopology.MemberChangeSet) As IEnumerable(Of NodeInput)
         Dim replacements As New Dictionary(Of String, NodeInput)(StringComparer.OrdinalIgnoreCase)
         Dim addedMembers As IEnumerable(Of Pat_IFC_Member) = changes?.AddedMembers
         If addedMembers Is Nothing Then addedMembers = Enumerable.Empty(Of Pat_IFC_Member)()

@@ -889,16 +889,16 @@ Partial Public Class MirilioSettingsWindow
         If _Library?.SelectedGroup Is Nothing OrElse GetControls(_Library).DataGrid Is Nothing OrElse GetControls(_Library).DataGrid.SelectedCells.Count = 0 Then Exit Sub
         If Not CommitVisibleGrids() Then Exit Sub
 
-        Dim _SelectedCells As IEnumerable(Of Geometry2.CellLocation(Of DataGridCellInfo, TglbRow, Integer)) = GetControls(_Library).DataGrid.SelectedCells _
-            .Select(Function(_CellInfo) New Geometry2.CellLocation(Of DataGridCellInfo, TglbRow, Integer)(_CellInfo, TryCast(_CellInfo.Item, TglbRow), GetControls(_Library).DataGrid.Columns.IndexOf(_CellInfo.Column))) _
+        Dim _SelectedCells As IEnumerable(Of RuleCatalog.CellLocation(Of DataGridCellInfo, TglbRow, Integer)) = GetControls(_Library).DataGrid.SelectedCells _
+            .Select(Function(_CellInfo) New RuleCatalog.CellLocation(Of DataGridCellInfo, TglbRow, Integer)(_CellInfo, TryCast(_CellInfo.Item, TglbRow), GetControls(_Library).DataGrid.Columns.IndexOf(_CellInfo.Column))) _
             .Where(Function(_CellRecord) _CellRecord.Row IsNot Nothing AndAlso _CellRecord.FieldIndex >= 0 AndAlso _CellRecord.FieldIndex < _Library.Fields.Count AndAlso Not MirilioLibraryEditor.IsKeyField(_Library.Fields(_CellRecord.FieldIndex)))
-        Dim _SelectedCellsByColumn As List(Of IGrouping(Of Integer, Geometry2.CellLocation(Of DataGridCellInfo, TglbRow, Integer))) = _SelectedCells.GroupBy(Function(_CellRecord) _CellRecord.FieldIndex).ToList()
+        Dim _SelectedCellsByColumn As List(Of IGrouping(Of Integer, RuleCatalog.CellLocation(Of DataGridCellInfo, TglbRow, Integer))) = _SelectedCells.GroupBy(Function(_CellRecord) _CellRecord.FieldIndex).ToList()
         Dim _RowsChanged As Boolean = False
 
         For Each _ColumnCells In _SelectedCellsByColumn
             ' Cells are sorted by their row's position in the group, not by the order they were
             ' selected. The topmost selected cell is the source.
-            Dim _RowsInColumn As List(Of Geometry2.CellLocation(Of DataGridCellInfo, TglbRow, Integer)) = _ColumnCells.OrderBy(Function(_CellRecord) _Library.SelectedGroup.Items.IndexOf(_CellRecord.Row)).ToList()
+            Dim _RowsInColumn As List(Of RuleCatalog.CellLocation(Of DataGridCellInfo, TglbRow, Integer)) = _ColumnCells.OrderBy(Function(_CellRecord) _Library.SelectedGroup.Items.IndexOf(_CellRecord.Row)).ToList()
             ' A column with only one selected cell has nothing to fill.
             If _RowsInColumn.Count < 2 Then Continue For
 

@@ -57,5 +57,17 @@ Public NotInheritable Class RibbonCommands
     Public Shared ReadOnly CmdCloseSylezaJob As RoutedUICommand = Cmd("CmdCloseSylezaJob")
     Public Shared ReadOnly CmdUpdateSyleza As RoutedUICommand = Cmd("CmdUpdateSyleza")
     Public Shared ReadOnly CmdTowCombInsert As RoutedUICommand = Cmd("CmdTowCombInsert")
+    ' The IFC viewer's commands (IFCViewerWindow.xaml).
+    Public Shared ReadOnly IFCSaveMirilioInputs As RoutedUICommand = Cmd("IFCSaveMirilioInputs")
+    Public Shared ReadOnly IFCCalculateDefaultMirilioArrangement As RoutedUICommand = Cmd("IFCCalculateDefaultMirilioArrangement")
+    Public Shared ReadOnly IFCZoomExtents As RoutedUICommand = Cmd("IFCZoomExtents")
+    Public Shared ReadOnly IFCValidate As RoutedUICommand = Cmd("IFCValidate")
+    Public Shared ReadOnly IFCUnhideAll As RoutedUICommand = Cmd("IFCUnhideAll")
+    Public Shared ReadOnly IFCSearchMember As RoutedUICommand = Cmd("IFCSearchMember")
+    Public Shared ReadOnly IFCMirilioSettings As RoutedUICommand = Cmd("IFCMirilioSettings")
+    Public Shared ReadOnly IFCDetailingRules As RoutedUICommand = Cmd("IFCDetailingRules")
+    Public Shared ReadOnly IFCCloseViewer As RoutedUICommand = Cmd("IFCCloseViewer")
+    Public Shared ReadOnly IFCOpenInputFolder As RoutedUICommand = Cmd("IFCOpenInputFolder")
+    Public Shared ReadOnly IFCSelectAll As RoutedUICommand = Cmd("IFCSelectAll")
 End Class
 End Namespace

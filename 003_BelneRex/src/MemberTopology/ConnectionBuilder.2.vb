@@ -164,10 +164,10 @@ Partial Friend NotInheritable Class ConnectionBuilder
         Dim members = FilterValidMembers(modelMembers)
         Dim selected As List(Of Pat_IFC_Member) = FilterValidMembers(selection).Distinct().ToList()
         ' Every kind other than MergeMembers expects exactly one member.
-        Dim expectedCount As Integer = If(kind = IFCMemberTopologyOperationKind.MergeMembers, 2, 1)
+        Dim expectedCount As Integer = If(kind = IFCMemberTopologyOperationKind.Merge, 2, 1)
         Dim operationId = Guid.NewGuid.ToString(Resources2.ResourceStrings.GuidFormat(), Globalization.CultureInfo.InvariantCulture)
         If Not selected.Count = expectedCount Then
-            Return New OperationPlan(kind, operationId, includeLinked, Nothing, If(kind = IFCMemberTopologyOperationKind.MergeMembers, Resources2.ResourceStrings.MergeNeedsTwoMembers(), Resources2.ResourceStrings.DivideNeedsOneMember()), False, 0D, Nothing, Nothing, Nothing)
+            Return New OperationPlan(kind, operationId, includeLinked, Nothing, If(kind = IFCMemberTopologyOperationKind.Merge, Resources2.ResourceStrings.MergeNeedsTwoMembers(), Resources2.ResourceStrings.DivideNeedsOneMember()), False, 0D, Nothing, Nothing, Nothing)
         ElseIf selected.Any(Function(m) Not members.Contains(m)) Then
             Return New OperationPlan(kind, operationId, includeLinked, Nothing, Resources2.ResourceStrings.MemberNotInModel(), False, 0D, Nothing, Nothing, Nothing)
         Else
@@ -189,7 +189,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
             lanes.Add(New KeyValuePair(Of String, List(Of Pat_IFC_Member))(name, selected))
             If includeLinked Then
                 ' Matching symmetry is only required for merges.
-                If kind = IFCMemberTopologyOperationKind.MergeMembers AndAlso Not [String].Equals(If(CType(selected(0), Pat_Member).Symmetry, Resources2.ResourceStrings.EmptyText()), If(CType(selected(1), Pat_Member).Symmetry, Resources2.ResourceStrings.EmptyText()), StringComparison.OrdinalIgnoreCase) Then
+                If kind = IFCMemberTopologyOperationKind.Merge AndAlso Not [String].Equals(If(CType(selected(0), Pat_Member).Symmetry, Resources2.ResourceStrings.EmptyText()), If(CType(selected(1), Pat_Member).Symmetry, Resources2.ResourceStrings.EmptyText()), StringComparison.OrdinalIgnoreCase) Then
                     Return New OperationPlan(kind, operationId, True, Nothing, Resources2.ResourceStrings.SymmetryMismatch(), False, 0D, Nothing, Nothing, Nothing)
                 End If
                 ' When dividing there is a single lookup, so the key check below always passes.

@@ -24,7 +24,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
         keyBuilder.PanelKey = panelKey
         keyBuilder.MemberPrefix = memberPrefix
         keyBuilder.ExcludedMembers = FilterValidMembers(members)
-        If kind = BelneRex.IFCMemberTopologyOperationKind.JoinMember Then
+        If kind = BelneRex.IFCMemberTopologyOperationKind.Merge Then
             orderState = New GroupState(orderState)
             orderState.Members = allMembers.ToList()
             ' For a join, the two members are put in their order within allMembers, whatever order
@@ -35,9 +35,9 @@ Partial Friend NotInheritable Class ConnectionBuilder
 
         ' The count is taken after filtering, so entries removed by FilterValidMembers do not
         ' count.
-        Dim expectedCount As Integer = If(kind = BelneRex.IFCMemberTopologyOperationKind.JoinMember, 2, 1)
+        Dim expectedCount As Integer = If(kind = BelneRex.IFCMemberTopologyOperationKind.Merge, 2, 1)
         If keyBuilder.ExcludedMembers.Count <> expectedCount Then
-            Return If(kind = BelneRex.IFCMemberTopologyOperationKind.JoinMember, Resources2.ResourceStrings.JoinMemberCountInvalid(), Resources2.ResourceStrings.SplitMemberCountInvalid())
+            Return If(kind = BelneRex.IFCMemberTopologyOperationKind.Merge, Resources2.ResourceStrings.JoinMemberCountInvalid(), Resources2.ResourceStrings.SplitMemberCountInvalid())
         End If
 
         If keyBuilder.ExcludedMembers.Any(AddressOf DelegateCache.Instance.IsMissingNodeId) Then
@@ -49,7 +49,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
         Dim panelIds As New List(Of String)()
         Dim memberNums As New List(Of String)()
 
-        If kind = BelneRex.IFCMemberTopologyOperationKind.JoinMember Then
+        If kind = BelneRex.IFCMemberTopologyOperationKind.Merge Then
             Dim endMessage = ValidateEndConnection(keyBuilder.ExcludedMembers(0), keyBuilder.ExcludedMembers(1), startPort, endPort)
             If endMessage <> Resources2.ResourceStrings.EmptyText() Then Return endMessage
             Dim pairMessage = ValidateMemberPair(keyBuilder.ExcludedMembers(0), keyBuilder.ExcludedMembers(1))
@@ -123,8 +123,8 @@ Partial Friend NotInheritable Class ConnectionBuilder
         ' Expected counts per lane are: join 2 sources, 1 output and 0 participants; split 1
         ' source, 2 outputs and 0 participants; move 0 sources, 0 outputs and 2 participants.
         Dim isMove = kind = BelneRex.IFCMemberTopologyOperationKind.MoveConnection
-        Dim sourceCount = If(isMove, 0, If(kind = BelneRex.IFCMemberTopologyOperationKind.JoinMember, 2, 1))
-        Dim outputCount = If(isMove, 0, If(kind = BelneRex.IFCMemberTopologyOperationKind.JoinMember, 1, 2))
+        Dim sourceCount = If(isMove, 0, If(kind = BelneRex.IFCMemberTopologyOperationKind.Merge, 2, 1))
+        Dim outputCount = If(isMove, 0, If(kind = BelneRex.IFCMemberTopologyOperationKind.Merge, 1, 2))
         Dim participantCount = If(isMove, 2, 0)
 
         For Each lane In validLanes
@@ -269,7 +269,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
                 Dim insertIndex = sources.Select(AddressOf lookup.IndexOfMember).ToList().Min()
 
                 Dim outputs As List(Of AlreTor.Pat_IFC_Member)
-                If plan.Kind = BelneRex.IFCMemberTopologyOperationKind.JoinMember Then
+                If plan.Kind = BelneRex.IFCMemberTopologyOperationKind.Merge Then
                     outputs = BuildMemberTopology(lane, sources)
                 Else
                     outputs = SplitMemberAtCenter(lane, sources(0))

@@ -57,7 +57,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
             Dim source As AlreTor.Pat_IFC_Member = sourceMembers(index)
             Dim sourceLength As Decimal = lengths(index)
             Dim reversed As Boolean = If(index = 0, view.SourcePorts(index) = IFCMemberTopologyPort.Start, view.SourcePorts(index) = IFCMemberTopologyPort.End)
-            For Each anchor As AlreTor.IFCMemberConnectionAnchor In GetConnectionAnchors(source)
+            For Each anchor As AlreTor.IFCMemberConnectionAnchor In GetMemberIFCConnectionAnchorList(source)
                 Dim anchorCopy As AlreTor.IFCMemberConnectionAnchor = anchor.Clone()
                 ' Stations are in millimetres along the merged path. For example, with a first
                 ' member 3000 long joined at its Start, an anchor at 500 maps to 2500. On the
@@ -119,7 +119,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
         Dim halfLength As Decimal = GetPathLength(member) / 2D
         Dim firstAnchors As New List(Of AlreTor.IFCMemberConnectionAnchor)()
         Dim secondAnchors As New List(Of AlreTor.IFCMemberConnectionAnchor)()
-        For Each anchor As AlreTor.IFCMemberConnectionAnchor In GetConnectionAnchors(member)
+        For Each anchor As AlreTor.IFCMemberConnectionAnchor In GetMemberIFCConnectionAnchorList(member)
             ' An anchor within 0.02 mm of the midpoint goes to both halves. With halfLength 2000,
             ' an anchor at 1999.99 gives 1999.99 on the first half and -0.01, clamped to 0, on the
             ' second.

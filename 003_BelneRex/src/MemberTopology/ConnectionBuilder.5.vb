@@ -110,7 +110,7 @@ Namespace MemberTopology
                                                     location As Point3) As String
             ' Any neighbour candidate whose shared point is close to the location counts as a
             ' conflict.
-            If CollectNeighborCandidates(membersA, membersB).Any(Function(pair) ArePointsClose(pair.SharedPoint, location)) Then
+            If CollectNeighborCandidates(membersA, membersB).Any(Function(pair) ArePointsClose(pair.ParticipantPoint, location)) Then
                 Return Resources2.ResourceStrings.ConnectionConflict()
             Else
                 Return Resources2.ResourceStrings.NoMessage()
@@ -145,7 +145,7 @@ Namespace MemberTopology
                 SetEndpointAtPoint(membersA(memberIndex), view.ParticipantPorts(memberIndex), sharedPoint)
             Next
 
-            Dim message As String = ConnectMembers(membersA, allMembers, pairs, sharedPoint)
+            Dim message As String = ValidateAttachment(membersA, allMembers, pairs, sharedPoint)
             If message <> Resources2.ResourceStrings.NoMessage() Then
                 Return message
             Else

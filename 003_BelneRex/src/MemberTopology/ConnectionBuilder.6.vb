@@ -11,7 +11,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
         ' on the opposite end of the Panel.
         For Each panelMem As Pat_IFC_Member In wireCheckMembers
             ' Null anchors and null references are skipped rather than reported.
-            For Each connRef As IFCMemberConnectionReference In (From ca In GetConnectionAnchors(panelMem)
+            For Each connRef As IFCMemberConnectionReference In (From ca In GetMemberIFCConnectionAnchorList(panelMem)
                                                                  Where ca IsNot Nothing
                                                                  From c As IFCMemberConnectionReference In ca.Connections
                                                                  Where c IsNot Nothing
@@ -47,7 +47,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
         ' the anchor connected to Opposite nearest the contact point, then the projection onto the
         ' path, then the contact point itself.
         Dim candidateAnchors As List(Of IFCMemberConnectionAnchor) =
-            (From a In GetConnectionAnchors(Player)
+            (From a In GetMemberIFCConnectionAnchorList(Player)
              Where a IsNot Nothing AndAlso a.Point IsNot Nothing).ToList
 
         ' Is there an anchor already defined for the target anchor id?
@@ -526,10 +526,10 @@ Partial Friend NotInheritable Class ConnectionBuilder
     Private Shared Sub RemapConnections(memEnum As IEnumerable(Of Pat_IFC_Member), outputMappings As IReadOnlyList(Of OutputMapping))
         Dim listCopy As List(Of Pat_IFC_Member) = FilterValidMembers(memEnum)
         For Each mem As Pat_IFC_Member In listCopy
-            mem.IFCConnectionAnchors = GetConnectionAnchors(mem)
+            mem.IFCConnectionAnchors = GetMemberIFCConnectionAnchorList(mem)
 
-            RemapConnection(CType(mem, Pat_Member).StartIFCMemConnect, New Point3(mem.StartX, mem.StartY, mem.StartZ, ILang.LANGSTR11), outputMappings)
-            RemapConnection(CType(mem, Pat_Member).EndIFCMemConnect, New Point3(mem.EndX, mem.EndY, mem.EndZ, ILang.LANGSTR11), outputMappings)
+            RemapConnections(CType(mem, Pat_Member).StartIFCMemConnect, New Point3(mem.StartX, mem.StartY, mem.StartZ, ILang.LANGSTR11), outputMappings)
+            RemapConnections(CType(mem, Pat_Member).EndIFCMemConnect, New Point3(mem.EndX, mem.EndY, mem.EndZ, ILang.LANGSTR11), outputMappings)
 
             mem.PrimStartConnBeamID = RemapConnection(mem.PrimStartConnBeamID, New Point3(mem.StartX, mem.StartY, mem.StartZ, ILang.LANGSTR11), outputMappings)
             mem.PrimEndConnBeamID = RemapConnection(mem.PrimEndConnBeamID, New Point3(mem.EndX, mem.EndY, mem.EndZ, ILang.LANGSTR11), outputMappings)

@@ -19,7 +19,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
         ' If no member shares the anchor's group ID, this uses the first group from
         ' OffsetSolver.GetSymmetryGroups that contains the anchor. If none does, the anchor stands
         ' alone.
-        If group Is Nothing OrElse Not group.Any() Then group = OffsetSolver.GetSymmetryGroups(validMembers).FirstOrDefault(Function(candidateGroup) candidateGroup.Contains(anchorMember))
+        If group Is Nothing OrElse Not group.Any() Then group = OffsetSolver.FindSymmetryFamilies(validMembers).FirstOrDefault(Function(candidateGroup) candidateGroup.Contains(anchorMember))
         If group Is Nothing OrElse Not group.Any() Then group = New List(Of AlreTor.Pat_IFC_Member) From {anchorMember}
         Dim lookup As New Dictionary(Of String, AlreTor.Pat_IFC_Member)(StringComparer.OrdinalIgnoreCase)
         For Each member As AlreTor.Pat_IFC_Member In group

@@ -110,7 +110,7 @@ Namespace MemberTopology
             Optional participants As ParticipantStore = Nothing) As MemberChangeSet
 
             '  1.a. Validate necessary references
-            If members Is Nothing Then Return CreateMemberGroup(Resources2.ResourceStrings.aC(), Settings.NullKey, Nothing)
+            If members Is Nothing Then Return CreateMemberGroup(Resources2.ResourceStrings.aC(), Settings.NullKey, members)
 
             '  1.b. Restrict and validate operations
             Dim operations = (If(plans, Enumerable.Empty(Of OperationPlan)).Where(Function(op) op IsNot Nothing)).ToList

@@ -546,7 +546,7 @@ Namespace MemberTopology
                 _joints(joint.Key) = joint.Value.Copy()
             Next
 
-            For Each text In source._texts
+            For Each text As KeyValuePair(Of String, String) In source._texts
                 _texts(text.Key) = text.Value
             Next
         End Sub

@@ -92,7 +92,7 @@ Friend NotInheritable Class VerificationRunner
                 ' already thrown above.
                 _mismatchNodeIDs = _baselineSnapshot.DifferingNodeIds(_calculatedSnapshot)
                 _status = If(_mismatchNodeIDs.Count = 0,
-            BelneRex.IFCApplyVerificationStatus.Matched,
+            BelneRex.IFCApplyVerificationStatus.Verified,
             BelneRex.IFCApplyVerificationStatus.Mismatch)
 
                 If _mismatchNodeIDs.Count > 0 Then

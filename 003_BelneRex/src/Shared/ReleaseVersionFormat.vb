@@ -4,10 +4,10 @@ Friend NotInheritable Class ReleaseVersionFormat
     Private Sub New()
     End Sub
 
-    Friend Shared Function ToDisplayVersion(version As String) As String
-        If String.IsNullOrWhiteSpace(version) Then Return String.Empty
+    Friend Shared Function ToDisplayVersion(text As String) As String
+        If String.IsNullOrWhiteSpace(text) Then Return String.Empty
         Dim parsed As Version = Nothing
-        If Not Version.TryParse(version.Trim(), parsed) Then Return version.Trim()
+        If Not Version.TryParse(text.Trim(), parsed) Then Return text.Trim()
         Return parsed.ToString(If(parsed.Build < 0, 2, 3))
     End Function
 End Class

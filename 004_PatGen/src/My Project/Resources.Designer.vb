@@ -584,5 +584,145 @@ Namespace My.Resources
                 Return Resources.GetString("Provis_btnok_lbl")
             End Get
         End Property
+        Public Shared ReadOnly Property Division_lbl() As String
+            Get
+                Return Resources.GetString("Provis_Division_lbl")
+            End Get
+        End Property
+        Public Shared ReadOnly Property PFromTo_lbl() As String
+            Get
+                Return Resources.GetString("Provis_PFromTo_lbl")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Nulla() As String
+            Get
+                Return Resources.GetString("Provis_Nulla")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Nulapsp() As String
+            Get
+                Return Resources.GetString("Provis_Nulapsp")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Slash() As String
+            Get
+                Return Resources.GetString("Provis_Slash")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Quadro_select() As String
+            Get
+                Return Resources.GetString("Provis_Quadro_select")
+            End Get
+        End Property
+        Public Shared ReadOnly Property panel_Config_Quadro() As String
+            Get
+                Return Resources.GetString("Provis_panel_Config_Quadro")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Panel_select() As String
+            Get
+                Return Resources.GetString("Provis_Panel_select")
+            End Get
+        End Property
+        Public Shared ReadOnly Property PanelMesh_select() As String
+            Get
+                Return Resources.GetString("Provis_PanelMesh_select")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Plane_select() As String
+            Get
+                Return Resources.GetString("Provis_Plane_select")
+            End Get
+        End Property
+        Public Shared ReadOnly Property SolidMesh_select() As String
+            Get
+                Return Resources.GetString("Provis_SolidMesh_select")
+            End Get
+        End Property
+        Public Shared ReadOnly Property CentMesh_select() As String
+            Get
+                Return Resources.GetString("Provis_CentMesh_select")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Brick() As String
+            Get
+                Return Resources.GetString("Provis_Brick")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Side_lbl() As String
+            Get
+                Return Resources.GetString("Provis_Side_lbl")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Top_lbl() As String
+            Get
+                Return Resources.GetString("Provis_Top_lbl")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Nul_lbl() As String
+            Get
+                Return Resources.GetString("Provis_Nul_lbl")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Both_EW_SN_Symm() As String
+            Get
+                Return Resources.GetString("Provis_Both_EW_SN_Symm")
+            End Get
+        End Property
+        Public Shared ReadOnly Property Both_RD_LU_Symm() As String
+            Get
+                Return Resources.GetString("Provis_Both_RD_LU_Symm")
+            End Get
+        End Property
+        Public Shared ReadOnly Property SDouble_2_4_lbl() As String
+            Get
+                Return Resources.GetString("Provis_SDouble_2_4_lbl")
+            End Get
+        End Property
+        Public Shared ReadOnly Property info_label() As String
+            Get
+                Return Resources.GetString("Provis_info_label")
+            End Get
+        End Property
+        Public Shared ReadOnly Property donot_html() As String
+            Get
+                Return Resources.GetString("Provis_donot_html")
+            End Get
+        End Property
+        Public Shared ReadOnly Property donotPPPPPPPP_html() As String
+            Get
+                Return Resources.GetString("Provis_donotPPPPPPPP_html")
+            End Get
+        End Property
+        Public Shared ReadOnly Property donotPPPPPPPPPPP_html() As String
+            Get
+                Return Resources.GetString("Provis_donotPPPPPPPPPPP_html")
+            End Get
+        End Property
+        Public Shared ReadOnly Property donotPP_html() As String
+            Get
+                Return Resources.GetString("Provis_donotPP_html")
+            End Get
+        End Property
+        Public Shared ReadOnly Property donotP_html() As String
+            Get
+                Return Resources.GetString("Provis_donotP_html")
+            End Get
+        End Property
+        Public Shared ReadOnly Property dannnnnnn_html() As String
+            Get
+                Return Resources.GetString("Provis_dannnnnnn_html")
+            End Get
+        End Property
+        Public Shared ReadOnly Property donottttt_html() As String
+            Get
+                Return Resources.GetString("Provis_donottttt_html")
+            End Get
+        End Property
+        Public Shared ReadOnly Property dodtt_html() As String
+            Get
+                Return Resources.GetString("Provis_dodtt_html")
+            End Get
+        End Property
     End Class
 End Namespace

@@ -2,7 +2,8 @@ Imports HelixToolkit.Wpf.SharpDX
 
 Namespace PatGen
 ''' <summary>
-''' Base of the 3D view models: the window title, the camera and the effects manager of the view,
+''' Base of the 3D view models: the window title, the camera, the effects manager and the view-cube
+''' texture of the view,
 ''' with change notification from ObservableObject.
 ''' </summary>
 Public MustInherit Class BaseViewModel
@@ -35,6 +36,16 @@ Public MustInherit Class BaseViewModel
         End Get
         Set(value As IEffectsManager)
             SetValue(_effectsManager, value)
+        End Set
+    End Property
+
+    Private _viewCubeTexture As TextureModel
+    Public Property ViewCubeTexture As TextureModel
+        Get
+            Return _viewCubeTexture
+        End Get
+        Set(value As TextureModel)
+            SetValue(_viewCubeTexture, value)
         End Set
     End Property
 End Class

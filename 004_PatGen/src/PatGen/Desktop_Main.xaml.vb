@@ -180,15 +180,15 @@ Partial Public Class MainPWindow
 
                 For Each nodeName In _selectedNodeNames
 
-                    Dim actualNode = CADPanel.AllNodes.FirstOrDefault(Function(x) x.nodeNum = nodeName)
+                    Dim actualNode = CADPanel.AllNodes.FirstOrDefault(Function(x) x.Name = nodeName)
                     If actualNode IsNot Nothing Then
 
                         ' A highlight is drawn only if the node is currently in the view. Names
                         ' that carry the selected prefix are compared without it.
-                        Dim displayedNode = MainPView3D.Items.FirstOrDefault(Function(x)
+                        Dim displayedNode = MainPView3D.Items.OfType(Of Element3D)().FirstOrDefault(Function(x)
                                                                                  Dim nameSansPrefix = If(x.Name IsNot Nothing AndAlso x.Name.StartsWith(HelperTexts.SelectedNodePrefix), x.Name.Substring(HelperTexts.SelectedNodePrefix.Length), x.Name)
 
-                                                                                 Return (TypeOf x Is PointGeometryModel3D AndAlso nameSansPrefix = actualNode.nodeNum)
+                                                                                 Return (TypeOf x Is PointGeometryModel3D AndAlso nameSansPrefix = actualNode.Name)
                                                                              End Function)
                         If displayedNode IsNot Nothing Then
 
@@ -209,13 +209,13 @@ Partial Public Class MainPWindow
                     ' A member can be shown as a base line plus suffixed segments. Every segment
                     ' that exists is highlighted, and the highlight names keep the segment suffix.
                     For Each mem In New List(Of String) From {memberNumber, memberNumber & HelperTexts.StartShearSuffix, memberNumber & HelperTexts.EndShearSuffix, memberNumber & HelperTexts.EndTorsionSuffix}
-                        Dim actualMember = CADPanel.AllMembers.FirstOrDefault(Function(x) x.Member = mem)
+                        Dim actualMember = CADPanel.AllMembers.FirstOrDefault(Function(x) x.MemberNum = mem)
                         If actualMember IsNot Nothing Then
 
-                            Dim displayedMember = MainPView3D.Items.FirstOrDefault(Function(x)
+                            Dim displayedMember = MainPView3D.Items.OfType(Of Element3D)().FirstOrDefault(Function(x)
                                                                                        Dim nameSansPrefix = If(x.Name IsNot Nothing AndAlso x.Name.StartsWith(HelperTexts.SelectedMemberPrefix), x.Name.Substring(HelperTexts.SelectedMemberPrefix.Length), x.Name)
 
-                                                                                       Return (TypeOf x Is LineGeometryModel3D AndAlso nameSansPrefix = actualMember.Member)
+                                                                                       Return (TypeOf x Is LineGeometryModel3D AndAlso nameSansPrefix = actualMember.MemberNum)
                                                                                    End Function)
                             If displayedMember IsNot Nothing Then
 
@@ -270,7 +270,7 @@ Partial Public Class MainPWindow
                 End If
 
                 If Not String.IsNullOrEmpty(nodeName) Then
-                    Dim actualNode = CADPanel.AllNodes.FirstOrDefault(Function(x) x.nodeNum = nodeName)
+                    Dim actualNode = CADPanel.AllNodes.FirstOrDefault(Function(x) x.Name = nodeName)
                     If actualNode IsNot Nothing Then
                         Dim nodePoint = New Vector3D(Convert.ToDouble(actualNode.x), Convert.ToDouble(actualNode.y), Convert.ToDouble(actualNode.z))
                         Dim fadeMultiplier = GetDepthFade(nodePoint, cameraDirection, nodeMinDepth, nodeMaxDepth)
@@ -291,7 +291,7 @@ Partial Public Class MainPWindow
                 ' they were created with.
                 If memberModel IsNot Nothing AndAlso Not String.IsNullOrEmpty(memberModel.Name) AndAlso memberModel.Name.StartsWith(HelperTexts.MemberPrefix) Then
                     Dim memberName = memberModel.Name.Substring(1)
-                    Dim actualMember = CADPanel.AllMembers.FirstOrDefault(Function(x) x.Member = memberName)
+                    Dim actualMember = CADPanel.AllMembers.FirstOrDefault(Function(x) x.MemberNum = memberName)
                     If actualMember IsNot Nothing Then
                         Dim midPoint = GetMemberMidpoint(actualMember)
                         Dim fadeMultiplier = GetDepthFade(midPoint, cameraDirection, nodeMinDepth, nodeMaxDepth)

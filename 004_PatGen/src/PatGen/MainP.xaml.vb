@@ -95,8 +95,8 @@ Partial Public Class MainPWindow
         Dim suffixes = {StringTable.GetString4(), StringTable.GetString13(), StringTable.GetString14(), StringTable.GetString15()}
 
         For i = 0 To count - 1
-            Dim oldIds = _RibbonGetGhostMemberIDs(oldMembers(i))
-            Dim newIds = _RibbonGetGhostMemberIDs(newMembers(i))
+            Dim oldIds = GetMemberNumbersInOrder(oldMembers(i))
+            Dim newIds = GetMemberNumbersInOrder(newMembers(i))
 
             ' Old IDs are marked seen before the empty check. A line whose new counterpart has no
             ' IDs therefore loses its visibility entries: they are not remapped, and the fallback

@@ -46,7 +46,7 @@ Namespace PatGen
                 AddHandler mitem.Unchecked, AddressOf OnViewSettingChanged
                 ' When an entry is split-checked, the new entry goes before the last one so the
                 ' last entry stays at the end.
-                If ViewModel.SplitPanelViews.FirstOrDefault(Function(mm) mm.SplitChecked = True) IsNot Nothing Then
+                If ViewModel.SplitPanelViews.FirstOrDefault(Function(mm) mm.IsChecked = True) IsNot Nothing Then
                     ViewModel.SplitPanelViews.Insert(ViewModel.SplitPanelViews.Count - 1, mitem)
                 Else
                     ViewModel.SplitPanelViews.Add(mitem)
@@ -63,7 +63,7 @@ Namespace PatGen
             ' optional bending factor. A line with fewer than five fields throws. Only the
             ' member's own number is looked up in Members; the related members below are looked up
             ' in AllMembers.
-            Dim targetmem As Pat_Member = CADPanel.Members.FirstOrDefault(Function(mm) mm.PG_Num = Split(Textline, ChrW(9))(0))
+            Dim targetmem As Pat_Member = CADPanel.Members.FirstOrDefault(Function(mm) mm.MemberNum = Split(Textline, ChrW(9))(0))
             If targetmem IsNot Nothing Then
                 targetmem.PG_EffecLenType = Split(Textline, ChrW(9))(1)
                 targetmem.PG_Rxfac = Split(Textline, ChrW(9))(2)
@@ -76,7 +76,7 @@ Namespace PatGen
 
                 ' Each related member gets the values just set on the target, so all of them stay
                 ' equal. A related number with no member is skipped.
-                Dim targetmem2 As Pat_Member = CADPanel.AllMembers.FirstOrDefault(Function(mm) mm.PG_Num = targetmem.PG_NumP1x(0, 0, -1))
+                Dim targetmem2 As Pat_Member = CADPanel.AllMembers.FirstOrDefault(Function(mm) mm.MemberNum = targetmem.PG_NumP1x(0, 0, -1))
                 If targetmem2 IsNot Nothing Then
                     targetmem2.PG_EffecLenType = targetmem.PG_EffecLenType
                     targetmem2.PG_Rxfac = targetmem.PG_Rxfac
@@ -86,7 +86,7 @@ Namespace PatGen
                 End If
 
 
-                Dim targetmem3 As Pat_Member = CADPanel.AllMembers.FirstOrDefault(Function(mm) mm.PG_Num = targetmem.PG_NumP1x(0, 0, 1))
+                Dim targetmem3 As Pat_Member = CADPanel.AllMembers.FirstOrDefault(Function(mm) mm.MemberNum = targetmem.PG_NumP1x(0, 0, 1))
                 If targetmem3 IsNot Nothing Then
                     targetmem3.PG_EffecLenType = targetmem.PG_EffecLenType
                     targetmem3.PG_Rxfac = targetmem.PG_Rxfac
@@ -95,7 +95,7 @@ Namespace PatGen
                     targetmem3.PG_Bendlenfac = targetmem.PG_Bendlenfac
                 End If
 
-                Dim targetmem4 As Pat_Member = CADPanel.AllMembers.FirstOrDefault(Function(mm) mm.PG_Num = targetmem.PG_NumP1x(0, 0, 2))
+                Dim targetmem4 As Pat_Member = CADPanel.AllMembers.FirstOrDefault(Function(mm) mm.MemberNum = targetmem.PG_NumP1x(0, 0, 2))
                 If targetmem4 IsNot Nothing Then
                     targetmem4.PG_EffecLenType = targetmem.PG_EffecLenType
                     targetmem4.PG_Rxfac = targetmem.PG_Rxfac

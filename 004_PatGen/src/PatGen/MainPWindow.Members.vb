@@ -78,8 +78,8 @@ Partial Public Class MainPWindow
         InitializeComponent()
 
         DataContext = ViewModel
-        EditViewsWindow = New WinEditViews With {.ParentWin = Me, .Owner = Me}
-        MemberDetailsWindow = New WinMemberDetails With {.ParentWin = Me, .Owner = Me}
+        EditViewsWindow = New WinEditViews With {.ParentWin = Me}
+        MemberDetailsWindow = New WinMemberDetails With {.ParentWin = Me}
         AddHandler _undoRedoManager.StateChanged, AddressOf HandleRefreshRequested
         InitializeQuickAccessMenus()
     End Sub
@@ -93,6 +93,13 @@ Partial Public Class MainPWindow
         Dim field As PropertyInfo = GetType(MainPWindow).GetProperty(DirectCast(sender, UIElement).Uid, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
         field.SetValue(Me, sender)
     End Sub
+
+    ''' <summary>The member number picked in the view (single-member pick).</summary>
+    Private ReadOnly Property GhostNodeN As String
+        Get
+            Return If(_selectedMemberNumbers.FirstOrDefault(), StringTable.C())
+        End Get
+    End Property
 
     ''' <summary>Framework nodes are the ones whose names the node renumbering reads.</summary>
     Private Shared Function IsFrameworkNode(node As Pat_Node) As Boolean

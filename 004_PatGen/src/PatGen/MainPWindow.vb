@@ -174,7 +174,7 @@ NodeVisible:
                                     ' Numeric tags are view numbers. A missing view yields
                                     ' Nothing, which leaves the member unmatched for that view.
                                     If Integer.TryParse(DispMode.Tag, 0) AndAlso
-                                            CADPanel.Views.FirstOrDefault(Function(x) x.ViewNum = DispMode.Tag)?.MemberViewCheck(item.StartNode, item.EndNode) Then
+                                            CADPanel.Views.FirstOrDefault(Function(x) x.SNum = DispMode.Tag)?.MemberViewCheck(item.StartNode, item.EndNode) Then
                                         GoTo jjj
                                     End If
                                 End If

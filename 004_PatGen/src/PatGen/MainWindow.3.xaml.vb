@@ -5,7 +5,7 @@ Imports System.Windows.Threading
 Imports App.Text
 Imports DiagramDesigner
 Imports Grouping
-Imports PatGen.AlreTor
+Imports AlreTor
 Imports PatGen.XControls
 
 Namespace PatGen

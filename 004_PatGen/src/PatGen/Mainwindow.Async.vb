@@ -14,7 +14,7 @@ Partial Public Class MainPWindow
     ''' panel.
     ''' </summary>
     Private Async Function HideMembersAsync() As Task
-        _selectionCancellation = New Threading.CancellationTokenSource()
+        _selectionCancellation = New System.Threading.CancellationTokenSource()
         _selectionMode = SelectionModeEnum.MultiMember
         _selectedNodeNames.Clear()
         _selectedMemberNumbers.Clear()
@@ -23,7 +23,7 @@ Partial Public Class MainPWindow
         ' that caller has returned.
         _selectionTcs = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
 
-        Dim token As Threading.CancellationToken = _selectionCancellation.Token
+        Dim token As System.Threading.CancellationToken = _selectionCancellation.Token
         token.Register(AddressOf CancelPendingSelection7)
 
         Me.RefreshScene()
@@ -57,14 +57,14 @@ Partial Public Class MainPWindow
     ''' under the running SNum; otherwise it repoints the existing view with that SNum.
     ''' </summary>
     Private Async Function SetNodePrefixAsync(SplitNum As Integer?) As Task
-        Me._selectionCancellation = New Threading.CancellationTokenSource()
+        Me._selectionCancellation = New System.Threading.CancellationTokenSource()
         Me._selectionMode = SelectionModeEnum.SingleNode
         Me._selectedNodeNames.Clear()
         Me._selectedMemberNumbers.Clear()
         Me._selectionTcs = New TaskCompletionSource(Of Boolean)(
             TaskCreationOptions.RunContinuationsAsynchronously)
 
-        Dim token As Threading.CancellationToken = Me._selectionCancellation.Token
+        Dim token As System.Threading.CancellationToken = Me._selectionCancellation.Token
         token.Register(AddressOf CancelPendingSelection8)
 
         Me.RefreshScene()
@@ -206,13 +206,13 @@ Partial Public Class MainPWindow
         ' exactly one member is picked.
         CorrectionWindow.TmpMemberNum = StringTable.GetDefaultMarker()
 
-        _selectionCancellation = New Threading.CancellationTokenSource()
+        _selectionCancellation = New System.Threading.CancellationTokenSource()
         _selectionMode = SelectionModeEnum.MultiMember
         _selectedNodeNames.Clear()
         _selectedMemberNumbers.Clear()
         _selectionTcs = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
 
-        Dim token As Threading.CancellationToken = _selectionCancellation.Token
+        Dim token As System.Threading.CancellationToken = _selectionCancellation.Token
         token.Register(AddressOf CancelPendingSelection11)
 
         Me.RefreshScene()

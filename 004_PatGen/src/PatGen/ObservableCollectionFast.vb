@@ -15,13 +15,18 @@ Public Class ObservableCollectionFast(Of T)
         MyBase.New(items)
     End Sub
 
+    ''' <summary>Appends the items, raising a single Reset notification.</summary>
+    Public Sub AddRange(items As IEnumerable(Of T))
+        Reset(Me.Items.Concat(If(items, Enumerable.Empty(Of T)())).ToList())
+    End Sub
+
     ''' <summary>Replaces all items with the given ones (Nothing empties the collection).</summary>
     Public Overloads Sub Reset(items As IEnumerable(Of T))
         CheckReentrancy()
         Dim newItems = If(items, Enumerable.Empty(Of T)()).ToList()
         Me.Items.Clear()
-        For Each item In newItems
-            Me.Items.Add(item)
+        For Each entry In newItems
+            Me.Items.Add(entry)
         Next
         OnPropertyChanged(New PropertyChangedEventArgs("Count"))
         OnPropertyChanged(New PropertyChangedEventArgs("Item[]"))

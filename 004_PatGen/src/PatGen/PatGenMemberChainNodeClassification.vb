@@ -12,5 +12,6 @@ Friend Enum PatGenMemberChainNodeClassification
     Outside = 0
     Interior = 1
     OuterEndpoint = 2
+    Merge = 3
 End Enum
 End Namespace

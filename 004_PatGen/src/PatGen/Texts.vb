@@ -35,7 +35,7 @@ End Namespace
 Namespace PatGen
 ''' <summary>Names and tags of the selection overlay models in the 3D view.</summary>
 Friend Module HelperTexts
-    Public Const MemberPrefix As String = "Member_"
+    Public Const MemberPrefix As String = "M"
     Public Const NodeFPrefix As String = "F"
     Public Const GhostNodePrefix As String = "GhostNode_"
     Public Const GhostNodeTag As String = "GhostNode"

@@ -182,12 +182,12 @@ Partial Public Class Tower
             attachmentPoint = FindNodeByNameAndIndex(
                 arm.BasicNodes,
                 arm.AllNodes,
-                If(clearanceType = Pat_Enums.ClearanceTypeEnum.Suspension, clearanceRec.Clearance1P, clearanceRec.Clearance2P),
+                If(clearanceType = Pat_Enums.ClearanceTypeEnum.Istring, clearanceRec.Clearance1P, clearanceRec.Clearance2P),
                 detailsString,
                 clearanceRec.ClrID,
                 StringTable.CachedText455())
 
-            If clearanceType <> Pat_Enums.ClearanceTypeEnum.Suspension Then secondAttachmentPoint = FindNodeByNameAndIndex(arm.BasicNodes, arm.AllNodes, clearanceRec.Clearance3P, detailsString, clearanceRec.ClrID, StringTable.CachedText456())
+            If clearanceType <> Pat_Enums.ClearanceTypeEnum.Istring Then secondAttachmentPoint = FindNodeByNameAndIndex(arm.BasicNodes, arm.AllNodes, clearanceRec.Clearance3P, detailsString, clearanceRec.ClrID, StringTable.CachedText456())
         Catch ex As InvalidDataException
             reason = ex.Message
             Return False
@@ -241,7 +241,7 @@ Partial Public Class Tower
     ''' </summary>
     Friend Shared Function GetInsulator(ByVal clearance As Pat_Arm.Clearance) As Pat_Arm.Clearance.Insulator
         Select Case clearance.ClearanceType
-            Case Pat_Enums.ClearanceTypeEnum.Suspension
+            Case Pat_Enums.ClearanceTypeEnum.Istring
                 Return clearance.SuspensionInsulator
             Case Pat_Enums.ClearanceTypeEnum.VString
                 Return clearance.VStringInsulator

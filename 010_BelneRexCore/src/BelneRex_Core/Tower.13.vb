@@ -271,9 +271,9 @@ Partial Public Class Tower
                         ' BasicNodes(2).
                         If InStr(.FrontArm.PanelType, StringTable.CachedText571()) Then
                             If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(0), .FrontArm.BasicNodes(3)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(0), .FrontArm.BasicNodes(3), .FrontArm.AllNodes(1), 0, True))
-                            If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(3), .FrontArm.BasicNodes(2)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(3), .FrontArm.BasicNodes(2), .FrontArm.FindNode(StringTable.CachedText572(), Pat_Enums.NodeNameEnum.userDN, False), 0, True))
+                            If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(3), .FrontArm.BasicNodes(2)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(3), .FrontArm.BasicNodes(2), .FrontArm.FindNode(StringTable.CachedText572(), Pat_Enums.NodeNameEnum.DefaultName, False), 0, True))
                             If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(1), .FrontArm.BasicNodes(4)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(1), .FrontArm.BasicNodes(4), .FrontArm.AllNodes(3), 0, True))
-                            If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(4), .FrontArm.BasicNodes(2)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(4), .FrontArm.BasicNodes(2), .FrontArm.FindNode(StringTable.CachedText573(), Pat_Enums.NodeNameEnum.userDN, False), 0, True))
+                            If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(4), .FrontArm.BasicNodes(2)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(4), .FrontArm.BasicNodes(2), .FrontArm.FindNode(StringTable.CachedText573(), Pat_Enums.NodeNameEnum.DefaultName, False), 0, True))
                         Else
                             If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(0), .FrontArm.BasicNodes(2)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(0), .FrontArm.BasicNodes(2), .FrontArm.AllNodes(1), 0, True))
                             If Pat_Math.GetAngleWithHorizontal(.FrontArm.BasicNodes(1), .FrontArm.BasicNodes(2)) <> 0 Then myMems.Add(New Pat_View(.FrontArm.BasicNodes(1), .FrontArm.BasicNodes(2), .FrontArm.AllNodes(3), 0, True))

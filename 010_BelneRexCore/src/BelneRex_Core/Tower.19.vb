@@ -2023,7 +2023,7 @@ Line_Continue:
 
                 If IsClearance = True Then
                     ' Written after all panels, with the same 50000 offset as the member copies.
-                    WriteInsideCleanceForVPanels(srSplit, 50000D)
+                    AkslaraStifnerEkle(srSplit, 50000D)
                 End If
                 ' Runs after every panel has been written and before the drawing is appended;
                 ' vList is tested again after it.

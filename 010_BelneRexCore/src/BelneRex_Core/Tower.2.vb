@@ -247,7 +247,7 @@ Partial Public Class Tower
             RunTimedStep(StringTable.GetText51(), AddressOf ExportAngleGroups)
             RunTimedStep(StringTable.GetText52(), AddressOf ExportPanelMembers)
             If ExportOptions.OS And UI_ClearanceList.Any() Then
-                RunTimedStep(StringTable.GetText53(), AddressOf K)
+                RunTimedStep(StringTable.GetText53(), AddressOf MakeTensionAndUpliftPart)
             End If
             ' The status moves from ToAdd to Added only after panel members are exported and
             ' before the report is filled.

@@ -486,11 +486,11 @@ Partial Public Class Tower
         ' HighStructure forces the sign of the side (positive on GetText183, negative on the
         ' other). LowStructure forces the opposite sign. Any other direction keeps the sign of
         ' DeviationAngle.
-        If clearance.DeviationDirection = AlreTor.Pat_Enums.DeviationEnum.HighStructure Then
+        If clearance.DeviationDirection = AlreTor.Pat_Enums.DeviationEnum.Inside Then
             deviation = sideSign * Math.Abs(deviation)
         End If
 
-        If clearance.DeviationDirection = AlreTor.Pat_Enums.DeviationEnum.LowStructure Then
+        If clearance.DeviationDirection = AlreTor.Pat_Enums.DeviationEnum.Outside Then
             deviation = -sideSign * Math.Abs(deviation)
         End If
 
@@ -543,7 +543,7 @@ Partial Public Class Tower
         ' Without a conductor circuit there is no shield data, and the drawing's GroundShield
         ' stays Nothing.
         If circuit Is Nothing Then Return Nothing
-        Dim armPoint As DecimalPoint = FindArmPlanPoint(CollectPanels(), entry.Arm, entry.Side, datum)
+        Dim armPoint As DecimalPoint = GergindekiPlN(CollectPanels(), entry.Arm, entry.Side, datum)
         Dim shieldPoint As DecimalPoint = Nothing
         ' The shield point exists only when the arm's plan point is found and ShieldingAngle is
         ' positive. Otherwise ShieldPoint is Nothing, but the ground values are still returned.

@@ -65,7 +65,7 @@ Partial Public Class Tower
             If Not clearance.HasPilot Then
                 errors.Add(StringTable.GetCachedString980())
             End If
-            If clearance.ClearanceType <> AlreTor.Pat_Enums.ClearanceTypeEnum.Clearance3P Then
+            If clearance.ClearanceType <> AlreTor.Pat_Enums.ClearanceTypeEnum.Vstring Then
                 errors.Add(StringTable.GetCachedString981())
             End If
             Dim pilotInsulator As AlreTor.Pat_Arm.Clearance.Insulator = clearance.PilotInsulator

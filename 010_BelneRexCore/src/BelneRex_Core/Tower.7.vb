@@ -25,7 +25,7 @@ Partial Public Class Tower
             Dim Icounter As Integer = 1
 
             For Each oClearance In UI_ClearanceList
-                If oClearance.ClearanceType = ClearanceTypeEnum.WorkingV Then
+                If oClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                     ' Clears lazily, on the first row, so that a run with no V or Y clearances
                     ' leaves StringSheet as it was.
                     If blnFirstTimeInsl Then
@@ -49,7 +49,7 @@ Partial Public Class Tower
                     StringSheet.Cell(Icounter, 13).Value = oClearance.InslHardwareCapacity
 
                     Icounter = Icounter + 1
-                ElseIf oClearance.ClearanceType = ClearanceTypeEnum.WorkingY Then
+                ElseIf oClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                     If blnFirstTimeInsl Then
                         StringSheet.Unhide()
                         StringSheet.Cells.Clear()
@@ -137,7 +137,7 @@ Partial Public Class Tower
             ' fewer than the rows on TensionSheet, and their row numbers need not match.
             For Each oClearance In UI_ClearanceList.Where(Function(s) Not s.Tapped)
                 'only pilot
-                If oClearance.ClearanceType = AlreTor.Pat_Enums.ClearanceTypeEnum.WorkingV Then
+                If oClearance.ClearanceType = AlreTor.Pat_Enums.ClearanceTypeEnum.Vstring Then
                     If blnFirstTimeInsl Then
                         StringSheet.Unhide()
                         StringSheet.Cells.Clear()
@@ -163,7 +163,7 @@ Partial Public Class Tower
 
                     Vcounter = Vcounter + 1
 
-                ElseIf oClearance.ClearanceType = AlreTor.Pat_Enums.ClearanceTypeEnum.WorkingY Then
+                ElseIf oClearance.ClearanceType = AlreTor.Pat_Enums.ClearanceTypeEnum.Ystring Then
                     If blnFirstTimeInsl Then
                         StringSheet.Unhide()
                         StringSheet.Cells.Clear()

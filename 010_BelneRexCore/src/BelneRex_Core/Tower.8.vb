@@ -69,7 +69,7 @@ Partial Public Class Tower
                         For k = 0 To _slopes(j).panels.Count - 1
                             ' Compared with a tolerance of 0.00002 so rounding in the decimal
                             ' conversion still finds the lowest panel.
-                            If EqualApprox(CDec(tNodeZ), _slopes(j).panels(k).BasicNodes(0).Z, 0.00002D) Then
+                            If CreatePLS.EqualApprox(CDec(tNodeZ), _slopes(j).panels(k).BasicNodes(0).Z, 0.00002D) Then
                                 _panelSheet.Cell(i, 3).Value = AddCommonNode(k, _slopes(j).panels(k).IsCommonNode, _slopes(j).panels(k).dict.Item(StringTable.GetText253())) & _slopes(j).panels(k).dict.Item(StringTable.GetText253()).First
                                 Exit For
                             End If

@@ -148,13 +148,13 @@ Partial Public Class Tower
                                                     .LeftArm.AllNodes(1), 0, True))
                             If Pat_Math.GetAngleWithHorizontal(.LeftArm.BasicNodes(3), .LeftArm.BasicNodes(2)) <> 0 Then _
                                 Vw.Add(New Pat_View(.LeftArm.BasicNodes(3), .LeftArm.BasicNodes(2),
-                                                    .LeftArm.FindNode(Localization.StringTable.CachedText572(), Pat_Enums.NodeNameEnum.Name, False), 0, True))
+                                                    .LeftArm.FindNode(Localization.StringTable.CachedText572(), Pat_Enums.NodeNameEnum.DefaultName, False), 0, True))
                             If Pat_Math.GetAngleWithHorizontal(.LeftArm.BasicNodes(1), .LeftArm.BasicNodes(4)) <> 0 Then _
                                 Vw.Add(New Pat_View(.LeftArm.BasicNodes(1), .LeftArm.BasicNodes(4),
                                                     .LeftArm.AllNodes(3), 0, True))
                             If Pat_Math.GetAngleWithHorizontal(.LeftArm.BasicNodes(4), .LeftArm.BasicNodes(2)) <> 0 Then _
                                 Vw.Add(New Pat_View(.LeftArm.BasicNodes(4), .LeftArm.BasicNodes(2),
-                                                    .LeftArm.FindNode(Localization.StringTable.CachedText573(), Pat_Enums.NodeNameEnum.Name, False), 0, True))
+                                                    .LeftArm.FindNode(Localization.StringTable.CachedText573(), Pat_Enums.NodeNameEnum.DefaultName, False), 0, True))
                         Else
                             If Pat_Math.GetAngleWithHorizontal(.LeftArm.BasicNodes(0), .LeftArm.BasicNodes(2)) <> 0 Then _
                                 Vw.Add(New Pat_View(.LeftArm.BasicNodes(0), .LeftArm.BasicNodes(2),

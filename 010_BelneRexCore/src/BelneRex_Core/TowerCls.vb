@@ -2278,7 +2278,7 @@ Partial Public Class Tower
         ' AddPrimaryNodesForTOW works on NodeCoordSheet itself, after the buffer has been written
         ' out.
         If IsOptiTower Then
-            RunTimedStep(StringTable.GetText328(), Sub() PLSData.AddSecondaryNodesForTOW(NodeCoordSheet))
+            RunTimedStep(StringTable.GetText328(), Sub() PLSData.AddPrimaryNodesForTOW(NodeCoordSheet))
         End If
 
     End Sub

@@ -1738,7 +1738,7 @@ Namespace BelneRex_Core
                 RunLoggedStep(_wireSheet.Name, rowCount, 28, nonBlankCount, formulaCount, 1, AddressOf buffer.Flush)
                 RunTimedStep(StringTable.CachedText444(), AddressOf angleAssigner.AssignAngleMembers)
                 ' Columns 5 and 6 are the start and end node columns.
-                RunTimedStep(StringTable.CachedText445(), Sub() FillPanelSheet(_wireSheet, New Integer() {5, 6}))
+                RunTimedStep(StringTable.CachedText445(), Sub() _PostProcessClearanceDefinitions(_wireSheet, New Integer() {5, 6}))
                 If IsOptiTower Then
                     RunTimedStep(StringTable.CachedText446(), Sub() PLSData.AddAngleMembersForTOW(_wireSheet))
                 End If

@@ -126,3 +126,62 @@ Namespace Global.BaseOperationContract
         Public Const Top_Arm_Labeling_Marker As String = "TA"
     End Class
 End Namespace
+
+Partial Public Class IFCMemConnect
+    ' Other names the callers read the member number under.
+    Public ReadOnly Property MemberName1 As String
+        Get
+            Return MemberNum
+        End Get
+    End Property
+    Public ReadOnly Property MemberID As String
+        Get
+            Return MemberNum
+        End Get
+    End Property
+    Public ReadOnly Property ConnNodeNum As String
+        Get
+            Return MemberNum
+        End Get
+    End Property
+    ''' <summary>
+    ''' Direction of the connected member at the node, and the section text it was matched by.
+    ''' </summary>
+    Public Property ConnNodeType As String
+    Public Property SectionString As String
+
+    ''' <summary>
+    ''' The connected member as an identity (panel and member number) to match tower members by.
+    ''' </summary>
+    Public ReadOnly Property LinkedMember As Pat_IFC_Member
+        Get
+            Return New Pat_IFC_Member() With {.PanelID = Me.PanelID, .MemberNum = Me.MemberNum, .MClass = Me.MClass}
+        End Get
+    End Property
+End Class
+
+Partial Public Class IFCMemberConnectionAnchor
+    Public Property SourceMember As Pat_IFC_Member
+    Public Property SegmentIndex As Integer
+    Public Property MemberPoint As Point3
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal _SourceMember As Pat_IFC_Member, ByVal _AnchorID As String, ByVal _SegmentIndex As Integer, ByVal _MemberPoint As Point3)
+        SourceMember = _SourceMember
+        AnchorID = _AnchorID
+        SegmentIndex = _SegmentIndex
+        MemberPoint = If(_MemberPoint Is Nothing, Nothing, New Point3(_MemberPoint))
+        Point = MemberPoint
+    End Sub
+End Class
+
+''' <summary>
+''' One probe of a residual function: the parameter, whether it could be evaluated, and the residual.
+''' </summary>
+Friend Structure ArmTopBackmarkProbeSample
+    Public Parameter As Double
+    Public IsValid As Boolean
+    Public Residual As Double
+End Structure

@@ -174,9 +174,9 @@ Public Enum IFCMemberEnd
 End Enum
 
 Public NotInheritable Class BuildingBlock_Operations
-    Public Enum BuildingType
-        LegMember = AscW("L"c)
-    End Enum
+    Public NotInheritable Class BuildingType
+        Public Const LegMember As String = "L"
+    End Class
 End Class
 
 ''' <summary>
@@ -233,3 +233,12 @@ Partial Public Class Pat_View
         End Get
     End Property
 End Class
+
+''' <summary>
+''' Command line markers of the Syleza start: the application folder follows cPath, the language
+''' follows cNewJob.
+''' </summary>
+Public Module SylezaStartArguments
+    Public Const cPath As String = "-path"
+    Public Const cNewJob As String = "-newjob"
+End Module

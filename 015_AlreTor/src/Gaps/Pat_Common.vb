@@ -252,6 +252,7 @@ Public Module Pat_Common
     Public Const Z As String = "Z"
     Public Const ZBrace As String = "ZBrace"
     Public Const FCA As String = "FCA"
+    Public Const ARM As String = "ARM"
     Public Const _AR As String = "AR"
     Public Const f_Nothing As String = ""
     Public Const LengthTolerance As Double = 0.000000000001

@@ -66,7 +66,7 @@ End Class
 ''' <summary>
 ''' Messages of the conductor geometry calculator.
 ''' </summary>
-Friend NotInheritable Class Catenary_Msgs
+Public NotInheritable Class Catenary_Msgs
     Public Const ArmMissing As String = "Arm missing."
     Public Const AsinOutOfRange As String = "Asin out of range."
     Public Const CenterInsulatorMissing As String = "Center insulator missing."
