@@ -12,6 +12,11 @@ Public Module Pat_Enums
         DefaultName
         OriginalName
         PLSName
+        ' Node names PatGen takes by the member name (EnumExtensions.GetDescription).
+        AB
+        CD
+        C
+        F
     End Enum
     ''' <summary>
     ''' Starts at 1, so an unset field of this type (0) matches no member.

@@ -146,8 +146,8 @@ namespace HelixToolkit.Wpf.SharpDX
 }
 
 // Namespaces the callers import (their types live in HelixToolkit.Wpf.SharpDX here).
-namespace HelixToolkit { internal static class NamespaceMarker { } }
-namespace HelixToolkit.Wpf { internal static class NamespaceMarker { } }
-namespace HelixToolkit.SharpDX { internal static class NamespaceMarker { } }
-namespace HelixToolkit.SharpDX.Core { internal static class NamespaceMarker { } }
-namespace HelixToolkit.Wpf.SharpDX.Helper { internal static class NamespaceMarker { } }
+namespace HelixToolkit { internal static partial class NamespaceMarker { } }
+namespace HelixToolkit.Wpf { internal static partial class NamespaceMarker { } }
+namespace HelixToolkit.SharpDX { internal static partial class NamespaceMarker { } }
+namespace HelixToolkit.SharpDX.Core { internal static partial class NamespaceMarker { } }
+namespace HelixToolkit.Wpf.SharpDX.Helper { internal static partial class NamespaceMarker { } }

@@ -129,7 +129,7 @@ namespace MahApps.Metro.Controls
 }
 
 // Namespaces the callers import (no member used from them).
-namespace MahApps.Metro { internal static class NamespaceMarker { } }
-namespace MahApps.Metro.Actions { internal static class NamespaceMarker { } }
-namespace MahApps.Metro.Controls.Dialogs { internal static class NamespaceMarker { } }
-namespace MahApps.Metro.IconPacks { internal static class NamespaceMarker { } }
+namespace MahApps.Metro { internal static partial class NamespaceMarker { } }
+namespace MahApps.Metro.Actions { internal static partial class NamespaceMarker { } }
+namespace MahApps.Metro.Controls.Dialogs { internal static partial class NamespaceMarker { } }
+namespace MahApps.Metro.IconPacks { internal static partial class NamespaceMarker { } }

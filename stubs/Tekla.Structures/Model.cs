@@ -180,7 +180,7 @@ namespace Tekla.Structures.Model
         }
     }
 
-    internal static class Axes
+    internal static partial class Axes
     {
         internal static CoordinateSystem From(Point a, Point b)
         {

@@ -1,46 +1,75 @@
-// Stand-in for the Xbim IFC toolkit: the classes of each schema (IFC2x3, IFC4, IFC4x3). The export code finds its
-// entity classes by name in <schema namespace>.<name> (for example Xbim.Ifc4.Column), and uses the Kernel,
-// GeometryResource, PropertyResource and MeasureResource classes directly; all share the implementations in
-// Xbim.Ifc.Entities.
+// Stand-in for the Xbim IFC toolkit: the entity classes of each schema (IFC2x3, IFC4, IFC4x3), laid out as
+// Xbim.<schema>.<resource>.Ifc<Name> after the IFC schema's resource groups. All share the implementations in
+// Xbim.Ifc.Entities. Measures (IfcLabel, IfcLengthMeasure) are per schema too.
 using System.Globalization;
 using Xbim.Ifc4.Interfaces;
 using E = Xbim.Ifc.Entities;
 
-namespace Xbim.Ifc2x3
+namespace Xbim.Ifc2x3.Kernel
 {
-    public partial class Project : E.IfcProject { }
-    public partial class Axis2Placement3D : E.IfcAxis2Placement3D { }
-    public partial class LocalPlacement : E.IfcLocalPlacement { }
-    public partial class Site : E.IfcSite { }
-    public partial class Building : E.IfcBuilding { }
-    public partial class BuildingStorey : E.IfcBuildingStorey { }
-    public partial class RelAggregates : E.IfcRelAggregates { }
-    public partial class LShapeProfileDef : E.IfcLShapeProfileDef { }
-    public partial class Axis2Placement2D : E.IfcAxis2Placement2D { }
-    public partial class Column : E.IfcColumn { }
-    public partial class ProductDefinitionShape : E.IfcProductDefinitionShape { }
-    public partial class ExtrudedAreaSolid : E.IfcExtrudedAreaSolid { }
-    public partial class ShapeRepresentation : E.IfcShapeRepresentation { }
-    public partial class ColourRgb : E.IfcColourRgb { }
-    public partial class SurfaceStyleRendering : E.IfcSurfaceStyleRendering { }
-    public partial class SurfaceStyle : E.IfcSurfaceStyle { }
-    public partial class PresentationStyleAssignment : E.IfcPresentationStyleAssignment { }
-    public partial class StyledItem : E.IfcStyledItem { }
-    public partial class Material : E.IfcMaterial { }
-    public partial class RelAssociatesMaterial : E.IfcRelAssociatesMaterial { }
-    public partial class PropertySet : E.IfcPropertySet { }
-    public partial class RelDefinesByProperties : E.IfcRelDefinesByProperties { }
-    public partial class SIUnit : E.IfcSIUnit { }
-    public partial class IfcRelContainedInSpatialStructure : E.IfcRelContainedInSpatialStructure { }
+    public partial class IfcProject : E.IfcProject { }
+    public partial class IfcRelAggregates : E.IfcRelAggregates { }
+    public partial class IfcRelDefinesByProperties : E.IfcRelDefinesByProperties { }
+    public partial class IfcPropertySet : E.IfcPropertySet { }
 }
-namespace Xbim.Ifc2x3.Kernel { public partial class IfcProject : E.IfcProject { } }
-namespace Xbim.Ifc2x3.ProductExtension { public partial class IfcBuildingStorey : E.IfcBuildingStorey { } public partial class IfcSite : E.IfcSite { } public partial class IfcBuilding : E.IfcBuilding { } }
-namespace Xbim.Ifc2x3.SharedBldgElements { public partial class IfcColumn : E.IfcColumn { } }
-namespace Xbim.Ifc2x3.RepresentationResource { public partial class IfcShapeRepresentation : E.IfcShapeRepresentation { } public partial class IfcGeometricRepresentationContext : E.IfcGeometricRepresentationContext { } }
-namespace Xbim.Ifc2x3.GeometryResource { public partial class IfcCartesianPoint : E.IfcCartesianPoint { } public partial class IfcDirection : E.IfcDirection { } }
-namespace Xbim.Ifc2x3.PropertyResource { public partial class IfcPropertySingleValue : E.IfcPropertySingleValue { } }
+namespace Xbim.Ifc2x3.ProductExtension
+{
+    public partial class IfcSite : E.IfcSite { }
+    public partial class IfcBuilding : E.IfcBuilding { }
+    public partial class IfcBuildingStorey : E.IfcBuildingStorey { }
+    public partial class IfcRelContainedInSpatialStructure : E.IfcRelContainedInSpatialStructure { }
+    public partial class IfcRelAssociatesMaterial : E.IfcRelAssociatesMaterial { }
+    public partial class IfcLocalPlacement : E.IfcLocalPlacement { }
+}
+namespace Xbim.Ifc2x3.SharedBldgElements
+{
+    public partial class IfcColumn : E.IfcColumn { }
+}
+namespace Xbim.Ifc2x3.GeometryResource
+{
+    public partial class IfcCartesianPoint : E.IfcCartesianPoint { }
+    public partial class IfcDirection : E.IfcDirection { }
+    public partial class IfcAxis2Placement3D : E.IfcAxis2Placement3D { }
+    public partial class IfcAxis2Placement2D : E.IfcAxis2Placement2D { }
+}
+namespace Xbim.Ifc2x3.GeometricModelResource
+{
+    public partial class IfcExtrudedAreaSolid : E.IfcExtrudedAreaSolid { }
+}
+namespace Xbim.Ifc2x3.ProfileResource
+{
+    public partial class IfcLShapeProfileDef : E.IfcLShapeProfileDef { }
+}
+namespace Xbim.Ifc2x3.RepresentationResource
+{
+    public partial class IfcShapeRepresentation : E.IfcShapeRepresentation { }
+    public partial class IfcGeometricRepresentationContext : E.IfcGeometricRepresentationContext { }
+    public partial class IfcProductDefinitionShape : E.IfcProductDefinitionShape { }
+}
+namespace Xbim.Ifc2x3.PresentationAppearanceResource
+{
+    public partial class IfcSurfaceStyleRendering : E.IfcSurfaceStyleRendering { }
+    public partial class IfcSurfaceStyle : E.IfcSurfaceStyle { }
+    public partial class IfcPresentationStyleAssignment : E.IfcPresentationStyleAssignment { }
+    public partial class IfcStyledItem : E.IfcStyledItem { }
+}
+namespace Xbim.Ifc2x3.PresentationResource
+{
+    public partial class IfcColourRgb : E.IfcColourRgb { }
+}
+namespace Xbim.Ifc2x3.MaterialResource
+{
+    public partial class IfcMaterial : E.IfcMaterial { }
+}
+namespace Xbim.Ifc2x3.PropertyResource
+{
+    public partial class IfcPropertySingleValue : E.IfcPropertySingleValue { }
+}
 namespace Xbim.Ifc2x3.MeasureResource
 {
+    public partial class IfcSIUnit : E.IfcSIUnit { }
+    public partial class IfcUnitAssignment : E.IfcUnitAssignment { }
+
     public partial struct IfcLabel : IIfcValue
     {
         private readonly string _value;
@@ -61,41 +90,71 @@ namespace Xbim.Ifc2x3.MeasureResource
         public string ToStep() { var r = _value.ToString("R", CultureInfo.InvariantCulture); if (r.IndexOfAny(new[] { '.', 'E' }) < 0) r += "."; return "IFCLENGTHMEASURE(" + r + ")"; }
     }
 }
-namespace Xbim.Ifc4
+namespace Xbim.Ifc4.Kernel
 {
-    public partial class Project : E.IfcProject { }
-    public partial class Axis2Placement3D : E.IfcAxis2Placement3D { }
-    public partial class LocalPlacement : E.IfcLocalPlacement { }
-    public partial class Site : E.IfcSite { }
-    public partial class Building : E.IfcBuilding { }
-    public partial class BuildingStorey : E.IfcBuildingStorey { }
-    public partial class RelAggregates : E.IfcRelAggregates { }
-    public partial class LShapeProfileDef : E.IfcLShapeProfileDef { }
-    public partial class Axis2Placement2D : E.IfcAxis2Placement2D { }
-    public partial class Column : E.IfcColumn { }
-    public partial class ProductDefinitionShape : E.IfcProductDefinitionShape { }
-    public partial class ExtrudedAreaSolid : E.IfcExtrudedAreaSolid { }
-    public partial class ShapeRepresentation : E.IfcShapeRepresentation { }
-    public partial class ColourRgb : E.IfcColourRgb { }
-    public partial class SurfaceStyleRendering : E.IfcSurfaceStyleRendering { }
-    public partial class SurfaceStyle : E.IfcSurfaceStyle { }
-    public partial class PresentationStyleAssignment : E.IfcPresentationStyleAssignment { }
-    public partial class StyledItem : E.IfcStyledItem { }
-    public partial class Material : E.IfcMaterial { }
-    public partial class RelAssociatesMaterial : E.IfcRelAssociatesMaterial { }
-    public partial class PropertySet : E.IfcPropertySet { }
-    public partial class RelDefinesByProperties : E.IfcRelDefinesByProperties { }
-    public partial class SIUnit : E.IfcSIUnit { }
-    public partial class IfcRelContainedInSpatialStructure : E.IfcRelContainedInSpatialStructure { }
+    public partial class IfcProject : E.IfcProject { }
+    public partial class IfcRelAggregates : E.IfcRelAggregates { }
+    public partial class IfcRelDefinesByProperties : E.IfcRelDefinesByProperties { }
+    public partial class IfcPropertySet : E.IfcPropertySet { }
 }
-namespace Xbim.Ifc4.Kernel { public partial class IfcProject : E.IfcProject { } }
-namespace Xbim.Ifc4.ProductExtension { public partial class IfcBuildingStorey : E.IfcBuildingStorey { } public partial class IfcSite : E.IfcSite { } public partial class IfcBuilding : E.IfcBuilding { } }
-namespace Xbim.Ifc4.SharedBldgElements { public partial class IfcColumn : E.IfcColumn { } }
-namespace Xbim.Ifc4.RepresentationResource { public partial class IfcShapeRepresentation : E.IfcShapeRepresentation { } public partial class IfcGeometricRepresentationContext : E.IfcGeometricRepresentationContext { } }
-namespace Xbim.Ifc4.GeometryResource { public partial class IfcCartesianPoint : E.IfcCartesianPoint { } public partial class IfcDirection : E.IfcDirection { } }
-namespace Xbim.Ifc4.PropertyResource { public partial class IfcPropertySingleValue : E.IfcPropertySingleValue { } }
+namespace Xbim.Ifc4.ProductExtension
+{
+    public partial class IfcSite : E.IfcSite { }
+    public partial class IfcBuilding : E.IfcBuilding { }
+    public partial class IfcBuildingStorey : E.IfcBuildingStorey { }
+    public partial class IfcRelContainedInSpatialStructure : E.IfcRelContainedInSpatialStructure { }
+    public partial class IfcRelAssociatesMaterial : E.IfcRelAssociatesMaterial { }
+    public partial class IfcLocalPlacement : E.IfcLocalPlacement { }
+}
+namespace Xbim.Ifc4.SharedBldgElements
+{
+    public partial class IfcColumn : E.IfcColumn { }
+}
+namespace Xbim.Ifc4.GeometryResource
+{
+    public partial class IfcCartesianPoint : E.IfcCartesianPoint { }
+    public partial class IfcDirection : E.IfcDirection { }
+    public partial class IfcAxis2Placement3D : E.IfcAxis2Placement3D { }
+    public partial class IfcAxis2Placement2D : E.IfcAxis2Placement2D { }
+}
+namespace Xbim.Ifc4.GeometricModelResource
+{
+    public partial class IfcExtrudedAreaSolid : E.IfcExtrudedAreaSolid { }
+}
+namespace Xbim.Ifc4.ProfileResource
+{
+    public partial class IfcLShapeProfileDef : E.IfcLShapeProfileDef { }
+}
+namespace Xbim.Ifc4.RepresentationResource
+{
+    public partial class IfcShapeRepresentation : E.IfcShapeRepresentation { }
+    public partial class IfcGeometricRepresentationContext : E.IfcGeometricRepresentationContext { }
+    public partial class IfcProductDefinitionShape : E.IfcProductDefinitionShape { }
+}
+namespace Xbim.Ifc4.PresentationAppearanceResource
+{
+    public partial class IfcSurfaceStyleRendering : E.IfcSurfaceStyleRendering { }
+    public partial class IfcSurfaceStyle : E.IfcSurfaceStyle { }
+    public partial class IfcPresentationStyleAssignment : E.IfcPresentationStyleAssignment { }
+    public partial class IfcStyledItem : E.IfcStyledItem { }
+}
+namespace Xbim.Ifc4.PresentationResource
+{
+    public partial class IfcColourRgb : E.IfcColourRgb { }
+}
+namespace Xbim.Ifc4.MaterialResource
+{
+    public partial class IfcMaterial : E.IfcMaterial { }
+}
+namespace Xbim.Ifc4.PropertyResource
+{
+    public partial class IfcPropertySingleValue : E.IfcPropertySingleValue { }
+}
 namespace Xbim.Ifc4.MeasureResource
 {
+    public partial class IfcSIUnit : E.IfcSIUnit { }
+    public partial class IfcUnitAssignment : E.IfcUnitAssignment { }
+
     public partial struct IfcLabel : IIfcValue
     {
         private readonly string _value;
@@ -116,41 +175,71 @@ namespace Xbim.Ifc4.MeasureResource
         public string ToStep() { var r = _value.ToString("R", CultureInfo.InvariantCulture); if (r.IndexOfAny(new[] { '.', 'E' }) < 0) r += "."; return "IFCLENGTHMEASURE(" + r + ")"; }
     }
 }
-namespace Xbim.Ifc4x3
+namespace Xbim.Ifc4x3.Kernel
 {
-    public partial class Project : E.IfcProject { }
-    public partial class Axis2Placement3D : E.IfcAxis2Placement3D { }
-    public partial class LocalPlacement : E.IfcLocalPlacement { }
-    public partial class Site : E.IfcSite { }
-    public partial class Building : E.IfcBuilding { }
-    public partial class BuildingStorey : E.IfcBuildingStorey { }
-    public partial class RelAggregates : E.IfcRelAggregates { }
-    public partial class LShapeProfileDef : E.IfcLShapeProfileDef { }
-    public partial class Axis2Placement2D : E.IfcAxis2Placement2D { }
-    public partial class Column : E.IfcColumn { }
-    public partial class ProductDefinitionShape : E.IfcProductDefinitionShape { }
-    public partial class ExtrudedAreaSolid : E.IfcExtrudedAreaSolid { }
-    public partial class ShapeRepresentation : E.IfcShapeRepresentation { }
-    public partial class ColourRgb : E.IfcColourRgb { }
-    public partial class SurfaceStyleRendering : E.IfcSurfaceStyleRendering { }
-    public partial class SurfaceStyle : E.IfcSurfaceStyle { }
-    public partial class PresentationStyleAssignment : E.IfcPresentationStyleAssignment { }
-    public partial class StyledItem : E.IfcStyledItem { }
-    public partial class Material : E.IfcMaterial { }
-    public partial class RelAssociatesMaterial : E.IfcRelAssociatesMaterial { }
-    public partial class PropertySet : E.IfcPropertySet { }
-    public partial class RelDefinesByProperties : E.IfcRelDefinesByProperties { }
-    public partial class SIUnit : E.IfcSIUnit { }
-    public partial class IfcRelContainedInSpatialStructure : E.IfcRelContainedInSpatialStructure { }
+    public partial class IfcProject : E.IfcProject { }
+    public partial class IfcRelAggregates : E.IfcRelAggregates { }
+    public partial class IfcRelDefinesByProperties : E.IfcRelDefinesByProperties { }
+    public partial class IfcPropertySet : E.IfcPropertySet { }
 }
-namespace Xbim.Ifc4x3.Kernel { public partial class IfcProject : E.IfcProject { } }
-namespace Xbim.Ifc4x3.ProductExtension { public partial class IfcBuildingStorey : E.IfcBuildingStorey { } public partial class IfcSite : E.IfcSite { } public partial class IfcBuilding : E.IfcBuilding { } }
-namespace Xbim.Ifc4x3.SharedBldgElements { public partial class IfcColumn : E.IfcColumn { } }
-namespace Xbim.Ifc4x3.RepresentationResource { public partial class IfcShapeRepresentation : E.IfcShapeRepresentation { } public partial class IfcGeometricRepresentationContext : E.IfcGeometricRepresentationContext { } }
-namespace Xbim.Ifc4x3.GeometryResource { public partial class IfcCartesianPoint : E.IfcCartesianPoint { } public partial class IfcDirection : E.IfcDirection { } }
-namespace Xbim.Ifc4x3.PropertyResource { public partial class IfcPropertySingleValue : E.IfcPropertySingleValue { } }
+namespace Xbim.Ifc4x3.ProductExtension
+{
+    public partial class IfcSite : E.IfcSite { }
+    public partial class IfcBuilding : E.IfcBuilding { }
+    public partial class IfcBuildingStorey : E.IfcBuildingStorey { }
+    public partial class IfcRelContainedInSpatialStructure : E.IfcRelContainedInSpatialStructure { }
+    public partial class IfcRelAssociatesMaterial : E.IfcRelAssociatesMaterial { }
+    public partial class IfcLocalPlacement : E.IfcLocalPlacement { }
+}
+namespace Xbim.Ifc4x3.SharedBldgElements
+{
+    public partial class IfcColumn : E.IfcColumn { }
+}
+namespace Xbim.Ifc4x3.GeometryResource
+{
+    public partial class IfcCartesianPoint : E.IfcCartesianPoint { }
+    public partial class IfcDirection : E.IfcDirection { }
+    public partial class IfcAxis2Placement3D : E.IfcAxis2Placement3D { }
+    public partial class IfcAxis2Placement2D : E.IfcAxis2Placement2D { }
+}
+namespace Xbim.Ifc4x3.GeometricModelResource
+{
+    public partial class IfcExtrudedAreaSolid : E.IfcExtrudedAreaSolid { }
+}
+namespace Xbim.Ifc4x3.ProfileResource
+{
+    public partial class IfcLShapeProfileDef : E.IfcLShapeProfileDef { }
+}
+namespace Xbim.Ifc4x3.RepresentationResource
+{
+    public partial class IfcShapeRepresentation : E.IfcShapeRepresentation { }
+    public partial class IfcGeometricRepresentationContext : E.IfcGeometricRepresentationContext { }
+    public partial class IfcProductDefinitionShape : E.IfcProductDefinitionShape { }
+}
+namespace Xbim.Ifc4x3.PresentationAppearanceResource
+{
+    public partial class IfcSurfaceStyleRendering : E.IfcSurfaceStyleRendering { }
+    public partial class IfcSurfaceStyle : E.IfcSurfaceStyle { }
+    public partial class IfcPresentationStyleAssignment : E.IfcPresentationStyleAssignment { }
+    public partial class IfcStyledItem : E.IfcStyledItem { }
+}
+namespace Xbim.Ifc4x3.PresentationResource
+{
+    public partial class IfcColourRgb : E.IfcColourRgb { }
+}
+namespace Xbim.Ifc4x3.MaterialResource
+{
+    public partial class IfcMaterial : E.IfcMaterial { }
+}
+namespace Xbim.Ifc4x3.PropertyResource
+{
+    public partial class IfcPropertySingleValue : E.IfcPropertySingleValue { }
+}
 namespace Xbim.Ifc4x3.MeasureResource
 {
+    public partial class IfcSIUnit : E.IfcSIUnit { }
+    public partial class IfcUnitAssignment : E.IfcUnitAssignment { }
+
     public partial struct IfcLabel : IIfcValue
     {
         private readonly string _value;

@@ -107,7 +107,7 @@ namespace Xbim.Ifc
         public string EditorsOrganisationName { get; set; } = string.Empty;
     }
 
-    internal sealed class EntityCollection : IEntityCollection
+    internal sealed partial class EntityCollection : IEntityCollection
     {
         private readonly IfcStore _model;
         internal readonly List<PersistEntity> Items = new List<PersistEntity>();
@@ -207,7 +207,7 @@ namespace Xbim.Ifc
     }
 
     /// <summary>Writes a model as an ISO 10303-21 (STEP) text file: header, then one line per entity.</summary>
-    internal static class StepWriter
+    internal static partial class StepWriter
     {
         internal static void Write(IfcStore model, TextWriter w)
         {
@@ -275,5 +275,5 @@ namespace Xbim.Ifc
 
     /// <summary>Marks a property that is not an attribute of the entity in the file.</summary>
     [AttributeUsage(AttributeTargets.Property)]
-    internal sealed class NotStepAttribute : Attribute { }
+    internal sealed partial class NotStepAttribute : Attribute { }
 }

@@ -63,31 +63,31 @@ Partial Public Class MainWindow
 
         ' f, g, h and i pick the left, right, back and front arm, each with its own cross-arm
         ' grid. j picks the horizontal beam, whose nodes live on the panel itself.
-        If InStr(CASelectedTextBox.Name, f) Then
+        If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
             Arm = SelectedPanel.LeftArm
             rpd = PanelPositionEnum.LCACB
             LenTxt = TxtLCACLen
             AngTxt = TxtLCACAng
             Panel = SelectedPanel.LeftCrossArmGrid
-        ElseIf InStr(CASelectedTextBox.Name, g) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
             Arm = SelectedPanel.RightArm
             rpd = PanelPositionEnum.RCACB
             LenTxt = TxtRCACLen
             AngTxt = TxtRCACAng
             Panel = SelectedPanel.RightCrossArmGrid
-        ElseIf InStr(CASelectedTextBox.Name, h) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
             Arm = SelectedPanel.BackArm
             rpd = PanelPositionEnum.BCACB
             LenTxt = TxtBCACLen
             AngTxt = TxtBCACAng
             Panel = SelectedPanel.BackCrossArmGrid
-        ElseIf InStr(CASelectedTextBox.Name, i) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
             Arm = SelectedPanel.FrontArm
             rpd = PanelPositionEnum.FCACB
             LenTxt = TxtFCACLen
             AngTxt = TxtFCACAng
             Panel = SelectedPanel.FrontCrossArmGrid
-        ElseIf InStr(CASelectedTextBox.Name, j) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.j) Then
             Arm = SelectedPanel.HorzBeamArm
             rpd = PanelPositionEnum.HzCB
             LenTxt = TxtHzCLen
@@ -103,45 +103,45 @@ Partial Public Class MainWindow
 
         ' Non-numeric text is dropped and the model is left unchanged. The one exception is a t
         ' field whose text equals dp.
-        If Not IsNumericText(CASelectedTextBox.Text) AndAlso (InStr(CASelectedTextBox.Name, t) = 0 OrElse CASelectedTextBox.Text <> dp) Then Return
+        If Not IsNumericText(CASelectedTextBox.Text) AndAlso (InStr(CASelectedTextBox.Name, CAFieldTag.t) = 0 OrElse CASelectedTextBox.Text <> dp) Then Return
 
-        If InStr(CASelectedTextBox.Name, l) Then
+        If InStr(CASelectedTextBox.Name, CAFieldTag.l) Then
 
             Arm.Projection = CASelectedTextBox.Text
 
-        ElseIf InStr(CASelectedTextBox.Name, m) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.m) Then
 
             Arm.EndWidth = CASelectedTextBox.Text
 
-        ElseIf InStr(CASelectedTextBox.Name, n) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.n) Then
 
             Arm.TipHeight = CASelectedTextBox.Text
 
-        ElseIf InStr(CASelectedTextBox.Name, o) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.o) Then
 
             Arm.OArmSlope.SlopeTopLength = CASelectedTextBox.Text
 
-        ElseIf InStr(CASelectedTextBox.Name, p) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.p) Then
 
             Arm.OArmSlope.SlopeBotLength = CASelectedTextBox.Text
 
-        ElseIf InStr(CASelectedTextBox.Name, q) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.q) Then
 
             ' Entering Dj in a slope field stores dp instead of a number. Gray text marks a field
             ' holding dp, and black text marks a user value. The reset path uses the same
             ' colouring.
             If CASelectedTextBox.Text = Dj Then
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                     SelectedPanel.LSlopeOHeight = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                     SelectedPanel.RSlopeOHeight = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                     SelectedPanel.BSlopeOHeight = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                     SelectedPanel.FSlopeOHeight = dp
                 End If
 
@@ -150,40 +150,40 @@ Partial Public Class MainWindow
 
             Else
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                     SelectedPanel.LSlopeOHeight = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                     SelectedPanel.RSlopeOHeight = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                     SelectedPanel.BSlopeOHeight = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                     SelectedPanel.FSlopeOHeight = CASelectedTextBox.Text
                 End If
 
                 CASelectedTextBox.Foreground = Brushes.Black
             End If
 
-        ElseIf InStr(CASelectedTextBox.Name, r) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.r) Then
 
             Arm.OArmSlope.SlopeHeightShift = CASelectedTextBox.Text
 
-        ElseIf InStr(CASelectedTextBox.Name, s) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.s) Then
 
             If CASelectedTextBox.Text = Dj Then
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                     SelectedPanel.LSlopeOWidth = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                     SelectedPanel.RSlopeOWidth = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                     SelectedPanel.BSlopeOWidth = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                     SelectedPanel.FSlopeOWidth = dp
                 End If
 
@@ -192,16 +192,16 @@ Partial Public Class MainWindow
 
             Else
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                     SelectedPanel.LSlopeOWidth = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                     SelectedPanel.RSlopeOWidth = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                     SelectedPanel.BSlopeOWidth = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                     SelectedPanel.FSlopeOWidth = CASelectedTextBox.Text
                 End If
 
@@ -209,20 +209,20 @@ Partial Public Class MainWindow
 
             End If
 
-        ElseIf InStr(CASelectedTextBox.Name, t) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.t) Then
 
             If CASelectedTextBox.Text = Dj Then
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                     SelectedPanel.LSlopeWidth = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                     SelectedPanel.RSlopeWidth = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                     SelectedPanel.BSlopeWidth = dp
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                     SelectedPanel.FSlopeWidth = dp
                 End If
 
@@ -231,16 +231,16 @@ Partial Public Class MainWindow
 
             Else
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                     SelectedPanel.LSlopeWidth = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                     SelectedPanel.RSlopeWidth = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                     SelectedPanel.BSlopeWidth = CASelectedTextBox.Text
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                     SelectedPanel.FSlopeWidth = CASelectedTextBox.Text
                 End If
 
@@ -248,7 +248,7 @@ Partial Public Class MainWindow
 
             End If
 
-        ElseIf InStr(CASelectedTextBox.Name, u) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.u) Then
 
             ' CSelectedID is 1-based, while ClearanceList is indexed from 0.
             Dim ClearanceCT As Pat_Arm.ClearanceData = Arm.ClearanceList(Arm.CSelectedID - 1)
@@ -273,7 +273,7 @@ Partial Public Class MainWindow
 
                 Dim RefNodeBase1 As Pat_Node = Panel.FindNode(ClearanceCT.Clearance2P)
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
 
                     ' The far node is searched at the base node shifted by the string length along
                     ' the arm. That is +x on the left, -x on the right, -y at the back, and +y at
@@ -291,7 +291,7 @@ Partial Public Class MainWindow
                     End If
 
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.RightCrossArmGrid.FindNode(RefNodeBase1.x - If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.y, RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -302,7 +302,7 @@ Partial Public Class MainWindow
                         CmbRCAC3.SelectedItem = Nothing
                     End If
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.BackCrossArmGrid.FindNode(RefNodeBase1.x, RefNodeBase1.y - If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -313,7 +313,7 @@ Partial Public Class MainWindow
                         CmbBCAC3.SelectedItem = Nothing
                     End If
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.FrontCrossArmGrid.FindNode(RefNodeBase1.x, RefNodeBase1.y + If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -324,7 +324,7 @@ Partial Public Class MainWindow
                         CmbFCAC3.SelectedItem = Nothing
                     End If
 
-                ElseIf InStr(CASelectedTextBox.Name, j) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.j) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.FindNode(RefNodeBase1.x, RefNodeBase1.y + If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -359,7 +359,7 @@ Partial Public Class MainWindow
             BlockHandlers = False
 
 
-        ElseIf InStr(CASelectedTextBox.Name, v) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.v) Then
 
             Dim ClearanceCT As Pat_Arm.ClearanceData = Arm.ClearanceList(Arm.CSelectedID - 1)
 
@@ -392,7 +392,7 @@ Partial Public Class MainWindow
                 ' Clearance3P follows the angle edit.
                 Dim RefNodeBase1 As Pat_Node = Panel.FindNode(ClearanceCT.Clearance2P)
 
-                If InStr(CASelectedTextBox.Name, f) Then
+                If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.LeftCrossArmGrid.FindNode(RefNodeBase1.x + If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.y, RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -404,7 +404,7 @@ Partial Public Class MainWindow
                     End If
 
 
-                ElseIf InStr(CASelectedTextBox.Name, g) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.RightCrossArmGrid.FindNode(RefNodeBase1.x - If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.y, RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -415,7 +415,7 @@ Partial Public Class MainWindow
                         CmbRCAC3.SelectedItem = Nothing
                     End If
 
-                ElseIf InStr(CASelectedTextBox.Name, h) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.BackCrossArmGrid.FindNode(RefNodeBase1.x, RefNodeBase1.y - If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -426,7 +426,7 @@ Partial Public Class MainWindow
                         CmbBCAC3.SelectedItem = Nothing
                     End If
 
-                ElseIf InStr(CASelectedTextBox.Name, i) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.FrontCrossArmGrid.FindNode(RefNodeBase1.x, RefNodeBase1.y + If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -437,7 +437,7 @@ Partial Public Class MainWindow
                         CmbFCAC3.SelectedItem = Nothing
                     End If
 
-                ElseIf InStr(CASelectedTextBox.Name, j) Then
+                ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.j) Then
 
                     Dim RefNodeTop As Pat_Node = SelectedPanel.FindNode(RefNodeBase1.x, RefNodeBase1.y + If(ClearanceCT.ConductorClearance.ClearanceType = ClearanceTypeEnum.VString, ClearanceCT.VStringLength, ClearanceCT.YStringLength), RefNodeBase1.z)
                     If Not RefNodeTop.Name = Nothing Then
@@ -465,91 +465,91 @@ Partial Public Class MainWindow
 ' fields go to dp in gray, and clearance length or angle are worked out again from the model.
 CrossArmVal_Lost_Reset:
 
-        If InStr(CASelectedTextBox.Name, l) Then
+        If InStr(CASelectedTextBox.Name, CAFieldTag.l) Then
 
             Arm.Projection = 0
             CASelectedTextBox.Text = 0
 
-        ElseIf InStr(CASelectedTextBox.Name, m) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.m) Then
 
             Arm.EndWidth = 0
             CASelectedTextBox.Text = 0
 
-        ElseIf InStr(CASelectedTextBox.Name, n) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.n) Then
 
             Arm.TipHeight = 0
             CASelectedTextBox.Text = 0
 
-        ElseIf InStr(CASelectedTextBox.Name, o) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.o) Then
 
             Arm.OArmSlope.SlopeTopLength = 0
             CASelectedTextBox.Text = 0
 
-        ElseIf InStr(CASelectedTextBox.Name, p) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.p) Then
 
             Arm.OArmSlope.SlopeBotLength = 0
             CASelectedTextBox.Text = 0
 
-        ElseIf InStr(CASelectedTextBox.Name, q) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.q) Then
 
-            If InStr(CASelectedTextBox.Name, f) Then
+            If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                 SelectedPanel.LSlopeOHeight = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, g) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                 SelectedPanel.RSlopeOHeight = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, h) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                 SelectedPanel.BSlopeOHeight = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, i) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                 SelectedPanel.FSlopeOHeight = dp
             End If
 
             CASelectedTextBox.Text = dp
             CASelectedTextBox.Foreground = Brushes.Gray
 
-        ElseIf InStr(CASelectedTextBox.Name, r) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.r) Then
 
             Arm.OArmSlope.SlopeHeightShift = 0
             CASelectedTextBox.Text = 0
 
-        ElseIf InStr(CASelectedTextBox.Name, s) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.s) Then
 
-            If InStr(CASelectedTextBox.Name, f) Then
+            If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                 SelectedPanel.LSlopeOWidth = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, g) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                 SelectedPanel.RSlopeOWidth = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, h) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                 SelectedPanel.BSlopeOWidth = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, i) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                 SelectedPanel.FSlopeOWidth = dp
             End If
 
             CASelectedTextBox.Text = dp
             CASelectedTextBox.Foreground = Brushes.Gray
 
-        ElseIf InStr(CASelectedTextBox.Name, t) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.t) Then
 
-            If InStr(CASelectedTextBox.Name, f) Then
+            If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
                 SelectedPanel.LSlopeWidth = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, g) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
                 SelectedPanel.RSlopeWidth = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, h) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
                 SelectedPanel.BSlopeWidth = dp
 
-            ElseIf InStr(CASelectedTextBox.Name, i) Then
+            ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
                 SelectedPanel.FSlopeWidth = dp
             End If
 
             CASelectedTextBox.Text = dp
             CASelectedTextBox.Foreground = Brushes.Gray
 
-        ElseIf InStr(CASelectedTextBox.Name, u) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.u) Then
 
             ' The length and angle boxes are rewritten below, so their handlers must stay blocked.
             BlockHandlers = True
@@ -588,7 +588,7 @@ CrossArmVal_Lost_Reset:
 
             BlockHandlers = False
 
-        ElseIf InStr(CASelectedTextBox.Name, v) Then
+        ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.v) Then
 
             BlockHandlers = True
 

@@ -33,7 +33,7 @@ Partial Public Class MainWindow
         Dim SelCL As Pat_Arm.ClearanceData
         Dim IsConductor = False
 
-        If Direc = key(31) Then 'left cross arm
+        If Direc = ClearanceKey.key(31) Then 'left cross arm
 
             ' When the panel has no left cross arm, this branch does nothing and the controls keep
             ' whatever visibility they had before.
@@ -47,11 +47,11 @@ Partial Public Class MainWindow
                 IsConductor = SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isConductor Or SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isManual
                 ' The pilot checkbox is shown only when the tower type is not key(7) and the
                 ' clearance has a pilot. Under key(7) it is always collapsed.
-                LCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
+                LCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> ClearanceKey.key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
 
                 ' The first picker is hidden only for key(7) with a conductor or manual clearance.
                 ' In every other case, including other clearance types under key(7), it is shown.
-                If AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor Then
+                If AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor Then
                     LblLCAC1.Visibility = Visibility.Collapsed
                     CmbLCAC1.Visibility = Visibility.Collapsed
                 Else
@@ -59,7 +59,7 @@ Partial Public Class MainWindow
                     CmbLCAC1.Visibility = Visibility.Visible
                 End If
 
-                If (AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
+                If (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
                     LblLCAC2.Visibility = Visibility.Visible
                     CmbLCAC2.Visibility = Visibility.Visible
 
@@ -95,16 +95,16 @@ Partial Public Class MainWindow
                 BtnPickLCAC23Nodes.Visibility = CmbLCAC2.Visibility
             End If
 
-        ElseIf Direc = key(32) Then 'right cross arm
+        ElseIf Direc = ClearanceKey.key(32) Then 'right cross arm
 
             If SelectedP.WithRightCrossArm Then
                 ' Same rules as the left cross arm branch, applied to the right arm's controls.
                 SelCL = SelectedP.RightArm.ClearanceList(SelectedP.RightArm.CSelectedID - 1)
 
                 IsConductor = SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isConductor Or SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isManual
-                RCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
+                RCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> ClearanceKey.key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
 
-                If AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor Then
+                If AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor Then
                     LblRCAC1.Visibility = Visibility.Collapsed
                     CmbRCAC1.Visibility = Visibility.Collapsed
                 Else
@@ -112,7 +112,7 @@ Partial Public Class MainWindow
                     CmbRCAC1.Visibility = Visibility.Visible
                 End If
 
-                If (AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
+                If (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
                     LblRCAC2.Visibility = Visibility.Visible
                     CmbRCAC2.Visibility = Visibility.Visible
 
@@ -142,16 +142,16 @@ Partial Public Class MainWindow
                 BtnPickRCAC23Nodes.Visibility = CmbRCAC2.Visibility
             End If
 
-        ElseIf Direc = key(34) Then 'back cross arm
+        ElseIf Direc = ClearanceKey.key(34) Then 'back cross arm
 
             If SelectedP.WithBackCrossArm Then
                 ' Same rules as the left cross arm branch, applied to the back arm's controls.
                 SelCL = SelectedP.BackArm.ClearanceList(SelectedP.BackArm.CSelectedID - 1)
 
                 IsConductor = SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isConductor Or SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isManual
-                BCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
+                BCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> ClearanceKey.key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
 
-                If AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor Then
+                If AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor Then
                     LblBCAC1.Visibility = Visibility.Collapsed
                     CmbBCAC1.Visibility = Visibility.Collapsed
                 Else
@@ -159,7 +159,7 @@ Partial Public Class MainWindow
                     CmbBCAC1.Visibility = Visibility.Visible
                 End If
 
-                If (AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
+                If (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
                     LblBCAC2.Visibility = Visibility.Visible
                     CmbBCAC2.Visibility = Visibility.Visible
 
@@ -189,16 +189,16 @@ Partial Public Class MainWindow
                 BtnPickBCAC23Nodes.Visibility = CmbBCAC2.Visibility
             End If
 
-        ElseIf Direc = key(33) Then 'front cross arm
+        ElseIf Direc = ClearanceKey.key(33) Then 'front cross arm
 
             If SelectedP.WithFrontCrossArm Then
                 ' Same rules as the left cross arm branch, applied to the front arm's controls.
                 SelCL = SelectedP.FrontArm.ClearanceList(SelectedP.FrontArm.CSelectedID - 1)
 
                 IsConductor = SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isConductor Or SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isManual
-                FCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
+                FCAPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> ClearanceKey.key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
 
-                If AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor Then
+                If AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor Then
                     LblFCAC1.Visibility = Visibility.Collapsed
                     CmbFCAC1.Visibility = Visibility.Collapsed
                 Else
@@ -206,7 +206,7 @@ Partial Public Class MainWindow
                     CmbFCAC1.Visibility = Visibility.Visible
                 End If
 
-                If (AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
+                If (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
                     LblFCAC2.Visibility = Visibility.Visible
                     CmbFCAC2.Visibility = Visibility.Visible
 
@@ -236,20 +236,20 @@ Partial Public Class MainWindow
                 BtnPickFCAC23Nodes.Visibility = CmbFCAC2.Visibility
             End If
 
-        ElseIf Direc = key(36) Then
+        ElseIf Direc = ClearanceKey.key(36) Then
             ' The horizontal beam has no With flag. It is detected by PanelType containing
             ' key(39). If PanelType is Nothing, the ?. call yields Nothing, which If treats as
             ' False, so the branch is skipped.
-            If SelectedP.PanelType?.Contains(key(39)) Then
+            If SelectedP.PanelType?.Contains(ClearanceKey.key(39)) Then
 
                 ' Once the type check passes, HorzBeamArm is read without a null check.
                 ' CSelectedID follows the same one based rule as the cross arms.
                 SelCL = SelectedP.HorzBeamArm.ClearanceList(SelectedP.HorzBeamArm.CSelectedID - 1)
 
                 IsConductor = SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isConductor Or SelCL.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.isManual
-                HzPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
+                HzPilot.Visibility = If(AppGlobals.ViewModel.ClearanceTowerType <> ClearanceKey.key(7) AndAlso SelCL.ConductorClearance.HasPilot, Visibility.Visible, Visibility.Collapsed)
 
-                If AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor Then
+                If AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor Then
                     LblHzC1.Visibility = Visibility.Collapsed
                     CmbHzC1.Visibility = Visibility.Collapsed
                 Else
@@ -257,7 +257,7 @@ Partial Public Class MainWindow
                     CmbHzC1.Visibility = Visibility.Visible
                 End If
 
-                If (AppGlobals.ViewModel.ClearanceTowerType = key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
+                If (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(7) And IsConductor) OrElse (AppGlobals.ViewModel.ClearanceTowerType = ClearanceKey.key(8) And SelCL.ConductorClearance.HasPilot And IsConductor) Then
                     LblHzC2.Visibility = Visibility.Visible
                     CmbHzC2.Visibility = Visibility.Visible
 

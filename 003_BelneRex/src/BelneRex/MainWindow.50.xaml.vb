@@ -130,7 +130,7 @@ Partial Public Class MainWindow
         ' All missing patterns are reported together, and the output file is not touched when any
         ' pattern is missing.
         If missingPatterns.Count > 0 Then
-            Throw New InvalidOperationException(String.Format(WA(), aV(), String.Join(aV(), missingPatterns)))
+            Throw New InvalidOperationException(String.Format(WA(), Resources2.ResourceStrings.aV(), String.Join(Resources2.ResourceStrings.aV(), missingPatterns)))
         End If
 
         If lines.Count = 0 Then
@@ -398,7 +398,7 @@ Partial Public Class MainWindow
         BoltParameterFile.EnsureFileExists(FP())
         AppGlobals.ViewModel.BoltParameterLibrary.LoadFromFile(FP())
         LoadAngleBackmarkGroups(BG(), True)
-        Me.Application(IJ(), True)
+        LoadSpliceConnectionLibraryFromFile(IJ(), True)
         If AppGlobals.ViewModel.DesignGroupsList IsNot Nothing Then
             For Each designGroupGrid As DesignGroup In AppGlobals.ViewModel.DesignGroupsList
                 If designGroupGrid Is Nothing Then Continue For

@@ -275,7 +275,7 @@ Partial Public Class IFCViewerWindow
             Dim requestedCalculationMode As IFCIncrementalCalculationMode = AppGlobals.ViewModel.EffectiveMirilioIncrementalCalculationMode
             Dim operation As New ApplyOperation() With {
                 .HostWindow = hostWindow,
-                .InputChanges = New MemberChangeSet(),
+                .InputChanges = New RuleCatalog.MemberChangeSet(),
                 .RequestedCalculationMode = requestedCalculationMode,
                 .WasMultiSelection = IsMultiSelectionActive
             }

@@ -38,6 +38,7 @@ Partial Public Class MainWindow
     Private Const C_NONE As String = ""
     Private Const C_OPENARM As String = "Open"
     Private Const C_RightCA As String = "RCA"
+    Private Const C_VARWIDTH As String = "Variable Width"
     Private Const C_WARNING As String = "Warning"
     Private Const CharMaintAbort As String = "/"
     Private Const ClampDropColumn As String = "S"
@@ -229,7 +230,6 @@ Partial Public Class MainWindow
     Private Const RsMT As String = ""
     Private Const RsMU As String = ""
     Private Const RsMV As String = ""
-    Private Const RsMt As String = ""
     Private Const SK_BoltsSpecsSheetName As String = "Bolts"
     Private Const SK_GetInputSpecsFile_CopySuccess As String = "Get input specs file copy success"
     Private Const SK_GetInput_HalfCandy_Specs_CopySuccess As String = "Get input half candy specs copy success"
@@ -289,12 +289,6 @@ Partial Public Class MainWindow
     Private Const dp As String = ""
     Private Const emptycode As String = ""
     Private Const en As String = ""
-    Private Const f As String = ""
-    Private Const g As String = ""
-    Private Const h As String = ""
-    Private Const i As String = ""
-    Private Const j As String = ""
-    Private Const l As String = ""
     Private Const msg_Shell_Attention As String = "Shell attention"
     Private Const msg_Shell_CLarge As String = "Shell c large"
     Private Const msg_Shell_NoBCArm As String = "Shell no BC arm"
@@ -307,9 +301,7 @@ Partial Public Class MainWindow
     Private Const msgcb_Error As String = "Error: {0}"
     Private Const msgcb_ImportData As String = "Import data"
     Private Const msgcb_ImportData_Begin As String = "Import data begin"
-    Private Const n As String = ""
     Private Const normal As String = "Normal"
-    Private Const o As String = ""
     Private Const pBCA As String = "BCA"
     Private Const pGir As String = "G"
     Private Const pHgr As String = "H"
@@ -319,9 +311,6 @@ Partial Public Class MainWindow
     Private Const pMsg_FrontCrossArm_Panel_Error As String = "Slope {0}, panel {1}: the front cross arm panel {2} could not be generated ({3}{4}). {5}"
     Private Const pMsg_RightCrossArm_Panel_Error As String = "Slope {0}, panel {1}: the right cross arm panel {2} could not be generated ({3}{4}). {5}"
     Private Const pyramidBody2Line1 As String = "Pyramid body 2 line 1"
-    Private Const q As String = ""
-    Private Const r As String = ""
-    Private Const s As String = ""
     Private Const sh_BCAIP As String = "BCAIP"
     Private Const sh_FCAIP As String = "FCAIP"
     Private Const sh_LCAIP As String = "LCAIP"
@@ -335,9 +324,6 @@ Partial Public Class MainWindow
     Private Const sk_SpecStr_Special As String = "Spec str special"
     Private Const splitChar As String = ","
     Private Const strtextEmpty As String = ""
-    Private Const t As String = ""
-    Private Const u As String = ""
-    Private Const v As String = ""
 
     ' Files the constructor writes or reads beside the program's settings.
     Private Shared ReadOnly AppDataDir As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "BelneRex")
@@ -352,5 +338,31 @@ Partial Public Class MainWindow
     Private Shared ReadOnly TempBaseDir As String = IO.Path.GetTempPath()
 
     Private IsExported As Boolean
+End Class
+
+''' <summary>
+''' Hidden name fragments CrossArmValue_LostFocus looks for in a text box's name (the callers wrote
+''' them as bare one-letter names, which clash with the loop counters of other pieces and with M):
+''' hidden texts, String.Empty.
+''' </summary>
+Friend NotInheritable Class CAFieldTag
+    Private Sub New()
+    End Sub
+    Public Const f As String = ""
+    Public Const g As String = ""
+    Public Const h As String = ""
+    Public Const i As String = ""
+    Public Const j As String = ""
+    Public Const l As String = ""
+    Public Const m As String = ""
+    Public Const n As String = ""
+    Public Const o As String = ""
+    Public Const p As String = ""
+    Public Const q As String = ""
+    Public Const r As String = ""
+    Public Const s As String = ""
+    Public Const t As String = ""
+    Public Const u As String = ""
+    Public Const v As String = ""
 End Class
 End Namespace

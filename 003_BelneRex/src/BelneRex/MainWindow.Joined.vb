@@ -73,5 +73,19 @@ Partial Public Class MainWindow
         RibbonCommands.CmdFileUpdate.Execute(interactive, Me)
     End Sub
 
+    ''' <summary>
+    ''' Text of a readable message key (menu headers, prompts): the string resource of that name,
+    ''' else the key itself.
+    ''' </summary>
+    Private Shared Function GetMsg(key As String) As String
+        Dim text As String = My.Resources.ResourceManager.GetString(key, My.Resources.Culture)
+        Return If(text, key)
+    End Function
+
+    ''' <summary>The value a readable placeholder key stands for: the key itself ("NONE").</summary>
+    Private Overloads Function GetValue(key As String) As String
+        Return key
+    End Function
+
 End Class
 End Namespace

@@ -1225,5 +1225,25 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property zX As String = String.Empty
     Friend Shared ReadOnly Property zY As String = String.Empty
     Friend Shared ReadOnly Property zz As String = String.Empty
+    Friend Shared ReadOnly Property DependencyExpansionPropertyName As String = "MirilioDependencyExpansion"
+    Friend Shared ReadOnly Property CapturedAtFormat As String = "Captured {0:g}"
+    Friend Shared ReadOnly Property AllMembersStatusFormat As String = "Showing all {0} members"
+    Friend Shared ReadOnly Property FilteredMembersStatusFormat As String = "Showing {0} of {1} members"
+    Friend Shared ReadOnly Property HiddenChildrenFormat As String = "+{0}"
+    Friend Shared ReadOnly Property HiddenChildrenToolTip As String = "Some children are hidden. Select the member and use Focus branch to show them."
+    Friend Shared ReadOnly Property EditedFieldsPrefix As String = "Edited: "
+    Friend Shared ReadOnly Property ProjectedMembersPrefix As String = "Projected: "
+    Friend Shared ReadOnly Property NotCalculatedText As String = "Not calculated"
+    Friend Shared ReadOnly Property OutputChangedText As String = "Output changed"
+    Friend Shared ReadOnly Property OutputUnchangedText As String = "Output unchanged"
+    Friend Shared ReadOnly Property CalculationPassesFormat As String = " ({0} passes)"
+    Friend Shared ReadOnly Property SelectedFieldsPrefix As String = "Edited fields: "
+    Friend Shared ReadOnly Property SelectedProjectedPrefix As String = "Projected members: "
+    Friend Shared ReadOnly Property TopologyNodePrefix As String = "Topology node: "
+    Friend Shared ReadOnly Property NoChildrenText As String = "No children"
+    Friend Shared ReadOnly Property ChildrenCountFormat As String = "Children ({0})"
+    Friend Shared ReadOnly Property NoSelectionText As String = "No member selected"
+    Friend Shared ReadOnly Property NavigationHintText As String = "Select a member card to see its path and children."
+    Friend Shared ReadOnly Property MatchStatusFormat As String = "Match {0} of {1}: {2} ({3} of {4} members shown)"
 End Class
 End Namespace

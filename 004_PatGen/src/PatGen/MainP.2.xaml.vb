@@ -46,10 +46,10 @@ Partial Public Class MainPWindow
         ' True when the body slope node or its face node lies between the nodes named in fields 2
         ' and 3, within 0.00002. When BodySlopeNode equals NoCabText, neither node is looked up.
         Dim IsMemInBetween As Boolean = (DefVal.BodySlopeNode <> NoCabText AndAlso (
-            CADPanel.FindNode(DefVal.BodySlopeNode, Pat_Enums.NodeNameEnum.None, True).InBetween(
-            CADPanel.FindNode(Split(MemberTextLine, comma)(2), Pat_Enums.NodeNameEnum.None, True), CADPanel.FindNode(Split(MemberTextLine, comma)(3), Pat_Enums.NodeNameEnum.None, True), False, 0.00002D) OrElse
-            CADPanel.FindNode(DefVal.BodySlopeFaceNode, Pat_Enums.NodeNameEnum.None, True).InBetween(
-            CADPanel.FindNode(Split(MemberTextLine, comma)(2), Pat_Enums.NodeNameEnum.None, True), CADPanel.FindNode(Split(MemberTextLine, comma)(3), Pat_Enums.NodeNameEnum.None, True), False, 0.00002D)))
+            CADPanel.FindNode(DefVal.BodySlopeNode, Pat_Enums.NodeNameEnum.DefaultName, True).InBetween(
+            CADPanel.FindNode(Split(MemberTextLine, comma)(2), Pat_Enums.NodeNameEnum.DefaultName, True), CADPanel.FindNode(Split(MemberTextLine, comma)(3), Pat_Enums.NodeNameEnum.DefaultName, True), False, 0.00002D) OrElse
+            CADPanel.FindNode(DefVal.BodySlopeFaceNode, Pat_Enums.NodeNameEnum.DefaultName, True).InBetween(
+            CADPanel.FindNode(Split(MemberTextLine, comma)(2), Pat_Enums.NodeNameEnum.DefaultName, True), CADPanel.FindNode(Split(MemberTextLine, comma)(3), Pat_Enums.NodeNameEnum.DefaultName, True), False, 0.00002D)))
 
         ' The loop reads Nnodes(i + 1), so the array must hold at least Numinc + 2 nodes, split by
         ' the divisions in field 4.
@@ -234,15 +234,15 @@ Partial Public Class MainPWindow
                         ' step with MemCross.
                         If .CreationType = CrossMemberText And MemCrossLong = False Then
                             MemCrossLong = True
-                            .StartNode = CADPanel.FindNode(Nnodes(i).FacePoint, Pat_Enums.NodeNameEnum.None, False)
-                            .EndNode = CADPanel.FindNode(Nnodes(i + 1).FacePoint, Pat_Enums.NodeNameEnum.None, False)
+                            .StartNode = CADPanel.FindNode(Nnodes(i).FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
+                            .EndNode = CADPanel.FindNode(Nnodes(i + 1).FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
                         ElseIf .CreationType = CrossMemberText And MemCrossLong = True Then
                             MemCrossLong = False
-                            .StartNode = CADPanel.FindNode(StartN2.FacePoint, Pat_Enums.NodeNameEnum.None, False)
-                            .EndNode = CADPanel.FindNode(EndN2.FacePoint, Pat_Enums.NodeNameEnum.None, False)
+                            .StartNode = CADPanel.FindNode(StartN2.FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
+                            .EndNode = CADPanel.FindNode(EndN2.FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
                         Else
-                            .StartNode = CADPanel.FindNode(Nnodes(i).FacePoint, Pat_Enums.NodeNameEnum.None, False)
-                            .EndNode = CADPanel.FindNode(Nnodes(i + 1).FacePoint, Pat_Enums.NodeNameEnum.None, False)
+                            .StartNode = CADPanel.FindNode(Nnodes(i).FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
+                            .EndNode = CADPanel.FindNode(Nnodes(i + 1).FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
                         End If
                         .StartNode.OrphanFlag += 1
                         .EndNode.OrphanFlag += 1

@@ -126,9 +126,9 @@ Partial Public Class MainPWindow
                         Dim NewView As New Pat_View With {
                                         .SNum = iSurfaceRun,
                                         .Name = StringTable.GetString138() & iSurfaceRun,
-                                        .Point1 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(1), Pat_Enums.NodeNameEnum.Name, False),
-                                        .Point2 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(2), Pat_Enums.NodeNameEnum.Name, False),
-                                        .Point3 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(3), Pat_Enums.NodeNameEnum.Name, False),
+                                        .Point1 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(1), Pat_Enums.NodeNameEnum.DefaultName, False),
+                                        .Point2 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(2), Pat_Enums.NodeNameEnum.DefaultName, False),
+                                        .Point3 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(3), Pat_Enums.NodeNameEnum.DefaultName, False),
                                         .IsDefault = False}
                         AddSurfacesFromString(NewView, IgnoredSurface)
                     End If

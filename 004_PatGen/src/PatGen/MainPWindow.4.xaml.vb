@@ -403,9 +403,9 @@ Partial Public Class MainPWindow
                 Dim restoredView As New Pat_View With {
                     .SNum = viewItem.SNum,
                     .Name = viewItem.Name,
-                    .Point1 = CADPanel.FindNode(viewItem.Point1Name, Pat_Enums.NodeNameEnum.Input_Name, False),
-                    .Point2 = CADPanel.FindNode(viewItem.Point2Name, Pat_Enums.NodeNameEnum.Input_Name, False),
-                    .Point3 = CADPanel.FindNode(viewItem.Point3Name, Pat_Enums.NodeNameEnum.Input_Name, False),
+                    .Point1 = CADPanel.FindNode(viewItem.Point1Name, Pat_Enums.NodeNameEnum.DefaultName, False),
+                    .Point2 = CADPanel.FindNode(viewItem.Point2Name, Pat_Enums.NodeNameEnum.DefaultName, False),
+                    .Point3 = CADPanel.FindNode(viewItem.Point3Name, Pat_Enums.NodeNameEnum.DefaultName, False),
                     .IsDefault = False}
 
 

@@ -9,13 +9,13 @@ Partial Public Class MainPWindow
 
 
     Public Sub AddMembersFromString(ByVal textline As String) ' Old way of importing elements
-        StartN = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(2), Pat_Enums.NodeNameEnum.Name, False)
-        EndN = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(3), Pat_Enums.NodeNameEnum.Name, False)
+        StartN = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(2), Pat_Enums.NodeNameEnum.DefaultName, False)
+        EndN = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(3), Pat_Enums.NodeNameEnum.DefaultName, False)
 
         ' Other member types leave StartN2 and EndN2 holding the previous record's nodes.
         If Split(textline, StringTable.GetFieldSeparator())(1) = StringTable.GetPairedMemberType() Then
-            StartN2 = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(11), Pat_Enums.NodeNameEnum.Name, False)
-            EndN2 = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(12), Pat_Enums.NodeNameEnum.Name, False)
+            StartN2 = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(11), Pat_Enums.NodeNameEnum.DefaultName, False)
+            EndN2 = CADPanel.FindNode(Split(textline, StringTable.GetFieldSeparator())(12), Pat_Enums.NodeNameEnum.DefaultName, False)
         End If
 
         ' A failed display throws before the counters below are raised, so a rejected record

@@ -1,6 +1,6 @@
 ' Names of the hidden text table that the code reads and no file defines. Their text is hidden,
 ' so each gives no text.
-Public Module HiddenText
+Friend Module HiddenText
     Public ReadOnly Property dH As String
         Get
             Return String.Empty

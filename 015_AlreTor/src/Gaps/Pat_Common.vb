@@ -2,7 +2,9 @@
 ' Each value is worked out from its name and its callers: codes such as panel types, surfaces and
 ' node names take their own name as text; separators, operators and message formats take the text
 ' their callers split on or fill.
-Public Module Pat_Common
+' A class, not a module: other parts reach the names as Pat_Common.X only (a module put them in scope
+' unqualified and captured the callers' local names); AlreTor imports the class in its .vbproj.
+Public NotInheritable Class Pat_Common
     Public Const _240 As String = "240"
     Public Const _A As String = ""
     Public Const _DO As String = "DO"
@@ -258,4 +260,4 @@ Public Module Pat_Common
     Public Const LengthTolerance As Double = 0.000000000001
     Public Const cQ3 As String = "q3"
     Public Const cQ3Exe As String = "q3.exe"
-End Module
+End Class

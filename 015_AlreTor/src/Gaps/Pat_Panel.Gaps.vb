@@ -12,6 +12,9 @@ Partial Public Class Pat_Panel
     Private Ip3EdgePoints As New List(Of String)
     ' Set False while CreateBasicNodes runs and True once it has built every basic node.
     Private CreateBasNode As Boolean
+    ' The member-number separator of the panel text; a global namespace MS would hide the imported
+    ' Pat_Common.MS, so the class names it.
+    Private Const MS As String = Pat_Common.MS
 
     ''' <summary>
     ''' Number of member records read from the panel text (MemData holds 0 to this count).
