@@ -10,4 +10,6 @@ Public Enum ConductorGeometrySource
     TensionJumper
     TensionPilot
     TensionSupportPoint
+    ' A panel's phase-1 clearance node taken as a sample (003 ConductorPanelClearanceHelper).
+    TowerClearance1P
 End Enum

@@ -42,6 +42,12 @@ Public Module Pat_Enums
         FCA
         FCAIP
         Horz
+        ' Phase filters of the panel clearance check (003 ConductorPanelClearanceHelper).
+        PhaseOnly
+        NeutralOff_PhaseOnly
+        NeutralOn_PhaseOnly
+        Single_AllPhase
+        Single_NeutralOn_PhaseOnly
     End Enum
     Public Enum WindLoadEnum
         ''' <summary>

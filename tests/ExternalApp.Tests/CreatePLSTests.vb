@@ -111,6 +111,27 @@ Public Class CreatePLSTests
     End Sub
 
     <Fact>
+    Public Sub AddPrimaryNodesForTOW_PanelTakesNodesFromItsEndZUpToZero()
+        GlobalProperties.G_FamilyManagerList.Add(New FamilyManagerPLS(1, "A", 0D))
+        GlobalProperties.G_FamilyManagerList(0).Panel = New ExtensionData("E1", 4, 4, 0, 2, 2, -10)
+        ' Node coordinate rows: name, symmetry, X, Y, Z, displacement.
+        Dim ws = _book.AddWorksheet("Coordinates")
+        Dim rows = {New Object() {"P1", "AL", -1, 2, -10, "N"}, New Object() {"P2", "AL", -1, 2, 0, "N"}, New Object() {"P3", "AL", -1, 2, -11, "N"}}
+        For r As Integer = 0 To rows.Length - 1
+            For c As Integer = 0 To 5
+                ws.Cell(r + 1, c + 1).Value = rows(r)(c)
+            Next
+        Next
+        NewExporter(1).AddPrimaryNodesForTOW(ws)
+
+        Assert.Equal(3, GlobalProperties.G_PrimaryNodesList.Count)
+        Dim panel = GlobalProperties.G_FamilyManagerList(0).Panel
+        Assert.Equal({"P1", "P2"}, panel.UniqueNodesList.Select(Function(n) n.JointLabel).ToArray())
+        Assert.Equal({"P1"}, panel.PrimaryNodesList.Select(Function(n) n.JointLabel).ToArray())
+        Assert.True(panel.UniqueNodesList(1).IsCommonDiaNode)
+    End Sub
+
+    <Fact>
     Public Sub AddAngleMembersForTOW_LaterCombinationAddsOnlyDiaphragmMembersNotYetListed()
         GlobalProperties.G_AngleMembersList.Add(New AngleMembers("M1"))
         Dim pls = NewExporter(2)

@@ -250,8 +250,8 @@ Partial Public Class MainWindow
         If propertyError IsNot Nothing Then AppGlobals.LoggerFor(ResourceStrings.Px()).Warning(ResourceStrings.Qf(), messExecErr, propertyError.Length, propertyError)
 
         Try
-            SylezaModel.Commands.ActionType = CommandsActionType.InsertOnce
-            SylezaModel.Commands.Initialize(posNPl, CoordinateType.Part, 1, ResourceStrings.c())
+            SylezaModel.Commands.ActionType = CommandsActionType.Single
+            SylezaModel.Commands.Initialize(posNPl, CoordinateType.Local, 1, ResourceStrings.c())
             SylezaModel.Commands.CommandList.AddRange(boltCnrsCmds)
             SylezaModel.Commands.Execute(2, True, True)
             ' The pair is recorded only after Execute returns, so a pair whose run threw is not

@@ -543,7 +543,7 @@ Namespace BelneRex
                 If CtxShowBackmarkMenuItem IsNot Nothing Then
                     ' A check mark appears only when every active member has the flag. A mixed or
                     ' empty selection shows it unchecked.
-                    CtxShowBackmarkMenuItem.IsChecked = activeMembers.Any() AndAlso activeMembers.All(Function(m As Pat_IFC_Member) m.ShowBackmark)
+                    CtxShowBackmarkMenuItem.IsChecked = activeMembers.Any() AndAlso activeMembers.All(Function(m As Pat_IFC_Member) m.IsBackmarkEnabled)
                 End If
 
                 If CtxSwapFlangeMenuItem IsNot Nothing Then

@@ -326,3 +326,39 @@ Namespace CommonUI
         Public Const MIRILIO_UI_IFCViewerWindow_UI_Multi_Selection_Title As String = "{0} members selected"
     End Class
 End Namespace
+
+Namespace BelneRex
+    ''' <summary>
+    ''' Written for this build: the member summary of the validation report (IFCViewerWindow.7, BuildMemberSummary) reads
+    ''' IsDropModeEnabled, AssemblyPos and IFCMember.IFCMemberThickness / FirstCoatingName from each member, and no file
+    ''' defines them. They read what the member holds: a member merged into its continuous neighbour is left out (as the
+    ''' IFC export leaves it out), its mark is its member number, its plate thickness is its profile's, and its material
+    ''' stands for the finish.
+    ''' </summary>
+    Friend Module IFCViewerMemberSummaryFields
+        <Runtime.CompilerServices.Extension>
+        Friend Function IsDropModeEnabled(member As AlreTor.Pat_IFC_Member) As Boolean
+            Return member.MergeContinuos
+        End Function
+
+        <Runtime.CompilerServices.Extension>
+        Friend Function AssemblyPos(member As AlreTor.Pat_IFC_Member) As String
+            Return member.MemberNum
+        End Function
+
+        <Runtime.CompilerServices.Extension>
+        Friend Function IFCMember(member As AlreTor.Pat_IFC_Member) As AlreTor.Pat_IFC_Member
+            Return member
+        End Function
+
+        <Runtime.CompilerServices.Extension>
+        Friend Function IFCMemberThickness(member As AlreTor.Pat_IFC_Member) As Decimal
+            Return If(member.DesignGroupData?.TGProfile Is Nothing, 0D, member.DesignGroupData.TGProfile.Thickness)
+        End Function
+
+        <Runtime.CompilerServices.Extension>
+        Friend Function FirstCoatingName(member As AlreTor.Pat_IFC_Member) As String
+            Return member.Material
+        End Function
+    End Module
+End Namespace

@@ -154,7 +154,7 @@ Partial Public Class IFCViewerWindow
             ' any one differing is enough.
             hasChanges = IsCheckBoxStateChanged(MultiShowBackmarkCheckBox, members, Function(m) m.IsBackmarkEnabled) OrElse
                          IsCheckBoxStateChanged(MultiSwapFlangeCheckBox, members, Function(m) m.IsFlangeABSwapped) OrElse
-                         IsCheckBoxStateChanged(MultiHideCheckBox, members, Function(m) m.IsHidden)
+                         IsCheckBoxStateChanged(MultiHideCheckBox, members, Function(m) m.IsHiddenInViewer)
         Else
             Dim selected As Pat_IFC_Member = AppGlobals.ViewModel?.SelectedIFCMember
             ' With no single resolved member, or no view-model selection, there is nothing held to

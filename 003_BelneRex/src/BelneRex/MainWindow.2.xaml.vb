@@ -112,7 +112,7 @@ Partial Public Class MainWindow
         Dim freshMembers As List(Of Pat_IFC_Member) = Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers)
         ' The model signature joins the topology signature and the settings signature; a change to
         ' either gives a new signature.
-        Dim modelSignature As String = CurrentTopologySignature() & Resources2.ResourceStrings.SignatureSeparator() & ComputeMirilioSettingsSignature()
+        Dim modelSignature As String = CurrentTopologySignature() & Resources2.ResourceStrings.SignatureSeparator() & CurrentGeometrySettingsSignature()
         ' A disabled reason applies only to the topology and settings it was recorded for; any
         ' change to either clears it so incremental mode is tried again.
         If Not String.Equals(_MirilioIncrementalDisabledModelSignature, modelSignature, StringComparison.Ordinal) Then
@@ -174,7 +174,7 @@ Partial Public Class MainWindow
         ' reason is returned and the later, costlier checks are skipped.
         If String.Equals(_MirilioIncrementalDisabledModelSignature, modelSignature, StringComparison.Ordinal) Then Return _MirilioIncrementalDisabledReason
         If _MirilioIncrementalModelContext Is Nothing Then Return Resources2.ResourceStrings.MissingModelContextReason()
-        If Not String.Equals(_MirilioIncrementalSettingsSignature, ComputeMirilioSettingsSignature(), StringComparison.Ordinal) Then Return Resources2.ResourceStrings.SettingsChangedReason()
+        If Not String.Equals(_MirilioIncrementalSettingsSignature, CurrentGeometrySettingsSignature(), StringComparison.Ordinal) Then Return Resources2.ResourceStrings.SettingsChangedReason()
         If Not String.Equals(_MirilioIncrementalTopologySignature, CurrentTopologySignature(), StringComparison.Ordinal) Then Return Resources2.ResourceStrings.TopologyChangedReason()
         Try
             If Not String.Equals(_MirilioIncrementalProjectionSignature, IncrementalModel.SerializeTopology(AppGlobals.ViewModel.TowerIFCMembers), StringComparison.Ordinal) Then Return Resources2.ResourceStrings.ProjectionChangedReason()

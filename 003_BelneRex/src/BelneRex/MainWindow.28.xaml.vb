@@ -172,9 +172,9 @@ Partial Public Class MainWindow
             ' View-model properties are set on the UI thread; Invoke waits until they are
             ' assigned.
             System.Windows.Application.Current.Dispatcher.Invoke(New System.Action(Sub()
-                                                                                     AppGlobals.ViewModel.AngleTypes = AngleTypes
-                                                                                     AppGlobals.ViewModel.AngleSections = AngleSections
-                                                                                     AppGlobals.ViewModel.AllAngleProfiles = AllAngleProfiles
+                                                                                     AppGlobals.ViewModel.AngleTypesList = AngleTypes
+                                                                                     AppGlobals.ViewModel.AngleSectionsList = AngleSections
+                                                                                     AppGlobals.ViewModel.AllAngleProfilesList = New ObservableCollectionFast(Of AnglesDB)(AllAngleProfiles)
                                                                                  End Sub))
 
             ReadOutputProgress.ReportProgress(60, ResourceStrings.ReadOutputMsg_ReadPatDesignGroups, ResourceStrings.InputField_Empty)
@@ -260,7 +260,7 @@ Partial Public Class MainWindow
             If Not DesignGroups.Any Then Throw New Exception(ResourceStrings.ReadOutputException_PatDesignGroupsListEmpty)
 
             System.Windows.Application.Current.Dispatcher.Invoke(New System.Action(Sub()
-                                                                                     AppGlobals.ViewModel.DesignGroups = DesignGroups
+                                                                                     AppGlobals.ViewModel.DesignGroupsList = DesignGroups
                                                                                  End Sub))
 
             ReadOutputProgress.ReportProgress(80, ResourceStrings.ReadOutputMsg_ReadOutput, ResourceStrings.InputField_Empty)

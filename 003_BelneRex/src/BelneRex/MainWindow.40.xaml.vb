@@ -191,7 +191,7 @@ Partial Public Class MainWindow
             ' the same plane.
             For Each thisFileCommands In allCommands
 
-                SylezaModel.Commands.ActionType = CommandsActionType.None
+                SylezaModel.Commands.ActionType = CommandsActionType.Single
                 SylezaModel.Commands.Initialize(peakPlate, CoordinateType.Global, 1, glo.Empty)
 
                 SylezaModel.Commands.CommandList.AddRange(thisFileCommands)
@@ -403,7 +403,7 @@ Partial Public Class MainWindow
         End If
 
         Try
-            SylezaModel.Commands.ActionType = CommandsActionType.None
+            SylezaModel.Commands.ActionType = CommandsActionType.Single
             SylezaModel.Commands.Initialize(CreateDefaultPlane(), CoordinateType.Global, 1, glo.Empty)
 
             ' Only the commands built for these three points are left in the list before Execute.
@@ -520,7 +520,7 @@ Partial Public Class MainWindow
     End Function
 
     Private Shared Function HasSidesWithBeam(connection As BraceConnection) As Boolean
-        Dim target = GetBeamMember(connection)
+        Dim target = FindPrimaryMemberFromSelections(connection)
         ' A beam member must exist, and at least one side must belong to a different member
         ' object, compared by reference.
         Return target IsNot Nothing AndAlso connection.Sides.Any(Function(side) side.Member IsNot target)

@@ -100,8 +100,8 @@ Private Function TryConnectSides(BraceConnectionBeam As BraceConnection, ByVal i
     commandList.Add(ResourceStrings.[or]())
     commandList.AddRange(reportCommands)
     Try
-        SylezaModel.Commands.ActionType = CommandsActionType.Create
-        SylezaModel.Commands.Initialize(CreateDefaultPlane(), CoordinateType.Absolute, 1, ResourceStrings.c())
+        SylezaModel.Commands.ActionType = CommandsActionType.Single
+        SylezaModel.Commands.Initialize(CreateDefaultPlane(), CoordinateType.Global, 1, ResourceStrings.c())
         SylezaModel.Commands.CommandList.AddRange(commandList)
         SylezaModel.Commands.Execute(2, True, True)
         ' Sides are marked only after Execute returns without throwing, so a failed run leaves

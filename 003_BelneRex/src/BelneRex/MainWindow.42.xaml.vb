@@ -66,7 +66,7 @@ Partial Public Class MainWindow
 
 	Private Shared Function CreateDefaultPlane() As API_Interface.Geometry.Plane3D
 		' These are the origin and points 1000 along X and Y, which gives the global XY plane.
-		Return New API_Interface.Geometry.Plane3D(New API_Interface.Geometry.Point3D(0, 0, 0), New API_Interface.Geometry.Point3D(1000, 0, 0), New API_Interface.Geometry.Point3D(0, 1000, 0), API_Interface.Geometry.Plane3DType.CPOW)
+		Return New API_Interface.Geometry.Plane3D(New API_Interface.Geometry.Point3D(0, 0, 0), New API_Interface.Geometry.Point3D(1000, 0, 0), New API_Interface.Geometry.Point3D(0, 1000, 0), API_Interface.Geometry.Plane3DType.GlobalXY)
 	End Function
 
 	Private Function ExecuteCommands(ByVal Label As Integer, ByVal PlateWidth As String) As Boolean
@@ -82,7 +82,7 @@ Partial Public Class MainWindow
 
 		Try
 
-			SylezaModel.Commands.ActionType = API_Interface.Geometry.CommandsActionType.DirectExecute
+			SylezaModel.Commands.ActionType = API_Interface.Geometry.CommandsActionType.Single
 			SylezaModel.Commands.Initialize(CreateDefaultPlane(), API_Interface.Geometry.CoordinateType.Local, 1, ResourceStrings.Blank())
 
 			' Clearing first keeps earlier commands from being executed again.
@@ -116,7 +116,7 @@ Partial Public Class MainWindow
 		' zero or parallel to the segment, or the three points are collinear and define no plane.
 		Dim P3 = PStart + PVector * 200.0
 
-		Dim newPlane = New API_Interface.Geometry.Plane3D(PStart, PEnd, P3, API_Interface.Geometry.Plane3DType.CPOW)
+		Dim newPlane = New API_Interface.Geometry.Plane3D(PStart, PEnd, P3, API_Interface.Geometry.Plane3DType.GlobalXY)
 
 		Return newPlane
 

@@ -237,7 +237,7 @@ Partial Public Class MainWindow
             ' A graph already built during the rebuild is reused, so the graph is not built twice.
             Dim dependencyGraph As MemberDependencyGraph = If(graph, BuildDependencyGraph(resolver))
             _MirilioIncrementalModelContext = New IncrementalModel(resolver.OrderedActiveMembers, dependencyGraph, resolver)
-            _MirilioIncrementalSettingsSignature = CurrentSettingsSignature()
+            _MirilioIncrementalSettingsSignature = CurrentGeometrySettingsSignature()
             _MirilioIncrementalTopologySignature = CurrentTopologySignature()
             ' Ids are ensured again so that every member has one before the projection signature
             ' is serialized.

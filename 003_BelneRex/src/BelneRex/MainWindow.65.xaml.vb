@@ -232,7 +232,7 @@ Namespace BelneRex
 
                         ' Only First Occurance of slope is considered
                         Dim sl = (From pp As MainViewModel.SlopeGrid In AppGlobals.ViewModel.ExtnSlopesList
-                                  Where pp.SeCode.ToUpper = myTPanel.TowSlope.ToUpper).First
+                                  Where pp.ID.ToUpper = myTPanel.TowSlope.ToUpper).First
                         ' First throws if no extension slope has this code; UsingFlag counts how
                         ' many tower panels use each slope.
                         sl.UsingFlag += 1

@@ -76,7 +76,7 @@ Partial Public Class IFCViewerWindow
                 ' Object.Equals is used because Tag is an Object. It compares boxed identifier
                 ' values, which a reference comparison would not.
                 hitMember = Pat_IFC_Member.FilterOutDuplicates(AppGlobals.ViewModel.TowerIFCMembers) _
-                    .FirstOrDefault(Function(candidate) Object.Equals(candidate.AssociatedModelObject.Identifier.ID, hitMesh.Tag))
+                    .FirstOrDefault(Function(candidate) Object.Equals(candidate.Name, hitMesh.Tag))
             End If
         End If
 

@@ -247,7 +247,7 @@ Partial Class MainWindow
 
             ' Refresh derived connection helpers and analytical geometry only after
             ' the validated topology structure is in place.
-            CreateIFCReadyList(OrderedMembers)
+            CreateIFCSpecRowList(OrderedMembers)
 
             FailureStage = Resources2.ResourceStrings.GeometryStage()
             Dim GeometryStopwatch = Stopwatch.StartNew()

@@ -239,7 +239,7 @@ Partial Public Class MainWindow
     Private Const SK_xlSheet_UnitSystem_Val_Imperial As String = "Imperial"
     Private Const SameAsSlopes As String = "Same as slopes"
     Private Const SaveAs_Name As String = "SaveAs"
-    Private Const SaveRemarkForString As String = "Save remark for string"
+    Private Const SaveRemarkForString As String = "Before running: "
     Private Const SectionHeightTag As String = "Height"
     Private Const SectionLegTag As String = "Leg"
     Private Const SectionName As String = "userSettings"

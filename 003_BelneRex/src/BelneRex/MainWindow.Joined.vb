@@ -1,3 +1,5 @@
+Imports AlreTor
+Imports System.Collections.ObjectModel
 Imports System.Windows.Input
 Imports MemberTopology
 
@@ -86,6 +88,279 @@ Partial Public Class MainWindow
     Private Overloads Function GetValue(key As String) As String
         Return key
     End Function
+
+    ''' <summary>
+    ''' Draws the tower in the main 3D view from the view model: the members of every rendered
+    ''' panel of the slopes (PanelsGeometryModel3D) and, with withCombination, the panels of the
+    ''' selected tower combination (SlopesGeometryModel3D). drawModel False leaves the view empty.
+    ''' </summary>
+    Friend Sub RefreshDrawing(drawModel As Boolean, Optional withCombination As Boolean = True)
+        If AppGlobals.ViewModel Is Nothing OrElse PanelsGeometryModel3D Is Nothing Then Return
+        Dim panelLines As New HelixToolkit.Wpf.SharpDX.LineBuilder()
+        Dim combinationLines As New HelixToolkit.Wpf.SharpDX.LineBuilder()
+        If drawModel Then
+            For Each slope In AppGlobals.ViewModel.SlopesList
+                If slope?.PanelsList Is Nothing Then Continue For
+                For Each panel In slope.PanelsList
+                    AddPanelLines(panelLines, panel)
+                Next
+            Next
+            If withCombination AndAlso AppGlobals.ViewModel.TowCombSelected IsNot Nothing Then
+                For Each level In AppGlobals.ViewModel.TowCombSelected.TowCPanelsList
+                    AddPanelLines(combinationLines, level.PanelObj)
+                Next
+            End If
+        End If
+        PanelsGeometryModel3D.Geometry = panelLines.ToLineGeometry3D()
+        SlopesGeometryModel3D.Geometry = combinationLines.ToLineGeometry3D()
+    End Sub
+
+    Private Shared Sub AddPanelLines(builder As HelixToolkit.Wpf.SharpDX.LineBuilder, panel As MainViewModel.PanelGrid)
+        If panel Is Nothing OrElse Not panel.Render OrElse panel.AllMembers Is Nothing Then Return
+        For Each member In panel.AllMembers
+            If member?.StartNode Is Nothing OrElse member.EndNode Is Nothing Then Continue For
+            builder.AddLine(New SharpDX.Vector3(CSng(member.StartNode.x), CSng(member.StartNode.y), CSng(member.StartNode.z)),
+                            New SharpDX.Vector3(CSng(member.EndNode.x), CSng(member.EndNode.y), CSng(member.EndNode.z)))
+        Next
+    End Sub
+
+    ''' <summary>The drawing steps of ReadTowerWorkbook (run on the UI thread while a workbook loads).</summary>
+    Private Sub DrawImagePlane()
+        RefreshDrawing(False)
+    End Sub
+
+    Private Sub DrawFV()
+        RefreshDrawing(True, False)
+    End Sub
+
+    Private Sub Draw_Mast()
+        RefreshDrawing(True, True)
+    End Sub
+
+    ''' <summary>
+    ''' Validate: checks that the tower has slopes with filled-in panels and tower combinations with
+    ''' a slope and a panel on every level. Returns True when something is reported; result is
+    ''' VALIDATIONWARNINGSTR when there are only warnings. Outside a run the findings are shown.
+    ''' </summary>
+    Private Function ValidateUI(isRun As Boolean, ByRef result As String) As Boolean
+        Dim errors As New List(Of String)
+        Dim warnings As New List(Of String)
+        Dim vm = AppGlobals.ViewModel
+        If vm Is Nothing OrElse Not vm.SlopesList.Any() Then
+            errors.Add(Configuration.Cash.SIncompleteInputs)
+        Else
+            For Each slope In vm.SlopesList
+                If slope.PanelsList Is Nothing OrElse Not slope.PanelsList.Any() Then
+                    errors.Add(String.Format("Slope {0}: {1}", slope.ID, Configuration.Cash.SFillOutThisPanel))
+                    Continue For
+                End If
+                For Each panel In slope.PanelsList
+                    If panel Is Nothing OrElse String.IsNullOrWhiteSpace(panel.PanelType) Then
+                        errors.Add(String.Format("Slope {0}, panel {1}: {2}", slope.ID, If(panel Is Nothing, String.Empty, panel.Location), Configuration.Cash.SFillOutThisPanel))
+                    End If
+                Next
+            Next
+            If Not vm.TowCombsList.Any() Then warnings.Add(IGlobal.TowerCombString & ": " & Configuration.Cash.SIncompleteInputs)
+            For Each comb In vm.TowCombsList
+                For Each level In comb.TowCPanelsList
+                    If String.IsNullOrWhiteSpace(level.TowSlope) OrElse String.IsNullOrWhiteSpace(level.TowPanel) Then
+                        warnings.Add(String.Format("{0} {1}, level {2}: {3}", IGlobal.TowerCombString, comb.ID, level.TowPanelID, Configuration.Cash.SIncompleteInputs))
+                    End If
+                Next
+            Next
+        End If
+        result = If(errors.Any(), "Error", If(warnings.Any(), VALIDATIONWARNINGSTR, BLANKSTR))
+        If Not isRun Then
+            If errors.Any() OrElse warnings.Any() Then
+                Dim win As New ValidationsWindow With {.Owner = Me}
+                win.SetValidationResults(String.Join(Environment.NewLine, errors), String.Join(Environment.NewLine, warnings))
+                win.Show()
+            Else
+                MsgBox("No problems found.", MsgBoxStyle.Information, AppGlobals.Title)
+            End If
+        End If
+        Return errors.Any() OrElse warnings.Any()
+    End Function
+
+    ''' <summary>
+    ''' The Save worker (SaveProgress.DoWork): the tower workbook is staged and copied to
+    ''' InputFileNameFull through MemberTopology.SaveWorkflow, which checks the copy and keeps a
+    ''' recovery copy. The prefix of the parameter (A.NFTC, A.OFTC, A.FC, SaveRemarkForString)
+    ''' names the command that continues after a successful save.
+    ''' </summary>
+    Private Sub ProgressDialog_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
+        Dim argument As String = If(TryCast(e.Argument, String), String.Empty)
+        Dim continuation As String = AppSettingNames.ActionContinueWorking
+        If argument.StartsWith(A.NFTC, StringComparison.Ordinal) Then
+            continuation = AppSettingNames.ActionStartNew
+        ElseIf argument.StartsWith(A.OFTC, StringComparison.Ordinal) Then
+            continuation = AppSettingNames.ActionSelectInput
+        ElseIf argument.StartsWith(A.FC, StringComparison.Ordinal) Then
+            continuation = AppSettingNames.ActionClose
+        ElseIf argument.StartsWith(SaveRemarkForString, StringComparison.Ordinal) Then
+            continuation = AppSettingNames.ActionRunCalculator
+        End If
+
+        SaveProgress.ReportProgress(10, FunctionNames.SaveInputFileBGWTitle, argument)
+        Dim report = SaveWorkflow.CreateSaveRequest(SaveWorkflow.CreateRunId(), InputFileNameFull)
+        Try
+            ' The stage starts from the current input workbook, or from the empty template for a
+            ' new tower.
+            If IO.File.Exists(InputFileNameFull) Then
+                IO.File.Copy(InputFileNameFull, report.StageFilePath, True)
+            Else
+                IO.File.WriteAllBytes(report.StageFilePath, My.Resources.Empty_Excel_File)
+            End If
+        Catch ex As Exception
+            e.Result = SaveWorkflow.BuildFailureResult(report, continuation, ex)
+            Return
+        End Try
+        SaveProgress.ReportProgress(60, FunctionNames.SaveInputFileBGWTitle, argument)
+        e.Result = SaveWorkflow.SaveToTarget(report, continuation, False)
+        SaveProgress.ReportProgress(100, FunctionNames.SaveInputFileBGWTitle, argument)
+    End Sub
+
+    ''' <summary>Reports one step of a long job through its callback, scaled into [min, max].</summary>
+    Private Shared Sub MainWindowShowProgress(callback As Action(Of Integer, String, String), min As Integer, max As Integer,
+                                              percent As Integer, title As String, text As String)
+        If callback Is Nothing Then Return
+        Dim value As Integer = If(max > min, min + CInt(Math.Round((max - min) * percent / 100.0)), percent)
+        callback(value, title, text)
+    End Sub
+
+    ''' <summary>Ends a body-node pick: the picked nodes go into the two combos and the pick closes.</summary>
+    Private Sub CompleteDimensionBodyNodeSelection()
+        Dim session = _BodyNodePickSession
+        If session Is Nothing Then Return
+        session.IsCompleting = True
+        If session.Combo1 IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(session.SelectedNode1) Then session.Combo1.Text = session.SelectedNode1
+        If session.Combo2 IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(session.SelectedNode2) Then session.Combo2.Text = session.SelectedNode2
+        EndBodyNodePick()
+    End Sub
+
+    ''' <summary>Shows the message of the readable key for the two nodes of a failed pick.</summary>
+    Private Sub ShowIDBeamDialogDimensionError(key As String, node1 As String, node2 As String)
+        ShowNotification(String.Format(GetMsg(key) & " ({0}, {1})", node1, node2), TimeSpan.FromSeconds(2.5))
+    End Sub
+
+    Partial Private Class BodyNodePickSession
+        ''' <summary>How many first nodes are held (0 or 1).</summary>
+        Public ReadOnly Property SelectedNode1Count As Integer
+            Get
+                Return If(String.IsNullOrWhiteSpace(SelectedNode1), 0, 1)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The arm and its panel grid at one cross-arm position of a panel.</summary>
+    Private Shared Sub GetArmAndGrid(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum, ByRef arm As Pat_Arm, ByRef grid As Pat_Panel)
+        arm = Nothing : grid = Nothing
+        If panel Is Nothing Then Return
+        Select Case position
+            Case Pat_Enums.PanelPositionEnum.L, Pat_Enums.PanelPositionEnum.LeftCrossArm, Pat_Enums.PanelPositionEnum.LeftCA
+                arm = panel.LeftArm : grid = panel.LeftCrossArmGrid
+            Case Pat_Enums.PanelPositionEnum.R, Pat_Enums.PanelPositionEnum.RightCrossArm, Pat_Enums.PanelPositionEnum.RightCA
+                arm = panel.RightArm : grid = panel.RightCrossArmGrid
+            Case Pat_Enums.PanelPositionEnum.B, Pat_Enums.PanelPositionEnum.BackCrossArm, Pat_Enums.PanelPositionEnum.BackCA
+                arm = panel.BackArm : grid = panel.BackCrossArmGrid
+            Case Pat_Enums.PanelPositionEnum.F, Pat_Enums.PanelPositionEnum.FrontCrossArm, Pat_Enums.PanelPositionEnum.FrontCA
+                arm = panel.FrontArm : grid = panel.FrontCrossArmGrid
+            Case Pat_Enums.PanelPositionEnum.LeftCAIP, Pat_Enums.PanelPositionEnum.cLeftCAIP
+                arm = panel.LeftArm : grid = panel.LeftCAIPGrid
+            Case Pat_Enums.PanelPositionEnum.RightCAIP, Pat_Enums.PanelPositionEnum.cRightCAIP
+                arm = panel.RightArm : grid = panel.RightCAIPGrid
+            Case Pat_Enums.PanelPositionEnum.BackCAIP, Pat_Enums.PanelPositionEnum.cBackCAIP
+                arm = panel.BackArm : grid = panel.BackCAIPGrid
+            Case Pat_Enums.PanelPositionEnum.FrontCAIP, Pat_Enums.PanelPositionEnum.cFrontCAIP
+                arm = panel.FrontArm : grid = panel.FrontCAIPGrid
+            Case Pat_Enums.PanelPositionEnum.Left, Pat_Enums.PanelPositionEnum.LeftIP
+                grid = panel.LeftIPGrid
+            Case Pat_Enums.PanelPositionEnum.Right, Pat_Enums.PanelPositionEnum.RightIP
+                grid = panel.RightIPGrid
+        End Select
+    End Sub
+
+    ''' <summary>Gives the cross arm at the position the wind-load-at-tip choice and redraws.</summary>
+    Private Sub RefreshArmWindLoad(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum, atTip As Boolean)
+        Dim arm As Pat_Arm = Nothing, grid As Pat_Panel = Nothing
+        GetArmAndGrid(panel, position, arm, grid)
+        If arm IsNot Nothing Then arm.WindLoadAtTip = atTip
+        If grid IsNot Nothing Then grid.WindLoadAtTip = atTip
+        RefreshDrawing(True)
+    End Sub
+
+    ''' <summary>Gives the cross-arm inclined peak at the position the wind-load-at-tip choice and redraws.</summary>
+    Private Sub ApplyCAIPWindLoad(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum, atTip As Boolean)
+        Dim arm As Pat_Arm = Nothing, grid As Pat_Panel = Nothing
+        GetArmAndGrid(panel, position, arm, grid)
+        If grid IsNot Nothing Then grid.WindLoadAtTip = atTip
+        RefreshDrawing(True)
+    End Sub
+
+    ''' <summary>Sets the wind load of the panel's left or right inclined peak and rebuilds its grid at once.</summary>
+    Private Sub AddIPGrid(panel As MainViewModel.PanelGrid, side As Pat_Enums.PanelPositionEnum, atTip As Boolean)
+        Dim arm As Pat_Arm = Nothing, grid As Pat_Panel = Nothing
+        GetArmAndGrid(panel, side, arm, grid)
+        If grid Is Nothing Then Return
+        grid.WindLoadAtTip = atTip
+        UpdateInnerPanels(panel, AppGlobals.ViewModel.SlopesList(SlopeSelected), True)
+    End Sub
+
+    ''' <summary>Redraws after an inner panel (inclined peak) was rebuilt.</summary>
+    Private Sub RefreshInnerPanel(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum)
+        RefreshDrawing(True)
+    End Sub
+
+    ''' <summary>After a cross-arm inclined peak is rebuilt its nodes become the IP node list of that side.</summary>
+    Private Sub UpdateCAIPSheet(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum)
+        Dim arm As Pat_Arm = Nothing, grid As Pat_Panel = Nothing
+        GetArmAndGrid(panel, position, arm, grid)
+        If grid?.AllNodes Is Nothing Then Return
+        Dim nodes As New ObservableCollection(Of Pat_Node)(grid.AllNodes.Where(Function(n) n IsNot Nothing AndAlso Not n.IsGhost))
+        Select Case position
+            Case Pat_Enums.PanelPositionEnum.cLeftCAIP : AppGlobals.ViewModel.CmbLCAIPNodes = nodes
+            Case Pat_Enums.PanelPositionEnum.cRightCAIP : AppGlobals.ViewModel.CmbRCAIPNodes = nodes
+            Case Pat_Enums.PanelPositionEnum.cBackCAIP : AppGlobals.ViewModel.CmbBCAIPNodes = nodes
+            Case Pat_Enums.PanelPositionEnum.cFrontCAIP : AppGlobals.ViewModel.CmbFCAIPNodes = nodes
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Fills the node list the pick buttons of a side offer: the panel's own nodes on that side for
+    ''' the body and inclined peaks, the arm grid's nodes for a cross-arm inclined peak.
+    ''' </summary>
+    Private Sub GetBtnLeftNodeList(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum)
+        If panel?.AllNodes Is Nothing Then Return
+        Dim bodyNodes = panel.AllNodes.Where(Function(n) n IsNot Nothing AndAlso Not n.IsGhost)
+        Select Case position
+            Case Pat_Enums.PanelPositionEnum.LeftIP, Pat_Enums.PanelPositionEnum.LeftCA
+                AppGlobals.ViewModel.CmbLeftBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.x <= 0))
+            Case Pat_Enums.PanelPositionEnum.RightIP, Pat_Enums.PanelPositionEnum.RightCA
+                AppGlobals.ViewModel.CmbRightBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.x >= 0))
+            Case Pat_Enums.PanelPositionEnum.BackCA
+                AppGlobals.ViewModel.CmbBackBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.y <= 0))
+            Case Pat_Enums.PanelPositionEnum.FrontCA
+                AppGlobals.ViewModel.CmbFrontBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.y >= 0))
+            Case Else
+                UpdateCAIPSheet(panel, position)
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' After BuildCrossArms made the arm's panel grid, the arm takes the grid's nodes and members as
+    ''' its own.
+    ''' </summary>
+    Private Shared Sub BuildArmMembers(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum)
+        Dim arm As Pat_Arm = Nothing, grid As Pat_Panel = Nothing
+        GetArmAndGrid(panel, position, arm, grid)
+        If arm Is Nothing OrElse grid Is Nothing Then Return
+        arm.BasicNodes = New List(Of Pat_Node)(If(grid.BasicNodes, New List(Of Pat_Node)))
+        arm.AllNodes = New List(Of Pat_Node)(If(grid.AllNodes, New List(Of Pat_Node)))
+        arm.Members = New List(Of Pat_Member)(If(grid.Members, New List(Of Pat_Member)))
+        arm.Allmembers = New List(Of Pat_Member)(If(grid.AllMembers, New List(Of Pat_Member)))
+        arm.AllSubMembers = New List(Of Pat_Member)(If(grid.AllSubMembers, New List(Of Pat_Member)))
+        If grid.Views IsNot Nothing Then arm.Views = New List(Of Pat_View)(grid.Views)
+    End Sub
 
 End Class
 End Namespace

@@ -202,7 +202,7 @@ Partial Public Class MainWindow
             Dim pointEndBer, pointStartBer, pointBer3 As Geometry.Point3D
             Dim vectorVBar As Geometry.Vector3D
             Dim _SylezaProfileData = New CreationService.ProfileCreationData With {
-                    .DebugMode = API_Interface.Geometry.DebugModeType.DEBUG_MODE_OFF
+                    .DebugMode = 0
                 }
             Dim oSylezaProfilePlane As Geometry.Plane3D = Nothing
             Dim _ProfileService As CreationService.ProfileCreationFunctionality = New CreationService.ProfileCreationFunctionality(_SylezaProfileData, SylezaModel)
@@ -267,7 +267,7 @@ Partial Public Class MainWindow
                     ' segment would make the three points collinear.
                     pointBer3 = pointStartBer + (vectorVBar * 200)
 
-                    oSylezaProfilePlane = New Geometry.Plane3D(pointStartBer, pointEndBer, pointBer3, Geometry.Plane3DType.Normal)
+                    oSylezaProfilePlane = New Geometry.Plane3D(pointStartBer, pointEndBer, pointBer3, Geometry.Plane3DType.GlobalXY)
 
                     ' The point list is shared by all segments, so it is cleared to pass only this
                     ' segment's two ends.
@@ -277,8 +277,8 @@ Partial Public Class MainWindow
                     _SylezaProfileData.Points.Add(pointEndBer)
 
                     'Create the profile
-                    member_Segment.SylezaID = _ProfileService.CreateProfile(sylezaProfileID, member.Name, member.Description, member.Material, oSylezaProfilePlane, API_Interface.Geometry.CoordinateType.COORDINATE_TYPE_INNER, API_Interface.Geometry.CardinalPoint.CardinalPoint9,
-                                                                                API_Interface.Geometry.ProfileView.PROFILE_VIEW_3D, 0, 0, 0, False, Localization.Resources.SubProductPrefix, True)
+                    member_Segment.SylezaID = _ProfileService.CreateProfile(sylezaProfileID, member.Name, member.Description, member.Material, oSylezaProfilePlane, API_Interface.Geometry.CoordinateType.Local, API_Interface.Geometry.CardinalPoint.BottomRight,
+                                                                                API_Interface.Geometry.ProfileView.Front, 0, 0, 0, False, Localization.Resources.SubProductPrefix, True)
 
                     ' A SylezaID of 0 means no profile was made, and such a segment gets no family,
                     ' assembly or mark.
@@ -292,8 +292,8 @@ Partial Public Class MainWindow
                         SylezaModel.Commands.CommandList.Add($"PRE 204 ASSEMBLIES {member_Segment.SylezaID} {sylezaPanelID} PartPieceLongInt")
                         SylezaModel.Commands.CommandList.Add($"PRE 1099 PROFILES_IDS {member_Segment.SylezaID} {member.SylezaMarkNo} PartPieceStringLonginteger")
 
-                        SylezaModel.Commands.ActionType = Geometry.CommandsActionType.CA_Replace
-                        SylezaModel.Commands.Execute(ExecuteAction:=CommandsExecuteActionType.EA_UPDATE_BUT_DONT_SHOW_GRAPHIC_UPDATE_TABLE_INFO, ShowGraphicUpdate:=True, UpdateTableInfo:=True)
+                        SylezaModel.Commands.ActionType = Geometry.CommandsActionType.Single
+                        SylezaModel.Commands.Execute(2, True, True)
                     End If
                 Next
 

@@ -3,7 +3,9 @@ Namespace BelneRex
 ' Readable members hold plain values worked out from their names and callers (button names are the
 ' names of MainWindow.xaml's elements); E2.eW is a hidden text and gives String.Empty.
 
-Friend Module ClearanceAttachments
+Friend NotInheritable Class ClearanceAttachments
+    Private Sub New()
+    End Sub
     Public Const Body As String = "Body"
     Public Const Body1 As String = "{0} body node 1"
     Public Const Body2 As String = "{0} body node 2"
@@ -51,9 +53,11 @@ Friend Module ClearanceAttachments
     Public Const rightIPslope As String = "Right cross arm inclined peak"
     Public Const rightslope As String = "Right cross arm"
     Public Const slope As String = "Slope"
-End Module
+End Class
 
-Friend Module IGlobal
+Friend NotInheritable Class IGlobal
+    Private Sub New()
+    End Sub
     Public Const BlankString As String = ""
     Public Const CreateNewString As String = "Create New"
     Public Const DeleteRowMessage1 As String = "Delete the selected row?"
@@ -61,9 +65,11 @@ Friend Module IGlobal
     Public Const LuWindFullLingoLookup As String = "Full"
     Public Const TowerCombString As String = "Tower Combination"
     Public Const TowerString As String = "Tower"
-End Module
+End Class
 
-Friend Module FunctionMsgs
+Friend NotInheritable Class FunctionMsgs
+    Private Sub New()
+    End Sub
     Public Const Generating_IFC_Model_BGW_Open_File As String = "Generating IFC model BGW open file"
     Public Const Generating_Output_Files_BGW_Open_Output_Folder As String = "Generating output files BGW open output folder"
     Public Const Read_Output_File_BGW_Error_Msg_Data_Debug_Header As String = "Read output file BGW error msg data debug header"
@@ -81,9 +87,11 @@ Friend Module FunctionMsgs
     Public Const Update_Syleza_BGW_Error_Msg_Unexpected_Result_User_Message As String = "Update syleza BGW error msg unexpected result user message"
     Public Const Update_Syleza_BGW_Fail_Unknown_Msg As String = "Update syleza BGW fail unknown msg"
     Public Const Update_Syleza_BGW_Success_Msg As String = "Update syleza BGW success msg"
-End Module
+End Class
 
-Friend Module AppSettingNames
+Friend NotInheritable Class AppSettingNames
+    Private Sub New()
+    End Sub
     Public Const ActionCheckUpdate As String = "Action check update"
     Public Const ActionClose As String = "Action close"
     Public Const ActionContinueWorking As String = "Action continue working"
@@ -92,14 +100,18 @@ Friend Module AppSettingNames
     Public Const ActionStartNew As String = "Action start new"
     Public Const SpecifyNewFile As String = "Specify new file"
     Public Const Undefined As String = "Undefined"
-End Module
+End Class
 
-Friend Module LogNames
+Friend NotInheritable Class LogNames
+    Private Sub New()
+    End Sub
     Public Const BackgroundWorkCompleted As String = "BackgroundWorkCompleted"
     Public Const MainWindow As String = "MainWindow"
-End Module
+End Class
 
-Friend Module WPFElements
+Friend NotInheritable Class WPFElements
+    Private Sub New()
+    End Sub
     Public Const CANameB As String = "BCAName"
     Public Const CANameF As String = "FCAName"
     Public Const CANameL As String = "LCAName"
@@ -108,79 +120,107 @@ Friend Module WPFElements
     Public Const ChkInvert As String = "BCAInverted"
     Public Const ChkLInvert As String = "LCAInverted"
     Public Const ChkRInvert As String = "RCAInverted"
-End Module
+End Class
 
-Friend Module SharedMsgs
+Friend NotInheritable Class SharedMsgs
+    Private Sub New()
+    End Sub
     Public Const InfoDialogTitle As String = "Information"
     Public Const UpdateBGW_Error_Msg_Close_File As String = "Update BGW error msg close file"
     Public Const UpdateBGW_Error_Msg_Intro As String = "Update BGW error msg intro"
     Public Const Update_Syleza_BGW_Error_Title As String = "Update syleza BGW error title"
-End Module
+End Class
 
-Friend Module PanelTypes
+Friend NotInheritable Class PanelTypes
+    Private Sub New()
+    End Sub
     Public Const OffsetCrossarm As String = "Offset crossarm"
     Public Const OtherSlope As String = "Other slope"
-End Module
+End Class
 
-Friend Module FunctionNames
+Friend NotInheritable Class FunctionNames
+    Private Sub New()
+    End Sub
     Public Const ReadOutputBGWTitle As String = "Read output BGW title"
     Public Const SaveBreadcrumbDiagPack As String = "Save breadcrumb diag pack"
     Public Const SaveInputFileBGWErrorTitle As String = "Save input file BGW error title"
     Public Const SaveInputFileBGWTitle As String = "Save input file BGW title"
     Public Const SkippingFunctionalityInSpecificApp As String = "Skipping functionality in specific app"
-End Module
+End Class
 
-Friend Module AppFunctionMsgs
+Friend NotInheritable Class AppFunctionMsgs
+    Private Sub New()
+    End Sub
     Public Const CheckForUpdateBGWTitle As String = "Check for update BGW title"
     Public Const StartNewLine As String = "Start new line"
     Public Const UpdateBGW_Error_Log_Msg As String = "Update BGW error log msg"
     Public Const UpdateBGW_Error_Title As String = "Update BGW error title"
     Public Const UpdateCheckFailMsg As String = "Update check fail msg"
     Public Const UpdateCheckNoInternetMsg As String = "Update check no internet msg"
-End Module
+End Class
 
-Friend Module TV
+Friend NotInheritable Class TV
+    Private Sub New()
+    End Sub
     Public Const Null_Pat_String As String = ""
-End Module
+End Class
 
-Friend Module TowShape
+Friend NotInheritable Class TowShape
+    Private Sub New()
+    End Sub
     Public Const Square As String = "Square"
-End Module
+End Class
 
-Friend Module CADFunctionMsgs
+Friend NotInheritable Class CADFunctionMsgs
+    Private Sub New()
+    End Sub
     Public Const AppDrawingCreatedMSG As String = "App drawing created MSG"
     Public Const PartialUpdateTekla As String = "Partial update tekla"
     Public Const UpdateTekla As String = "Update tekla"
-End Module
+End Class
 
-Friend Module LogMsgs
+Friend NotInheritable Class LogMsgs
+    Private Sub New()
+    End Sub
     Public Const Save_BGW_Complete_Diag_Package As String = "Save BGW complete diag package"
     Public Const Save_BGW_Failure_Complete_Diag_Package As String = "Save BGW failure complete diag package"
-End Module
+End Class
 
-Friend Module CommonMsgs
+Friend NotInheritable Class CommonMsgs
+    Private Sub New()
+    End Sub
     Public Const SuccessTitle As String = "Success"
-End Module
+End Class
 
-Friend Module AppWarningMsgs
+Friend NotInheritable Class AppWarningMsgs
+    Private Sub New()
+    End Sub
     Public Const AppTitle As String = "BelneRex"
-End Module
+End Class
 
-Friend Module VisionA
+Friend NotInheritable Class VisionA
+    Private Sub New()
+    End Sub
     Public Const cmdMaxLength As Integer = 1024
-End Module
+End Class
 
-Friend Module DefaultText
+Friend NotInheritable Class DefaultText
+    Private Sub New()
+    End Sub
     Public Const [Select] As String = "-- Select --"
-End Module
+End Class
 
-Friend Module CommonFunctionNames
+Friend NotInheritable Class CommonFunctionNames
+    Private Sub New()
+    End Sub
     Public Const OpenWithWindowsExplorer As String = "explorer.exe"
-End Module
+End Class
 
-Friend Module E2
+Friend NotInheritable Class E2
+    Private Sub New()
+    End Sub
     Public Const eW As String = ""
-End Module
+End Class
 
 Friend Enum EnumPanelType
     BeamPanel
@@ -217,19 +257,23 @@ Friend Enum Pat_ConductorTypeEnum
     Data
 End Enum
 
-Friend Module StmOps
-    Public Function ToVector3(p As System.Windows.Media.Media3D.Vector3D) As SharpDX.Vector3
+Friend NotInheritable Class StmOps
+    Private Sub New()
+    End Sub
+    Public Shared Function ToVector3(p As System.Windows.Media.Media3D.Vector3D) As SharpDX.Vector3
         Return New SharpDX.Vector3(CSng(p.X), CSng(p.Y), CSng(p.Z))
     End Function
-End Module
+End Class
 
-Friend Module MirilioMessages
+Friend NotInheritable Class MirilioMessages
+    Private Sub New()
+    End Sub
     ''' <summary>Tells that the model-input sidecar beside the project could not be used.</summary>
-    Public Sub ShowLoadWarning(load As MemberTopology.LoadResult)
+    Public Shared Sub ShowLoadWarning(load As MemberTopology.LoadResult)
         MessageBox.Show(String.Format("The model inputs stored beside the project ({0}) were not loaded: {1} {2}", load.SidecarPath, load.Status, load.ErrorMessage),
                         "BelneRex", MessageBoxButton.OK, MessageBoxImage.Warning)
     End Sub
-End Module
+End Class
 
 ''' <summary>The commands of the panel grids' context menus (MainWindow.7.xaml.vb binds them).</summary>
 Public NotInheritable Class ContextMenuCommands

@@ -3,7 +3,9 @@ Namespace BelneRex
 ''' Readable texts that MainWindow reads under the short names M, A and Ttr and no file defines
 ''' (written for this build; values follow each name and its caller).
 ''' </summary>
-Friend Module M
+Friend NotInheritable Class M
+    Private Sub New()
+    End Sub
     Public Const None As String = ""
     Public Const SaveMSG As String = "Do you want to save the changes to the current tower?"
     Public Const MainTitleStart As String = "BelneRex - "
@@ -17,18 +19,22 @@ Friend Module M
     Public Const Title As String = "Temporary files deleted"
     Public Const vbLogShutDown As String = "BelneRex shut down"
     ''' <summary>The XML copy of the user settings written when the main window closes.</summary>
-    Public ReadOnly AppSettingsLocation As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "BelneRex", "UserSettings.xml")
-End Module
+    Public Shared ReadOnly AppSettingsLocation As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "BelneRex", "UserSettings.xml")
+End Class
 
 ''' <summary>The parameters the Save command gets before New, Open and Close; they lead the progress text.</summary>
-Friend Module A
+Friend NotInheritable Class A
+    Private Sub New()
+    End Sub
     Public Const NFTC As String = "Before a new file: "
     Public Const OFTC As String = "Before opening a file: "
     Public Const FC As String = "Before closing: "
-End Module
+End Class
 
-Friend Module Ttr
+Friend NotInheritable Class Ttr
+    Private Sub New()
+    End Sub
     Public Const ChgAppBG As String = "The background colour of the 3D view changes."
     Public Const XmlJsonOutput As String = "Only .xml or .json files can be dropped on the 3D view."
-End Module
+End Class
 End Namespace

@@ -5,7 +5,7 @@ Imports System.Windows.Media.Media3D
 ''' One straight piece of a member between two path points (millimetres), with the directions of
 ''' its two angle legs and its angle cross-section at the start.
 ''' </summary>
-Public Class IFCMemberSegment
+Partial Public Class IFCMemberSegment
     Public Property IFCParent As Pat_IFC_Member
     Public Property StartP As Point3
     Public Property EndP As Point3

@@ -18,4 +18,14 @@ Partial Public Class Pat_Arm
             Return insulator IsNot Nothing AndAlso insulator.MaxInsulatorLength + insulator.AddlInsulatorLinks > 0
         End Function
     End Class
+
+    ' Default texts of BelneRex's view model (003 MainViewModel.5) for its clearance tower type and its
+    ' dimension type, both String settings; each text is its own name, as the other setting names.
+    Public NotInheritable Class clearance_tower_type
+        Public Const Normal As String = "Normal"
+    End Class
+
+    Public NotInheritable Class eDim_Override
+        Public Const ByLine As String = "ByLine"
+    End Class
 End Class
