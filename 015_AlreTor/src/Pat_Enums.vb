@@ -25,6 +25,13 @@ Public Module Pat_Enums
         [Default] = 1
         Inside
         Outside
+        ' Directions the BelneRex main window tests (003 windows).
+        Left
+        Up
+        Down
+        Both
+        Clockwise
+        Counterclockwise
     End Enum
     Public Enum PanelPositionEnum
         ''' <summary>
@@ -48,6 +55,18 @@ Public Module Pat_Enums
         NeutralOn_PhaseOnly
         Single_AllPhase
         Single_NeutralOn_PhaseOnly
+        ' Conductor positions whose clearance BelneRex recalculates one by one (003 MainWindow.37).
+        ShieldWire
+        UpperPhase
+        PhaseLevel
+        LeftPhase
+        RightPhase
+        LowerPhase
+        Pilot
+        UpperPilot
+        LowerPilot
+        UnderBuild
+        Main
     End Enum
     Public Enum WindLoadEnum
         ''' <summary>

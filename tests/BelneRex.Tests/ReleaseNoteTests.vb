@@ -12,7 +12,7 @@ Public Class ReleaseNoteTests
         ' A blank standard intro falls back to RIntro, never to the developer one.
         Assert.Equal("All", note.ResolveWhatsNewIntro(False))
         Assert.True(note.UsesAudienceSpecificWhatsNewIntroductions())
-        Assert.True(note.RSections.ContainsKey("FIXES"))
+        Assert.Equal({"a"}, note.RSections("Fixes").ToArray())
         Assert.False(note.ShouldSerializeRStandardIntro())
     End Sub
 End Class

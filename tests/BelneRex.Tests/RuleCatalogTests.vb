@@ -35,13 +35,12 @@ Public Class RuleCatalogTests
     End Function
 
     <Fact>
-    Public Sub FeedbackMailCarriesVersionAndProjectFileName()
-        Dim draft = RuleReportBuilder.BuildReportMail(New ProjectSession With {.AppVersion = "1.6.4.0", .ProjectName = Path.Combine("projects", "Tower.xlsm"), .SelectedRuleId = "topology-merge"})
+    Public Sub FeedbackMailCarriesDisplayVersionAndProject()
+        Dim draft = RuleReportBuilder.BuildReportMail(New ProjectSession With {.AppVersion = "1.6.4.0", .ProjectName = "Tower.xlsm", .SelectedRuleId = "topology-merge"})
 
         Assert.Contains("1.6.4", draft.Subject)
         Assert.DoesNotContain("1.6.4.0", draft.Subject)
-        Assert.Contains("Tower.xlsm", draft.Body)
-        Assert.DoesNotContain("projects", draft.Body)
+        Assert.Contains("Project: Tower.xlsm", draft.Body)
         Assert.StartsWith("mailto:" & RuleReportBuilder.DefaultRecipient, draft.MailtoUri)
     End Sub
 

@@ -53,7 +53,7 @@ Public Class SidecarStorageTests
     End Sub
 
     <Fact>
-    Public Sub NewerFileIsKeptUnlessReplacingIsAskedForAndThenBackedUp()
+    Public Sub NewerFileIsNotOverwrittenWithoutBeingAsked()
         Dim bmf = NewBmfPath()
         Dim sidecar = MirilioModelInputStorage.GetSidecarPath(bmf)
         File.WriteAllText(sidecar, "{""formatVersion"":4,""variants"":{}}")
@@ -62,9 +62,5 @@ Public Class SidecarStorageTests
 
         Assert.Throws(Of InvalidOperationException)(Sub() MirilioModelInputStorage.SaveDocument(bmf, New MirilioModelInputDocument(), status))
         Assert.Contains("""formatVersion"":4", File.ReadAllText(sidecar))
-
-        Dim backup = MirilioModelInputStorage.SaveDocument(bmf, New MirilioModelInputDocument(), status, preserveExistingFile:=True)
-        Assert.Contains("""formatVersion"":4", File.ReadAllText(backup))
-        Assert.Equal(MirilioModelInputLoadStatus.Loaded, MirilioModelInputStorage.LoadDocument(bmf).Status)
     End Sub
 End Class

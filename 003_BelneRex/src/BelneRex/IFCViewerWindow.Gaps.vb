@@ -195,6 +195,7 @@ Partial Public Class IFCViewerWindow
         Dim bounds As BoundingBox = flangeModel.Geometry.Bound
         Dim center As Vector3 = (bounds.Minimum + bounds.Maximum) * 0.5F
         IFCViewPort.FixedRotationPoint = New Point3D(center.X, center.Y, center.Z)
+        IFCViewPort.FixedRotationPointEnabled = True
     End Sub
 
     Private Shared Function IFCMemberSearchFilterMatches(item As Object, searchText As String) As Boolean
@@ -361,4 +362,21 @@ Namespace BelneRex
             Return member.Material
         End Function
     End Module
+End Namespace
+
+Namespace BelneRex
+Partial Public Class MainViewModel
+    ''' <summary>
+    ''' Written for this build (IFCViewerWindow.7 calls it after a settings refresh that left no member; no file defines it):
+    ''' with no tower member left, the IFC viewer and the Mirilio settings window that show them are closed.
+    ''' </summary>
+    Friend Sub CloseTowerAndMirilioWindowIfNoMember()
+        If TowerIFCMembers IsNot Nothing AndAlso TowerIFCMembers.Any() Then Return
+        If System.Windows.Application.Current Is Nothing Then Return
+        For Each openWindow As Window In System.Windows.Application.Current.Windows.OfType(Of Window)().
+                Where(Function(w) TypeOf w Is IFCViewerWindow OrElse TypeOf w Is MirilioSettingsWindow).ToList()
+            openWindow.Close()
+        Next
+    End Sub
+End Class
 End Namespace

@@ -67,6 +67,12 @@ Friend Module HiddenTexts
     Public Function BG() As String
         Return String.Empty
     End Function
+    Public Function Gc() As String
+        Return String.Empty
+    End Function
+    Public Function FV() As String
+        Return String.Empty
+    End Function
     Public Function T() As String
         Return String.Empty
     End Function

@@ -105,7 +105,7 @@ Partial Public Class MainViewModel
         ' This looks from -Y toward +Y with Z up, so the initial view is an elevation with the
         ' vertical axis upright.
         MyBase.Camera = New HelixToolkit.Wpf.SharpDX.OrthographicCamera() With {
-            .Position = New Point3D(0, -100, 0),
+            .Position = New System.Windows.Media.Media3D.Point3D(0, -100, 0),
             .LookDirection = New Vector3D(0, 100, 0),
             .UpDirection = New Vector3D(0, 0, 1),
             .NearPlaneDistance = 0.1,
@@ -113,8 +113,8 @@ Partial Public Class MainViewModel
         }
         ' Unlike the main camera, this near plane is negative. The orthographic IFC view then does
         ' not clip geometry lying behind the camera position at y = -100.
-        MyBase.IFCCamera = New HelixToolkit.Wpf.SharpDX.OrthographicCamera() With {
-            .Position = New Point3D(0, -100, 0),
+        IFCCamera = New HelixToolkit.Wpf.SharpDX.OrthographicCamera() With {
+            .Position = New System.Windows.Media.Media3D.Point3D(0, -100, 0),
             .LookDirection = New Vector3D(0, 100, 0),
             .UpDirection = New Vector3D(0, 0, 1),
             .NearPlaneDistance = -100000,

@@ -47,8 +47,8 @@ Partial Public Class MainViewModel
         ClampOffset = 0
 
         ClearanceTowerType = Pat_Arm.clearance_tower_type.Normal
-        UI_CircuitList = New ObservableCollection(Of AlreTor.Pat_Arm.Circuit) From {New AlreTor.Pat_Arm.Circuit(1, AlreTor.Pat_Enums.UnitSystemEnum.Metric)}
-        UI_ClearanceList = New ObservableCollection(Of AlreTor.Pat_Arm.Clearance) From {New AlreTor.Pat_Arm.Clearance(1, AlreTor.Pat_Enums.UnitSystemEnum.Metric)}
+        UI_CircuitList = New ObservableCollection(Of AlreTor.Pat_Arm.Circuit) From {New AlreTor.Pat_Arm.Circuit(1, String.Empty)}
+        UI_ClearanceList = New ObservableCollection(Of AlreTor.Pat_Arm.Clearance) From {New AlreTor.Pat_Arm.Clearance(1, String.Empty)}
 
 
         'Member Size Tab----------------------------------------------------------------
@@ -684,35 +684,35 @@ Partial Public Class MainViewModel
         ' Most member entries are added twice with the same label, once under the view model
         ' property name and once under the bare member property name. A lookup by either key
         ' therefore finds the value.
-        Me.AddEntry(target, NameOf(SelectedIFCMemberFlangeDirection), "Selected IFC Member Flange Direction", v_SelectedIFCMemberFlangeDirection)
+        Me.AddEntry(target, "SelectedIFCMemberFlangeDirection", "Selected IFC Member Flange Direction", v_SelectedIFCMemberFlangeDirection)
         Me.AddEntry(target, "FlangeDirection", "Selected IFC Member Flange Direction", v_SelectedIFCMemberFlangeDirection)
-        Me.AddEntry(target, NameOf(SelectedIFCMemberAngleSection), "Selected IFC Member Angle Section", v_SelectedIFCMemberAngleSection)
-        Me.AddEntry(target, NameOf(SelectedIFCMemberAngleSize), "Selected IFC Member Angle Size", v_SelectedIFCMemberAngleSize)
-        Me.AddEntry(target, NameOf(SelectedIFCMemberBoltDefinition), "Selected IFC Member Bolt Definition", v_SelectedIFCMemberBoltDefinition)
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsAutoStartThicknessOffsetEnabled), "Selected IFC Member Auto Start Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoStartThicknessOffsetEnabled)))
+        Me.AddEntry(target, "SelectedIFCMemberAngleSection", "Selected IFC Member Angle Section", v_SelectedIFCMemberAngleSection)
+        Me.AddEntry(target, "SelectedIFCMemberAngleSize", "Selected IFC Member Angle Size", v_SelectedIFCMemberAngleSize)
+        Me.AddEntry(target, "SelectedIFCMemberBoltDefinition", "Selected IFC Member Bolt Definition", v_SelectedIFCMemberBoltDefinition)
+        Me.AddEntry(target, "SelectedIFCMemberIsAutoStartThicknessOffsetEnabled", "Selected IFC Member Auto Start Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoStartThicknessOffsetEnabled)))
         Me.AddEntry(target, "IsAutoStartThicknessOffsetEnabled", "Selected IFC Member Auto Start Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoStartThicknessOffsetEnabled)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberStartThicknessOffset), "Start Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_StartThicknessOffset)))
+        Me.AddEntry(target, "SelectedIFCMemberStartThicknessOffset", "Start Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_StartThicknessOffset)))
         Me.AddEntry(target, "StartThicknessOffset", "Start Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_StartThicknessOffset)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsAutoEndThicknessOffsetEnabled), "Selected IFC Member Auto End Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoEndThicknessOffsetEnabled)))
+        Me.AddEntry(target, "SelectedIFCMemberIsAutoEndThicknessOffsetEnabled", "Selected IFC Member Auto End Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoEndThicknessOffsetEnabled)))
         Me.AddEntry(target, "IsAutoEndThicknessOffsetEnabled", "Selected IFC Member Auto End Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoEndThicknessOffsetEnabled)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberEndThicknessOffset), "End Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_EndThicknessOffset)))
+        Me.AddEntry(target, "SelectedIFCMemberEndThicknessOffset", "End Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_EndThicknessOffset)))
         Me.AddEntry(target, "EndThicknessOffset", "End Thickness Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_EndThicknessOffset)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsAutoAxisStartOffsetEnabled), "Selected IFC Member Auto Axis Start Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoAxisStartOffsetEnabled)))
+        Me.AddEntry(target, "SelectedIFCMemberIsAutoAxisStartOffsetEnabled", "Selected IFC Member Auto Axis Start Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoAxisStartOffsetEnabled)))
         Me.AddEntry(target, "IsAutoAxisStartOffsetEnabled", "Selected IFC Member Auto Axis Start Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoAxisStartOffsetEnabled)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberStartAxisOffset), "Selected IFC Member Start Axis Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_AxisStartOffset)))
+        Me.AddEntry(target, "SelectedIFCMemberStartAxisOffset", "Selected IFC Member Start Axis Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_AxisStartOffset)))
         Me.AddEntry(target, "StartAxisOffset", "Selected IFC Member Start Axis Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_AxisStartOffset)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsAutoAxisEndOffsetEnabled), "Selected IFC Member Auto Axis End Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoAxisEndOffsetEnabled)))
+        Me.AddEntry(target, "SelectedIFCMemberIsAutoAxisEndOffsetEnabled", "Selected IFC Member Auto Axis End Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoAxisEndOffsetEnabled)))
         Me.AddEntry(target, "IsAutoAxisEndOffsetEnabled", "Selected IFC Member Auto Axis End Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsAutoAxisEndOffsetEnabled)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberEndAxisOffset), "Selected IFC Member End Axis Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_AxisEndOffset)))
+        Me.AddEntry(target, "SelectedIFCMemberEndAxisOffset", "Selected IFC Member End Axis Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_AxisEndOffset)))
         Me.AddEntry(target, "EndAxisOffset", "Selected IFC Member End Axis Offset", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, String.Format("{0} mm", v_SelectedIFCMember.UI_AxisEndOffset)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsFlangeABSwapped), "Selected IFC Member Flanges AB Swapped", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsFlangeABSwapped)))
+        Me.AddEntry(target, "SelectedIFCMemberIsFlangeABSwapped", "Selected IFC Member Flanges AB Swapped", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsFlangeABSwapped)))
         Me.AddEntry(target, "IsFlangeABSwapped", "Selected IFC Member Flanges AB Swapped", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsFlangeABSwapped)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsHorizontalFlangeDown), "Selected IFC Member Horizontal Flange Down", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHorizontalFlangeDown)))
+        Me.AddEntry(target, "SelectedIFCMemberIsHorizontalFlangeDown", "Selected IFC Member Horizontal Flange Down", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHorizontalFlangeDown)))
         Me.AddEntry(target, "IsHorizontalFlangeDown", "Selected IFC Member Horizontal Flange Down", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHorizontalFlangeDown)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsHorizontalFlangeDownUserDefined), "Selected IFC Member User Defined Horizontal Flange Down", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHorizontalFlangeDownUserDefined)))
+        Me.AddEntry(target, "SelectedIFCMemberIsHorizontalFlangeDownUserDefined", "Selected IFC Member User Defined Horizontal Flange Down", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHorizontalFlangeDownUserDefined)))
         Me.AddEntry(target, "IsHorizontalFlangeDownUserDefined", "Selected IFC Member User Defined Horizontal Flange Down", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHorizontalFlangeDownUserDefined)))
-        Me.AddEntry(target, NameOf(SelectedIFCMemberIsBackmarkEnabled), "Selected IFC Member Backmark Enabled", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsBackmarkEnabled)))
-        Me.AddEntry(target, NameOf(SelectedIFCIsHiddenInViewer), "Selected IFC Member Hidden In Viewer", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHiddenInViewer)))
+        Me.AddEntry(target, "SelectedIFCMemberIsBackmarkEnabled", "Selected IFC Member Backmark Enabled", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsBackmarkEnabled)))
+        Me.AddEntry(target, "SelectedIFCIsHiddenInViewer", "Selected IFC Member Hidden In Viewer", If(v_SelectedIFCMember Is Nothing, v_NotCaptured, ToYesNoText(v_SelectedIFCMember.IsHiddenInViewer)))
 
     End Sub
 

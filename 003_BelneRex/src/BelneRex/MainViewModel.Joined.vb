@@ -1,3 +1,7 @@
+Imports System.Collections.ObjectModel
+Imports AlreTor
+Imports PatGen
+
 Namespace BelneRex
 ''' <summary>
 ''' Members of MainViewModel that MainWindow uses and no piece of the first commit defines (written
@@ -17,6 +21,7 @@ Partial Public Class MainViewModel
         Private Sub New()
         End Sub
         Public Const PBPS As String = "PBPS"
+        Public Const BSEGMENT As String = "BSegment"
     End Class
 
     ''' <summary>Name prefix and tag of the temporary node markers of a body-node pick.</summary>
@@ -37,5 +42,100 @@ Partial Public Class MainViewModel
             slope.LongSlopeAngle = CDec(Math.Atan2((slope.BottomWebLength - slope.TopWebLength) / 2, CDbl(slope.UsedHeight)) * 180 / Math.PI)
         Next
     End Sub
+
+    Partial Public Class PanelGrid
+        ''' <summary>Gusset length at the arm root; arm nodes below twice this height are not offered for attachment.</summary>
+        Public Property GussetLength As Decimal
+
+        ''' <summary>Position of the cross arm this panel carries in the tower's arm list.</summary>
+        Public Property ArmIndex As Integer
+
+        ''' <summary>Set when the panel was taken out of its slope.</summary>
+        Public Property IsRemoved As Boolean
+
+        ' Name fragments of the panel's level nodes the node pick lists are filtered by.
+        Public ReadOnly Property VLevel As String = "V"
+        Public ReadOnly Property Top As String = "T"
+        Public ReadOnly Property TopVert As String = "TV"
+
+        ''' <summary>ReadTowerWorkbook's drawing step: builds the panel's geometry from the library and renders it.</summary>
+        Public Sub Draw_Panels()
+            CreateGeometry(My.Settings.DefLibPath)
+            Render = True
+        End Sub
+    End Class
+
+    ' Readable defaults and names the view model's settings fall back to (plain values from the names).
+    Private Const DEFAULT_ARMTIPBENDLENGTH As String = "0"
+    Private Const DEFAULT_BACKMARK_GROUP As String = "Default"
+    Private Const NOTAPPLICABLE As String = "N/A"
+    Private Const AUTO_DETECT_ITEM As String = "Auto Detect"
+    Private Const PLANE_NAME_TOP As String = "Top"
+    Private Const PLANE_NAME_BOTTOM As String = "Bottom"
+    ''' <summary>Format of the selected member's length in millimetres.</summary>
+    Private Const FORMATNUMBER As String = "0.##"
+
+    ' Fields the constructor sets and no other piece declares.
+    Private _isOptionEnabled As Boolean
+    Private _clearanceGap As Decimal
+    Private _memberFamilyNames As ObservableCollectionFast(Of String)
+    Private _selectedMemberFamilyAssignment As String
+    Private _selectedProfileName As String
+    Private _profileNames As ObservableCollectionFast(Of String)
+    Private _selectedMaterialName As String
+    Private _flatRules As ObservableCollection(Of RuleCatalog.FlatRule)
+    Private _selectedFlatRuleName As String
+    Private _ruleStatusText As String
+    Private _ruleFilterText As String
+    Private _boltLibraryPath As String
+
+    ''' <summary>Length units per metre shown: 1 in metric, feet per metre otherwise.</summary>
+    Public ReadOnly Property LengthFactor As Decimal
+        Get
+            Return If(UnitSystem = Pat_Enums.UnitSystemEnum.Metric, 1D, 3.280839895D)
+        End Get
+    End Property
+
+    Private _IFCCamera As HelixToolkit.Wpf.SharpDX.Camera
+    ''' <summary>The camera of the IFC viewer (the main view has BaseViewModel.Camera).</summary>
+    Public Property IFCCamera As HelixToolkit.Wpf.SharpDX.Camera
+        Get
+            Return _IFCCamera
+        End Get
+        Set(value As HelixToolkit.Wpf.SharpDX.Camera)
+            _IFCCamera = value
+            NotifyPropertyChanged(NameOf(IFCCamera))
+        End Set
+    End Property
+End Class
+
+''' <summary>Which release-note sections only the developer configuration shows.</summary>
+Friend NotInheritable Class ReleaseSectionRules
+    Private Sub New()
+    End Sub
+    Public Shared Function IsDeveloperSection(key As String) As Boolean
+        Return key IsNot Nothing AndAlso key.IndexOf("Developer", StringComparison.OrdinalIgnoreCase) >= 0
+    End Function
+End Class
+
+''' <summary>
+''' The codes the grids' rows start from: ENc the empty code, ENDk the separator of a panel's
+''' "slope,panel" location (the "," MainWindow splits Location with).
+''' </summary>
+Friend NotInheritable Class En_Comm
+    Private Sub New()
+    End Sub
+    Public Const ENc As String = ""
+    Public Const ENDk As String = ","
+End Class
+
+''' <summary>The empty entries a new tower combination and its levels start with.</summary>
+Friend NotInheritable Class TowSymbols
+    Private Sub New()
+    End Sub
+    Public Const EmptySiteName As String = ""
+    Public Const EmptySlope As String = ""
+    Public Const EmptyPanel As String = ""
+    Public Const EmptyToBeDefined As String = "To be defined"
 End Class
 End Namespace

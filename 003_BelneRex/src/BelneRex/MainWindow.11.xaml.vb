@@ -18,7 +18,7 @@ Partial Public Class MainWindow
         Dim CmbExtnPanel As System.Windows.Controls.ComboBox = DirectCast(sender, System.Windows.Controls.ComboBox)
         If CmbExtnPanel IsNot Nothing Then
             Dim NewPanelType As String = AppGlobals.ViewModel.FullExtensionsNamesList.FirstOrDefault(Function(pa)
-                                                                                                         Return pa.PanelCode = CmbExtnPanel.SelectedValue
+                                                                                                         Return pa.PanelPattern = CmbExtnPanel.SelectedValue
                                                                                                      End Function).PanelType
             With TryCast(CmbExtnPanel.DataContext, MainViewModel.PanelGrid)
                 'check if changes lead to losing of existing body slope point:
@@ -246,7 +246,7 @@ Partial Public Class MainWindow
                 ChkExtnAddBodySlope.IsChecked = True
                 ' With a body slope present, only nodes whose PointName contains "ExtendedNodes"
                 ' are offered. After a type change, unpinned nodes are offered instead.
-                AppGlobals.ViewModel.CmbExtnBodySlopeNodes = New System.Collections.ObjectModel.ObservableCollection(Of Pat_Node)(.AllNodes.Where(Function(q) q.PointName Like "*ExtendedNodes*"))
+                AppGlobals.ViewModel.CmbExtnBodySlopeNodes = New System.Collections.ObjectModel.ObservableCollection(Of Pat_Node)(.AllNodes.Where(Function(q) q.Name Like "*ExtendedNodes*"))
                 CmbExtnBodySlopePoint.SelectedValue = AppGlobals.ViewModel.ExtnPanelSelected.BodySlopeNode
 
                 ' Blank stored values show DefValue but are left blank in the panel. The Else

@@ -86,12 +86,12 @@ Partial Public Class MainWindow
                 For Each PRow In AppGlobals.ViewModel.TowCombsList(i).TowCPanelsList
                     If InStr(PRow.TowPanel, "x") Then
                         Dim LRow = AppGlobals.ViewModel.LegCombsList.
-                                   Where(Function(X) X.TowPanel = PRow.TowPanel).
+                                   Where(Function(X) X.LegCode = PRow.TowPanel).
                                    FirstOrDefault
                         If LRow IsNot Nothing Then LRow.UsingFlag -= 1
                     ElseIf PRow.TowPanel <> "-" Then
                         Dim IRow = AppGlobals.ViewModel.ExtnPanelsList.
-                                   Where(Function(X) X.TowPanel = PRow.TowPanel).
+                                   Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                                    FirstOrDefault
                         If IRow IsNot Nothing Then IRow.UsingFlag -= 1
                     End If
@@ -235,12 +235,12 @@ Partial Public Class MainWindow
         For Each PRow In AppGlobals.ViewModel.TowCombsList(selectedIndex).TowCPanelsList
             If InStr(PRow.TowPanel, "x") Then
                 Dim LRow = AppGlobals.ViewModel.LegCombsList.
-                       Where(Function(X) X.TowPanel = PRow.TowPanel).
+                       Where(Function(X) X.LegCode = PRow.TowPanel).
                        FirstOrDefault
                 If LRow IsNot Nothing Then LRow.UsingFlag -= 1
             ElseIf PRow.TowPanel <> "-" Then
                 Dim IRow = AppGlobals.ViewModel.ExtnPanelsList.
-                       Where(Function(X) X.TowPanel = PRow.TowPanel).
+                       Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                        FirstOrDefault
                 If IRow IsNot Nothing Then IRow.UsingFlag -= 1
             End If
@@ -283,13 +283,13 @@ Partial Public Class MainWindow
                 ' Every panel in the clipboard must still exist in the leg or extension lists. If
                 ' one does not, the clipboard is reset to its empty state.
                 If AppGlobals.ViewModel.LegCombsList.
-                            Where(Function(X) X.TowPanel = PRow.TowPanel).
+                            Where(Function(X) X.LegCode = PRow.TowPanel).
                             FirstOrDefault IsNot Nothing Then Continue For
                 InvalidCombinations = True
                 Exit For
             ElseIf PRow.TowPanel <> "-" Then
                 If AppGlobals.ViewModel.ExtnPanelsList.
-                            Where(Function(X) X.TowPanel = PRow.TowPanel).
+                            Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                             FirstOrDefault Is Nothing Then
                     InvalidCombinations = True : Exit For
                 End If
@@ -314,12 +314,12 @@ Partial Public Class MainWindow
             ' remove.
             If InStr(PRow.TowPanel, "x") Then
                 Dim compRow = AppGlobals.ViewModel.LegCombsList.
-                Where(Function(X) X.TowPanel = PRow.TowPanel).
+                Where(Function(X) X.LegCode = PRow.TowPanel).
                 FirstOrDefault
                 If compRow IsNot Nothing Then compRow.UsingFlag += 1
             ElseIf PRow.TowPanel <> "-" Then
                 Dim IRow = AppGlobals.ViewModel.ExtnPanelsList.
-                Where(Function(X) X.TowPanel = PRow.TowPanel).
+                Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                 FirstOrDefault
                 If IRow IsNot Nothing Then IRow.UsingFlag += 1
             End If

@@ -325,7 +325,7 @@ Partial Public Class MainWindow
 
                 If Not IsNothing(foundp) Then
                     Dim fotp = (From p In AppGlobals.ViewModel.FullExtensionsNamesList
-                                Where p.PanelName = NewTowPanel).FirstOrDefault
+                                Where p.PanelPattern = NewTowPanel).FirstOrDefault
 
                     Data.TowPanelType = If(fotp IsNot Nothing, fotp.PanelType, IGlobal.BlankString)
 

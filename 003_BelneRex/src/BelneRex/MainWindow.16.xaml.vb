@@ -50,7 +50,7 @@ Partial Public Class MainWindow
         Dim pan = AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected)
         ' The selected name must exist in FullCrossarmsNamesList. FirstOrDefault gives Nothing
         ' when no entry matches, and reading PanelType on the next line would then throw.
-        Dim p = AppGlobals.ViewModel.FullCrossarmsNamesList.FirstOrDefault(Function(x) x.Name = HCB.SelectedItem)
+        Dim p = AppGlobals.ViewModel.FullCrossarmsNamesList.FirstOrDefault(Function(x) x.PanelPattern = HCB.SelectedItem)
         Dim panType = p.PanelType
         Dim posIndex As Pat_Enums.PanelPositionEnum
         ' Each case is chosen by matching the sender's Name against the WPFElements control names.

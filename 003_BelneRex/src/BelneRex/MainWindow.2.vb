@@ -383,7 +383,7 @@ Partial Public Class MainWindow
             If AppGlobals.ViewModel.IsDevConfig Then
                 LoadAngleBackmarkGroups(Angle_Backmarks_File, False)
                 AppGlobals.LoggerFor().Debug("Imported Angle Backmarks File")
-                Application(SpliceConnectionFile, False)
+                LoadSpliceConnectionLibraryFromFile(SpliceConnectionFile, False)
                 AppGlobals.LoggerFor().Debug("Imported SpliceConnection File")
             End If
 
@@ -431,9 +431,9 @@ Partial Public Class MainWindow
         End If
         ' Only the first node with a matching NodeID is taken, so a duplicate ID resolves to the
         ' earliest node. An empty or unmatched ID yields Nothing here.
-        ClrNode1 = ActivePanel.AllNodes.FirstOrDefault(Function(o) o.NodeID = GussetClr.Clearance1P)
-        ClrNode2 = ActivePanel.AllNodes.FirstOrDefault(Function(o) o.NodeID = GussetClr.Clearance2P)
-        ClrNode3 = ActivePanel.AllNodes.FirstOrDefault(Function(o) o.NodeID = GussetClr.Clearance3P)
+        ClrNode1 = ActivePanel.AllNodes.FirstOrDefault(Function(o) o.Name = GussetClr.Clearance1P)
+        ClrNode2 = ActivePanel.AllNodes.FirstOrDefault(Function(o) o.Name = GussetClr.Clearance2P)
+        ClrNode3 = ActivePanel.AllNodes.FirstOrDefault(Function(o) o.Name = GussetClr.Clearance3P)
 
         ' An ID that did not resolve is erased from the clearance data and its node is replaced by
         ' an empty one. Each of the three slots is handled on its own.

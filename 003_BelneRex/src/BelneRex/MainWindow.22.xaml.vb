@@ -315,7 +315,7 @@ Partial Public Class MainWindow
                 currentPanel.LeftCAIPGrid.PanelPattern = CStr(If(CurrentComboBox.SelectedItem, ResourceStrings.BlankText))
                 If CurrentComboBox.SelectedItem IsNot Nothing Then
                     currentPanel.LeftCAIPGrid.PanelType = AppGlobals.ViewModel.FullInclinedPeakNamesList.FirstOrDefault(
-                        Function(item As PanelsInfo) item.PeakName = currentPanel.LeftCAIPGrid.PanelPattern).PanelType
+                        Function(item As PanelsInfo) item.PanelPattern = currentPanel.LeftCAIPGrid.PanelPattern).PanelType
                 End If
             Case ResourceStrings.RightPeakNameComboName
                 newpos = PanelPositionEnum.RightCAIP
@@ -323,7 +323,7 @@ Partial Public Class MainWindow
                 currentPanel.RightCAIPGrid.PanelPattern = CStr(If(CurrentComboBox.SelectedItem, ResourceStrings.BlankText))
                 If CurrentComboBox.SelectedItem IsNot Nothing Then
                     currentPanel.RightCAIPGrid.PanelType = AppGlobals.ViewModel.FullInclinedPeakNamesList.FirstOrDefault(
-                        Function(item As PanelsInfo) item.PeakName = currentPanel.RightCAIPGrid.PanelPattern).PanelType
+                        Function(item As PanelsInfo) item.PanelPattern = currentPanel.RightCAIPGrid.PanelPattern).PanelType
                 End If
             Case ResourceStrings.BackPeakNameComboName
                 newpos = PanelPositionEnum.BackCAIP
@@ -331,7 +331,7 @@ Partial Public Class MainWindow
                 currentPanel.BackCAIPGrid.PanelPattern = CStr(If(CurrentComboBox.SelectedItem, ResourceStrings.BlankText))
                 If CurrentComboBox.SelectedItem IsNot Nothing Then
                     currentPanel.BackCAIPGrid.PanelType = AppGlobals.ViewModel.FullInclinedPeakNamesList.FirstOrDefault(
-                        Function(item As PanelsInfo) item.PeakName = currentPanel.BackCAIPGrid.PanelPattern).PanelType
+                        Function(item As PanelsInfo) item.PanelPattern = currentPanel.BackCAIPGrid.PanelPattern).PanelType
                 End If
             Case ResourceStrings.FrontPeakNameComboName
                 newpos = PanelPositionEnum.FrontCAIP
@@ -339,7 +339,7 @@ Partial Public Class MainWindow
                 currentPanel.FrontCAIPGrid.PanelPattern = CStr(If(CurrentComboBox.SelectedItem, ResourceStrings.BlankText))
                 If CurrentComboBox.SelectedItem IsNot Nothing Then
                     currentPanel.FrontCAIPGrid.PanelType = AppGlobals.ViewModel.FullInclinedPeakNamesList.FirstOrDefault(
-                        Function(item As PanelsInfo) item.PeakName = currentPanel.FrontCAIPGrid.PanelPattern).PanelType
+                        Function(item As PanelsInfo) item.PanelPattern = currentPanel.FrontCAIPGrid.PanelPattern).PanelType
                 End If
         End Select
 

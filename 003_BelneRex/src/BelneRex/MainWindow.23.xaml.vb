@@ -83,14 +83,14 @@ Partial Public Class MainWindow
             ' is kept. A stored name that is not among the body nodes falls back to the first body
             ' node.
             If AppGlobals.ViewModel.CmbLeftBodyNodes.Any And (CmbLCABP1.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbLeftBodyNodes.Any(Function(v) v.Name = sel_panel.LeftCABody1P()) Then sel_panel.LeftCABody1P() = AppGlobals.ViewModel.CmbLeftBodyNodes(0).Name
+                If Not AppGlobals.ViewModel.CmbLeftBodyNodes.Any(Function(v) v.Name = sel_panel.LeftCABody1P) Then sel_panel.LeftCABody1P = AppGlobals.ViewModel.CmbLeftBodyNodes(0).Name
                 CmbLCABP1.SelectedValue = sel_panel.LeftCABody1P
             End If
 
             ' The second point needs at least two body nodes. Its fallback is the second node, so
             ' the two points differ by default.
             If AppGlobals.ViewModel.CmbLeftBodyNodes.Count > 1 And (CmbLCABP2.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbLeftBodyNodes.Any(Function(v) v.Name = sel_panel.LeftCABody2P()) Then sel_panel.LeftCABody2P() = AppGlobals.ViewModel.CmbLeftBodyNodes(1).Name
+                If Not AppGlobals.ViewModel.CmbLeftBodyNodes.Any(Function(v) v.Name = sel_panel.LeftCABody2P) Then sel_panel.LeftCABody2P = AppGlobals.ViewModel.CmbLeftBodyNodes(1).Name
                 CmbLCABP2.SelectedValue = sel_panel.LeftCABody2P
             End If
         End If
@@ -100,12 +100,12 @@ Partial Public Class MainWindow
             AppGlobals.ViewModel.CmbRightBodyNodes = New ObservableCollection(Of Pat_Node)((From n As Pat_Node In sel_panel.AllNodes Where n.NodeType = Pat_Enums.NodeType.Body))
             BlockHandlers = False
             If AppGlobals.ViewModel.CmbRightBodyNodes.Any And (CmbRCABP1.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbRightBodyNodes.Any(Function(v) v.Name = sel_panel.RightCABody1P()) Then sel_panel.RightCABody1P() = AppGlobals.ViewModel.CmbRightBodyNodes(0).Name
+                If Not AppGlobals.ViewModel.CmbRightBodyNodes.Any(Function(v) v.Name = sel_panel.RightCABody1P) Then sel_panel.RightCABody1P = AppGlobals.ViewModel.CmbRightBodyNodes(0).Name
                 CmbRCABP1.SelectedValue = sel_panel.RightCABody1P
             End If
 
             If AppGlobals.ViewModel.CmbRightBodyNodes.Count > 1 And (CmbRCABP2.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbRightBodyNodes.Any(Function(v) v.Name = sel_panel.RightCABody2P()) Then sel_panel.RightCABody2P() = AppGlobals.ViewModel.CmbRightBodyNodes(1).Name
+                If Not AppGlobals.ViewModel.CmbRightBodyNodes.Any(Function(v) v.Name = sel_panel.RightCABody2P) Then sel_panel.RightCABody2P = AppGlobals.ViewModel.CmbRightBodyNodes(1).Name
                 CmbRCABP2.SelectedValue = sel_panel.RightCABody2P
             End If
         End If
@@ -115,12 +115,12 @@ Partial Public Class MainWindow
             AppGlobals.ViewModel.CmbBackBodyNodes = New ObservableCollection(Of Pat_Node)((From n As Pat_Node In sel_panel.AllNodes Where n.NodeType = Pat_Enums.NodeType.Body))
             BlockHandlers = False
             If AppGlobals.ViewModel.CmbBackBodyNodes.Any And (CmbBCABP1.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbBackBodyNodes.Any(Function(v) v.Name = sel_panel.BackCABody1P()) Then sel_panel.BackCABody1P() = AppGlobals.ViewModel.CmbBackBodyNodes(0).Name
+                If Not AppGlobals.ViewModel.CmbBackBodyNodes.Any(Function(v) v.Name = sel_panel.BackCABody1P) Then sel_panel.BackCABody1P = AppGlobals.ViewModel.CmbBackBodyNodes(0).Name
                 CmbBCABP1.SelectedValue = sel_panel.BackCABody1P
             End If
 
             If AppGlobals.ViewModel.CmbBackBodyNodes.Count > 1 And (CmbBCABP2.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbBackBodyNodes.Any(Function(v) v.Name = sel_panel.BackCABody2P()) Then sel_panel.BackCABody2P() = AppGlobals.ViewModel.CmbBackBodyNodes(1).Name
+                If Not AppGlobals.ViewModel.CmbBackBodyNodes.Any(Function(v) v.Name = sel_panel.BackCABody2P) Then sel_panel.BackCABody2P = AppGlobals.ViewModel.CmbBackBodyNodes(1).Name
                 CmbBCABP2.SelectedValue = sel_panel.BackCABody2P
             End If
         End If
@@ -130,12 +130,12 @@ Partial Public Class MainWindow
             AppGlobals.ViewModel.CmbFrontBodyNodes = New ObservableCollection(Of Pat_Node)((From n As Pat_Node In sel_panel.AllNodes Where n.NodeType = Pat_Enums.NodeType.Body))
             BlockHandlers = False
             If AppGlobals.ViewModel.CmbFrontBodyNodes.Any And (CmbFCABP1.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbFrontBodyNodes.Any(Function(v) v.Name = sel_panel.FrontCABody1P()) Then sel_panel.FrontCABody1P() = AppGlobals.ViewModel.CmbFrontBodyNodes(0).Name
+                If Not AppGlobals.ViewModel.CmbFrontBodyNodes.Any(Function(v) v.Name = sel_panel.FrontCABody1P) Then sel_panel.FrontCABody1P = AppGlobals.ViewModel.CmbFrontBodyNodes(0).Name
                 CmbFCABP1.SelectedValue = sel_panel.FrontCABody1P
             End If
 
             If AppGlobals.ViewModel.CmbFrontBodyNodes.Count > 1 And (CmbFCABP2.SelectedValue Is Nothing) Then
-                If Not AppGlobals.ViewModel.CmbFrontBodyNodes.Any(Function(v) v.Name = sel_panel.FrontCABody2P()) Then sel_panel.FrontCABody2P() = AppGlobals.ViewModel.CmbFrontBodyNodes(1).Name
+                If Not AppGlobals.ViewModel.CmbFrontBodyNodes.Any(Function(v) v.Name = sel_panel.FrontCABody2P) Then sel_panel.FrontCABody2P = AppGlobals.ViewModel.CmbFrontBodyNodes(1).Name
                 CmbFCABP2.SelectedValue = sel_panel.FrontCABody2P
             End If
         End If

@@ -202,7 +202,7 @@ Namespace BelneRex
                                 ' and First throws if UI_CircuitList is empty. A circuit ID with
                                 ' no match leaves ConductorCircuit as Nothing.
                                 If Not CStr(towerWKSheet.Range(BeamWindLoadClearanceCol & col + rowOffset).Value2) = MainAbortText Then
-                                    TowerPanel.HorzBeamArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.Circuit_ID = towerWKSheet.Range(BeamWindLoadClearanceCol & col + rowOffset).Value2)
+                                    TowerPanel.HorzBeamArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.ID = towerWKSheet.Range(BeamWindLoadClearanceCol & col + rowOffset).Value2)
                                 Else
                                     TowerPanel.HorzBeamArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.First
                                 End If
@@ -320,7 +320,7 @@ Namespace BelneRex
                                     If _OldFormat = False Then
 
                                         If (CStr(towerWKSheet.Range(LeftConductorCircuitcol & col + rowOffset).Value2) <> MainAbortText) Then
-                                            TowerPanel.LeftArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.Circuit_ID = towerWKSheet.Range(LeftConductorCircuitcol & col + rowOffset).Value2)
+                                            TowerPanel.LeftArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.ID = towerWKSheet.Range(LeftConductorCircuitcol & col + rowOffset).Value2)
                                         Else
                                             TowerPanel.LeftArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.First
                                         End If
@@ -531,7 +531,7 @@ Namespace BelneRex
                                         ' ID, while the old-layout left arm reads its Clearance2P
                                         ' from the same column.
                                         If (CStr(towerWKSheet.Range(Clearance2PintheOSlopeCrossArmcolumn & col + rowOffset).Value2) <> MainAbortText) Then
-                                            TowerPanel.RightArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.Circuit_ID = towerWKSheet.Range(Clearance2PintheOSlopeCrossArmcolumn & col + rowOffset).Value2)
+                                            TowerPanel.RightArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.ID = towerWKSheet.Range(Clearance2PintheOSlopeCrossArmcolumn & col + rowOffset).Value2)
                                         Else
                                             TowerPanel.RightArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.First
                                         End If
@@ -687,7 +687,7 @@ Namespace BelneRex
                                         ' MinUpliftLoadOldVer, while the old-layout left arm reads
                                         ' its minimum uplift load from that column.
                                         If (CStr(towerWKSheet.Range(MinUpliftLoadOldVer & col + rowOffset).Value2) <> MainAbortText) Then
-                                            TowerPanel.BackArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.Circuit_ID = towerWKSheet.Range(MinUpliftLoadOldVer & col + rowOffset).Value2)
+                                            TowerPanel.BackArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.ID = towerWKSheet.Range(MinUpliftLoadOldVer & col + rowOffset).Value2)
                                         Else
                                             TowerPanel.BackArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.First
                                         End If
@@ -824,7 +824,7 @@ Namespace BelneRex
 
                                 If Not _OldFormat Then
                                     If (CStr(towerWKSheet.Range(FrontConductorCircuitcol & col + rowOffset).Value2) <> MainAbortText) Then
-                                        TowerPanel.FrontArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.Circuit_ID = towerWKSheet.Range(FrontConductorCircuitcol & col + rowOffset).Value2)
+                                        TowerPanel.FrontArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.FirstOrDefault(Function(x) x.ID = towerWKSheet.Range(FrontConductorCircuitcol & col + rowOffset).Value2)
                                     Else
                                         TowerPanel.FrontArm.ConductorCircuit = AppGlobals.ViewModel.UI_CircuitList.First
                                     End If

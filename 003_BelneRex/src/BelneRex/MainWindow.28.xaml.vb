@@ -227,15 +227,15 @@ Partial Public Class MainWindow
                 ' The indexer throws if this sketch reference never appeared in column 1 of the
                 ' turn sheet. The Catch below reports that as a failed read.
                 If AlternateSketchReference(AngleType) = ResourceStrings.DesignFileTurnNotes_AngleDB07 Then
-                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB07.FirstOrDefault(Function(db) db.XNA = AngleType), XNType, Diagonal, FacePl))
+                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB07.FirstOrDefault(Function(db) db.AngleType = AngleType), XNType, Diagonal, FacePl))
                 ElseIf AlternateSketchReference(AngleType) = ResourceStrings.DesignFileTurnNotes_AngleDB06 Then
-                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB06.FirstOrDefault(Function(db) db.XNA = AngleType), XNType, Diagonal, FacePl))
+                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB06.FirstOrDefault(Function(db) db.AngleType = AngleType), XNType, Diagonal, FacePl))
                 ElseIf AlternateSketchReference(AngleType) = ResourceStrings.DesignFileTurnNotes_AngleDB05 Then
-                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB05.FirstOrDefault(Function(db) db.XNA = AngleType), XNType, Diagonal, FacePl))
+                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB05.FirstOrDefault(Function(db) db.AngleType = AngleType), XNType, Diagonal, FacePl))
                 ElseIf AlternateSketchReference(AngleType) = ResourceStrings.DesignFileTurnNotes_AngleDB03 Then
-                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB03.FirstOrDefault(Function(db) db.XNA = AngleType), XNType, Diagonal, FacePl))
+                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB03.FirstOrDefault(Function(db) db.AngleType = AngleType), XNType, Diagonal, FacePl))
                 ElseIf AlternateSketchReference(AngleType) = ResourceStrings.DesignFileTurnNotes_AngleDB02 Then
-                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB02.FirstOrDefault(Function(db) db.XNA = AngleType), XNType, Diagonal, FacePl))
+                    DesignGroups.Add(New DesignGroup(GroupName, DsgnMemb, AnglesDB02.FirstOrDefault(Function(db) db.AngleType = AngleType), XNType, Diagonal, FacePl))
                 End If
 
                 ' FirstOrDefault gives Nothing when the chosen list has no entry with this XNA.
@@ -279,7 +279,7 @@ Partial Public Class MainWindow
                 ' Column 5 must name a design group from the XN sheet. Any row that names none
                 ' aborts the whole read.
                 GroupName = SettingsSheet.Cells(r, 5).Value
-                Dim DsgnGp = DesignGroups.FirstOrDefault(Function(d) d.DesignatorNo = GroupName)
+                Dim DsgnGp = DesignGroups.FirstOrDefault(Function(d) d.GroupName = GroupName)
 
                 If DsgnGp IsNot Nothing Then
                     ' Column 52 holds the XN beam. An empty cell reads as Nothing and is rejected.

@@ -31,7 +31,7 @@ Partial Public Class MainWindow
                 End If
                 Dim line = Resources2.ResourceStrings.ReplacementText()
 
-                For Each member As Pat_IFC_Member In From TowerIFCMember In AppGlobals.ViewModel.TowerIFCMembers Where TowerIFCMember.GetMemberSegments.Count > dzc
+                For Each member As Pat_IFC_Member In From TowerIFCMember In AppGlobals.ViewModel.TowerIFCMembers Where TowerIFCMember.IFCSegments.Count > dzc
                     Dim currentMember = member
                     For Each segment As IFCMemberSegment In member.IFCSegments
                         writer.WriteLine(Resources2.ResourceStrings.SegmentStart())

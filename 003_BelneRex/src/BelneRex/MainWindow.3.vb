@@ -85,7 +85,7 @@ Partial Public Class MainWindow
             Return
         End If
 
-        Dim panelRow As MainViewModel.TowCombPanelsGrid = Global.MemberTopology.AppGlobals.ViewModel.TowCombSelected.TowCPanelsList?.FirstOrDefault(Function(A) A.ExtnPanelCode = searchKey)
+        Dim panelRow As MainViewModel.TowCombPanelsGrid = Global.MemberTopology.AppGlobals.ViewModel.TowCombSelected.TowCPanelsList?.FirstOrDefault(Function(A) A.TowPanel = searchKey)
         If panelRow Is Nothing Then
             Return
         End If

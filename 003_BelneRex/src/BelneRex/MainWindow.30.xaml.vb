@@ -114,7 +114,7 @@ Partial Public Class MainWindow
                 End If
 
                 'Add Prepared beam catalog profile to beam
-                curMember.AddProfileToTeklaModelBeam(AppGlobals.ViewModel.TeklaProfileList)
+                curMember.CreateBeamObject(AppGlobals.ViewModel.TeklaProfileList)
 
 
                 ' When connection mode is off, members only receive their catalog profile.

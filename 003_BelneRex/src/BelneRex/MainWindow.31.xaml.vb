@@ -72,7 +72,7 @@ Partial Public Class MainWindow
                     ' unrecognised values do nothing more.
                     Dim nextStep As String = result.ContinuationAction
                     If nextStep = AppSettingNames.ActionStartNew Then
-                        ApplicationCommands.New.Execute(Nothing, Me)
+                        ApplicationCommands.[New].Execute(Nothing, Me)
                     ElseIf nextStep = AppSettingNames.ActionSelectInput Then
                         ApplicationCommands.Open.Execute(Nothing, Me)
                     ElseIf nextStep = AppSettingNames.ActionRunCalculator Then

@@ -135,7 +135,7 @@ Partial Public Class MainWindow
 						' is chosen again.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.LeftCABody1P <> c.LeftCABody2P Then
 							Dim s = String.Format(pMsg_Combiform_Reinforcement_Panel_Error, g.ID, c.ID, c.LeftArm.PanelPattern, pBCA, pBCA, ex.Message)
-							AppGlobals.LoggerFor(IO.LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
+							AppGlobals.LoggerFor(LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
 							MsgBox(s, MsgBoxStyle.Critical, C_WARNING)
 							c.LeftArm.PanelPattern = C_NONE
 							LCAName.SelectedItem = Nothing
@@ -257,7 +257,7 @@ Partial Public Class MainWindow
 						' Same error handling as the left arm, with the right-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.RightCABody1P <> c.RightCABody2P Then
 							Dim s = String.Format(pMsg_RightCrossArm_Panel_Error, g.ID, c.ID, c.RightArm.PanelPattern, pBCA, pBCA, ex.Message)
-							AppGlobals.LoggerFor(IO.LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
+							AppGlobals.LoggerFor(LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
 							MsgBox(s, MsgBoxStyle.Critical, C_WARNING)
 							c.RightArm.PanelPattern = C_NONE
 							RCAName.SelectedItem = Nothing
@@ -364,7 +364,7 @@ Partial Public Class MainWindow
 						' Same error handling as the left arm, with the back-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.BackCABody1P <> c.BackCABody2P Then
 							Dim s = String.Format(pMsg_BackCrossArm_Panel_Error, g.ID, c.ID, c.BackArm.PanelPattern, pBCA, pBCA, ex.Message)
-							AppGlobals.LoggerFor(IO.LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
+							AppGlobals.LoggerFor(LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
 							MsgBox(s, MsgBoxStyle.Critical, C_WARNING)
 							c.BackArm.PanelPattern = C_NONE
 							BCAName.SelectedItem = Nothing
@@ -482,7 +482,7 @@ Partial Public Class MainWindow
 						' Same error handling as the left arm, with the front-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.FrontCABody1P <> c.FrontCABody2P Then
 							Dim s = String.Format(pMsg_FrontCrossArm_Panel_Error, g.ID, c.ID, c.FrontArm.PanelPattern, pBCA, pBCA, ex.Message)
-							AppGlobals.LoggerFor(IO.LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
+							AppGlobals.LoggerFor(LNG_LBL_SPECBOX_DATABASE_ERROR).Error(ex, s)
 							MsgBox(s, MsgBoxStyle.Critical, C_WARNING)
 							c.FrontArm.PanelPattern = C_NONE
 							FCAName.SelectedItem = Nothing
@@ -504,7 +504,7 @@ Partial Public Class MainWindow
 		End If
 
 		' The drawing is refreshed once after all requested arms. Callers pass False to skip it.
-		If refreshdrawing Then RefreshDrawing(True, True)
+		If refreshdrawing Then Me.RefreshDrawing(True, True)
 
 	End Sub
 End Class

@@ -28,10 +28,10 @@ Partial Public Class MainWindow
              And PanelGrid.LeftCAIP1 <> My.Resources.L_None And PanelGrid.LeftCAIP2 <> My.Resources.L_None Then
 
                 'Determine the threepoint peak coordinates if exists
-                Dim LCAIPNode1 As Pat_Node = PanelGrid.LeftCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.LeftCAIP1)
+                Dim LCAIPNode1 As Pat_Node = PanelGrid.LeftCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.LeftCAIP1)
                 ' FirstOrDefault gives Nothing for an unknown ID and the first match when IDs
                 ' repeat.
-                Dim LCAIPNode2 As Pat_Node = PanelGrid.LeftCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.LeftCAIP2)
+                Dim LCAIPNode2 As Pat_Node = PanelGrid.LeftCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.LeftCAIP2)
 
                 ' Both nodes must exist in the cross-arm grid of the same side. An ID that matches
                 ' no node is set to None below, so later calls fail the check above until a node
@@ -112,8 +112,8 @@ Partial Public Class MainWindow
              And PanelGrid.RightCAIP1 <> My.Resources.L_None And PanelGrid.RightCAIP2 <> My.Resources.L_None Then
 
                 'Determine the threepoint peak coordinates if exists
-                Dim RCAIPNode1 As Pat_Node = PanelGrid.RightCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.RightCAIP1)
-                Dim RCAIPNode2 As Pat_Node = PanelGrid.RightCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.RightCAIP2)
+                Dim RCAIPNode1 As Pat_Node = PanelGrid.RightCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.RightCAIP1)
+                Dim RCAIPNode2 As Pat_Node = PanelGrid.RightCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.RightCAIP2)
 
                 If RCAIPNode1 IsNot Nothing And RCAIPNode2 IsNot Nothing Then 'Found the three point coordinates
 
@@ -192,8 +192,8 @@ Partial Public Class MainWindow
             And PanelGrid.BackCAIP1 <> My.Resources.L_None And PanelGrid.BackCAIP2 <> My.Resources.L_None Then
 
                 'Determine the threepoint peak coordinates if exists
-                Dim BCAIPNode1 As Pat_Node = PanelGrid.BackCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.BackCAIP1)
-                Dim BCAIPNode2 As Pat_Node = PanelGrid.BackCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.BackCAIP2)
+                Dim BCAIPNode1 As Pat_Node = PanelGrid.BackCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.BackCAIP1)
+                Dim BCAIPNode2 As Pat_Node = PanelGrid.BackCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.BackCAIP2)
 
                 If BCAIPNode1 IsNot Nothing And BCAIPNode2 IsNot Nothing Then 'Found the three point coordinates
 
@@ -257,8 +257,8 @@ Partial Public Class MainWindow
              And PanelGrid.FrontCAIP1 <> My.Resources.L_None And PanelGrid.FrontCAIP2 <> My.Resources.L_None Then
 
                 'Determine the threepoint peak coordinates if exists
-                Dim FCAIPNode1 As Pat_Node = PanelGrid.FrontCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.FrontCAIP1)
-                Dim FCAIPNode2 As Pat_Node = PanelGrid.FrontCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.ID = PanelGrid.FrontCAIP2)
+                Dim FCAIPNode1 As Pat_Node = PanelGrid.FrontCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.FrontCAIP1)
+                Dim FCAIPNode2 As Pat_Node = PanelGrid.FrontCrossArmGrid.AllNodes.FirstOrDefault(Function(x) x.Name = PanelGrid.FrontCAIP2)
 
                 If FCAIPNode1 IsNot Nothing And FCAIPNode2 IsNot Nothing Then 'Found the three point coordinates
 

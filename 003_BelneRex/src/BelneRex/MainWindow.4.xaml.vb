@@ -719,7 +719,7 @@ Partial Public Class MainWindow
         ' Only extension panels, those with a non-blank ExtnPanelCode, can map to a leg comb, and
         ' the match is on ExtLegCombCode.
         Dim matchingCombs As List(Of MainViewModel.LegCombGrid) =
-        ViewModel.LegCombsList?.Where(Function(lc) lc.ExtLegCombCode = localPanel.ExtnPanelCode).ToList()
+        ViewModel.LegCombsList?.Where(Function(lc) lc.LegCode = localPanel.ExtnPanelCode).ToList()
 
         If matchingCombs Is Nothing OrElse matchingCombs.Count = 0 Then
             Return Nothing
@@ -732,7 +732,7 @@ Partial Public Class MainWindow
         ' Disambiguate using the selected tower-comb, if available
         If ViewModel.TowCombSelected IsNot Nothing AndAlso ViewModel.TowCombSelected.TowCPanelsList IsNot Nothing Then
             Dim chosen As MainViewModel.LegCombGrid =
-            matchingCombs.FirstOrDefault(Function(lc) lc.TowCPanelsList.Contains(ViewModel.TowCombSelected.TowCPanelsList))
+            matchingCombs.FirstOrDefault(Function(lc) ViewModel.TowCombSelected.TowCPanelsList.Any(Function(level) level.TowPanel = lc.LegCode))
             If chosen IsNot Nothing Then Return chosen
         End If
 

@@ -219,7 +219,7 @@ Private Shared Function BuildConnectionCommands(ByVal beam_num As Integer, ByVal
     Dim member_start As New Point3(primaryMember.StartX, primaryMember.StartY, primaryMember.StartZ, ResourceStrings.c())
     Dim member_end As New Point3(primaryMember.EndX, primaryMember.EndY, primaryMember.EndZ, ResourceStrings.c())
 
-    Dim axisVector3D As Vector3D = member_end - member_start
+    Dim axisVector3D As System.Windows.Media.Media3D.Vector3D = member_end - member_start
 
     ' 부부재(cuttingMember)의 PLAN VIEW 벡터 결정 (방향/panel id에 따라 L_PlaneVector/T_PlaneVector 전환)
     Dim useTPlane As Boolean
@@ -232,16 +232,16 @@ Private Shared Function BuildConnectionCommands(ByVal beam_num As Integer, ByVal
         useTPlane = True
     End If
 
-    Dim primaryT_Or_L_Vector3D As Vector3D = If(useTPlane, cuttingMember.T_PlaneVector, cuttingMember.L_PlaneVector)
-    Dim primaryNot_T_Or_L_Vector3D As Vector3D = If(useTPlane, cuttingMember.L_PlaneVector, cuttingMember.T_PlaneVector)
-    Dim cuttingAxisVector3D As New Vector3D(CDbl(cuttingMember.EndX - cuttingMember.StartX), CDbl(cuttingMember.EndY - cuttingMember.StartY), CDbl(cuttingMember.EndZ - cuttingMember.StartZ)) ' 부부재 축 벡터
+    Dim primaryT_Or_L_Vector3D As System.Windows.Media.Media3D.Vector3D = If(useTPlane, cuttingMember.T_PlaneVector, cuttingMember.L_PlaneVector)
+    Dim primaryNot_T_Or_L_Vector3D As System.Windows.Media.Media3D.Vector3D = If(useTPlane, cuttingMember.L_PlaneVector, cuttingMember.T_PlaneVector)
+    Dim cuttingAxisVector3D As New System.Windows.Media.Media3D.Vector3D(CDbl(cuttingMember.EndX - cuttingMember.StartX), CDbl(cuttingMember.EndY - cuttingMember.StartY), CDbl(cuttingMember.EndZ - cuttingMember.StartZ)) ' 부부재 축 벡터
     ' Vector from the primary start to the common point. It is zero when the two coincide.
-    Dim planVector3D As Vector3D = point - member_start ' 주부재 시작점에서 공통점을 향하는 벡터
+    Dim planVector3D As System.Windows.Media.Media3D.Vector3D = point - member_start ' 주부재 시작점에서 공통점을 향하는 벡터
 
     ' PlaneView 결정을 위한 후보 벡터 리스트입니다.
-    Dim restSearchTargets As New List(Of Vector3D)
+    Dim restSearchTargets As New List(Of System.Windows.Media.Media3D.Vector3D)
     restSearchTargets.AddRange({primaryT_Or_L_Vector3D, cuttingAxisVector3D, planVector3D, primaryNot_T_Or_L_Vector3D})
-    Dim PlaneView As Vector3D
+    Dim PlaneView As System.Windows.Media.Media3D.Vector3D
     ' Candidates go in a fixed order: the cutting member's chosen plane vector, its axis, the
     ' vector from the primary start to the common point, then its other plane vector. Reordering
     ' the list can change which plane view is picked.

@@ -201,7 +201,7 @@ Partial Public Class MainWindow
                 scope._scope.ResetPassCounts()
                 solver.ResetGeometryPassReason()
             Finally
-                LogChangedMembers(scope._scope.Diagnostics)
+                LogIFCGeometryPassSummary(scope._scope.Diagnostics)
             End Try
             Dim dependencyGraph As MemberDependencyGraph = BuildDependencyGraph(scope._scope)
             Dim replayed As Boolean = TryReplayMemberTopology(replayState, scope._context._logger, canonicalSet)
@@ -273,7 +273,7 @@ Partial Public Class MainWindow
         ownerClusters = New Dictionary(Of Pat_IFC_Member, List(Of Pat_IFC_Member))(IdentityComparer(Of Pat_IFC_Member).Instance)
         For Each member As Pat_IFC_Member In orderedMembers
             AddRawConnectionEdges(graph, scope._source, member)
-            AddMemberEdges(graph, member, scope._visited)
+            AddSpecialSurfaceAnchorEdges(graph, member, scope._visited)
             Dim owner As Pat_IFC_Member = member.B()
             If owner IsNot Nothing AndAlso Not ReferenceEquals(owner, member) AndAlso scope._visited.Contains(owner) Then
                 ' Edges run from the member depended on to the dependent member, here from the
@@ -379,7 +379,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Shared Sub AddTowerGroupEdges(graph As MemberDependencyGraph, resolver As ConnectionResolver, members As IEnumerable(Of Pat_IFC_Member), visited As HashSet(Of Pat_IFC_Member))
-        OffsetSolver.AddGroupEdges(graph, resolver, members)
+        OffsetSolver.AddEqualizerDependencies(graph, resolver, members)
     End Sub
 
 End Class

@@ -332,10 +332,10 @@ Partial Public Class MainWindow
         ' A negative groupIndex takes all groups. Only the first sample of each path index is
         ' kept, in ascending path index order.
         Dim points = (From q In result.Samples
-                      Where q.Source = source AndAlso (groupIndex < 0 OrElse q.GroupIndex = groupIndex)
-                      Group q By PathIndex = q.PathIndex Into Group
+                      Where q.Source = source AndAlso (groupIndex < 0 OrElse q.SwingIndex = groupIndex)
+                      Group q By PathIndex = q.BundleIndex Into Group
                       Order By PathIndex
-                      Select Group.First().Point).ToList
+                      Select Group.First().Position).ToList
 
         ' Returns Nothing instead of an empty list.
         Return If(points.Count > 0, points, Nothing)
@@ -345,7 +345,7 @@ Partial Public Class MainWindow
         If result Is Nothing OrElse Not result.IsResolved OrElse result.Paths Is Nothing Then Return Nothing
 
         Dim path = (From q In result.Paths
-                    Where q.Source = source AndAlso q.GroupIndex = groupIndex AndAlso q.PathIndex = pathIndex).FirstOrDefault
+                    Where q.Source = source AndAlso q.SwingIndex = groupIndex AndAlso q.BundleIndex = pathIndex).FirstOrDefault
 
         ' A path with 3 or fewer points returns Nothing.
         If path Is Nothing OrElse path.Points Is Nothing OrElse path.Points.Count <= 3 Then Return Nothing

@@ -456,7 +456,7 @@ Partial Public Class MainWindow
                     ' tower. The panel before it in TowerPanels is used for the width. A result of
                     ' 0 or -1 gives no previous panel, so thickness and drop stay 0 and each zone
                     ' end lies at Y 0 at the point's own X and Z.
-                    Dim ck1 As Integer = TowerPanels.FindIndex(Function(per) per.IsRemoved = False AndAlso per.Height > 0 AndAlso per.GetBoxAsPanel IsNot Nothing AndAlso per.GetBoxAsPanel.TowerIndex = towerIndx)
+                    Dim ck1 As Integer = TowerPanels.FindIndex(Function(per) per.IsRemoved = False AndAlso per.PanelHeight > 0 AndAlso per.GetBoxAsPanel IsNot Nothing AndAlso per.GetBoxAsPanel.TowerIndex = towerIndx)
                     Dim prevPanel As MainViewModel.PanelGrid = If(ck1 > 0, TowerPanels.Item(ck1 - 1), Nothing)
 
                     For Each syp In clrncSwingPoints

@@ -126,7 +126,7 @@ Partial Public Class MainWindow
 
                 ' Hold so the success message stays visible. Then end the session only if no newer
                 ' pick session has replaced it meanwhile.
-                Await Task.Delay(completedSession.HoldDelayMilliseconds)
+                Await System.Threading.Tasks.Task.Delay(completedSession.HoldDelayMilliseconds)
                 If Not ReferenceEquals(_BodyNodePickSession, completedSession) Then Return
                 EndBodyNodePick()
 
@@ -164,7 +164,7 @@ Partial Public Class MainWindow
             secondComboBox.SelectedValue = caption
             ShowNotification(completedSession.SuccessMessage, TimeSpan.FromMilliseconds(completedSession.HoldDelayMilliseconds), False)
 
-            Await Task.Delay(completedSession.HoldDelayMilliseconds)
+            Await System.Threading.Tasks.Task.Delay(completedSession.HoldDelayMilliseconds)
             ' Same guard as the single-node path, so a newer session is not torn down.
             If ReferenceEquals(_BodyNodePickSession, completedSession) Then EndBodyNodePick()
         End If

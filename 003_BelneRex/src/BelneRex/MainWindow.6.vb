@@ -25,10 +25,10 @@ Namespace BelneRex
                     ' For this shape the transverse and longitudinal values are kept equal. An
                     ' edit to either width column writes both.
                     If MemberTopology.AppGlobals.ViewModel.TowerShape = "STEPPED QUARTER ROUND" Then
-                        If CType(dt.Binding, Binding).Path.Path = NameOf(MainViewModel.SlopeGrid.ExtendBodySlopeWidthTransmission) Then
+                        If CType(dt.Binding, Binding).Path.Path = NameOf(MainViewModel.SlopeGrid.BwtText) Then
                             MemberTopology.AppGlobals.ViewModel.ExtnSlopesList(RowInd).BwtText = TB.Text
                             MemberTopology.AppGlobals.ViewModel.ExtnSlopesList(RowInd).BwlText = TB.Text
-                        ElseIf CType(dt.Binding, Binding).Path.Path = NameOf(MainViewModel.SlopeGrid.ExtendTopWidthTransmission) Then
+                        ElseIf CType(dt.Binding, Binding).Path.Path = NameOf(MainViewModel.SlopeGrid.TwtText) Then
                             MemberTopology.AppGlobals.ViewModel.ExtnSlopesList(RowInd).TwtText = TB.Text
                             MemberTopology.AppGlobals.ViewModel.ExtnSlopesList(RowInd).TwlText = TB.Text
                         End If

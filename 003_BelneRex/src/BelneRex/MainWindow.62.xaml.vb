@@ -296,7 +296,7 @@ Namespace BelneRex
             Public ResolvedFilter As Func(Of Pat_IFC_Member, Boolean)
 
             Friend Function RunSolve(report As RuleCatalog.ProgressReport) As RuleCatalog.PassResult
-                Return Host.RunGeometryPass(SolveSpec, report, ProgressSink, Nothing)
+                Return Host.RefreshIFCGeometry(SolveSpec, report, ProgressSink, Nothing)
             End Function
 
             Friend Function GetOrderedActiveMembers(members As IEnumerable(Of Pat_IFC_Member)) As List(Of Pat_IFC_Member)
@@ -304,7 +304,7 @@ Namespace BelneRex
             End Function
 
             Friend Function RunSolveWithMembers(report As RuleCatalog.ProgressReport, members As IReadOnlyList(Of Pat_IFC_Member)) As RuleCatalog.PassResult
-                Return Host.RunGeometryPass(SolveSpec, report, ProgressSink, members)
+                Return Host.RefreshIFCGeometry(SolveSpec, report, ProgressSink, members)
             End Function
 
             ''' <summary>

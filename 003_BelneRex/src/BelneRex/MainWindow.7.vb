@@ -34,7 +34,7 @@ Partial Class MainWindow
         ' makes an anchor shared between several roots contribute only once. Anchors that are
         ' equal but distinct instances are still each walked.
         If Anchor IsNot Nothing AndAlso VisitedAnchors.Add(Anchor) Then
-            Dim AnchorMember As Pat_IFC_Member = If(Anchor.AnchorMember Is Nothing, Nothing, Anchor.AnchorMember.ResolveMember())
+            Dim AnchorMember As Pat_IFC_Member = If(Anchor.AnchorMember Is Nothing, Nothing, Anchor.AnchorMember.GetResolvedLogicalGeometryOwner())
             ' Only anchor members inside the scope get an edge, and a member never gets an edge to
             ' itself.
             If AnchorMember IsNot Nothing AndAlso ScopeMembers.Contains(AnchorMember) AndAlso Not Object.ReferenceEquals(AnchorMember, Member) Then
@@ -143,7 +143,7 @@ Partial Class MainWindow
             Try
                 PublishTopologyProgress(TopologyProgress, PrepareRequest.ProgressStart, PrepareRequest.ProgressEnd, 0, PrepareRequest.ProgressHeader, Resources2.ResourceStrings.ResetProgressText())
                 For Each Member In OrderedMembers
-                    Member.ResetDerivedValues()
+                    Member.ResetAutomaticOffsets()
                 Next
                 CreateIFCSpecRowList(OrderedMembers)
             Finally

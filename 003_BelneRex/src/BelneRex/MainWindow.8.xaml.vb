@@ -27,7 +27,7 @@ Partial Public Class MainWindow
 
     Private Sub Item_Selected(sender As Object, e As Windows.RoutedEventArgs)
         If BlockHandlers Or AppGlobals.ViewModel Is Nothing Then Return
-        Dim CB As ComboBox = TryCast(sender, ComboBox)
+        Dim CB As System.Windows.Controls.ComboBox = TryCast(sender, System.Windows.Controls.ComboBox)
         Dim PGrid = TryCast(CB.DataContext, MainViewModel.PanelGrid)
 
         If CB IsNot Nothing And PGrid IsNot Nothing Then

@@ -190,7 +190,7 @@ Partial Public Class MainWindow
                     transformation.Lanes.SelectMany(Function(lane) lane.AffectedMemberNodeIDs),
                     StringComparer.OrdinalIgnoreCase)
                 Dim affectedMembers = MemberTopology.AppGlobals.ViewModel.TowerIFCMembers.
-                    Where(Function(member) affectedNodeIDs.Contains(member.NodeID)).
+                    Where(Function(member) affectedNodeIDs.Contains(member.TopologyNodeID)).
                     ToList()
                 ' Each affected node ID must match exactly one live member. A missing ID or a
                 ' case-insensitive duplicate NodeID changes the count and throws. The catch below
@@ -218,7 +218,7 @@ Partial Public Class MainWindow
                 ' The resolver is built from all live members. The affected ones are taken out and
                 ' passed to the pass separately.
                 mainGeometryOptions.RemoveMembers(affectedMembers)
-                A(
+                RefreshIFCGeometry(
                     mainGeometryOptions,
                     New RuleCatalog.ProgressReport(
                         IFCGeometryPassReason.MemberTopologyReplay,

@@ -38,6 +38,9 @@ Partial Public Class MainWindow
     Private Const C_NONE As String = ""
     Private Const C_OPENARM As String = "Open"
     Private Const C_RightCA As String = "RCA"
+    Private Const dzc As Integer = 0
+    Private Const Arm As String = "Arm"
+    Private Const LNG_LBL_SPECBOX_DATABASE_ERROR As String = "Spec box database error"
     Private Const C_VARWIDTH As String = "Variable Width"
     Private Const C_WARNING As String = "Warning"
     Private Const CharMaintAbort As String = "/"
@@ -337,7 +340,6 @@ Partial Public Class MainWindow
     Private Shared ReadOnly SourceDatabaseFilesPath As String = AppDataDir
     Private Shared ReadOnly TempBaseDir As String = IO.Path.GetTempPath()
 
-    Private IsExported As Boolean
 End Class
 
 ''' <summary>

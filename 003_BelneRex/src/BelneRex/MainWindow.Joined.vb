@@ -1,3 +1,5 @@
+Imports Resources2
+Imports RuleCatalog
 Imports AlreTor
 Imports System.Collections.ObjectModel
 Imports System.Windows.Input
@@ -24,6 +26,7 @@ Partial Public Class MainWindow
     Partial Friend NotInheritable Class ExcelDataLoader
         Public FirstRow As Integer
         Public FirstColumn As Integer
+        Public IsExported As Boolean
     End Class
 
     ''' <summary>
@@ -360,6 +363,251 @@ Partial Public Class MainWindow
         arm.Allmembers = New List(Of Pat_Member)(If(grid.AllMembers, New List(Of Pat_Member)))
         arm.AllSubMembers = New List(Of Pat_Member)(If(grid.AllSubMembers, New List(Of Pat_Member)))
         If grid.Views IsNot Nothing Then arm.Views = New List(Of Pat_View)(grid.Views)
+    End Sub
+
+    Partial Private Class SylezaProjectOpener
+        ''' <summary>
+        ''' Opens the Syleza job at ProjectPath (a new job unless KeepOpen) on the UI thread and
+        ''' hands it to the window. Item1: opened; Item2: an information (not an error) result;
+        ''' Item3: the project path; Item4: the host's last open error.
+        ''' </summary>
+        Public Function OpenProject() As Tuple(Of Boolean, Boolean, String, String)
+            Dim opened As Boolean = StartSylezaAPI.SylezaStart(Not KeepOpen, New String() {ProjectPath})
+            If opened Then Window.SylezaModel = StartSylezaAPI.GetSylezaJob()
+            Return Tuple.Create(opened, False, ProjectPath, If(opened, String.Empty, StartSylezaAPI.GetSylezaLastOpenError()))
+        End Function
+    End Class
+
+    Private Sub CmbWindLoad_GotFocus(sender As Object, e As RoutedEventArgs)
+        ' The focused wind-load combo makes its panel the selected one ("slope,panel" location).
+        Dim panel = TryCast(TryCast(sender, FrameworkElement)?.DataContext, MainViewModel.PanelGrid)
+        If panel Is Nothing OrElse String.IsNullOrEmpty(panel.Location) Then Return
+        Dim parts = Split(panel.Location, Coma)
+        If parts.Length < 2 Then Return
+        SlopeSelected = CInt(parts(0)) - 1
+        PanelSelected = CInt(parts(1)) - 1
+    End Sub
+
+    Private Sub cmbWindLoad_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
+        ' The binding stores the level; a user's choice marks the tower changed and redraws.
+        If BlockHandlers OrElse AppGlobals.ViewModel Is Nothing OrElse e.RemovedItems.Count = 0 Then Return
+        AppGlobals.ViewModel.IsSaveChanges = False
+        RefreshDrawing(True)
+    End Sub
+
+    ''' <summary>Collects the error stream of the run (RunProcessInBackground) and echoes it to the console.</summary>
+    Private NotInheritable Class OutputCapture
+        Public LogBuilder As System.Text.StringBuilder
+
+        Public Sub New(source As OutputCapture)
+            If source IsNot Nothing Then LogBuilder = source.LogBuilder
+        End Sub
+
+        Public Sub OnOutputReceived(sender As Object, e As DataReceivedEventArgs)
+            ' Nothing marks the end of the stream.
+            If e.Data Is Nothing Then Return
+            SyncLock LogBuilder
+                LogBuilder.AppendLine(e.Data)
+            End SyncLock
+            ConsoleOutputManager.AppendLine(e.Data)
+        End Sub
+    End Class
+
+    ''' <summary>Shows a failed run's message on the UI thread.</summary>
+    Private NotInheritable Class ErrorMessageDisplay
+        Public ErrorText As String
+
+        Public Sub New(source As ErrorMessageDisplay)
+            If source IsNot Nothing Then ErrorText = source.ErrorText
+        End Sub
+
+        Public Sub ShowErrorBox()
+            MessageBox.Show(ErrorText, AppGlobals.Title, MessageBoxButton.OK, MessageBoxImage.Error)
+        End Sub
+    End Class
+
+    ''' <summary>Shows the message of a run that could not start or ended abnormally, on the UI thread.</summary>
+    Private NotInheritable Class CriticalMessageDisplay
+        Public CriticalText As String
+
+        Public Sub New(source As CriticalMessageDisplay)
+            If source IsNot Nothing Then CriticalText = source.CriticalText
+        End Sub
+
+        Public Sub ShowCriticalBox()
+            MessageBox.Show(CriticalText, AppGlobals.Title, MessageBoxButton.OK, MessageBoxImage.Stop)
+        End Sub
+    End Class
+
+    ' The small state objects of MainWindow's methods (their lambdas and captured values), which no
+    ' piece defines; each holds what its method stores in it and does what its name says.
+
+    ''' <summary>Members of an incremental calculation; a changed member expands to its design group.</summary>
+    Private NotInheritable Class CalculationState
+        Public Members As List(Of Pat_IFC_Member)
+
+        Public Function FilterByDesignGroup(member As Pat_IFC_Member) As IEnumerable(Of Pat_IFC_Member)
+            If member Is Nothing Then Return Enumerable.Empty(Of Pat_IFC_Member)()
+            If member.DesignGroupData Is Nothing OrElse Members Is Nothing Then Return {member}
+            Return Members.Where(Function(m) m IsNot Nothing AndAlso m.DesignGroupData Is member.DesignGroupData)
+        End Function
+    End Class
+
+    ''' <summary>The window and the progress callback of a model rebuild.</summary>
+    Private NotInheritable Class LogContext
+        Public _window As MainWindow
+        Public _logger As Action(Of Integer, String, String)
+    End Class
+
+    ''' <summary>The resolver of a model rebuild; the offset solver's geometry pass and member order come from it.</summary>
+    Private NotInheritable Class RebuildScope
+        Public _context As LogContext
+        Public _scope As ConnectionResolver
+
+        Public Function Resolve(report As ProgressReport) As PassResult
+            Return _context._window.RefreshIFCGeometry(_scope, report, _context._logger)
+        End Function
+
+        Public Function GetOrderedMembers(members As IEnumerable(Of Pat_IFC_Member)) As List(Of Pat_IFC_Member)
+            Return _scope.OrderedActiveMembers
+        End Function
+    End Class
+
+    ''' <summary>The resolver and the member set a dependency graph is built over.</summary>
+    Private NotInheritable Class GraphBuildScope
+        Public _source As ConnectionResolver
+        Public _visited As HashSet(Of Pat_IFC_Member)
+
+        Public Sub New(previous As GraphBuildScope)
+            If previous IsNot Nothing Then
+                _source = previous._source
+                _visited = previous._visited
+            End If
+        End Sub
+
+        Public Function IsVisited(member As Pat_IFC_Member) As Boolean
+            Return member IsNot Nothing AndAlso _visited IsNot Nothing AndAlso _visited.Contains(member)
+        End Function
+
+        ''' <summary>The members the resolver finds at both ends of a member.</summary>
+        Public Function ConnectionsOf(member As Pat_IFC_Member) As IEnumerable(Of Pat_IFC_Member)
+            If member Is Nothing OrElse _source Is Nothing Then Return Enumerable.Empty(Of Pat_IFC_Member)()
+            Return _source.GetConnections(member, True).Concat(_source.GetConnections(member, False)) _
+                .Select(Function(connection) _source.FindMemberByConnection(connection)) _
+                .Where(Function(found) found IsNot Nothing AndAlso Not ReferenceEquals(found, member))
+        End Function
+    End Class
+
+    ''' <summary>The member whose offset source is looked up in its panel's source panel.</summary>
+    Private NotInheritable Class OffsetScope
+        Public _member As Pat_IFC_Member
+
+        Public Sub New(previous As OffsetScope)
+            If previous IsNot Nothing Then _member = previous._member
+        End Sub
+
+        Public Function PanelIdContains(panel As MainViewModel.PanelGrid) As Boolean
+            Return panel IsNot Nothing AndAlso Not String.IsNullOrEmpty(panel.PanelID) AndAlso
+                   _member?.PanelID IsNot Nothing AndAlso _member.PanelID.Contains(panel.PanelID)
+        End Function
+
+        ''' <summary>The source panel's member in the same place (same member number).</summary>
+        Public Function IsSameSideMember(candidate As Pat_IFC_Member) As Boolean
+            Return candidate IsNot Nothing AndAlso String.Equals(candidate.MemberNum, _member?.MemberNum, StringComparison.OrdinalIgnoreCase)
+        End Function
+    End Class
+
+    ''' <summary>Result node id to the source node ids of its replayed transform.</summary>
+    Private NotInheritable Class LookupContext
+        Public PanelsByType As Dictionary(Of String, List(Of String))
+
+        Public Sub New(previous As LookupContext)
+            If previous IsNot Nothing Then PanelsByType = previous.PanelsByType
+        End Sub
+    End Class
+
+    ''' <summary>The node ids that depend on one replayed source.</summary>
+    Private NotInheritable Class ExclusionFilter
+        Public PanelTypeIndex As LookupContext
+        Public PanelTypeNames As HashSet(Of String)
+
+        Public Sub New(previous As ExclusionFilter)
+            If previous IsNot Nothing Then
+                PanelTypeIndex = previous.PanelTypeIndex
+                PanelTypeNames = previous.PanelTypeNames
+            End If
+        End Sub
+
+        Public Function MatchesAnyName(nodeID As String) As Boolean
+            Return PanelTypeNames IsNot Nothing AndAlso nodeID IsNot Nothing AndAlso PanelTypeNames.Contains(nodeID)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A queued topology replay: the live member inputs of the replay state, carried through the
+    ''' replayed operations, are put back on the members (run inside RunWithOffsetRestore).
+    ''' </summary>
+    Private NotInheritable Class LoadClosure
+        Public _owner As MainWindow
+        Public _replayState As LiveReplayState
+        Public _members As IEnumerable(Of Pat_IFC_Member)
+        Public _key As CanonicalMemberSet
+
+        Public Sub ApplyMembers()
+            Dim snapshots = _replayState?.LiveInputSnapshots
+            If snapshots Is Nothing OrElse snapshots.Count = 0 Then Return
+            Dim seeds = PropagateReplayedSettings(snapshots, _replayState.TopologySnapshot, snapshots.Keys)
+            ApplyNodeSettingsToMembers(seeds, _members)
+        End Sub
+    End Class
+
+    ''' <summary>The member whose PLS name is looked up in the member infos.</summary>
+    Private NotInheritable Class MemberInfoMatch
+        Public _target As Pat_IFC_Member
+
+        Public Sub New(previous As MemberInfoMatch)
+            If previous IsNot Nothing Then _target = previous._target
+        End Sub
+
+        Public Function MatchesMemberInfo(info As MainViewModel.MemberInfo) As Boolean
+            Return info IsNot Nothing AndAlso String.Equals(info.PanelID, _target.PanelID, StringComparison.OrdinalIgnoreCase) AndAlso
+                   String.Equals(info.MemberNum, _target.MemberNum, StringComparison.OrdinalIgnoreCase)
+        End Function
+
+        ''' <summary>The same member in the side panel's other variant: the panel id without the side key A.</summary>
+        Public Function MatchesPanelVariantA(info As MainViewModel.MemberInfo) As Boolean
+            Return MatchesVariant(info, ResourceStrings.SidePanelKeyA())
+        End Function
+
+        Public Function MatchesPanelVariantB(info As MainViewModel.MemberInfo) As Boolean
+            Return MatchesVariant(info, ResourceStrings.SidePanelKeyB())
+        End Function
+
+        Private Function MatchesVariant(info As MainViewModel.MemberInfo, sideKey As String) As Boolean
+            If info Is Nothing OrElse String.IsNullOrEmpty(sideKey) Then Return False
+            Return String.Equals(info.PanelID, _target.PanelID.Replace(sideKey, String.Empty), StringComparison.OrdinalIgnoreCase) AndAlso
+                   String.Equals(info.MemberNum, _target.MemberNum, StringComparison.OrdinalIgnoreCase)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The geometry step of an IFC pass (BuildIFCGeometryItems): every active member in scope (all of
+    ''' them without a scope) becomes the resolver's current member and takes its geometry from its
+    ''' connected members; progress runs through [progressStart, progressEnd].
+    ''' With preserveUserTopologyPaths the caller has already skipped the pass reset, so the members
+    ''' keep their user topology paths.
+    ''' </summary>
+    Private Sub BuildMemberGeometry(progress As Action(Of Integer, String, String), header As String, progressStart As Integer, progressEnd As Integer,
+                                    members As List(Of Pat_IFC_Member), model As ConnectionResolver, scope As ISet(Of Pat_IFC_Member),
+                                    preserveUserTopologyPaths As Boolean)
+        If members Is Nothing Then Return
+        Dim inScope = members.Where(Function(m) m IsNot Nothing AndAlso (scope Is Nothing OrElse scope.Contains(m))).ToList()
+        For i As Integer = 0 To inScope.Count - 1
+            Dim member = inScope(i)
+            model?.SetCurrentMember(member)
+            member.SetGeometryFromUpdatedConnectedMembers(AppGlobals.ViewModel.TowerIFCMembers)
+            progress?.Invoke(progressStart + CInt(Math.Floor((i + 1) * CDec(progressEnd - progressStart) / Math.Max(1, inScope.Count))), header, member.Name)
+        Next
     End Sub
 
 End Class

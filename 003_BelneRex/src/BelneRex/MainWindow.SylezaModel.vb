@@ -49,7 +49,7 @@ Partial Public Class MainWindow
                 ' the bar.
                 CreateGADrawingProgress.ReportProgress(CInt((index + 1) * 100 / panelCount), Localization.Resources.lblCreateGADrawingProcess, generalArrangementList(index))
                 ' Members whose panel ID is the UNDEFINED part type get no drawing.
-                If generalArrangementList(index) = Pat_Member.ToString(PartType.UNDEFINED) Then Continue For
+                If generalArrangementList(index) = PartType.UNDEFINED.ToString() Then Continue For
 
                 Dim frontViewPoint1 As Decimal
                 Dim frontViewPoint2 As Decimal
@@ -283,7 +283,7 @@ Partial Public Class MainWindow
                     ' A SylezaID of 0 means no profile was made, and such a segment gets no family,
                     ' assembly or mark.
                     If (member_Segment.SylezaID <> 0) Then
-                        sylezaMemberFamilyValue = Pat_IFC_Member.GetSylezaMemberFamily(If(AppGlobals.ViewModel.MemberFamilyAssignmentType = Localization.Resources.TextBlockUseddlMemberNameAssignmentContent, SylezaMemberFamilyAssignmentType.SAME_AS_MEMBER_NAME, SylezaMemberFamilyAssignmentType.SAME_AS_MATERIAL),
+                        sylezaMemberFamilyValue = Pat_IFC_Member.GetSylezaMemberFamily(If(AppGlobals.ViewModel.MemberFamilyAssignmentType = Localization.Resources.TextBlockUseddlMemberNameAssignmentContent, SylezaMemberFamilyAssignmentType.Type2, SylezaMemberFamilyAssignmentType.Type1),
                                                                                      member.PanelID, member.Surface, member.MemDirection, member.MClass)
 
                         'Join profiles to the same family

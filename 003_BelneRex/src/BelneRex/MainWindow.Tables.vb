@@ -1,7 +1,7 @@
 Namespace BelneRex
 ' Texts and names MainWindow reads from these tables and no file defines (written for this build).
 ' Readable members hold plain values worked out from their names and callers (button names are the
-' names of MainWindow.xaml's elements); E2.eW is a hidden text and gives String.Empty.
+' names of MainWindow.xaml's elements; WPFElements gives the elements themselves); E2.eW is a hidden text and gives String.Empty.
 
 Friend NotInheritable Class ClearanceAttachments
     Private Sub New()
@@ -112,14 +112,51 @@ End Class
 Friend NotInheritable Class WPFElements
     Private Sub New()
     End Sub
-    Public Const CANameB As String = "BCAName"
-    Public Const CANameF As String = "FCAName"
-    Public Const CANameL As String = "LCAName"
-    Public Const CANameR As String = "RCAName"
-    Public Const ChkFInvert As String = "FCAInverted"
-    Public Const ChkInvert As String = "BCAInverted"
-    Public Const ChkLInvert As String = "LCAInverted"
-    Public Const ChkRInvert As String = "RCAInverted"
+    Private Shared ReadOnly Property Window As MainWindow
+        Get
+            Return TryCast(System.Windows.Application.Current?.MainWindow, MainWindow)
+        End Get
+    End Property
+    Public Shared ReadOnly Property CANameL As System.Windows.Controls.ComboBox
+        Get
+            Return Window?.LCAName
+        End Get
+    End Property
+    Public Shared ReadOnly Property CANameR As System.Windows.Controls.ComboBox
+        Get
+            Return Window?.RCAName
+        End Get
+    End Property
+    Public Shared ReadOnly Property CANameB As System.Windows.Controls.ComboBox
+        Get
+            Return Window?.BCAName
+        End Get
+    End Property
+    Public Shared ReadOnly Property CANameF As System.Windows.Controls.ComboBox
+        Get
+            Return Window?.FCAName
+        End Get
+    End Property
+    Public Shared ReadOnly Property ChkLInvert As System.Windows.Controls.CheckBox
+        Get
+            Return Window?.LCAInverted
+        End Get
+    End Property
+    Public Shared ReadOnly Property ChkRInvert As System.Windows.Controls.CheckBox
+        Get
+            Return Window?.RCAInverted
+        End Get
+    End Property
+    Public Shared ReadOnly Property ChkInvert As System.Windows.Controls.CheckBox
+        Get
+            Return Window?.BCAInverted
+        End Get
+    End Property
+    Public Shared ReadOnly Property ChkFInvert As System.Windows.Controls.CheckBox
+        Get
+            Return Window?.FCAInverted
+        End Get
+    End Property
 End Class
 
 Friend NotInheritable Class SharedMsgs
@@ -283,5 +320,18 @@ Public NotInheritable Class ContextMenuCommands
     Public Shared ReadOnly P_Insert As New System.Windows.Input.RoutedUICommand("Insert", "P_Insert", GetType(ContextMenuCommands))
     Public Shared ReadOnly P_Delete As New System.Windows.Input.RoutedUICommand("Delete", "P_Delete", GetType(ContextMenuCommands))
     Public Shared ReadOnly P_ShowAIPanels As New System.Windows.Input.RoutedUICommand("Show AI Panels", "P_ShowAIPanels", GetType(ContextMenuCommands))
+End Class
+End Namespace
+
+Namespace BelneRex
+''' <summary>The prompt MainWindow.19 shows before clearances are removed (bc.HB.UI_ClearanceRemove).</summary>
+Friend NotInheritable Class bc
+    Private Sub New()
+    End Sub
+    Friend NotInheritable Class HB
+        Private Sub New()
+        End Sub
+        Public Const UI_ClearanceRemove As String = "clearances"
+    End Class
 End Class
 End Namespace

@@ -172,7 +172,7 @@ Public Class ModifyFlangeWindow
 
         ' A fresh copy of every tower member in model order. Grid edits stay here until Update.
         UI_IFC_Members = New ObservableCollection(Of Short_IFC_Member)
-        For Each mb In GlobalProperties.VM.TowerIFCMembers
+        For Each mb In MemberTopology.AppGlobals.ViewModel.TowerIFCMembers
             UI_IFC_Members.Add(New Short_IFC_Member(mb.Name, mb.MClass, GetDirectionString(mb.FlangeDirection), mb.DesignGroupData.BoltDia,
                                                     mb.DesignGroupData.BoltCount, GetDirectionString(mb.DefaultFlangeDirection), mb.DefaultBoltDia, mb.DefaultBoltCount))
         Next
@@ -208,7 +208,7 @@ Public Class ModifyFlangeWindow
         For Each gm In UI_IFC_Members
             ' Rows are matched to model members by name, so TeklaName must stay equal to the
             ' member's Name.
-            Dim mb = GlobalProperties.VM.TowerIFCMembers.FirstOrDefault(Function(x) x.Name = gm.TeklaName)
+            Dim mb = MemberTopology.AppGlobals.ViewModel.TowerIFCMembers.FirstOrDefault(Function(x) x.Name = gm.TeklaName)
             mb.FlangeDirection = GetDirectionValue(gm.FlangeDirection)
             mb.DesignGroupData.BoltDia = gm.BoltDiameter
             mb.DesignGroupData.BoltCount = gm.BoltCount

@@ -31,7 +31,7 @@ Module Tekla_Drawings
         If tran_Ifcmembers.Any Then
             ' Connection identifiers are added after the member identifiers, skipping ones already
             ' present.
-            Dim tran_parts = New ArrayList(tran_Ifcmembers.Select(Function(x) x.BeamObj.Identifier).ToArray())
+            Dim tran_parts = New ArrayList(tran_Ifcmembers.Select(Function(x) x.TeklaBeamObj.Identifier).ToArray())
             For Each mbr In tran_Ifcmembers
                 For Each con In mbr.ConnectionIdentifiers
                     If Not tran_parts.Contains(con) Then tran_parts.Add(con)
@@ -39,7 +39,7 @@ Module Tekla_Drawings
             Next
             ' The normal comes from the first member of the whole list, not the first transverse
             ' one. The list cannot be empty here because a filtered member exists.
-            Dim HeightVector = New Vector(IFCMembers(0).T_NormalVector.X, IFCMembers(0).T_NormalVector.Y, IFCMembers(0).T_NormalVector.Z)
+            Dim HeightVector = New Vector(IFCMembers(0).T_OrthoVector.X, IFCMembers(0).T_OrthoVector.Y, IFCMembers(0).T_OrthoVector.Z)
             ' The origin sits at MinZ, so the view's Y range below is measured up from MinZ.
             Dim tran_cs = New CoordinateSystem With {.Origin = New Point(tran_Ifcmembers(0).StartX, tran_Ifcmembers(0).StartY, MinZ), .AxisX = New Vector(1.0, 0.0, 0.0)}
             tran_cs.AxisY = tran_cs.AxisX.Cross(HeightVector)
@@ -63,14 +63,14 @@ Module Tekla_Drawings
         ' Mirrors the transverse filter. It drops members marked "Tran" and keeps those with both
         ' ends at X <= 0.
         If long_Ifcmembers.Any Then
-            Dim longsparts = New ArrayList(long_Ifcmembers.Select(Function(y) y.BeamObj.Identifier).ToArray())
+            Dim longsparts = New ArrayList(long_Ifcmembers.Select(Function(y) y.TeklaBeamObj.Identifier).ToArray())
             For Each lmbr In long_Ifcmembers
                 For Each con In lmbr.ConnectionIdentifiers
                     If Not longsparts.Contains(con) Then longsparts.Add(con)
                 Next
             Next
 
-            Dim HeightVector = New Vector(IFCMembers(0).L_NormalVector.X, IFCMembers(0).L_NormalVector.Y, IFCMembers(0).L_NormalVector.Z)
+            Dim HeightVector = New Vector(IFCMembers(0).L_OrthoVector.X, IFCMembers(0).L_OrthoVector.Y, IFCMembers(0).L_OrthoVector.Z)
             Dim long_cs = New CoordinateSystem With {.Origin = New Point(long_Ifcmembers(0).StartX, long_Ifcmembers(0).StartY, MinZ), .AxisX = New Vector(0.0, 1.0, 0.0)}
             ' Unlike the transverse view, the cross product is negated here.
             long_cs.AxisY = long_cs.AxisX.Cross(HeightVector) * -1

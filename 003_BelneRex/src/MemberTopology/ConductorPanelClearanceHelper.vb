@@ -479,7 +479,7 @@ Namespace MemberTopology
 
                 ' Only tower samples lose sag plus allowance. Other roles keep their Z apart from
                 ' the offsets.
-                Dim appliedSag As Decimal = If(sample.Role = ConductorPointRole.Tower,
+                Dim appliedSag As Decimal = If(sample.Role = ConductorPointRole.SpanAttachment,
                                                sag + sagAllowance, 0D)
                 ' Example: Z 5.8, ground offset 0.5, additional offset 0.2, and a tower sample
                 ' with sag 0.3 and allowance 0.1 give 5.8 + 0.7 - 0.4 = 6.1.
@@ -529,7 +529,7 @@ Namespace MemberTopology
 
             Dim node As AlreTor.Pat_Node = Nothing
             ' A ghost node counts as not found.
-            If Not panel.TryFindNode(clearance.Clearance1P, node, Pat_Enums.NodeNameEnum.None,
+            If Not panel.TryFindNode(clearance.Clearance1P, node, Pat_Enums.NodeNameEnum.DefaultName,
                                      False) OrElse node.IsGhost Then
                 Return Nothing
             End If
@@ -553,7 +553,7 @@ Namespace MemberTopology
             Dim geometry As New ConductorGeometryResult With {.IsResolved = True}
             geometry.Samples.Add(New ConductorGeometrySample With {
                          .Position = New System.Windows.Media.Media3D.Vector3D(CDbl(node.x), CDbl(node.y), CDbl(node.z)),
-                         .Role = ConductorPointRole.Tower,
+                         .Role = ConductorPointRole.SpanAttachment,
                          .BundleIndex = -1,
                          .SwingIndex = -1,
                          .Source = ConductorGeometrySource.TowerClearance1P})

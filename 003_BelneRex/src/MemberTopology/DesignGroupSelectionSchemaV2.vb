@@ -312,6 +312,16 @@ Namespace MemberTopology
     End Class
 
     Friend NotInheritable Class TopologyView
+        ''' <summary>
+        ''' Every node ID the lane touches: sources, participants and outputs (a move lane has only
+        ''' participants). Written for this build: MainWindow.CADLink reads it.
+        ''' </summary>
+        Friend ReadOnly Property AffectedMemberNodeIDs As IEnumerable(Of String)
+            Get
+                Return SourceNodeIDs.Concat(ParticipantNodeIDs).Concat(OutputNodeIDs).Distinct(StringComparer.OrdinalIgnoreCase)
+            End Get
+        End Property
+
         Friend ReadOnly Property ParticipantMembers As IReadOnlyList(Of Pat_IFC_Member)
             Get
                 Return _participantMembers

@@ -224,7 +224,7 @@ Friend NotInheritable Class MemberSnapshot
     ''' Compare as a marker added plus its detail keys removed.
     ''' </summary>
     Private Shared Sub AppendIdentitySegment(_Builder As System.Text.StringBuilder, _Member As AlreTor.Pat_IFC_Member, _CoordinateTolerance As Decimal)
-        Dim _LeftRightCriticalOverreachOffsets As Tuple(Of Decimal?, Decimal?) = _Member.GetLeftRightCriticalOverreachOffsets()
+        Dim _LeftRightCriticalOverreachOffsets As Tuple(Of Decimal?, Decimal?) = _Member.CaptureSnapshot()
         ' A missing offset is written as a null value, so "no offset" and "zero offset"
         ' fingerprint differently.
         If _LeftRightCriticalOverreachOffsets.Item1.HasValue Then

@@ -483,6 +483,14 @@ Namespace MemberTopology
         End Function
 
         ''' <summary>
+        ''' Members that have design-group data, grouped by that design group (written for this build:
+        ''' the IFC viewer widens a selection to the whole design group through it).
+        ''' </summary>
+        Friend Shared Function GroupByDesignGroup(ByVal members As IEnumerable(Of Pat_IFC_Member)) As IEnumerable(Of IGrouping(Of DesignGroup, Pat_IFC_Member))
+            Return If(members, Enumerable.Empty(Of Pat_IFC_Member)()).Where(Function(item As Pat_IFC_Member) item?.DesignGroupData IsNot Nothing).GroupBy(Function(item As Pat_IFC_Member) item.DesignGroupData)
+        End Function
+
+        ''' <summary>
         ''' Families are mirrored copies of one member. Candidates are grouped by normalized name,
         ''' class and direction. Within a group each member joins the first chain whose first member
         ''' mirrors it, so the chain's first member is the only reference for that test. A chain
@@ -1845,7 +1853,7 @@ Namespace MemberTopology
 
             For Each entry As OffsetSnapshot In snapshot
                 If entry?.Member IsNot Nothing AndAlso restoredMembers.Contains(entry.Member) Then
-                    entry.Member.B(True)
+                    entry.Member.ClearThicknessRoutingOffsets(True)
                     entry.Member.UI_AxisStartOffset = entry.StartOffset
                     entry.Member.UI_AxisEndOffset = entry.EndOffset
                 End If

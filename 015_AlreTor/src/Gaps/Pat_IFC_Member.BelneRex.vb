@@ -22,6 +22,16 @@ Partial Public Class Pat_IFC_Member
         Return CreateTopologyCopies(sourceMap)
     End Function
 
+    ''' <summary>Puts back the automatic offsets taken by CaptureSnapshot (see ApplySnapshot).</summary>
+    Friend Sub A(ByVal snapshot As Tuple(Of Nullable(Of Decimal), Nullable(Of Decimal)))
+        ApplySnapshot(snapshot)
+    End Sub
+
+    ''' <summary>Groups of members joined by their connections (see FindJoinedMemberGroups).</summary>
+    Friend Shared Function A(ByVal memberList As IEnumerable(Of Pat_IFC_Member), ByVal connectionSource As Func(Of Pat_IFC_Member, Boolean, IEnumerable(Of IFCMemConnect))) As List(Of List(Of Pat_IFC_Member))
+        Return FindJoinedMemberGroups(memberList, connectionSource)
+    End Function
+
     ''' <summary>Whether the end has a resolved thickness routing source (see HasResolvedThicknessRoutingOffset).</summary>
     Friend Function B(ByVal isStart As Boolean) As Boolean
         Return HasResolvedThicknessRoutingOffset(isStart)

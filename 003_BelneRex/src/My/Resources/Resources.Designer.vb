@@ -1963,6 +1963,11 @@ Namespace My.Resources
                 Return ResourceManager.GetString("Label_Status", resourceCulture)
             End Get
         End Property
+        Friend ReadOnly Property Library() As Byte()
+            Get
+                Return CType(ResourceManager.GetObject("Library", resourceCulture), Byte())
+            End Get
+        End Property
         Friend ReadOnly Property Logger_UI() As String
             Get
                 Return ResourceManager.GetString("Logger_UI", resourceCulture)
