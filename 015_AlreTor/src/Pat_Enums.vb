@@ -3,6 +3,9 @@ Public Module Pat_Enums
         Istring = 1
         Vstring = 2
         Ystring = 3
+        ' Clearances to the conductor itself / entered by hand, with no insulator node (003 MainWindow.37).
+        isConductor
+        isManual
     End Enum
     Public Enum UnitSystemEnum
         Metric = 1

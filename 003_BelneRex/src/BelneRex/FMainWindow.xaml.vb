@@ -47,17 +47,17 @@ Partial Public Class MainWindow
             ' Nodes match within 0.00002. The first connected member touching either end decides,
             ' and the start node is tested before the end node.
             If connected.PG_StartNode.IsEqual(memberPart.PG_StartNode, 0.00002D) OrElse connected.PG_EndNode.IsEqual(memberPart.PG_StartNode, 0.00002D) Then
-                commonPoint = memberPart.PG_StartNode
+                commonPoint = New Point3(memberPart.PG_StartNode)
                 Exit For
             End If
             If connected.PG_StartNode.IsEqual(memberPart.PG_EndNode, 0.00002D) OrElse connected.PG_EndNode.IsEqual(memberPart.PG_EndNode, 0.00002D) Then
-                commonPoint = memberPart.PG_EndNode
+                commonPoint = New Point3(memberPart.PG_EndNode)
                 Exit For
             End If
         Next
         ' If no connected member touches an end, the start node is used, or the end node when the
         ' start node is Nothing.
-        If commonPoint Is Nothing Then commonPoint = If(memberPart.PG_StartNode, memberPart.PG_EndNode)
+        If commonPoint Is Nothing Then commonPoint = New Point3(If(memberPart.PG_StartNode, memberPart.PG_EndNode))
 
         ' Segment ends are matched with Equals, not the tolerant IsEqual used above.
         Dim touchesCommonPoint = Function(seg As IFCMemberSegment) seg IsNot Nothing AndAlso (seg.StartP.Equals(commonPoint) OrElse seg.EndP.Equals(commonPoint))

@@ -58,11 +58,28 @@ Partial Public Class MainViewModel
         Public ReadOnly Property Top As String = "T"
         Public ReadOnly Property TopVert As String = "TV"
 
+        ''' <summary>The panel's place as zero-based tower (slope) and panel indexes, read from its one-based
+        ''' slope,panel Location; Nothing when Location holds no such place.</summary>
+        Public ReadOnly Property GetBoxAsPanel As PanelBox
+            Get
+                Dim parts As String() = If(Location, String.Empty).Split(En_Comm.ENDk.ToCharArray())
+                Dim towerNo, panelNo As Integer
+                If parts.Length < 2 OrElse Not Integer.TryParse(parts(0).Trim(), towerNo) OrElse Not Integer.TryParse(parts(1).Trim(), panelNo) Then Return Nothing
+                Return New PanelBox With {.TowerIndex = towerNo - 1, .PanelIndex = panelNo - 1}
+            End Get
+        End Property
+
         ''' <summary>ReadTowerWorkbook's drawing step: builds the panel's geometry from the library and renders it.</summary>
         Public Sub Draw_Panels()
             CreateGeometry(My.Settings.DefLibPath)
             Render = True
         End Sub
+    End Class
+
+    ''' <summary>A panel's place in the tower list (see PanelGrid.GetBoxAsPanel).</summary>
+    Public NotInheritable Class PanelBox
+        Public Property TowerIndex As Integer
+        Public Property PanelIndex As Integer
     End Class
 
     ' Readable defaults and names the view model's settings fall back to (plain values from the names).

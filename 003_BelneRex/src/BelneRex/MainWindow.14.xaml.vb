@@ -101,9 +101,9 @@ Partial Public Class MainWindow
                 My.Resources.Leg_Corners.Save(ImagePath)
             ElseIf CType(sender, System.Windows.Controls.Button).Name = Resources2.ResourceStrings.ClearanceButtonName Then
                 If MemberTopology.AppGlobals.ViewModel.ClearanceTowerType = Resources2.ResourceStrings.SuspensionTowerType Then
-                    If MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.SuspensionVString Then
+                    If MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                         My.Resources.VString_Clearance.Save(ImagePath)
-                    ElseIf MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Y_String Then
+                    ElseIf MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
                         My.Resources.YString_Clearance.Save(ImagePath)
                     Else
                         My.Resources.Suspension_Clearance.Save(ImagePath)
@@ -112,9 +112,9 @@ Partial Public Class MainWindow
                     My.Resources.Tension_Clearance.Save(ImagePath)
                 End If
             ElseIf CType(sender, System.Windows.Controls.Button).Name = Resources2.ResourceStrings.SuspensionClearanceButtonName Then
-                If MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.SuspensionVString Then
+                If MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                     My.Resources.VString_Clearance.Save(ImagePath)
-                ElseIf MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Y_String Then
+                ElseIf MemberTopology.AppGlobals.ViewModel.SelectedClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
                     My.Resources.YString_Clearance.Save(ImagePath)
                 Else
                     My.Resources.Suspension_Clearance.Save(ImagePath)

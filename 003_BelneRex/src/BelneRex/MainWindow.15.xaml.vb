@@ -42,7 +42,7 @@ Partial Public Class MainWindow
 
             ' Updating back-end variables
             If arm.Name = ChkLCA.Name Then
-                panelpos = PanelPositionEnum.Left_Cross_Arm
+                panelpos = PanelPositionEnum.LCA
                 ' IsChecked is a nullable Boolean, and an indeterminate (Nothing) state counts as
                 ' False here. An indeterminate box therefore takes the Else branch and removes the
                 ' arm grid.
@@ -134,9 +134,9 @@ Partial Public Class MainWindow
                             ' The V or Y node list is picked by the ConductorClearance type of the
                             ' selected clearance entry. Changing that type later does not re-run
                             ' this defaulting.
-                            If AppGlobals.ViewModel.CmbLCAVInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbLCAVInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbLCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbLCAYInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbLCAYInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbLCAYInsulatorNodes.Last.Name
                             End If
                         End If
@@ -146,9 +146,9 @@ Partial Public Class MainWindow
                     ' the same last V or Y node.
                     If CmbLCAC3.SelectedValue Is Nothing Then
                         If panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).Clearance3P = GetValue("NONE") Then
-                            If AppGlobals.ViewModel.CmbLCAVInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbLCAVInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbLCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbLCAYInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbLCAYInsulatorNodes.Any And panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbLCAYInsulatorNodes.Last.Name
                             End If
                         End If
@@ -164,7 +164,7 @@ Partial Public Class MainWindow
             ElseIf arm.Name = ChkRCA.Name Then
                 ' The right branch follows the left one using the Right* members and controls.
                 ' Keep the four branches in step when changing one of them.
-                panelpos = PanelPositionEnum.Right_Cross_Arm
+                panelpos = PanelPositionEnum.RCA
                 If arm.IsChecked Then
                     panel.WithRightCrossArm = True
 
@@ -215,9 +215,9 @@ Partial Public Class MainWindow
                     End If
                     If CmbRCAC2.SelectedValue Is Nothing Then
                         If panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).Clearance2P = GetValue("NONE") Then
-                            If AppGlobals.ViewModel.CmbRCAVInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbRCAVInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbRCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbRCAYInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbRCAYInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbRCAYInsulatorNodes.Last.Name
                             End If
                         End If
@@ -225,9 +225,9 @@ Partial Public Class MainWindow
                     End If
                     If CmbRCAC3.SelectedValue Is Nothing Then
                         If panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).Clearance3P = GetValue("NONE") Then
-                            If AppGlobals.ViewModel.CmbRCAVInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbRCAVInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbRCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbRCAYInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbRCAYInsulatorNodes.Any And panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbRCAYInsulatorNodes.Last.Name
                             End If
                         End If
@@ -240,7 +240,7 @@ Partial Public Class MainWindow
                 End If
             ElseIf arm.Name = ChkBCA.Name Then
                 ' The back branch follows the left one using the Back* members and controls.
-                panelpos = PanelPositionEnum.Back_Cross_Arm
+                panelpos = PanelPositionEnum.BCA
                 If arm.IsChecked Then
                     panel.WithBackCrossArm = True
 
@@ -288,9 +288,9 @@ Partial Public Class MainWindow
                     End If
                     If CmbBCAC2.SelectedValue Is Nothing Then
                         If panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).Clearance2P = GetValue("NONE") Then
-                            If AppGlobals.ViewModel.CmbBCAVInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbBCAVInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbBCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbBCAYInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbBCAYInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbBCAYInsulatorNodes.Last.Name
                             End If
                         End If
@@ -298,9 +298,9 @@ Partial Public Class MainWindow
                     End If
                     If CmbBCAC3.SelectedValue Is Nothing Then
                         If panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).Clearance3P = GetValue("NONE") Then
-                            If AppGlobals.ViewModel.CmbBCAVInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbBCAVInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbBCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbBCAYInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbBCAYInsulatorNodes.Any And panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbBCAYInsulatorNodes.Last.Name
                             End If
                         End If
@@ -313,7 +313,7 @@ Partial Public Class MainWindow
                 End If
             ElseIf arm.Name = ChkFCA.Name Then
                 ' The front branch follows the left one using the Front* members and controls.
-                panelpos = PanelPositionEnum.Front_Cross_Arm
+                panelpos = PanelPositionEnum.FCA
                 If arm.IsChecked Then
                     panel.WithFrontCrossArm = True
 
@@ -361,9 +361,9 @@ Partial Public Class MainWindow
                     End If
                     If CmbFCAC2.SelectedValue Is Nothing Then
                         If panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).Clearance2P = GetValue("NONE") Then
-                            If AppGlobals.ViewModel.CmbFCAVInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbFCAVInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbFCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbFCAYInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbFCAYInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).Clearance2P = AppGlobals.ViewModel.CmbFCAYInsulatorNodes.Last.Name
                             End If
                         End If
@@ -371,9 +371,9 @@ Partial Public Class MainWindow
                     End If
                     If CmbFCAC3.SelectedValue Is Nothing Then
                         If panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).Clearance3P = GetValue("NONE") Then
-                            If AppGlobals.ViewModel.CmbFCAVInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.V_Insulator Then
+                            If AppGlobals.ViewModel.CmbFCAVInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                 panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbFCAVInsulatorNodes.Last.Name
-                            ElseIf AppGlobals.ViewModel.CmbFCAYInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Y_Insulator Then
+                            ElseIf AppGlobals.ViewModel.CmbFCAYInsulatorNodes.Any And panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                 panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).Clearance3P = AppGlobals.ViewModel.CmbFCAYInsulatorNodes.Last.Name
                             End If
                         End If

@@ -59,7 +59,7 @@ Partial Public Class MainWindow
         Select Case HCB.Name
             Case WPFElements.CANameL.Name
 
-                posIndex = Pat_Enums.PanelPositionEnum.LeftCrossArm
+                posIndex = Pat_Enums.PanelPositionEnum.LCA
                 pan.LeftArm.PanelPattern = HCB.SelectedItem
                 pan.LeftArm.PanelType = panType
                 AppGlobals.ViewModel.IsLeftCANameSelected = True
@@ -168,7 +168,7 @@ Partial Public Class MainWindow
             ' The right, back and front cases repeat the left case with their own controls and
             ' Slope fields. A change to one case needs the same change in the other three.
             Case WPFElements.CANameR.Name
-                posIndex = Pat_Enums.PanelPositionEnum.RightCrossArm
+                posIndex = Pat_Enums.PanelPositionEnum.RCA
 
                 pan.RightArm.PanelPattern = HCB.SelectedItem
                 pan.RightArm.PanelType = panType
@@ -261,7 +261,7 @@ Partial Public Class MainWindow
                 End If
             ' The back arm uses the B-prefixed controls and BSlope fields.
             Case WPFElements.CANameB.Name
-                posIndex = Pat_Enums.PanelPositionEnum.BackCrossArm
+                posIndex = Pat_Enums.PanelPositionEnum.BCA
                 pan.BackArm.PanelPattern = HCB.SelectedItem
                 pan.BackArm.PanelType = panType
                 AppGlobals.ViewModel.IsBackCANameSelected = True
@@ -354,7 +354,7 @@ Partial Public Class MainWindow
                 End If
             ' The front arm uses the F-prefixed controls and FSlope fields.
             Case WPFElements.CANameF.Name
-                posIndex = Pat_Enums.PanelPositionEnum.FrontCrossArm
+                posIndex = Pat_Enums.PanelPositionEnum.FCA
 
                 pan.FrontArm.PanelPattern = HCB.SelectedItem
                 pan.FrontArm.PanelType = panType
@@ -476,16 +476,16 @@ Partial Public Class MainWindow
         ' The arm is chosen by comparing the checkbox Name with the WPFElements control names.
         If HCB.Name = WPFElements.ChkLInvert.Name Then
             panel.LeftArm.IsInverted = CType(HCB.IsChecked, Boolean)
-            posIndex = Pat_Enums.PanelPositionEnum.LeftCrossArm
+            posIndex = Pat_Enums.PanelPositionEnum.LCA
         ElseIf HCB.Name = WPFElements.ChkRInvert.Name Then
             panel.RightArm.IsInverted = CType(HCB.IsChecked, Boolean)
-            posIndex = Pat_Enums.PanelPositionEnum.RightCrossArm
+            posIndex = Pat_Enums.PanelPositionEnum.RCA
         ElseIf HCB.Name = WPFElements.ChkInvert.Name Then
             panel.BackArm.IsInverted = CType(HCB.IsChecked, Boolean)
-            posIndex = Pat_Enums.PanelPositionEnum.BackCrossArm
+            posIndex = Pat_Enums.PanelPositionEnum.BCA
         ElseIf HCB.Name = WPFElements.ChkFInvert.Name Then
             panel.FrontArm.IsInverted = CType(HCB.IsChecked, Boolean)
-            posIndex = Pat_Enums.PanelPositionEnum.FrontCrossArm
+            posIndex = Pat_Enums.PanelPositionEnum.FCA
         End If
 
 

@@ -26,16 +26,16 @@ Partial Public Class MainWindow
         Dim Position As PanelPositionEnum
         If chk.Name = "chkCAMirrorLeft" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftArm.IsMirrored = chk.IsChecked.Value
-            Position = PanelPositionEnum.L
+            Position = PanelPositionEnum.LCA
         ElseIf chk.Name = "chkCAMirrorRight" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).RightArm.IsMirrored = chk.IsChecked.Value
-            Position = PanelPositionEnum.R
+            Position = PanelPositionEnum.RCA
         ElseIf chk.Name = "chkCAMirrorBack" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).BackArm.IsMirrored = chk.IsChecked.Value
-            Position = PanelPositionEnum.B
+            Position = PanelPositionEnum.BCA
         ElseIf chk.Name = "chkCAMirrorFront" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).FrontArm.IsMirrored = chk.IsChecked.Value
-            Position = PanelPositionEnum.F
+            Position = PanelPositionEnum.FCA
         End If
         BuildCrossArms(ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), ViewModel.SlopesList(SlopeSelected), True, Position)
     End Sub
@@ -55,7 +55,7 @@ Partial Public Class MainWindow
             ' marked unsaved but nothing is stored or refreshed.
             If .WithLeftCrossArm AndAlso chk.Name = "chkCAWind-Leftpanel1" Then
                 .LeftArm.WindLoadAtTip = chk.IsChecked.Value
-                RefreshArmWindLoad(CurPanel, PanelPositionEnum.L, chk.IsChecked.Value)
+                RefreshArmWindLoad(CurPanel, PanelPositionEnum.LCA, chk.IsChecked.Value)
                 If .WithRightCrossArm Then
                     ' Only the clicked arm's WindLoadAtTip is stored; the paired arm gets its
                     ' nodes refreshed with the same value. When either arm has three or fewer
@@ -65,46 +65,46 @@ Partial Public Class MainWindow
                         ' The third basic nodes decide this: paired arms follow each other only
                         ' when these z values are exactly equal.
                         If .LeftCrossArmGrid.BasicNodes(2).z = .RightCrossArmGrid.BasicNodes(2).z Then
-                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.R, chk.IsChecked.Value)
+                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.RCA, chk.IsChecked.Value)
                         End If
                     Else
-                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.R, chk.IsChecked.Value)
+                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.RCA, chk.IsChecked.Value)
                     End If
                 End If
             ElseIf .WithRightCrossArm AndAlso chk.Name = "chkCAWind-Rightpanel1" Then
                 .RightArm.WindLoadAtTip = chk.IsChecked.Value
-                RefreshArmWindLoad(CurPanel, PanelPositionEnum.R, chk.IsChecked.Value)
+                RefreshArmWindLoad(CurPanel, PanelPositionEnum.RCA, chk.IsChecked.Value)
                 If .WithLeftCrossArm Then
                     If .LeftCrossArmGrid.BasicNodes.Count > 2 And .RightCrossArmGrid.BasicNodes.Count > 2 Then
                         If .LeftCrossArmGrid.BasicNodes(2).z = .RightCrossArmGrid.BasicNodes(2).z Then
-                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.L, chk.IsChecked.Value)
+                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.LCA, chk.IsChecked.Value)
                         End If
                     Else
-                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.L, chk.IsChecked.Value)
+                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.LCA, chk.IsChecked.Value)
                     End If
                 End If
             ElseIf .WithBackCrossArm AndAlso chk.Name = "chkCAWind-Backpanel1" Then
                 .BackArm.WindLoadAtTip = chk.IsChecked.Value
-                RefreshArmWindLoad(CurPanel, PanelPositionEnum.B, chk.IsChecked.Value)
+                RefreshArmWindLoad(CurPanel, PanelPositionEnum.BCA, chk.IsChecked.Value)
                 If .WithFrontCrossArm Then
                     If .BackCrossArmGrid.BasicNodes.Count > 2 And .FrontCrossArmGrid.BasicNodes.Count > 2 Then
                         If .BackCrossArmGrid.BasicNodes(2).z = .FrontCrossArmGrid.BasicNodes(2).z Then
-                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.F, chk.IsChecked.Value)
+                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.FCA, chk.IsChecked.Value)
                         End If
                     Else
-                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.F, chk.IsChecked.Value)
+                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.FCA, chk.IsChecked.Value)
                     End If
                 End If
             ElseIf .WithFrontCrossArm AndAlso chk.Name = "chkCAWind-Frontpanel1" Then
                 .FrontArm.WindLoadAtTip = chk.IsChecked.Value
-                RefreshArmWindLoad(CurPanel, PanelPositionEnum.F, chk.IsChecked.Value)
+                RefreshArmWindLoad(CurPanel, PanelPositionEnum.FCA, chk.IsChecked.Value)
                 If .WithBackCrossArm Then
                     If .BackCrossArmGrid.BasicNodes.Count > 2 And .FrontCrossArmGrid.BasicNodes.Count > 2 Then
                         If .BackCrossArmGrid.BasicNodes(2).z = .FrontCrossArmGrid.BasicNodes(2).z Then
-                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.B, chk.IsChecked.Value)
+                            RefreshArmWindLoad(CurPanel, PanelPositionEnum.BCA, chk.IsChecked.Value)
                         End If
                     Else
-                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.B, chk.IsChecked.Value)
+                        RefreshArmWindLoad(CurPanel, PanelPositionEnum.BCA, chk.IsChecked.Value)
                     End If
                 End If
             End If
@@ -123,28 +123,28 @@ Partial Public Class MainWindow
         With ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected)
             If cmb.Name = "cmbCABody1PPointLeft" Then
                 .LeftCABody1P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.L
+                Position = PanelPositionEnum.LCA
             ElseIf cmb.Name = "cmbCABody2PPointLeft" Then
                 .LeftCABody2P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.L
+                Position = PanelPositionEnum.LCA
             ElseIf cmb.Name = "cmbCABody1PPointRight" Then
                 .RightCABody1P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.R
+                Position = PanelPositionEnum.RCA
             ElseIf cmb.Name = "cmbCABody2PPointRight" Then
                 .RightCABody2P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.R
+                Position = PanelPositionEnum.RCA
             ElseIf cmb.Name = "cmbCABody1PPointBack" Then
                 .BackCABody1P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.B
+                Position = PanelPositionEnum.BCA
             ElseIf cmb.Name = "cmbCABody2PPointBack" Then
                 .BackCABody2P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.B
+                Position = PanelPositionEnum.BCA
             ElseIf cmb.Name = "cmbCABody1PPointFront" Then
                 .FrontCABody1P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.F
+                Position = PanelPositionEnum.FCA
             ElseIf cmb.Name = "cmbCABody2PPointFront" Then
                 .FrontCABody2P = CStr(cmb.SelectedValue)
-                Position = PanelPositionEnum.F
+                Position = PanelPositionEnum.FCA
             End If
         End With
 

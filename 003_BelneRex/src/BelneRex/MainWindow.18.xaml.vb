@@ -65,31 +65,31 @@ Partial Public Class MainWindow
         ' grid. j picks the horizontal beam, whose nodes live on the panel itself.
         If InStr(CASelectedTextBox.Name, CAFieldTag.f) Then
             Arm = SelectedPanel.LeftArm
-            rpd = PanelPositionEnum.LCACB
+            rpd = PanelPositionEnum.LCA
             LenTxt = TxtLCACLen
             AngTxt = TxtLCACAng
             Panel = SelectedPanel.LeftCrossArmGrid
         ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.g) Then
             Arm = SelectedPanel.RightArm
-            rpd = PanelPositionEnum.RCACB
+            rpd = PanelPositionEnum.RCA
             LenTxt = TxtRCACLen
             AngTxt = TxtRCACAng
             Panel = SelectedPanel.RightCrossArmGrid
         ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.h) Then
             Arm = SelectedPanel.BackArm
-            rpd = PanelPositionEnum.BCACB
+            rpd = PanelPositionEnum.BCA
             LenTxt = TxtBCACLen
             AngTxt = TxtBCACAng
             Panel = SelectedPanel.BackCrossArmGrid
         ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.i) Then
             Arm = SelectedPanel.FrontArm
-            rpd = PanelPositionEnum.FCACB
+            rpd = PanelPositionEnum.FCA
             LenTxt = TxtFCACLen
             AngTxt = TxtFCACAng
             Panel = SelectedPanel.FrontCrossArmGrid
         ElseIf InStr(CASelectedTextBox.Name, CAFieldTag.j) Then
             Arm = SelectedPanel.HorzBeamArm
-            rpd = PanelPositionEnum.HzCB
+            rpd = PanelPositionEnum.Horz
             LenTxt = TxtHzCLen
             AngTxt = TxtHzCAng
             ' For the horizontal beam, node lookups below search the panel itself rather than a

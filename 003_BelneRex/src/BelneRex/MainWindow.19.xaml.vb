@@ -32,7 +32,7 @@ Partial Public Class MainWindow
             ' The sender is matched on exact Name equality here. The clearance handlers match on a
             ' substring of the name instead.
             If BtnAutoEndW.Name = AppGlobals.LCA.Name Then
-                Position = Pat_Enums.PanelPositionEnum.LeftArm
+                Position = Pat_Enums.PanelPositionEnum.LCA
                 dTipZDependent = SelectedPanel.LeftArm.TipHeight
                 ' For an inverted arm the tip height counts from the other end of the bay, so it
                 ' is mirrored. With a bay of 10 and a tip height of 4, the height used is 6.
@@ -46,7 +46,7 @@ Partial Public Class MainWindow
                 AppGlobals.ViewModel.SlopesList(Me.SlopeSelected).PanelsList(Me.PanelSelected).LeftArm.IsEndWidthAuto = True
                 LCAEndWidth.Text = CStr(SelectedPanel.LeftArm.EndWidth)
             ElseIf BtnAutoEndW.Name = AppGlobals.RCA.Name Then
-                Position = Pat_Enums.PanelPositionEnum.RightArm
+                Position = Pat_Enums.PanelPositionEnum.RCA
                 dTipZDependent = SelectedPanel.RightArm.TipHeight
                 If SelectedPanel.RightArm.IsInverted Then
                     dTipZDependent = dBayZ - dTipZDependent
@@ -55,7 +55,7 @@ Partial Public Class MainWindow
                 SelectedPanel.RightArm.IsEndWidthAuto = True
                 RCAEndWidth.Text = CStr(SelectedPanel.RightArm.EndWidth)
             ElseIf BtnAutoEndW.Name = AppGlobals.BCA.Name Then
-                Position = Pat_Enums.PanelPositionEnum.BackArm
+                Position = Pat_Enums.PanelPositionEnum.BCA
                 dTipZDependent = SelectedPanel.BackArm.TipHeight
                 If SelectedPanel.BackArm.IsInverted Then
                     dTipZDependent = dBayZ - dTipZDependent
@@ -65,7 +65,7 @@ Partial Public Class MainWindow
                 SelectedPanel.BackArm.IsEndWidthAuto = True
                 BCAEndWidth.Text = CStr(SelectedPanel.BackArm.EndWidth)
             ElseIf BtnAutoEndW.Name = AppGlobals.FCA.Name Then
-                Position = Pat_Enums.PanelPositionEnum.FrontArm
+                Position = Pat_Enums.PanelPositionEnum.FCA
                 dTipZDependent = SelectedPanel.FrontArm.TipHeight
                 If SelectedPanel.FrontArm.IsInverted Then
                     dTipZDependent = dBayZ - dTipZDependent
@@ -101,16 +101,16 @@ Partial Public Class MainWindow
         AppGlobals.ViewModel.IsSaveChanges = False
         If ChkBWTW.Name = AppGlobals.LCA.oName Then
             AppGlobals.ViewModel.SlopesList(Me.SlopeSelected).PanelsList(Me.PanelSelected).LeftArm.OArmSlope.BotWbasedonTopW = ChkBWTW.IsChecked.Value
-            Position = Pat_Enums.PanelPositionEnum.LeftArm
+            Position = Pat_Enums.PanelPositionEnum.LCA
         ElseIf ChkBWTW.Name = AppGlobals.RCA.oName Then
             AppGlobals.ViewModel.SlopesList(Me.SlopeSelected).PanelsList(Me.PanelSelected).RightArm.OArmSlope.BotWbasedonTopW = ChkBWTW.IsChecked.Value
-            Position = Pat_Enums.PanelPositionEnum.RightArm
+            Position = Pat_Enums.PanelPositionEnum.RCA
         ElseIf ChkBWTW.Name = AppGlobals.BCA.oName Then
             AppGlobals.ViewModel.SlopesList(Me.SlopeSelected).PanelsList(Me.PanelSelected).BackArm.OArmSlope.BotWbasedonTopW = ChkBWTW.IsChecked.Value
-            Position = Pat_Enums.PanelPositionEnum.BackArm
+            Position = Pat_Enums.PanelPositionEnum.BCA
         ElseIf ChkBWTW.Name = AppGlobals.FCA.oName Then
             AppGlobals.ViewModel.SlopesList(Me.SlopeSelected).PanelsList(Me.PanelSelected).FrontArm.OArmSlope.BotWbasedonTopW = ChkBWTW.IsChecked.Value
-            Position = Pat_Enums.PanelPositionEnum.FrontArm
+            Position = Pat_Enums.PanelPositionEnum.FCA
         End If
         BuildCrossArms(AppGlobals.ViewModel.SlopesList(Me.SlopeSelected).PanelsList(Me.PanelSelected), AppGlobals.ViewModel.SlopesList(Me.SlopeSelected), True, Position)
     End Sub
@@ -180,35 +180,35 @@ Partial Public Class MainWindow
             CAInsulatorL1P = AppGlobals.ViewModel.CmbLCAInsulatorNodes
             CAInsulatorV1P = AppGlobals.ViewModel.CmbLCAVInsulatorNodes
             CAInsulatorY1P = AppGlobals.ViewModel.CmbLCAYInsulatorNodes
-            Position = Pat_Enums.PanelPositionEnum.LeftArm
+            Position = Pat_Enums.PanelPositionEnum.LCA
         ElseIf InStr(TxtCAnC.Name, AppGlobals.RCA.Conductor) <> 0 Then
             CrossArm = SelectedPanel.RightArm
             CmbConductor = CmbRCAClID
             CAInsulatorL1P = AppGlobals.ViewModel.CmbRCAInsulatorNodes
             CAInsulatorV1P = AppGlobals.ViewModel.CmbRCAVInsulatorNodes
             CAInsulatorY1P = AppGlobals.ViewModel.CmbRCAYInsulatorNodes
-            Position = Pat_Enums.PanelPositionEnum.RightArm
+            Position = Pat_Enums.PanelPositionEnum.RCA
         ElseIf InStr(TxtCAnC.Name, AppGlobals.BCA.Conductor) <> 0 Then
             CrossArm = SelectedPanel.BackArm
             CmbConductor = CmbBCAClID
             CAInsulatorL1P = AppGlobals.ViewModel.CmbBCAInsulatorNodes
             CAInsulatorV1P = AppGlobals.ViewModel.CmbBCAVInsulatorNodes
             CAInsulatorY1P = AppGlobals.ViewModel.CmbBCAYInsulatorNodes
-            Position = Pat_Enums.PanelPositionEnum.BackArm
+            Position = Pat_Enums.PanelPositionEnum.BCA
         ElseIf InStr(TxtCAnC.Name, AppGlobals.FCA.Conductor) <> 0 Then
             CrossArm = SelectedPanel.FrontArm
             CmbConductor = CmbFCAClID
             CAInsulatorL1P = AppGlobals.ViewModel.CmbFCAInsulatorNodes
             CAInsulatorV1P = AppGlobals.ViewModel.CmbFCAVInsulatorNodes
             CAInsulatorY1P = AppGlobals.ViewModel.CmbFCAYInsulatorNodes
-            Position = Pat_Enums.PanelPositionEnum.FrontArm
+            Position = Pat_Enums.PanelPositionEnum.FCA
         ElseIf InStr(TxtCAnC.Name, AppGlobals.Horz.Conductor) <> 0 Then
             CrossArm = SelectedPanel.HorzBeamArm
             CmbConductor = CmbHzClID
             CAInsulatorL1P = AppGlobals.ViewModel.CmbHorzInsulatorNodes
             CAInsulatorV1P = AppGlobals.ViewModel.CmbHorzVInsulatorNodes
             CAInsulatorY1P = AppGlobals.ViewModel.CmbHorzYInsulatorNodes
-            Position = Pat_Enums.PanelPositionEnum.HorzBeamArm
+            Position = Pat_Enums.PanelPositionEnum.Horz
         End If
         ' The prompt appears only when shrinking. Answering No puts the spinner back and leaves
         ' the list untouched.
@@ -234,8 +234,8 @@ Partial Public Class MainWindow
                         .ClrID = CrossArm.ClearanceList.Count + 1,
                         .ConductorClearance = AppGlobals.ViewModel.UI_ClearanceList(0),
                         .Clearance1P = If(CAInsulatorL1P.Any, CAInsulatorL1P.First.Name, String.Empty),
-                        .Clearance2P = If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Zstring AndAlso CAInsulatorV1P.Any, CAInsulatorV1P.Last.Name, If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring AndAlso CAInsulatorY1P.Any, CAInsulatorY1P.Last.Name, String.Empty)),
-                        .Clearance3P = If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Zstring AndAlso CAInsulatorV1P.Any, CAInsulatorV1P.Last.Name, If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring AndAlso CAInsulatorY1P.Any, CAInsulatorY1P.Last.Name, String.Empty))})
+                        .Clearance2P = If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring AndAlso CAInsulatorV1P.Any, CAInsulatorV1P.Last.Name, If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring AndAlso CAInsulatorY1P.Any, CAInsulatorY1P.Last.Name, String.Empty)),
+                        .Clearance3P = If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring AndAlso CAInsulatorV1P.Any, CAInsulatorV1P.Last.Name, If(AppGlobals.ViewModel.UI_ClearanceList(0).ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring AndAlso CAInsulatorY1P.Any, CAInsulatorY1P.Last.Name, String.Empty))})
                 Next
                 ' The source is reassigned and refreshed so the combo lists the added entries.
                 CmbConductor.ItemsSource = CrossArm.ClearanceList
@@ -284,7 +284,7 @@ Partial Public Class MainWindow
             CmbLCAC3.SelectedValue = CAClData.Clearance3P
             ' Length and angle text is filled only for Zstring (V values) or Ystring (Y values).
             ' Any other type leaves the boxes showing what they held before.
-            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Zstring Then
+            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                 TxtLCACLen.Text = CStr(CAClData.VStringLength)
                 TxtLCACAng.Text = CStr(CAClData.VStringAngle)
             ElseIf CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
@@ -300,7 +300,7 @@ Partial Public Class MainWindow
             CmbRCAC1.SelectedValue = CAClData.Clearance1P
             CmbRCAC2.SelectedValue = CAClData.Clearance2P
             CmbRCAC3.SelectedValue = CAClData.Clearance3P
-            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Zstring Then
+            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                 TxtRCACLen.Text = CStr(CAClData.VStringLength)
                 TxtRCACAng.Text = CStr(CAClData.VStringAngle)
             ElseIf CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
@@ -316,7 +316,7 @@ Partial Public Class MainWindow
             CmbBCAC1.SelectedValue = CAClData.Clearance1P
             CmbBCAC2.SelectedValue = CAClData.Clearance2P
             CmbBCAC3.SelectedValue = CAClData.Clearance3P
-            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Zstring Then
+            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                 TxtBCACLen.Text = CStr(CAClData.VStringLength)
                 TxtBCACAng.Text = CStr(CAClData.VStringAngle)
             ElseIf CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
@@ -332,7 +332,7 @@ Partial Public Class MainWindow
             CmbFCAC1.SelectedValue = CAClData.Clearance1P
             CmbFCAC2.SelectedValue = CAClData.Clearance2P
             CmbFCAC3.SelectedValue = CAClData.Clearance3P
-            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Zstring Then
+            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                 TxtFCACLen.Text = CStr(CAClData.VStringLength)
                 TxtFCACAng.Text = CStr(CAClData.VStringAngle)
             ElseIf CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
@@ -348,7 +348,7 @@ Partial Public Class MainWindow
             CmbHzC1.SelectedValue = CAClData.Clearance1P
             CmbHzC2.SelectedValue = CAClData.Clearance2P
             CmbHzC3.SelectedValue = CAClData.Clearance3P
-            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Zstring Then
+            If CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                 TxtHzCLen.Text = CStr(CAClData.VStringLength)
                 TxtHzCAng.Text = CStr(CAClData.VStringAngle)
             ElseIf CAClData.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then

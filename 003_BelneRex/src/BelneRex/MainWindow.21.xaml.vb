@@ -128,7 +128,7 @@ Partial Public Class MainWindow
 
                 ' The peak node selections are assigned only after this refresh of the right-arm
                 ' inclined peak.
-                RefreshPanelCAIP(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), Pat_Enums.PanelPositionEnum.RightCA, True)
+                RefreshPanelCAIP(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), Pat_Enums.PanelPositionEnum.RCA, True)
 
                 ' Unlike the body nodes above, peak node names are copied without symmetry
                 ' mapping.
@@ -239,7 +239,7 @@ Partial Public Class MainWindow
                 If .BackCAIPGrid.PanelPattern <> msg_Shell_CLarge Then .FrontCAIPGrid.PanelType = _
                     AppGlobals.ViewModel.FullInclinedPeakNamesList.FirstOrDefault(Function(t) t.PanelPattern = FCAIPName.SelectedItem).PanelType
 
-                RefreshPanelCAIP(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), Pat_Enums.PanelPositionEnum.FrontCA, True)
+                RefreshPanelCAIP(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), Pat_Enums.PanelPositionEnum.FCA, True)
 
                 CmbFCAIPP1.SelectedValue = .BackCAIP1
                 CmbFCAIPP2.SelectedValue = .BackCAIP2
@@ -274,7 +274,7 @@ Partial Public Class MainWindow
         ' If the name matches none of the four, LPosition keeps its default value and
         ' UpdateCaipPanels still runs with it.
         If ChkCAIP.Name = sh_LCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.LeftCA
+            LPosition = Pat_Enums.PanelPositionEnum.LCA
 
             ' An indeterminate (Nothing) state counts as unchecked and removes the peak.
             If ChkCAIP.IsChecked Then
@@ -305,7 +305,7 @@ Partial Public Class MainWindow
             End If
 
         ElseIf ChkCAIP.Name = sh_RCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.RightCA
+            LPosition = Pat_Enums.PanelPositionEnum.RCA
 
             If ChkCAIP.IsChecked Then
                 UPanel.WithRightCAIP = True
@@ -328,7 +328,7 @@ Partial Public Class MainWindow
             End If
 
         ElseIf ChkCAIP.Name = sh_BCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.BackCA
+            LPosition = Pat_Enums.PanelPositionEnum.BCA
 
             If ChkCAIP.IsChecked Then
                 UPanel.WithBackCAIP = True
@@ -351,7 +351,7 @@ Partial Public Class MainWindow
             End If
 
         ElseIf ChkCAIP.Name = sh_FCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.FrontCA
+            LPosition = Pat_Enums.PanelPositionEnum.FCA
 
             If ChkCAIP.IsChecked Then
                 UPanel.WithFrontCAIP = True

@@ -46,28 +46,28 @@ Partial Public Class MainWindow
         Select Case CurrentComboBox.Name
             Case ResourceStrings.LeftCaip1ComboName
                 currentPanel.LeftCAIP1 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.LeftCAIP
+                newpos = PanelPositionEnum.LCAIP
             Case ResourceStrings.LeftCaip2ComboName
                 currentPanel.LeftCAIP2 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.LeftCAIP
+                newpos = PanelPositionEnum.LCAIP
             Case ResourceStrings.RightCaip1ComboName
                 currentPanel.RightCAIP1 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.RightCAIP
+                newpos = PanelPositionEnum.RCAIP
             Case ResourceStrings.RightCaip2ComboName
                 currentPanel.RightCAIP2 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.RightCAIP
+                newpos = PanelPositionEnum.RCAIP
             Case ResourceStrings.BackCaip1ComboName
                 currentPanel.BackCAIP1 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.BackCAIP
+                newpos = PanelPositionEnum.BCAIP
             Case ResourceStrings.BackCaip2ComboName
                 currentPanel.BackCAIP2 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.BackCAIP
+                newpos = PanelPositionEnum.BCAIP
             Case ResourceStrings.FrontCaip1ComboName
                 currentPanel.FrontCAIP1 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.FrontCAIP
+                newpos = PanelPositionEnum.FCAIP
             Case ResourceStrings.FrontCaip2ComboName
                 currentPanel.FrontCAIP2 = CStr(CurrentComboBox.SelectedValue)
-                newpos = PanelPositionEnum.FrontCAIP
+                newpos = PanelPositionEnum.FCAIP
         End Select
 
         ' Edits are stored on the panel even when _RefreshCAIP is False; only the geometry update
@@ -177,13 +177,13 @@ Partial Public Class MainWindow
 
     Private Function GetCAIPNodes(pos As PanelPositionEnum) As ObservableCollection(Of Pat_Node)
         Select Case pos
-            Case PanelPositionEnum.LeftCAIP
+            Case PanelPositionEnum.LCAIP
                 Return AppGlobals.ViewModel.CmbLCAIPNodes
-            Case PanelPositionEnum.RightCAIP
+            Case PanelPositionEnum.RCAIP
                 Return AppGlobals.ViewModel.CmbRCAIPNodes
-            Case PanelPositionEnum.BackCAIP
+            Case PanelPositionEnum.BCAIP
                 Return AppGlobals.ViewModel.CmbBCAIPNodes
-            Case PanelPositionEnum.FrontCAIP
+            Case PanelPositionEnum.FCAIP
                 Return AppGlobals.ViewModel.CmbFCAIPNodes
             Case Else
                 Return Nothing
@@ -196,13 +196,13 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function GetCAIPComboBoxes(pos As PanelPositionEnum) As (ComboBox, ComboBox, String, String)
         Select Case pos
-            Case PanelPositionEnum.LeftCAIP
+            Case PanelPositionEnum.LCAIP
                 Return (CmbLCAIPP1, CmbLCAIPP2, ResourceStrings.LeftCaip1ViewKey, ResourceStrings.LeftCaip2ViewKey)
-            Case PanelPositionEnum.RightCAIP
+            Case PanelPositionEnum.RCAIP
                 Return (CmbRCAIPP1, CmbRCAIPP2, ResourceStrings.RightCaip1ViewKey, ResourceStrings.RightCaip2ViewKey)
-            Case PanelPositionEnum.BackCAIP
+            Case PanelPositionEnum.BCAIP
                 Return (CmbBCAIPP1, CmbBCAIPP2, ResourceStrings.BackCaip1ViewKey, ResourceStrings.BackCaip2ViewKey)
-            Case PanelPositionEnum.FrontCAIP
+            Case PanelPositionEnum.FCAIP
                 Return (CmbFCAIPP1, CmbFCAIPP2, ResourceStrings.FrontCaip1ViewKey, ResourceStrings.FrontCaip2ViewKey)
             Case Else
                 Return (Nothing, Nothing, Nothing, Nothing)
@@ -215,13 +215,13 @@ Partial Public Class MainWindow
     Private Function GetCAIPNames(pgrid As MainViewModel.PanelGrid,
                                   pos As PanelPositionEnum) As (String, String)
         Select Case pos
-            Case PanelPositionEnum.LeftCAIP
+            Case PanelPositionEnum.LCAIP
                 Return (pgrid.LeftCAIP1, pgrid.LeftCAIP2)
-            Case PanelPositionEnum.RightCAIP
+            Case PanelPositionEnum.RCAIP
                 Return (pgrid.RightCAIP1, pgrid.RightCAIP2)
-            Case PanelPositionEnum.BackCAIP
+            Case PanelPositionEnum.BCAIP
                 Return (pgrid.BackCAIP1, pgrid.BackCAIP2)
-            Case PanelPositionEnum.FrontCAIP
+            Case PanelPositionEnum.FCAIP
                 Return (pgrid.FrontCAIP1, pgrid.FrontCAIP2)
             Case Else
                 Return (ResourceStrings.BlankText, ResourceStrings.BlankText)
@@ -237,25 +237,25 @@ Partial Public Class MainWindow
                             top As Boolean,
                             vl As String)
         Select Case pos
-            Case PanelPositionEnum.LeftCAIP
+            Case PanelPositionEnum.LCAIP
                 If top Then
                     pgrid.LeftCAIP1 = vl
                 Else
                     pgrid.LeftCAIP2 = vl
                 End If
-            Case PanelPositionEnum.RightCAIP
+            Case PanelPositionEnum.RCAIP
                 If top Then
                     pgrid.RightCAIP1 = vl
                 Else
                     pgrid.RightCAIP2 = vl
                 End If
-            Case PanelPositionEnum.BackCAIP
+            Case PanelPositionEnum.BCAIP
                 If top Then
                     pgrid.BackCAIP1 = vl
                 Else
                     pgrid.BackCAIP2 = vl
                 End If
-            Case PanelPositionEnum.FrontCAIP
+            Case PanelPositionEnum.FCAIP
                 If top Then
                     pgrid.FrontCAIP1 = vl
                 Else
@@ -308,7 +308,7 @@ Partial Public Class MainWindow
         Dim newpos As PanelPositionEnum
         Select Case CurrentComboBox.Name
             Case ResourceStrings.LeftPeakNameComboName
-                newpos = PanelPositionEnum.LeftCAIP
+                newpos = PanelPositionEnum.LCAIP
 
                 ' PanelType is looked up only when an item is selected. Clearing the combo blanks
                 ' PanelPattern but keeps the previous PanelType.
@@ -318,7 +318,7 @@ Partial Public Class MainWindow
                         Function(item As PanelsInfo) item.PanelPattern = currentPanel.LeftCAIPGrid.PanelPattern).PanelType
                 End If
             Case ResourceStrings.RightPeakNameComboName
-                newpos = PanelPositionEnum.RightCAIP
+                newpos = PanelPositionEnum.RCAIP
 
                 currentPanel.RightCAIPGrid.PanelPattern = CStr(If(CurrentComboBox.SelectedItem, ResourceStrings.BlankText))
                 If CurrentComboBox.SelectedItem IsNot Nothing Then
@@ -326,7 +326,7 @@ Partial Public Class MainWindow
                         Function(item As PanelsInfo) item.PanelPattern = currentPanel.RightCAIPGrid.PanelPattern).PanelType
                 End If
             Case ResourceStrings.BackPeakNameComboName
-                newpos = PanelPositionEnum.BackCAIP
+                newpos = PanelPositionEnum.BCAIP
 
                 currentPanel.BackCAIPGrid.PanelPattern = CStr(If(CurrentComboBox.SelectedItem, ResourceStrings.BlankText))
                 If CurrentComboBox.SelectedItem IsNot Nothing Then
@@ -334,7 +334,7 @@ Partial Public Class MainWindow
                         Function(item As PanelsInfo) item.PanelPattern = currentPanel.BackCAIPGrid.PanelPattern).PanelType
                 End If
             Case ResourceStrings.FrontPeakNameComboName
-                newpos = PanelPositionEnum.FrontCAIP
+                newpos = PanelPositionEnum.FCAIP
 
                 currentPanel.FrontCAIPGrid.PanelPattern = CStr(If(CurrentComboBox.SelectedItem, ResourceStrings.BlankText))
                 If CurrentComboBox.SelectedItem IsNot Nothing Then
@@ -371,53 +371,53 @@ Partial Public Class MainWindow
             ' checkbox.
             If .WithLeftCAIP AndAlso chk.Name = ResourceStrings.LeftWindLoadCheckName Then
                 .LeftCAIPGrid.WindLoadAtTip = CBool(chk.IsChecked)
-                Call ApplyCAIPWindLoad(q, PanelPositionEnum.LeftCAIP, CBool(chk.IsChecked))
+                Call ApplyCAIPWindLoad(q, PanelPositionEnum.LCAIP, CBool(chk.IsChecked))
 
                 If .WithRightCAIP Then
                     If .LeftCAIPGrid.BasicNodes.Count > 1 And
                        .RightCAIPGrid.BasicNodes.Count > 1 Then
                         ' Exact equality on z, so the opposite side follows only when the second
                         ' nodes sit at the same height.
-                        If .LeftCAIPGrid.BasicNodes(1).z = .RightCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.RightCAIP, CBool(chk.IsChecked))
+                        If .LeftCAIPGrid.BasicNodes(1).z = .RightCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.RCAIP, CBool(chk.IsChecked))
                     Else
-                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.RightCAIP, CBool(chk.IsChecked))
+                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.RCAIP, CBool(chk.IsChecked))
                     End If
                 End If
             ElseIf .WithRightCAIP AndAlso chk.Name = ResourceStrings.RightWindLoadCheckName Then
                 .RightCAIPGrid.WindLoadAtTip = CBool(chk.IsChecked)
-                Call ApplyCAIPWindLoad(q, PanelPositionEnum.RightCAIP, CBool(chk.IsChecked))
+                Call ApplyCAIPWindLoad(q, PanelPositionEnum.RCAIP, CBool(chk.IsChecked))
 
                 If .WithLeftCAIP Then
                     If .LeftCAIPGrid.BasicNodes.Count > 1 And
                        .RightCAIPGrid.BasicNodes.Count > 1 Then
-                        If .LeftCAIPGrid.BasicNodes(1).z = .RightCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.LeftCAIP, CBool(chk.IsChecked))
+                        If .LeftCAIPGrid.BasicNodes(1).z = .RightCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.LCAIP, CBool(chk.IsChecked))
                     Else
-                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.LeftCAIP, CBool(chk.IsChecked))
+                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.LCAIP, CBool(chk.IsChecked))
                     End If
                 End If
             ElseIf .WithBackCAIP AndAlso chk.Name = ResourceStrings.BackWindLoadCheckName Then
                 .BackCAIPGrid.WindLoadAtTip = CBool(chk.IsChecked)
-                Call ApplyCAIPWindLoad(q, PanelPositionEnum.BackCAIP, CBool(chk.IsChecked))
+                Call ApplyCAIPWindLoad(q, PanelPositionEnum.BCAIP, CBool(chk.IsChecked))
 
 
                 If .WithFrontCAIP Then
                     If .BackCAIPGrid.BasicNodes.Count > 1 And
                        .FrontCAIPGrid.BasicNodes.Count > 1 Then
-                        If .BackCAIPGrid.BasicNodes(1).z = .FrontCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.FrontCAIP, CBool(chk.IsChecked))
+                        If .BackCAIPGrid.BasicNodes(1).z = .FrontCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.FCAIP, CBool(chk.IsChecked))
                     Else
-                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.FrontCAIP, CBool(chk.IsChecked))
+                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.FCAIP, CBool(chk.IsChecked))
                     End If
                 End If
             ElseIf .WithFrontCAIP AndAlso chk.Name = ResourceStrings.FrontWindLoadCheckName Then
                 .FrontCAIPGrid.WindLoadAtTip = CBool(chk.IsChecked)
-                Call ApplyCAIPWindLoad(q, PanelPositionEnum.FrontCAIP, CBool(chk.IsChecked))
+                Call ApplyCAIPWindLoad(q, PanelPositionEnum.FCAIP, CBool(chk.IsChecked))
 
                 If .WithBackCAIP Then
                     If .BackCAIPGrid.BasicNodes.Count > 1 And
                        .FrontCAIPGrid.BasicNodes.Count > 1 Then
-                        If .BackCAIPGrid.BasicNodes(1).z = .FrontCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.BackCAIP, CBool(chk.IsChecked))
+                        If .BackCAIPGrid.BasicNodes(1).z = .FrontCAIPGrid.BasicNodes(1).z Then Call ApplyCAIPWindLoad(q, PanelPositionEnum.BCAIP, CBool(chk.IsChecked))
                     Else
-                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.BackCAIP, CBool(chk.IsChecked))
+                        Call ApplyCAIPWindLoad(q, PanelPositionEnum.BCAIP, CBool(chk.IsChecked))
                     End If
                 End If
             End If
@@ -448,30 +448,30 @@ Partial Public Class MainWindow
         If InStr(SelectedTextBox.Name, ResourceStrings.HeightTag) Then
             If InStr(SelectedTextBox.Name, ResourceStrings.LeftTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftCAIPHeight = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.LeftCAIP
+                newpos = PanelPositionEnum.LCAIP
             ElseIf InStr(SelectedTextBox.Name, ResourceStrings.RightTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).RightCAIPHeight = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.RightCAIP
+                newpos = PanelPositionEnum.RCAIP
             ElseIf InStr(SelectedTextBox.Name, ResourceStrings.BackTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).BackCAIPHeight = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.BackCAIP
+                newpos = PanelPositionEnum.BCAIP
             ElseIf InStr(SelectedTextBox.Name, ResourceStrings.FrontTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).FrontCAIPHeight = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.FrontCAIP
+                newpos = PanelPositionEnum.FCAIP
             End If
         ElseIf InStr(SelectedTextBox.Name, ResourceStrings.WidthTag) Then
             If InStr(SelectedTextBox.Name, ResourceStrings.LeftTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftCAIPWidth = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.LeftCAIP
+                newpos = PanelPositionEnum.LCAIP
             ElseIf InStr(SelectedTextBox.Name, ResourceStrings.RightTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).RightCAIPWidth = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.RightCAIP
+                newpos = PanelPositionEnum.RCAIP
             ElseIf InStr(SelectedTextBox.Name, ResourceStrings.BackTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).BackCAIPWidth = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.BackCAIP
+                newpos = PanelPositionEnum.BCAIP
             ElseIf InStr(SelectedTextBox.Name, ResourceStrings.FrontTag) Then
                 AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).FrontCAIPWidth = If(SelectedTextBox.Text <> ResourceStrings.BlankText, SelectedTextBox.Text, 0)
-                newpos = PanelPositionEnum.FrontCAIP
+                newpos = PanelPositionEnum.FCAIP
             End If
         End If
 

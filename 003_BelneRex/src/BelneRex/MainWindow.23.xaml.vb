@@ -283,7 +283,7 @@ Partial Public Class MainWindow
                 If sel_panel.LeftIPGrid Is Nothing Then
                     sel_panel.LeftIPGrid = New Pat_Panel
                 End If
-                AddIPGrid(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.Left, sel_panel.LeftIPGrid.WindLoadAtTip)
+                AddIPGrid(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.LIP, sel_panel.LeftIPGrid.WindLoadAtTip)
             Else
                 sel_panel.WithLeftIP = False
                 ' Once the grid is dropped, ticking again starts from a new Pat_Panel and its
@@ -296,7 +296,7 @@ Partial Public Class MainWindow
                 If sel_panel.RightIPGrid Is Nothing Then
                     sel_panel.RightIPGrid = New Pat_Panel
                 End If
-                AddIPGrid(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.Right, sel_panel.RightIPGrid.WindLoadAtTip)
+                AddIPGrid(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.RIP, sel_panel.RightIPGrid.WindLoadAtTip)
             Else
                 sel_panel.WithRightIP = False
                 sel_panel.RightIPGrid = Nothing
@@ -342,7 +342,7 @@ Partial Public Class MainWindow
             If .LeftIPGrid IsNot Nothing AndAlso ch.Name = NameOf(.LeftIPGrid.WindLoadAtTip) Then
                 .LeftIPGrid.WindLoadAtTip = ch.IsChecked
                 ' AddIPGrid is given the ticked state directly, so the grid is rebuilt at once.
-                AddIPGrid(sel_panel, PanelPositionEnum.Left, ch.IsChecked)
+                AddIPGrid(sel_panel, PanelPositionEnum.LIP, ch.IsChecked)
                 If .RightIPGrid IsNot Nothing Then
                     ' The opposite grid is rebuilt with the same flag when either grid has fewer
                     ' than two basic nodes, or when their second nodes share the same Z. Only
@@ -351,24 +351,24 @@ Partial Public Class MainWindow
                         ' Exact equality: heights that differ by any amount leave the opposite
                         ' grid as it is.
                         If .LeftIPGrid.BasicNodes(1).Z = .RightIPGrid.BasicNodes(1).Z Then
-                            AddIPGrid(sel_panel, PanelPositionEnum.Right, ch.IsChecked)
+                            AddIPGrid(sel_panel, PanelPositionEnum.RIP, ch.IsChecked)
                         End If
                     Else
-                        AddIPGrid(sel_panel, PanelPositionEnum.Right, ch.IsChecked)
+                        AddIPGrid(sel_panel, PanelPositionEnum.RIP, ch.IsChecked)
                     End If
                 End If
             ElseIf .RightIPGrid IsNot Nothing AndAlso ch.Name = NameOf(.RightIPGrid.WindLoadAtTip) Then
                 .RightIPGrid.WindLoadAtTip = ch.IsChecked
-                AddIPGrid(sel_panel, PanelPositionEnum.Right, ch.IsChecked)
+                AddIPGrid(sel_panel, PanelPositionEnum.RIP, ch.IsChecked)
                 If .LeftIPGrid IsNot Nothing Then
                     ' Mirror of the rule above: the left grid follows when the node counts are
                     ' short or the second-node heights match.
                     If .LeftIPGrid.BasicNodes.Count > 1 And .RightIPGrid.BasicNodes.Count > 1 Then
                         If .LeftIPGrid.BasicNodes(1).Z = .RightIPGrid.BasicNodes(1).Z Then
-                            AddIPGrid(sel_panel, PanelPositionEnum.Left, ch.IsChecked)
+                            AddIPGrid(sel_panel, PanelPositionEnum.LIP, ch.IsChecked)
                         End If
                     Else
-                        AddIPGrid(sel_panel, PanelPositionEnum.Left, ch.IsChecked)
+                        AddIPGrid(sel_panel, PanelPositionEnum.LIP, ch.IsChecked)
                     End If
                 End If
             End If

@@ -49,19 +49,19 @@ Partial Public Class MainWindow
 
             ' Any box whose name lacks the left tag is treated as the right peak, so a new box
             ' must carry the left tag to count as left.
-            Dim IPPosition As PanelPositionEnum = If(InStr(txtBox1.Name, ResourceStrings.LeftIPNameTag()) <> 0, PanelPositionEnum.Left, PanelPositionEnum.Right)
+            Dim IPPosition As PanelPositionEnum = If(InStr(txtBox1.Name, ResourceStrings.LeftIPNameTag()) <> 0, PanelPositionEnum.LIP, PanelPositionEnum.RIP)
 
             ' The default text resets each field differently. A height becomes 0 in the model and
             ' its box text is left as it is. A width stores and shows the gray placeholder.
             If txtBox1.Text = ResourceStrings.DefaultValueText() Then
                 If InStr(txtBox1.Name, ResourceStrings.IPHeightNameTag()) <> 0 Then
-                    If IPPosition = PanelPositionEnum.Left Then
+                    If IPPosition = PanelPositionEnum.LIP Then
                         AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftIPHeight = CDbl(0.0)
                     Else
                         AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).RightIPHeight = CDbl(0.0)
                     End If
                 ElseIf InStr(txtBox1.Name, ResourceStrings.IPWidthNameTag()) <> 0 Then
-                    If IPPosition = PanelPositionEnum.Left Then
+                    If IPPosition = PanelPositionEnum.LIP Then
                         AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftIPWidth = ResourceStrings.PlaceholderText()
 
                         txtBox1.Text = ResourceStrings.PlaceholderText()
@@ -93,14 +93,14 @@ Partial Public Class MainWindow
                     End If
 
                     If InStr(txtBox1.Name, ResourceStrings.IPHeightNameTag()) <> 0 Then
-                        If IPPosition = PanelPositionEnum.Left Then
+                        If IPPosition = PanelPositionEnum.LIP Then
                             AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftIPHeight = txtBox1.Text
                         Else
                             AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).RightIPHeight = txtBox1.Text
                         End If
 
                     ElseIf InStr(txtBox1.Name, ResourceStrings.IPWidthNameTag()) <> 0 Then
-                        If IPPosition = PanelPositionEnum.Left Then
+                        If IPPosition = PanelPositionEnum.LIP Then
                             AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftIPWidth = txtBox1.Text
                             TxtLIPWidth.Foreground = Media.Brushes.Black
                         Else

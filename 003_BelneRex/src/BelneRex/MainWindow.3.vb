@@ -212,25 +212,25 @@ Partial Public Class MainWindow
                 CBP1 = CmbLCABP1
                 CBP2 = CmbLCABP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbLeftBodyNodes
-                panelPos = Pat_Enums.PanelPositionEnum.LeftWall
+                panelPos = Pat_Enums.PanelPositionEnum.LCA
                 slope = ClearanceAttachments.leftslope
             Case ClearanceAttachments.btnrightbud
                 CBP1 = CmbRCABP1
                 CBP2 = CmbRCABP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbRightBodyNodes
-                panelPos = Pat_Enums.PanelPositionEnum.RightWall
+                panelPos = Pat_Enums.PanelPositionEnum.RCA
                 slope = ClearanceAttachments.rightslope
             Case ClearanceAttachments.btnbackbud
                 CBP1 = CmbBCABP1
                 CBP2 = CmbBCABP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbBackBodyNodes
-                panelPos = Pat_Enums.PanelPositionEnum.BackWall
+                panelPos = Pat_Enums.PanelPositionEnum.BCA
                 slope = ClearanceAttachments.backslope
             Case ClearanceAttachments.btnfrontbud
                 CBP1 = CmbFCABP1
                 CBP2 = CmbFCABP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbFrontBodyNodes
-                panelPos = Pat_Enums.PanelPositionEnum.FrontWall
+                panelPos = Pat_Enums.PanelPositionEnum.FCA
                 slope = ClearanceAttachments.frontslope
         End Select
         If CBP1 Is Nothing OrElse CBP2 Is Nothing OrElse nodes Is Nothing Then
@@ -265,25 +265,25 @@ Partial Public Class MainWindow
                 CBP1 = CmbLCAIPP1
                 CBP2 = CmbLCAIPP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbLCAIPNodes
-                panelPos = Pat_Enums.PanelPositionEnum.LeftWall_IP
+                panelPos = Pat_Enums.PanelPositionEnum.LCAIP
                 slope = ClearanceAttachments.leftIPslope
             Case ClearanceAttachments.btnRightIP
                 CBP1 = CmbRCAIPP1
                 CBP2 = CmbRCAIPP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbRCAIPNodes
-                panelPos = Pat_Enums.PanelPositionEnum.RightWall_IP
+                panelPos = Pat_Enums.PanelPositionEnum.RCAIP
                 slope = ClearanceAttachments.rightIPslope
             Case ClearanceAttachments.btnBackIP
                 CBP1 = CmbBCAIPP1
                 CBP2 = CmbBCAIPP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbBCAIPNodes
-                panelPos = Pat_Enums.PanelPositionEnum.BackWall_IP
+                panelPos = Pat_Enums.PanelPositionEnum.BCAIP
                 slope = ClearanceAttachments.backIPslope
             Case ClearanceAttachments.btnFrontIP
                 CBP1 = CmbFCAIPP1
                 CBP2 = CmbFCAIPP2
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbFCAIPNodes
-                panelPos = Pat_Enums.PanelPositionEnum.FrontWall_IP
+                panelPos = Pat_Enums.PanelPositionEnum.FCAIP
                 slope = ClearanceAttachments.frontIPslope
         End Select
         If CBP1 Is Nothing OrElse CBP2 Is Nothing OrElse nodes Is Nothing Then
@@ -339,7 +339,7 @@ Partial Public Class MainWindow
                 ' node list.
                 Dim type As Pat_Enums.ClearanceTypeEnum = panel.HorzBeamArm.ClearanceList(panel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType
                 CBP_C1 = CmbHzC2
-                nodes = If(type = Pat_Enums.ClearanceTypeEnum.y,
+                nodes = If(type = Pat_Enums.ClearanceTypeEnum.Ystring,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbHorzYInsulatorNodes,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbHorzVInsulatorNodes)
                 panelPos = Pat_Enums.PanelPositionEnum.Horz
@@ -350,7 +350,7 @@ Partial Public Class MainWindow
             Case ClearanceAttachments.btnleftC
                 CBP_C1 = CmbLCAC1
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbLCAInsulatorNodes
-                panelPos = Pat_Enums.PanelPositionEnum.LeftWall
+                panelPos = Pat_Enums.PanelPositionEnum.LCA
                 tab = ClearanceAttachments.left
                 C1Lbl = GetTextBlockLabel(LblLCAC1)
                 C3Block = String.Format(ClearanceAttachments.conductorC2, tab)
@@ -360,10 +360,10 @@ Partial Public Class MainWindow
                 Dim type As Pat_Enums.ClearanceTypeEnum = panel.LeftArm.ClearanceList(panel.LeftArm.CSelectedID - 1).ConductorClearance.ClearanceType
                 CBP_C1 = CmbLCAC2
                 CBP_C2 = CmbLCAC3
-                nodes = If(type = Pat_Enums.ClearanceTypeEnum.y,
+                nodes = If(type = Pat_Enums.ClearanceTypeEnum.Ystring,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbLCAYInsulatorNodes,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbLCAVInsulatorNodes)
-                panelPos = Pat_Enums.PanelPositionEnum.LeftWall
+                panelPos = Pat_Enums.PanelPositionEnum.LCA
                 tab = ClearanceAttachments.left
                 C1Lbl = GetTextBlockLabel(LblLCAC2)
                 C2Lbl = GetTextBlockLabel(LblLCAC3)
@@ -375,7 +375,7 @@ Partial Public Class MainWindow
             Case ClearanceAttachments.btnrightC
                 CBP_C1 = CmbRCAC1
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbRCAInsulatorNodes
-                panelPos = Pat_Enums.PanelPositionEnum.RightWall
+                panelPos = Pat_Enums.PanelPositionEnum.RCA
                 tab = ClearanceAttachments.right
                 C1Lbl = GetTextBlockLabel(LblRCAC1)
                 C3Block = String.Format(ClearanceAttachments.conductorC2, tab)
@@ -385,10 +385,10 @@ Partial Public Class MainWindow
                 Dim type As Pat_Enums.ClearanceTypeEnum = panel.RightArm.ClearanceList(panel.RightArm.CSelectedID - 1).ConductorClearance.ClearanceType
                 CBP_C1 = CmbRCAC2
                 CBP_C2 = CmbRCAC3
-                nodes = If(type = Pat_Enums.ClearanceTypeEnum.y,
+                nodes = If(type = Pat_Enums.ClearanceTypeEnum.Ystring,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbRCAYInsulatorNodes,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbRCAVInsulatorNodes)
-                panelPos = Pat_Enums.PanelPositionEnum.RightWall
+                panelPos = Pat_Enums.PanelPositionEnum.RCA
                 tab = ClearanceAttachments.right
                 C1Lbl = GetTextBlockLabel(LblRCAC2)
                 C2Lbl = GetTextBlockLabel(LblRCAC3)
@@ -398,7 +398,7 @@ Partial Public Class MainWindow
             Case ClearanceAttachments.btnbackC
                 CBP_C1 = CmbBCAC1
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbBCAInsulatorNodes
-                panelPos = Pat_Enums.PanelPositionEnum.BackWall
+                panelPos = Pat_Enums.PanelPositionEnum.BCA
                 tab = ClearanceAttachments.back
                 C1Lbl = GetTextBlockLabel(LblBCAC1)
                 C3Block = String.Format(ClearanceAttachments.conductorC2, tab)
@@ -408,10 +408,10 @@ Partial Public Class MainWindow
                 Dim type As Pat_Enums.ClearanceTypeEnum = panel.BackArm.ClearanceList(panel.BackArm.CSelectedID - 1).ConductorClearance.ClearanceType
                 CBP_C1 = CmbBCAC2
                 CBP_C2 = CmbBCAC3
-                nodes = If(type = Pat_Enums.ClearanceTypeEnum.y,
+                nodes = If(type = Pat_Enums.ClearanceTypeEnum.Ystring,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbBCAYInsulatorNodes,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbBCAVInsulatorNodes)
-                panelPos = Pat_Enums.PanelPositionEnum.BackWall
+                panelPos = Pat_Enums.PanelPositionEnum.BCA
                 tab = ClearanceAttachments.back
                 C1Lbl = GetTextBlockLabel(LblBCAC2)
                 C2Lbl = GetTextBlockLabel(LblBCAC3)
@@ -421,7 +421,7 @@ Partial Public Class MainWindow
             Case ClearanceAttachments.btnFrontC
                 CBP_C1 = CmbFCAC1
                 nodes = Global.MemberTopology.AppGlobals.ViewModel.CmbFCAInsulatorNodes
-                panelPos = Pat_Enums.PanelPositionEnum.FrontWall
+                panelPos = Pat_Enums.PanelPositionEnum.FCA
                 tab = ClearanceAttachments.front
                 C1Lbl = GetTextBlockLabel(LblFCAC1)
                 C3Block = String.Format(ClearanceAttachments.conductorC2, tab)
@@ -431,10 +431,10 @@ Partial Public Class MainWindow
                 Dim type As Pat_Enums.ClearanceTypeEnum = panel.FrontArm.ClearanceList(panel.FrontArm.CSelectedID - 1).ConductorClearance.ClearanceType
                 CBP_C1 = CmbFCAC2
                 CBP_C2 = CmbFCAC3
-                nodes = If(type = Pat_Enums.ClearanceTypeEnum.y,
+                nodes = If(type = Pat_Enums.ClearanceTypeEnum.Ystring,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbFCAYInsulatorNodes,
                     Global.MemberTopology.AppGlobals.ViewModel.CmbFCAVInsulatorNodes)
-                panelPos = Pat_Enums.PanelPositionEnum.FrontWall
+                panelPos = Pat_Enums.PanelPositionEnum.FCA
                 tab = ClearanceAttachments.front
                 C1Lbl = GetTextBlockLabel(LblFCAC2)
                 C2Lbl = GetTextBlockLabel(LblFCAC3)

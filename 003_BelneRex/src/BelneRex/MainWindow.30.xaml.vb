@@ -253,7 +253,7 @@ Partial Public Class MainWindow
 
                             'Create Leg-Brace connection
                             Dim _2BraceConnection As String = My.Settings.TS_StartNode_Code
-                            Dim PrimBeamID_Start As Pat_IFC_Member = curMember.PrimStartConnBeamID
+                            Dim PrimBeamID_Start As Pat_IFC_Member = FindTowerMember(curMember.PrimStartConnBeamID)
                             Dim SecBeamID_Start As List(Of IFCMemConnect) = curMember.SecStartConnBeamIDs
 
                             ' The loop runs at most twice: first for the start node, then for the
@@ -261,7 +261,7 @@ Partial Public Class MainWindow
                             Do
                                 If _2BraceConnection = My.Settings.TS_EndNode_Code Then
 
-                                    PrimBeamID_Start = curMember.PrimEndConnBeamID
+                                    PrimBeamID_Start = FindTowerMember(curMember.PrimEndConnBeamID)
                                     SecBeamID_Start = curMember.SecEndConnBeamIDs
                                 End If
                                 If PrimBeamID_Start IsNot Nothing Then
@@ -327,12 +327,12 @@ Partial Public Class MainWindow
                         ElseIf curMember.MClass = My.Settings.TVS_MClass_Boom_Arm And curMember.Already_Used_In_TipConnection = False Then
                             'INFO create TWOARM tip connection
                             Dim _1ArmTipBeam As String = My.Settings.TS_StartNode_Code
-                            Dim PrimBeamID_Start As Pat_IFC_Member = curMember.PrimStartConnBeamID
+                            Dim PrimBeamID_Start As Pat_IFC_Member = FindTowerMember(curMember.PrimStartConnBeamID)
 
                             Do
 
                                 If _1ArmTipBeam = My.Settings.TS_EndNode_Code Then
-                                    PrimBeamID_Start = curMember.PrimEndConnBeamID
+                                    PrimBeamID_Start = FindTowerMember(curMember.PrimEndConnBeamID)
                                 End If
 
                                 If PrimBeamID_Start IsNot Nothing Then

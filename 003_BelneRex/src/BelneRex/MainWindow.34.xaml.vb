@@ -18,7 +18,7 @@ Partial Public Class MainWindow
 	''' </summary>
 	Private Sub BuildCrossArms(ByVal c As MainViewModel.PanelGrid, ByVal g As MainViewModel.SlopeGrid, ByVal Optional refreshdrawing As Boolean = True, Optional pstn As PanelPositionEnum = 0)
 
-		If c.WithLeftCrossArm AndAlso c.LeftArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.ALL Or pstn = PanelPositionEnum.LeftCrossArm) Then
+		If c.WithLeftCrossArm AndAlso c.LeftArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.NoPos Or pstn = PanelPositionEnum.LCA) Then
 			' An arm is built only when all of these hold: a pattern is chosen, Projection is
 			' positive, variable-width types have a positive EndWidth, open-arm types have
 			' positive top and bottom slope lengths, and both body attachment names are set.
@@ -88,9 +88,9 @@ Partial Public Class MainWindow
 
 						' Insulator lists add an insulator-type test and leave out nodes tagged
 						' with this arm's own position.
-						AppGlobals.ViewModel.CmbLCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.LeftCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.LeftCrossArm))
-						AppGlobals.ViewModel.CmbLCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.LeftCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.LeftCrossArm))
-						AppGlobals.ViewModel.CmbLCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.LeftCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.LeftCrossArm))
+						AppGlobals.ViewModel.CmbLCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.LeftCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.LCA))
+						AppGlobals.ViewModel.CmbLCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.LeftCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.LCA))
+						AppGlobals.ViewModel.CmbLCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.LeftCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.LCA))
 
 						' A saved clearance name is kept only when it still appears in the
 						' matching new list; otherwise it becomes C_NONE. An empty list clears the
@@ -124,9 +124,9 @@ Partial Public Class MainWindow
 							c.LeftArm.OArmSlope.SlopeHeight *= -1
 						End If
 
-						Call BuildArmMembers(c, PanelPositionEnum.LeftCrossArm)
+						Call BuildArmMembers(c, PanelPositionEnum.LCA)
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.LeftOpenArm)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.LCA)
 
 					Catch ex As Exception
 						' An OPEN_CROSS_ARM error is passed over without a message only when both
@@ -156,7 +156,7 @@ Partial Public Class MainWindow
 			End If
 		End If
 
-		If c.WithRightCrossArm AndAlso c.RightArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.ALL Or pstn = PanelPositionEnum.RightCrossArm) Then
+		If c.WithRightCrossArm AndAlso c.RightArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.NoPos Or pstn = PanelPositionEnum.RCA) Then
 			If (c.RightArm.PanelPattern <> C_NONE AndAlso c.RightArm.Projection > 0 And (InStr(c.RightArm.PanelType, C_VARWIDTH) = 0 Or (InStr(c.RightArm.PanelType, C_VARWIDTH) > 0 And c.RightArm.EndWidth > 0))) _
 				  And (InStr(c.RightArm.PanelType, C_OPENARM) = 0 Or (InStr(c.RightArm.PanelType, C_OPENARM) And c.RightArm.OArmSlope.SlopeBotLength > 0 And c.RightArm.OArmSlope.SlopeTopLength > 0)) And c.RightCABody1P <> C_NONE And c.RightCABody2P <> C_NONE Then
 				Dim t As Pat_Node = (From n In c.AllNodes Where n.Name = c.RightCABody1P Select n).FirstOrDefault
@@ -205,9 +205,9 @@ Partial Public Class MainWindow
 						CmbRCAIPP1.SelectedValue = cr1
 						CmbRCAIPP2.SelectedValue = cr2
 
-						AppGlobals.ViewModel.CmbRCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.RightCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.RightCrossArm))
-						AppGlobals.ViewModel.CmbRCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.RightCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.RightCrossArm))
-						AppGlobals.ViewModel.CmbRCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.RightCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.RightCrossArm))
+						AppGlobals.ViewModel.CmbRCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.RightCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.RCA))
+						AppGlobals.ViewModel.CmbRCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.RightCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.RCA))
+						AppGlobals.ViewModel.CmbRCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.RightCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.RCA))
 
 
 						For Each clrD In c.RightArm.ClearanceList
@@ -236,7 +236,7 @@ Partial Public Class MainWindow
 							c.RightArm.OArmSlope.SlopeHeight *= -1
 						End If
 
-						Call BuildArmMembers(c, PanelPositionEnum.RightCrossArm)
+						Call BuildArmMembers(c, PanelPositionEnum.RCA)
 
 						' Mirrors nodes and IFC members in x only after BuildArmMembers.
 						' UpdateCaipPanels below therefore sees the mirrored coordinates.
@@ -251,7 +251,7 @@ Partial Public Class MainWindow
 							End With
 						Next
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.RightOpenArm)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.RCA)
 
 					Catch ex As Exception
 						' Same error handling as the left arm, with the right-arm message.
@@ -278,7 +278,7 @@ Partial Public Class MainWindow
 			End If
 		End If
 
-		If c.WithBackCrossArm AndAlso c.BackArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.ALL Or pstn = PanelPositionEnum.BackCrossArm) Then
+		If c.WithBackCrossArm AndAlso c.BackArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.NoPos Or pstn = PanelPositionEnum.BCA) Then
 			If (c.BackArm.PanelPattern <> C_NONE AndAlso c.BackArm.Projection > 0 And (InStr(c.BackArm.PanelType, C_VARWIDTH) = 0 Or (InStr(c.BackArm.PanelType, C_VARWIDTH) > 0 And c.BackArm.EndWidth > 0))) _
 				  And (InStr(c.BackArm.PanelType, C_OPENARM) = 0 Or (InStr(c.BackArm.PanelType, C_OPENARM) And c.BackArm.OArmSlope.SlopeBotLength > 0 And c.BackArm.OArmSlope.SlopeTopLength > 0)) And c.BackCABody1P <> C_NONE And c.BackCABody2P <> C_NONE Then
 				Dim t As Pat_Node = (From n In c.AllNodes Where n.Name = c.BackCABody1P Select n).FirstOrDefault
@@ -325,9 +325,9 @@ Partial Public Class MainWindow
 						CmbBCAIPP1.SelectedValue = cr1
 						CmbBCAIPP2.SelectedValue = cr2
 
-						AppGlobals.ViewModel.CmbBCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.BackCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.BackCrossArm))
-						AppGlobals.ViewModel.CmbBCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.BackCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.BackCrossArm))
-						AppGlobals.ViewModel.CmbBCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.BackCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.BackCrossArm))
+						AppGlobals.ViewModel.CmbBCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.BackCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.BCA))
+						AppGlobals.ViewModel.CmbBCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.BackCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.BCA))
+						AppGlobals.ViewModel.CmbBCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.BackCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.BCA))
 
 
 						For Each clrD In c.BackArm.ClearanceList
@@ -356,9 +356,9 @@ Partial Public Class MainWindow
 							c.BackArm.OArmSlope.SlopeHeight *= -1
 						End If
 
-						Call BuildArmMembers(c, PanelPositionEnum.BackCrossArm)
+						Call BuildArmMembers(c, PanelPositionEnum.BCA)
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.BackOpenArm)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.BCA)
 
 					Catch ex As Exception
 						' Same error handling as the left arm, with the back-arm message.
@@ -385,7 +385,7 @@ Partial Public Class MainWindow
 			End If
 		End If
 
-		If c.WithFrontCrossArm AndAlso c.FrontArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.ALL Or pstn = PanelPositionEnum.FrontCrossArm) Then
+		If c.WithFrontCrossArm AndAlso c.FrontArm.PanelType IsNot Nothing And (pstn = PanelPositionEnum.NoPos Or pstn = PanelPositionEnum.FCA) Then
 			If (c.FrontArm.PanelPattern <> C_NONE AndAlso c.FrontArm.Projection > 0 And (InStr(c.FrontArm.PanelType, C_VARWIDTH) = 0 Or (InStr(c.FrontArm.PanelType, C_VARWIDTH) > 0 And c.FrontArm.EndWidth > 0))) _
 				  And (InStr(c.FrontArm.PanelType, C_OPENARM) = 0 Or (InStr(c.FrontArm.PanelType, C_OPENARM) And c.FrontArm.OArmSlope.SlopeBotLength > 0 And c.FrontArm.OArmSlope.SlopeTopLength > 0)) And c.FrontCABody1P <> C_NONE And c.FrontCABody2P <> C_NONE Then
 				Dim t As Pat_Node = (From n In c.AllNodes Where n.Name = c.FrontCABody1P Select n).FirstOrDefault
@@ -430,9 +430,9 @@ Partial Public Class MainWindow
 						CmbFCAIPP1.SelectedValue = cr1
 						CmbFCAIPP2.SelectedValue = cr2
 
-						AppGlobals.ViewModel.CmbFCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.FrontCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.FrontCrossArm))
-						AppGlobals.ViewModel.CmbFCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.FrontCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.FrontCrossArm))
-						AppGlobals.ViewModel.CmbFCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.FrontCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.FrontCrossArm))
+						AppGlobals.ViewModel.CmbFCAInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.FrontCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And (n.InsulTypeConductor1 <> N_NONE Or n.InsulTypeConductor2 <> N_NONE) And n.PanelPosition <> PanelPositionEnum.FCA))
+						AppGlobals.ViewModel.CmbFCAVInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.FrontCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeFG <> N_NONE And n.PanelPosition <> PanelPositionEnum.FCA))
+						AppGlobals.ViewModel.CmbFCAYInsulatorNodes = New ObservableCollection(Of Pat_Node)(c.FrontCrossArmGrid.AllNodes.Where(Function(n) n.z > 2 * c.GussetLength And n.x > 0 And n.InsulTypeYArm <> N_NONE And n.PanelPosition <> PanelPositionEnum.FCA))
 
 
 						For Each clrD In c.FrontArm.ClearanceList
@@ -461,7 +461,7 @@ Partial Public Class MainWindow
 							c.FrontArm.OArmSlope.SlopeHeight *= -1
 						End If
 
-						Call BuildArmMembers(c, PanelPositionEnum.FrontCrossArm)
+						Call BuildArmMembers(c, PanelPositionEnum.FCA)
 
 						' Mirrors nodes and IFC members in y after BuildArmMembers and before
 						' UpdateCaipPanels, matching the x mirror of the right arm.
@@ -476,7 +476,7 @@ Partial Public Class MainWindow
 							End With
 						Next
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.FrontOpenArm)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.FCA)
 
 					Catch ex As Exception
 						' Same error handling as the left arm, with the front-arm message.

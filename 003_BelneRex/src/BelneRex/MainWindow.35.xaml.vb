@@ -80,7 +80,7 @@ Partial Public Class MainWindow
                                                    .LeftIPGrid.BaseWidthX, .LeftIPGrid.BaseWidthY, .LeftIPGrid.TopWidthX, .LeftIPGrid.TopWidthY, .LeftIPGrid.BaseHeightZ, .LeftIPGrid.TopHeightZ, _
                                                  0, 0, 0, 0, 0, False, RsMO, 0, 0, .P4Length, Zbbp4, 0, 0, RsMO, 0, 0, 0, 0, Nothing, Not AppGlobals.ViewModel.WithRedundants, False)
                         .LeftIPGrid.Render = True
-                        Call RefreshInnerPanel(TP, PanelPositionEnum.LeftIP)
+                        Call RefreshInnerPanel(TP, PanelPositionEnum.LIP)
                     Catch ex As Exception
                         Dim msg As String = String.Format(RsMU, BP.ID, .ID, .LeftIPName, RsAE, RsAE, ex.Message)
                         AppGlobals.LoggerFor(RsMt).Error(ex, msg)
@@ -134,7 +134,7 @@ Partial Public Class MainWindow
                         .RightIPGrid.CreateGeometry(.RightIPName, My.Settings.DefLibPath, .RightIPGrid.BaseWidthX, .RightIPGrid.BaseWidthY, .RightIPGrid.TopWidthX, .RightIPGrid.TopWidthY, .RightIPGrid.BaseHeightZ, .RightIPGrid.TopHeightZ, _
                                                  0, 0, 0, 0, 0, False, RsMO, 0, 0, .P4Length, Zbbp4, 0, 0, RsMO, 0, 0, 0, 0, Nothing, Not AppGlobals.ViewModel.WithRedundants, False)
                         .RightIPGrid.Render = True
-                        Call RefreshInnerPanel(TP, PanelPositionEnum.RightIP)
+                        Call RefreshInnerPanel(TP, PanelPositionEnum.RIP)
                     Catch ex As Exception
                         Dim msg As String = String.Format(RsMV, BP.ID, .ID, .RightIPName, RsAE, RsAE, ex.Message)
                         AppGlobals.LoggerFor(RsMt).Error(ex, msg)

@@ -15,12 +15,12 @@ Partial Public Class MainWindow
 
         '*****Left CAIP Panels*****'
         If PanelGrid.WithLeftCAIP AndAlso DirectCast(PanelGrid.LeftCAIPGrid, PanelsInfo).PanelType IsNot Nothing And _
-         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.cLeftCAIP) Then
+         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.LCAIP) Then
 
             ' Each side is handled only when it is enabled, has a panel type, and PanelPos is
             ' Nothing or names that side. This refresh runs before the check below, so it also
             ' happens when the panel then ends up hidden.
-            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.cLeftCAIP, False)
+            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.LCAIP, False)
 
             ' Zero height is accepted but the width must be positive, and both node IDs must be
             ' set.
@@ -40,8 +40,8 @@ Partial Public Class MainWindow
 
                     PanelGrid.LeftCAIPGrid.ClearPanelObjects()
 
-                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(LCAIPNode1, LCAIPNode2, Pat_Enums.PanelPositionEnum.cLeftCAIP)
-                    PanelGrid.LeftCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.cLeftCAIP, tpFace)
+                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(LCAIPNode1, LCAIPNode2, Pat_Enums.PanelPositionEnum.LCAIP)
+                    PanelGrid.LeftCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.LCAIP, tpFace)
 
                     Try
                         'Construct Left CAIP 
@@ -62,7 +62,7 @@ Partial Public Class MainWindow
                         ' throwing.
                         PanelGrid.LeftCAIPGrid.Render = True
 
-                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.cLeftCAIP)
+                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.LCAIP)
                     Catch ex As Exception
                         Dim msg As String = String.Format(My.Resources.L_UpdateCAIPLeftMsg, ParentSlope.ID, PanelGrid.ID, DirectCast(PanelGrid.LeftCAIPGrid, PanelsInfo).PanelPattern, My.Resources.L_Invalid, My.Resources.L_Invalid, ex.Message)
                         AppGlobals.LoggerFor(My.Resources.L_LogContext).Error(ex, msg)
@@ -104,9 +104,9 @@ Partial Public Class MainWindow
 
         '*****Right CAIP Panels*****'
         If PanelGrid.WithRightCAIP AndAlso DirectCast(PanelGrid.RightCAIPGrid, PanelsInfo).PanelType IsNot Nothing And _
-         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.cRightCAIP) Then
+         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.RCAIP) Then
 
-            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.cRightCAIP, False)
+            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.RCAIP, False)
 
             If DirectCast(PanelGrid.RightCAIPGrid, PanelsInfo).PanelPattern <> My.Resources.L_None AndAlso PanelGrid.RightCAIPHeight >= 0 And PanelGrid.RightCAIPWidth > 0 _
              And PanelGrid.RightCAIP1 <> My.Resources.L_None And PanelGrid.RightCAIP2 <> My.Resources.L_None Then
@@ -119,8 +119,8 @@ Partial Public Class MainWindow
 
                     PanelGrid.RightCAIPGrid.ClearPanelObjects()
 
-                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(RCAIPNode1, RCAIPNode2, Pat_Enums.PanelPositionEnum.cRightCAIP)
-                    PanelGrid.RightCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.cRightCAIP, tpFace)
+                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(RCAIPNode1, RCAIPNode2, Pat_Enums.PanelPositionEnum.RCAIP)
+                    PanelGrid.RightCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.RCAIP, tpFace)
 
                     Try
                         'Construct Right CAIP 
@@ -151,7 +151,7 @@ Partial Public Class MainWindow
 
                         ' Runs after the mirroring so the sheet receives the final right side
                         ' coordinates.
-                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.cRightCAIP)
+                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.RCAIP)
                     Catch ex As Exception
                         Dim msg As String = String.Format(My.Resources.L_UpdateCAIPRightMsg, ParentSlope.ID, PanelGrid.ID, DirectCast(PanelGrid.RightCAIPGrid, PanelsInfo).PanelPattern, My.Resources.L_Invalid, My.Resources.L_Invalid, ex.Message)
                         AppGlobals.LoggerFor(My.Resources.L_LogContext).Error(ex, msg)
@@ -184,9 +184,9 @@ Partial Public Class MainWindow
 
         '*****Back CAIP Panels*****'
         If PanelGrid.WithBackCAIP AndAlso DirectCast(PanelGrid.BackCAIPGrid, PanelsInfo).PanelType IsNot Nothing And _
-         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.cBackCAIP) Then
+         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.BCAIP) Then
 
-            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.cBackCAIP, False)
+            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.BCAIP, False)
 
             If DirectCast(PanelGrid.BackCAIPGrid, PanelsInfo).PanelPattern <> My.Resources.L_None AndAlso PanelGrid.BackCAIPHeight >= 0 And PanelGrid.BackCAIPWidth > 0 _
             And PanelGrid.BackCAIP1 <> My.Resources.L_None And PanelGrid.BackCAIP2 <> My.Resources.L_None Then
@@ -199,8 +199,8 @@ Partial Public Class MainWindow
 
                     PanelGrid.BackCAIPGrid.ClearPanelObjects()
 
-                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(BCAIPNode1, BCAIPNode2, Pat_Enums.PanelPositionEnum.cBackCAIP)
-                    PanelGrid.BackCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.cBackCAIP, tpFace)
+                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(BCAIPNode1, BCAIPNode2, Pat_Enums.PanelPositionEnum.BCAIP)
+                    PanelGrid.BackCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.BCAIP, tpFace)
 
                     Try
                         'Construct Back CAIP 
@@ -216,7 +216,7 @@ Partial Public Class MainWindow
                         PanelGrid.BackCAIPGrid.Render = True
 
 
-                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.cBackCAIP)
+                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.BCAIP)
                     Catch ex As Exception
                         Dim msg As String = String.Format(My.Resources.L_UpdateCAIPBackMsg, ParentSlope.ID, PanelGrid.ID, DirectCast(PanelGrid.BackCAIPGrid, PanelsInfo).PanelPattern, My.Resources.L_Invalid, My.Resources.L_Invalid, ex.Message)
                         AppGlobals.LoggerFor(My.Resources.L_LogContext).Error(ex, msg)
@@ -249,9 +249,9 @@ Partial Public Class MainWindow
 
         '*****Front CAIP Panels*****'
         If PanelGrid.WithFrontCAIP AndAlso DirectCast(PanelGrid.FrontCAIPGrid, PanelsInfo).PanelType IsNot Nothing And _
-         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.cFrontCAIP) Then
+         (PanelPos = Nothing Or PanelPos = Pat_Enums.PanelPositionEnum.FCAIP) Then
 
-            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.cFrontCAIP, False)
+            RefreshPanelCAIP(PanelGrid, Pat_Enums.PanelPositionEnum.FCAIP, False)
 
             If DirectCast(PanelGrid.FrontCAIPGrid, PanelsInfo).PanelPattern <> My.Resources.L_None AndAlso PanelGrid.FrontCAIPHeight >= 0 And PanelGrid.FrontCAIPWidth > 0 _
              And PanelGrid.FrontCAIP1 <> My.Resources.L_None And PanelGrid.FrontCAIP2 <> My.Resources.L_None Then
@@ -264,8 +264,8 @@ Partial Public Class MainWindow
 
                     PanelGrid.FrontCAIPGrid.ClearPanelObjects()
 
-                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(FCAIPNode1, FCAIPNode2, Pat_Enums.PanelPositionEnum.cFrontCAIP)
-                    PanelGrid.FrontCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.cFrontCAIP, tpFace)
+                    Dim tpFace As Integer = Pat_Panel.GetCAIPThreePointFace(FCAIPNode1, FCAIPNode2, Pat_Enums.PanelPositionEnum.FCAIP)
+                    PanelGrid.FrontCAIPGrid.ApplyThreePointMode(Pat_Enums.PanelPositionEnum.FCAIP, tpFace)
 
                     Try
                         'Construct Front CAIP 
@@ -295,7 +295,7 @@ Partial Public Class MainWindow
 
                         ' Runs after the mirroring so the sheet receives the final front side
                         ' coordinates.
-                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.cFrontCAIP)
+                        UpdateCAIPSheet(PanelGrid, Pat_Enums.PanelPositionEnum.FCAIP)
                     Catch ex As Exception
                         Dim msg As String = String.Format(My.Resources.L_UpdateCAIPFrontMsg, ParentSlope.ID, PanelGrid.ID, DirectCast(PanelGrid.FrontCAIPGrid, PanelsInfo).PanelPattern, My.Resources.L_Invalid, My.Resources.L_Invalid, ex.Message)
                         AppGlobals.LoggerFor(My.Resources.L_LogContext).Error(ex, msg)

@@ -35,7 +35,7 @@ Partial Public Class MainWindow
             With currentPanel
 
                 '左面に"風荷重", <----- 前パネルの下が 風
-                If currentPosition = PanelPositionEnum.LeftCrossArm And
+                If currentPosition = PanelPositionEnum.LCA And
                         .WithLeftCrossArm Then
 
                     ' In VB, And binds tighter than Or, so this reads as four alternatives. (1)
@@ -76,7 +76,7 @@ Partial Public Class MainWindow
                         SetPanelWithWind(currentPanel, currentPosition, .RightArm.WindLoadAtTip) '伝搬
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.LeftCAIP And
+                ElseIf currentPosition = PanelPositionEnum.LCAIP And
                     .WithLeftCAIP Then
 
                     ' An insulator attachment point takes wind only on the last panel, when that
@@ -94,7 +94,7 @@ Partial Public Class MainWindow
                         SetPanelWithWind(currentPanel, currentPosition, .RightCAIPGrid.WindLoadAtTip)
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.LeftIP And
+                ElseIf currentPosition = PanelPositionEnum.LIP And
                     .WithLeftIP Then
 
                     ' Same rule as the CAIP above, read from the IP grid.
@@ -109,7 +109,7 @@ Partial Public Class MainWindow
 
 
                 '右面に"風荷重", -----> 現パネルの下が 風 | 前パネルの下が 風
-                ElseIf currentPosition = PanelPositionEnum.RightCrossArm And
+                ElseIf currentPosition = PanelPositionEnum.RCA And
                         .WithRightCrossArm Then
 
                     ' These are the same four alternatives as for the left arm, read from the
@@ -133,7 +133,7 @@ Partial Public Class MainWindow
                         SetPanelWithWind(currentPanel, currentPosition, .LeftArm.WindLoadAtTip)
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.RightCAIP And
+                ElseIf currentPosition = PanelPositionEnum.RCAIP And
                     .WithRightCAIP Then
 
                     AppGlobals.ViewModel.IsRightCAIPWindEnabled = (.WindLoadLevel = Resources2.ResourceStrings.TopWindLoadLevel() AndAlso currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing))) And (.RightCAIPGrid.BasicNodes.Any AndAlso Not .RightCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
@@ -145,7 +145,7 @@ Partial Public Class MainWindow
                         SetPanelWithWind(currentPanel, currentPosition, .LeftCAIPGrid.WindLoadAtTip)
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.RightIP And
+                ElseIf currentPosition = PanelPositionEnum.RIP And
                     .WithRightIP Then
 
                     AppGlobals.ViewModel.IsRightIPWindEnabled = (.WindLoadLevel = Resources2.ResourceStrings.TopWindLoadLevel() AndAlso currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing))) And (.RightIPGrid.BasicNodes.Any AndAlso Not .RightIPGrid.BasicNodes(1).Z < .TopHeightZ)
@@ -159,7 +159,7 @@ Partial Public Class MainWindow
 
 
                 '背面に"風荷重"
-                ElseIf currentPosition = PanelPositionEnum.BackCrossArm And
+                ElseIf currentPosition = PanelPositionEnum.BCA And
                         .WithBackCrossArm Then
 
                     ' The back and front faces use the same cross-arm rule as left and right, with
@@ -181,7 +181,7 @@ Partial Public Class MainWindow
                         SetPanelWithWind(currentPanel, currentPosition, .FrontArm.WindLoadAtTip)
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.BackCAIP And
+                ElseIf currentPosition = PanelPositionEnum.BCAIP And
                     .WithLeftCAIP Then
 
                     AppGlobals.ViewModel.IsLeftCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.LeftCAIPGrid.BasicNodes.Any AndAlso Not .LeftCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
@@ -195,7 +195,7 @@ Partial Public Class MainWindow
 
 
                 '前面に"風荷重"
-                ElseIf currentPosition = PanelPositionEnum.FrontCrossArm And
+                ElseIf currentPosition = PanelPositionEnum.FCA And
                         .WithFrontCrossArm Then
 
                     AppGlobals.ViewModel.IsFrontWindEnabled = (.WindLoadLevel = Resources2.ResourceStrings.BaseWindLoadLevel()) And If(.FrontCrossArmGrid.BasicNodes.Any, .FrontCrossArmGrid.BasicNodes(2).Z = .BaseHeightZ,
@@ -215,7 +215,7 @@ Partial Public Class MainWindow
                         SetPanelWithWind(currentPanel, currentPosition, .BackArm.WindLoadAtTip)
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.FrontCAIP And
+                ElseIf currentPosition = PanelPositionEnum.FCAIP And
                     .WithLeftCAIP Then
 
                     AppGlobals.ViewModel.IsLeftCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.LeftCAIPGrid.BasicNodes.Any AndAlso Not .LeftCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
@@ -241,7 +241,7 @@ Partial Public Class MainWindow
         If Not currentPanel Is Nothing Then
             With currentPanel
 
-                If currentPosition = PanelPositionEnum.LeftCrossArm Then
+                If currentPosition = PanelPositionEnum.LCA Then
                     LCAWindLoad.IsChecked = withWind
                     ' OrElse reads BasicNodes(2) only when the list is non-empty. An empty grid
                     ' counts as being at the top. A cross arm below the top leaves the CAIP and IP
@@ -251,7 +251,7 @@ Partial Public Class MainWindow
                         If .WithLeftIP Then LIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.LeftCAIP Then
+                ElseIf currentPosition = PanelPositionEnum.LCAIP Then
                     LCAIPWindLoad.IsChecked = withWind
                     ' On one face the CAIP and IP always exclude each other. The cross arm is
                     ' cleared only when it has no nodes or sits at or above TopHeightZ.
@@ -266,7 +266,7 @@ Partial Public Class MainWindow
                         If .WithLeftIP Then LIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.LeftIP Then
+                ElseIf currentPosition = PanelPositionEnum.LIP Then
                     LIPWindLoad.IsChecked = withWind
                     If withWind Then
                         If .WithLeftCrossArm Then
@@ -278,14 +278,14 @@ Partial Public Class MainWindow
                         If .WithLeftCAIP Then LCAIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.RightCrossArm Then
+                ElseIf currentPosition = PanelPositionEnum.RCA Then
                     RCAWindLoad.IsChecked = withWind
                     If withWind AndAlso (Not currentPanel.RightCrossArmGrid.BasicNodes.Any OrElse currentPanel.RightCrossArmGrid.BasicNodes(2).Z >= currentPanel.TopHeightZ) Then
                         If .WithRightCAIP Then RCAIPWindLoad.IsChecked = False
                         If .WithRightIP Then RIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.RightCAIP Then
+                ElseIf currentPosition = PanelPositionEnum.RCAIP Then
                     RCAIPWindLoad.IsChecked = withWind
                     If withWind Then
                         If .WithRightCrossArm Then
@@ -296,7 +296,7 @@ Partial Public Class MainWindow
                         If .WithRightIP Then RIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.RightIP Then
+                ElseIf currentPosition = PanelPositionEnum.RIP Then
                     RIPWindLoad.IsChecked = withWind
                     If withWind Then
                         If .WithRightCrossArm Then
@@ -307,7 +307,7 @@ Partial Public Class MainWindow
                         If .WithRightCAIP Then RCAIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.BackCrossArm Then
+                ElseIf currentPosition = PanelPositionEnum.BCA Then
                     BCAWindLoad.IsChecked = withWind
                     ' The back and front faces have no IP checkbox, so only the CAIP box is
                     ' cleared here.
@@ -315,7 +315,7 @@ Partial Public Class MainWindow
                         BCAIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.BackCAIP Then
+                ElseIf currentPosition = PanelPositionEnum.BCAIP Then
                     BCAIPWindLoad.IsChecked = withWind
                     ' The cross arm is cleared only when it exists and sits at or above the top,
                     ' as on the left and right faces.
@@ -323,13 +323,13 @@ Partial Public Class MainWindow
                         BCAWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.FrontCrossArm Then
+                ElseIf currentPosition = PanelPositionEnum.FCA Then
                     FCAWindLoad.IsChecked = withWind
                     If withWind AndAlso (Not currentPanel.FrontCrossArmGrid.BasicNodes.Any OrElse currentPanel.FrontCrossArmGrid.BasicNodes(2).Z >= currentPanel.TopHeightZ) AndAlso .WithFrontCAIP Then
                         FCAIPWindLoad.IsChecked = False
                     End If
 
-                ElseIf currentPosition = PanelPositionEnum.FrontCAIP Then
+                ElseIf currentPosition = PanelPositionEnum.FCAIP Then
                     FCAIPWindLoad.IsChecked = withWind
                     If withWind AndAlso .WithFrontCrossArm Then
                         If Not currentPanel.FrontCrossArmGrid.BasicNodes.Any OrElse currentPanel.FrontCrossArmGrid.BasicNodes(2).Z >= currentPanel.TopHeightZ Then

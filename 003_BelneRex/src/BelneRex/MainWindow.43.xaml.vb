@@ -301,7 +301,7 @@ Partial Public Class MainWindow
         Next
         ' Groups are taken from all tower members, then cut down to active ones. Groups left with
         ' fewer than two members add nothing.
-        For Each connectedGroup As List(Of Pat_IFC_Member) In Pat_IFC_Member.A(scope._source.TowerMembers, AddressOf scope.ConnectionsOf)
+        For Each connectedGroup As List(Of Pat_IFC_Member) In Pat_IFC_Member.A(scope._source.TowerMembers, AddressOf scope.ConnectionsAtEnd)
             Dim connectedMembers As List(Of Pat_IFC_Member) = connectedGroup.Where(AddressOf scope.IsVisited).Distinct(IdentityComparer(Of Pat_IFC_Member).Instance).ToList()
             If connectedMembers.Count > 1 Then
                 graph.AddConnectedMembers(connectedMembers)

@@ -305,16 +305,16 @@ Partial Public Class MainWindow
         Select Case conductorType
             Case Resources2.ResourceStrings.bv
                 geometryGrid = grid.LeftCrossArmGrid
-                panelPosition = Pat_Enums.PanelPositionEnum.Left
+                panelPosition = Pat_Enums.PanelPositionEnum.LIP
             Case Resources2.ResourceStrings.bW
                 geometryGrid = grid.RightCrossArmGrid
-                panelPosition = Pat_Enums.PanelPositionEnum.Right
+                panelPosition = Pat_Enums.PanelPositionEnum.RIP
             Case Resources2.ResourceStrings.bw
                 geometryGrid = grid.BackCrossArmGrid
-                panelPosition = Pat_Enums.PanelPositionEnum.Back
+                panelPosition = Pat_Enums.PanelPositionEnum.BCA
             Case Resources2.ResourceStrings.bX
                 geometryGrid = grid.FrontCrossArmGrid
-                panelPosition = Pat_Enums.PanelPositionEnum.Front
+                panelPosition = Pat_Enums.PanelPositionEnum.FCA
             Case Resources2.ResourceStrings.bs
                 geometryGrid = grid
                 panelPosition = Pat_Enums.PanelPositionEnum.Main

@@ -175,7 +175,7 @@ Partial Public Class MainWindow
                         pilotPoints = BuildVStringYZ(gridIndex, panelIndex, arm, clearanceIndex, vLegNodeA, vLegNodeB, towerPlanes, positionName, True)
                     End If
 
-                ElseIf clearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.YIString Then
+                ElseIf clearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
                     'In YI String the pilot is folded in and fixed with the inner strain plate at the hangar
                     'It angles out at the insulator
                     If vLegNodeA.Name Is Nothing = True Or vLegNodeB.Name Is Nothing = True Then

@@ -183,7 +183,7 @@ Partial Public Class MainWindow
                 _memberInputs.Add(member, ConnectionBuilder.CreateMemberData(member))
                 _memberDesignGroups.Add(member, member.DesignGroupData)
                 ' The value from F is kept so RestoreMemberStates can pass it back to A.
-                _memberOffsets.Add(member, member.F())
+                _memberOffsets.Add(member, member.CaptureSnapshot())
             Next
             Dim geometryChangedIds As List(Of String) = changes.GeometryChangedMembers.Select(Function(m) m.TopologyNodeID).ToList()
             _liveInputs = MainWindow.PropagateReplayedSettings(MainWindow.BuildNodeSettingsByID(ProjectedMembers), _topologyModel, geometryChangedIds)

@@ -274,9 +274,9 @@ Namespace BelneRex
                                 ' Vertical_Y clearances take the last V-capable node and
                                 ' Horizontal clearances take the last Y-capable node. Other
                                 ' clearance types keep DoubleDash.
-                                If MemberTopology.AppGlobals.ViewModel.CmbHorzVInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vertical_Y Then
+                                If MemberTopology.AppGlobals.ViewModel.CmbHorzVInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                     thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).Clearance2P = MemberTopology.AppGlobals.ViewModel.CmbHorzVInsulatorNodes.Last().Name
-                                ElseIf MemberTopology.AppGlobals.ViewModel.CmbHorzYInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Horizontal Then
+                                ElseIf MemberTopology.AppGlobals.ViewModel.CmbHorzYInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                     thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).Clearance2P = MemberTopology.AppGlobals.ViewModel.CmbHorzYInsulatorNodes.Last().Name
                                 End If
                             End If
@@ -286,9 +286,9 @@ Namespace BelneRex
                         CmbHzC2.SelectedValue = thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).Clearance2P
                         If CmbHzC3.SelectedValue Is Nothing Then
                             If thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).Clearance3P = DoubleDash Then
-                                If MemberTopology.AppGlobals.ViewModel.CmbHorzVInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vertical_Y Then
+                                If MemberTopology.AppGlobals.ViewModel.CmbHorzVInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Vstring Then
                                     thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).Clearance3P = MemberTopology.AppGlobals.ViewModel.CmbHorzVInsulatorNodes.Last().Name
-                                ElseIf MemberTopology.AppGlobals.ViewModel.CmbHorzYInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Horizontal Then
+                                ElseIf MemberTopology.AppGlobals.ViewModel.CmbHorzYInsulatorNodes.Any And thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).ConductorClearance.ClearanceType = ClearanceTypeEnum.Ystring Then
                                     thisPanel.HorzBeamArm.ClearanceList(thisPanel.HorzBeamArm.CSelectedID - 1).Clearance3P = MemberTopology.AppGlobals.ViewModel.CmbHorzYInsulatorNodes.Last().Name
                                 End If
                             End If

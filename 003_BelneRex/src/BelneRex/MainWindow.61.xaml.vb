@@ -343,7 +343,7 @@ Partial Public Class MainWindow
 
         Friend Function IsMemberValid(member As Pat_IFC_Member) As Boolean
             ' The result comes entirely from Pat_IFC_Member.b.
-            Return Pat_IFC_Member.b(member)
+            Return member.IsValid
         End Function
 
         Friend Function IsClearanceTowerConnected15(node As Pat_Node) As Boolean

@@ -123,7 +123,7 @@ Namespace BelneRex
                                 .PilotInslWindArea = PrimarySheet.Cells(FirstRow, 54).Value,
                                 .PilotInslTensionCapacity = PrimarySheet.Cells(FirstRow, 55).Value,
                                 .PilotInslHardwareCapacity = PrimarySheet.Cells(FirstRow, 57).Value,
-                                .ClearanceType = If(OwnerWindow.ToBooleanOrFalse(PrimarySheet.Cells(FirstRow, 46).Value), ClearanceTypeEnum.VString, If(OwnerWindow.ToBooleanOrFalse(PrimarySheet.Cells(FirstRow, 59).Value), ClearanceTypeEnum.YString, ClearanceTypeEnum.Suspension)),
+                                .ClearanceType = If(OwnerWindow.ToBooleanOrFalse(PrimarySheet.Cells(FirstRow, 46).Value), ClearanceTypeEnum.VString, If(OwnerWindow.ToBooleanOrFalse(PrimarySheet.Cells(FirstRow, 59).Value), ClearanceTypeEnum.YString, ClearanceTypeEnum.Istring)),
                                 .VStringInsulator = New Pat_Arm.Clearance.Insulator(Resources2.ResourceStrings.BlankValue()) With
                                 {
                                     .HangarLength = OwnerWindow.ToDecimalOrZero(PrimarySheet.Cells(FirstRow, 47).Value),

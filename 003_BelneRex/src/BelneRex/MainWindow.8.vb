@@ -231,8 +231,8 @@ Partial Public Class MainWindow
 
         ' Only V and Y strings have two attachment nodes to resolve; any other type leaves n1 and
         ' n2 unchanged.
-        If clear.ConductorClearance.ClearanceType <> Pat_Enums.ClearanceTypeEnum.VInsulator AndAlso
-                clear.ConductorClearance.ClearanceType <> Pat_Enums.ClearanceTypeEnum.YInsulator Then Exit Sub
+        If clear.ConductorClearance.ClearanceType <> Pat_Enums.ClearanceTypeEnum.Vstring AndAlso
+                clear.ConductorClearance.ClearanceType <> Pat_Enums.ClearanceTypeEnum.Ystring Then Exit Sub
 
         Dim CurPanel = MemberTopology.AppGlobals.ViewModel.SlopesList(ag).PanelsList(aK)
         Dim node1 As Pat_Node = Nothing
@@ -259,7 +259,7 @@ Partial Public Class MainWindow
             txtLength = TxtFCACLen
             txtAngle = TxtFCACAng
             grid = CurPanel.FrontCrossArmGrid
-        ElseIf Symb = Pat_Enums.ClearanceTypeEnum.HangingLine.ToString Then
+        ElseIf Symb = C_HorzBeam Then
             txtLength = TxtHzCLen
             txtAngle = TxtHzCAng
             grid = CurPanel
@@ -270,7 +270,7 @@ Partial Public Class MainWindow
             FindClearanceNodes(grid, clear, n0, node1, node2)
 
             If node1.Name IsNot Nothing Then 'Force to choose (or auto select) the second clearance.
-                If Symb = Pat_Enums.ClearanceTypeEnum.HangingLine.ToString Then
+                If Symb = C_HorzBeam Then
                     ' The second node of a hanging line is the mirror of node1 across X = 0,
                     ' matched on exact coordinate equality. If none exists, Clearance3P is reset
                     ' to DefaultText.Select and n1 and n2 stay as passed in.
@@ -322,7 +322,7 @@ Partial Public Class MainWindow
                         CmbFCAC3.SelectedValue = clear.Clearance2P
                         clear.Clearance2P = CmbFCAC2.SelectedValue
                     End If
-                ElseIf Symb = Pat_Enums.ClearanceTypeEnum.HangingLine.ToString Then
+                ElseIf Symb = C_HorzBeam Then
                     CmbHzC3.SelectedValue = clear.Clearance3P
                     If node1.x > node2.x Then
                         CmbHzC2.SelectedValue = clear.Clearance3P
@@ -342,7 +342,7 @@ Partial Public Class MainWindow
                 Dim S = Sqrt((node1.x - node2.x) ^ 2 + (node1.y - node2.y) ^ 2 + (node1.z - node2.z) ^ 2)
                 txtLength.Text = S
 
-                If clear.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.VInsulator Then
+                If clear.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Vstring Then
                     clear.VStringLength = S
                     '###########################################################################
                     Dim t1 As Decimal = If(clear.ConductorClearance.VStringInsulator.TotalInsulatorLength = 0, 0, (clear.VStringLength / 2) / clear.ConductorClearance.VStringInsulator.TotalInsulatorLength)
@@ -353,7 +353,7 @@ Partial Public Class MainWindow
                     clear.VStringAngle = If(t1 >= -1 AndAlso t1 <= 1, 2 * Pat_Math.ToDeg(Math.Asin(ValueInDegree)), 0)
                     '###########################################################################
                     txtAngle.Text = clear.VStringAngle
-                ElseIf clear.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.YInsulator Then
+                ElseIf clear.ConductorClearance.ClearanceType = Pat_Enums.ClearanceTypeEnum.Ystring Then
                     clear.YStringLength = S
                     '###########################################################################
                     Dim t1 As Decimal = If(clear.ConductorClearance.YStringInsulator.TotalInsulatorLength = 0, 0, (clear.YStringLength / 2) / clear.ConductorClearance.YStringInsulator.TotalInsulatorLength)

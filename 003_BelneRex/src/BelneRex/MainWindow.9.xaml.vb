@@ -369,7 +369,7 @@ Partial Public Class MainWindow
 
                                 LIPWindLoad.IsChecked = .LeftIPGrid.WindLoadAtTip
 
-                                GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.LeftIP)
+                                GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.LIP)
                             End If
 
                             If .WithRightIP Then
@@ -384,7 +384,7 @@ Partial Public Class MainWindow
                                 RIPWindLoad.IsChecked = .RightIPGrid.WindLoadAtTip
 
                                 GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected),
-                                                   PanelPositionEnum.RightIP)
+                                                   PanelPositionEnum.RIP)
                             End If
                         Else
                             ExpHorizontal.Visibility = Visibility.Collapsed
@@ -421,7 +421,7 @@ Partial Public Class MainWindow
                                 ChkLBWTW.IsChecked = .LeftArm.OArmSlope.BotWbasedonTopW
                             End If
 
-                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.LeftCA)
+                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.LCA)
                             ' Handlers stay unblocked from here until after the circuit selection,
                             ' so the name, insulator lists, clearance and circuit assignments
                             ' reach their handlers. The body points and arm values above were set
@@ -461,7 +461,7 @@ Partial Public Class MainWindow
                                 TxtLCAIPWidth.Text = .LeftCAIPWidth
                                 LCAIPName.SelectedItem = .LeftCAIPGrid.PanelPattern
                                 LCAIPWindLoad.IsChecked = .LeftCAIPGrid.WindLoadAtTip
-                                GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.LeftCAIP)
+                                GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.LCAIP)
 
                             Else
                                 ' With the arm on but its inclined point off, only the point's
@@ -528,7 +528,7 @@ Partial Public Class MainWindow
                                 ChkRBWTW.IsChecked = .RightArm.OArmSlope.BotWbasedonTopW
                             End If
 
-                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.RightCA)
+                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.RCA)
                             BlockHandlers = False
 
                             AppGlobals.ViewModel.IsRightCANameSelected = .RightArm.PanelPattern <> Cash.SEmpty
@@ -562,7 +562,7 @@ Partial Public Class MainWindow
                                 RCAIPName.SelectedItem = .RightCAIPGrid.PanelPattern
                                 RCAIPWindLoad.IsChecked = .RightCAIPGrid.WindLoadAtTip
                                 GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected),
-                                                   PanelPositionEnum.RightCAIP)
+                                                   PanelPositionEnum.RCAIP)
                             Else
                                 ChkRCAIP.IsChecked = False
                                 .RightCAIPHeight = 0
@@ -627,7 +627,7 @@ Partial Public Class MainWindow
                                 ChkBBWTW.IsChecked = .BackArm.OArmSlope.BotWbasedonTopW
                             End If
 
-                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.BackCA)
+                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.BCA)
                             BlockHandlers = False
 
                             AppGlobals.ViewModel.IsBackCANameSelected = .BackArm.PanelPattern <> Cash.SEmpty
@@ -662,7 +662,7 @@ Partial Public Class MainWindow
                                 BCAIPName.SelectedItem = .BackCAIPGrid.PanelPattern
                                 BCAIPWindLoad.IsChecked = .BackCAIPGrid.WindLoadAtTip
                                 GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected),
-                                                   PanelPositionEnum.BackCAIP)
+                                                   PanelPositionEnum.BCAIP)
                             Else
                                 ChkBCAIP.IsChecked = False
                                 .BackCAIPHeight = 0
@@ -724,7 +724,7 @@ Partial Public Class MainWindow
                                 ChkFBWTW.IsChecked = .FrontArm.OArmSlope.BotWbasedonTopW
                             End If
 
-                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.FrontCA)
+                            GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), PanelPositionEnum.FCA)
                             BlockHandlers = False
 
                             AppGlobals.ViewModel.IsFrontCANameSelected = .FrontArm.PanelPattern <> Cash.SEmpty
@@ -757,7 +757,7 @@ Partial Public Class MainWindow
                                 FCAIPName.SelectedItem = .FrontCAIPGrid.PanelPattern
                                 FCAIPWindLoad.IsChecked = .FrontCAIPGrid.WindLoadAtTip
                                 GetBtnLeftNodeList(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected),
-                                                   PanelPositionEnum.FrontCAIP)
+                                                   PanelPositionEnum.FCAIP)
                             Else
                                 ChkFCAIP.IsChecked = False
                                 .FrontCAIPHeight = 0

@@ -82,6 +82,12 @@ Partial Public Class MainWindow
     ''' Text of a readable message key (menu headers, prompts): the string resource of that name,
     ''' else the key itself.
     ''' </summary>
+    ''' <summary>The tower member a connection names (same panel and member number); Nothing when none.</summary>
+    Private Shared Function FindTowerMember(connection As IFCMemConnect) As Pat_IFC_Member
+        If connection Is Nothing OrElse AppGlobals.ViewModel Is Nothing OrElse AppGlobals.ViewModel.TowerIFCMembers Is Nothing Then Return Nothing
+        Return AppGlobals.ViewModel.TowerIFCMembers.FirstOrDefault(Function(o) o.MemberNum = connection.MemberNum AndAlso o.PanelID = connection.PanelID)
+    End Function
+
     Private Shared Function GetMsg(key As String) As String
         Dim text As String = My.Resources.ResourceManager.GetString(key, My.Resources.Culture)
         Return If(text, key)
@@ -260,25 +266,25 @@ Partial Public Class MainWindow
         arm = Nothing : grid = Nothing
         If panel Is Nothing Then Return
         Select Case position
-            Case Pat_Enums.PanelPositionEnum.L, Pat_Enums.PanelPositionEnum.LeftCrossArm, Pat_Enums.PanelPositionEnum.LeftCA
+            Case Pat_Enums.PanelPositionEnum.LCA, Pat_Enums.PanelPositionEnum.LCA, Pat_Enums.PanelPositionEnum.LCA
                 arm = panel.LeftArm : grid = panel.LeftCrossArmGrid
-            Case Pat_Enums.PanelPositionEnum.R, Pat_Enums.PanelPositionEnum.RightCrossArm, Pat_Enums.PanelPositionEnum.RightCA
+            Case Pat_Enums.PanelPositionEnum.RCA, Pat_Enums.PanelPositionEnum.RCA, Pat_Enums.PanelPositionEnum.RCA
                 arm = panel.RightArm : grid = panel.RightCrossArmGrid
-            Case Pat_Enums.PanelPositionEnum.B, Pat_Enums.PanelPositionEnum.BackCrossArm, Pat_Enums.PanelPositionEnum.BackCA
+            Case Pat_Enums.PanelPositionEnum.BCA, Pat_Enums.PanelPositionEnum.BCA, Pat_Enums.PanelPositionEnum.BCA
                 arm = panel.BackArm : grid = panel.BackCrossArmGrid
-            Case Pat_Enums.PanelPositionEnum.F, Pat_Enums.PanelPositionEnum.FrontCrossArm, Pat_Enums.PanelPositionEnum.FrontCA
+            Case Pat_Enums.PanelPositionEnum.FCA, Pat_Enums.PanelPositionEnum.FCA, Pat_Enums.PanelPositionEnum.FCA
                 arm = panel.FrontArm : grid = panel.FrontCrossArmGrid
-            Case Pat_Enums.PanelPositionEnum.LeftCAIP, Pat_Enums.PanelPositionEnum.cLeftCAIP
+            Case Pat_Enums.PanelPositionEnum.LCAIP, Pat_Enums.PanelPositionEnum.LCAIP
                 arm = panel.LeftArm : grid = panel.LeftCAIPGrid
-            Case Pat_Enums.PanelPositionEnum.RightCAIP, Pat_Enums.PanelPositionEnum.cRightCAIP
+            Case Pat_Enums.PanelPositionEnum.RCAIP, Pat_Enums.PanelPositionEnum.RCAIP
                 arm = panel.RightArm : grid = panel.RightCAIPGrid
-            Case Pat_Enums.PanelPositionEnum.BackCAIP, Pat_Enums.PanelPositionEnum.cBackCAIP
+            Case Pat_Enums.PanelPositionEnum.BCAIP, Pat_Enums.PanelPositionEnum.BCAIP
                 arm = panel.BackArm : grid = panel.BackCAIPGrid
-            Case Pat_Enums.PanelPositionEnum.FrontCAIP, Pat_Enums.PanelPositionEnum.cFrontCAIP
+            Case Pat_Enums.PanelPositionEnum.FCAIP, Pat_Enums.PanelPositionEnum.FCAIP
                 arm = panel.FrontArm : grid = panel.FrontCAIPGrid
-            Case Pat_Enums.PanelPositionEnum.Left, Pat_Enums.PanelPositionEnum.LeftIP
+            Case Pat_Enums.PanelPositionEnum.LIP, Pat_Enums.PanelPositionEnum.LIP
                 grid = panel.LeftIPGrid
-            Case Pat_Enums.PanelPositionEnum.Right, Pat_Enums.PanelPositionEnum.RightIP
+            Case Pat_Enums.PanelPositionEnum.RIP, Pat_Enums.PanelPositionEnum.RIP
                 grid = panel.RightIPGrid
         End Select
     End Sub
@@ -321,10 +327,10 @@ Partial Public Class MainWindow
         If grid?.AllNodes Is Nothing Then Return
         Dim nodes As New ObservableCollection(Of Pat_Node)(grid.AllNodes.Where(Function(n) n IsNot Nothing AndAlso Not n.IsGhost))
         Select Case position
-            Case Pat_Enums.PanelPositionEnum.cLeftCAIP : AppGlobals.ViewModel.CmbLCAIPNodes = nodes
-            Case Pat_Enums.PanelPositionEnum.cRightCAIP : AppGlobals.ViewModel.CmbRCAIPNodes = nodes
-            Case Pat_Enums.PanelPositionEnum.cBackCAIP : AppGlobals.ViewModel.CmbBCAIPNodes = nodes
-            Case Pat_Enums.PanelPositionEnum.cFrontCAIP : AppGlobals.ViewModel.CmbFCAIPNodes = nodes
+            Case Pat_Enums.PanelPositionEnum.LCAIP : AppGlobals.ViewModel.CmbLCAIPNodes = nodes
+            Case Pat_Enums.PanelPositionEnum.RCAIP : AppGlobals.ViewModel.CmbRCAIPNodes = nodes
+            Case Pat_Enums.PanelPositionEnum.BCAIP : AppGlobals.ViewModel.CmbBCAIPNodes = nodes
+            Case Pat_Enums.PanelPositionEnum.FCAIP : AppGlobals.ViewModel.CmbFCAIPNodes = nodes
         End Select
     End Sub
 
@@ -336,13 +342,13 @@ Partial Public Class MainWindow
         If panel?.AllNodes Is Nothing Then Return
         Dim bodyNodes = panel.AllNodes.Where(Function(n) n IsNot Nothing AndAlso Not n.IsGhost)
         Select Case position
-            Case Pat_Enums.PanelPositionEnum.LeftIP, Pat_Enums.PanelPositionEnum.LeftCA
+            Case Pat_Enums.PanelPositionEnum.LIP, Pat_Enums.PanelPositionEnum.LCA
                 AppGlobals.ViewModel.CmbLeftBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.x <= 0))
-            Case Pat_Enums.PanelPositionEnum.RightIP, Pat_Enums.PanelPositionEnum.RightCA
+            Case Pat_Enums.PanelPositionEnum.RIP, Pat_Enums.PanelPositionEnum.RCA
                 AppGlobals.ViewModel.CmbRightBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.x >= 0))
-            Case Pat_Enums.PanelPositionEnum.BackCA
+            Case Pat_Enums.PanelPositionEnum.BCA
                 AppGlobals.ViewModel.CmbBackBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.y <= 0))
-            Case Pat_Enums.PanelPositionEnum.FrontCA
+            Case Pat_Enums.PanelPositionEnum.FCA
                 AppGlobals.ViewModel.CmbFrontBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.y >= 0))
             Case Else
                 UpdateCAIPSheet(panel, position)
@@ -487,6 +493,12 @@ Partial Public Class MainWindow
 
         Public Function IsVisited(member As Pat_IFC_Member) As Boolean
             Return member IsNot Nothing AndAlso _visited IsNot Nothing AndAlso _visited.Contains(member)
+        End Function
+
+        ''' <summary>The connections the resolver finds at one end of a member (the form Pat_IFC_Member.A groups by).</summary>
+        Public Function ConnectionsAtEnd(member As Pat_IFC_Member, isStart As Boolean) As IEnumerable(Of IFCMemConnect)
+            If member Is Nothing OrElse _source Is Nothing Then Return Enumerable.Empty(Of IFCMemConnect)()
+            Return _source.GetConnections(member, isStart)
         End Function
 
         ''' <summary>The members the resolver finds at both ends of a member.</summary>

@@ -277,7 +277,7 @@ Partial Public Class MainWindow
                     _SylezaProfileData.Points.Add(pointEndBer)
 
                     'Create the profile
-                    member_Segment.SylezaID = _ProfileService.CreateProfile(sylezaProfileID, member.Name, member.Description, member.Material, oSylezaProfilePlane, API_Interface.Geometry.CoordinateType.Local, API_Interface.Geometry.CardinalPoint.BottomRight,
+                    member_Segment.SylezaID = _ProfileService.CreateProfile(sylezaProfileID, member.Name, member.UI_AngleSection, member.Material, oSylezaProfilePlane, API_Interface.Geometry.CoordinateType.Local, API_Interface.Geometry.CardinalPoint.BottomRight,
                                                                                 API_Interface.Geometry.ProfileView.Front, 0, 0, 0, False, Localization.Resources.SubProductPrefix, True)
 
                     ' A SylezaID of 0 means no profile was made, and such a segment gets no family,

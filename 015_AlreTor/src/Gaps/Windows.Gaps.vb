@@ -96,6 +96,53 @@ Partial Public Class Pat_IFC_Member
         End Get
     End Property
 
+    ''' <summary>The profile name the CAD host's profile is made under: the angle section the member shows.</summary>
+    Public ReadOnly Property Description As String
+        Get
+            Return UI_AngleSection
+        End Get
+    End Property
+
+    ''' <summary>Reassigns the member's slope (its angle with the horizontal) from its present end nodes.</summary>
+    Public Sub H()
+        If StartNode Is Nothing OrElse EndNode Is Nothing Then Return
+        ComputeLengths()
+        ' A member without length has no slope (the angle would be 0/0).
+        If Length3D > 0 Then ComputeAngleWithHorizontal()
+    End Sub
+
+    ''' <summary>Rebuilds the member's row of the viewer: its flange direction and angle section texts from the model.</summary>
+    Public Sub CreateIFCSpecRow()
+        UI_FlangeDirection = FlangeDirection.ToString()
+        UI_AngleSection = If(DesignGroupData?.TGProfile IsNot Nothing, DesignGroupData.TGProfile.AngleSize, hd.ij.A())
+    End Sub
+
+    ''' <summary>
+    ''' Points the special-surface anchors of the members at the members of this list: an anchor made on a
+    ''' panel names its member, which is replaced by the list's member with the same panel, member number
+    ''' and flange side (nested anchors included). Anchors whose member is not in the list keep it.
+    ''' </summary>
+    Public Shared Sub BuildSpecialSurfaceAnchors(ByVal members As IEnumerable(Of Pat_IFC_Member))
+        Dim live As List(Of Pat_IFC_Member) = NonNull(members).ToList()
+        Dim visited As New HashSet(Of SpecialSurfacePointAnchor)
+        Dim relink As Action(Of SpecialSurfacePointAnchor) = Nothing
+        relink = Sub(anchor As SpecialSurfacePointAnchor)
+                     If anchor Is Nothing OrElse Not visited.Add(anchor) Then Return
+                     If anchor.AnchorMember IsNot Nothing AndAlso Not live.Contains(anchor.AnchorMember) Then
+                         Dim match As Pat_IFC_Member = live.FirstOrDefault(Function(m) ArePatIFCMembersEqual(m, anchor.AnchorMember, True))
+                         If match IsNot Nothing Then anchor.AnchorMember = match
+                     End If
+                     For Each child In {anchor.FirstPoint, anchor.SecondPoint, anchor.Line1Start, anchor.Line1End, anchor.Line2Start, anchor.Line2End}
+                         relink(child)
+                     Next
+                 End Sub
+        For Each member In live
+            Dim anchors As SpecialSurfacePlanePoints = member.SpecialSurfaceViewAnchors
+            If anchors Is Nothing Then Continue For
+            relink(anchors.Point1) : relink(anchors.Point2) : relink(anchors.Point3)
+        Next
+    End Sub
+
     ''' <summary>The same member (panel, member number and flange side).</summary>
     Public Function IsSameMember(ByVal other As Pat_IFC_Member) As Boolean
         Return other IsNot Nothing AndAlso ArePatIFCMembersEqual(Me, other, True)
