@@ -1,4 +1,4 @@
-Imports Point3D = System.Windows.Media.Media3D.Point3D
+Imports WpfPoint3D = System.Windows.Media.Media3D.Point3D
 Imports AlreTor
 Imports HelixToolkit.Wpf.SharpDX
 Imports MemberTopology
@@ -194,7 +194,7 @@ Partial Public Class IFCViewerWindow
         If flangeModel?.Geometry Is Nothing Then Return
         Dim bounds As BoundingBox = flangeModel.Geometry.Bound
         Dim center As Vector3 = (bounds.Minimum + bounds.Maximum) * 0.5F
-        IFCViewPort.FixedRotationPoint = New Point3D(center.X, center.Y, center.Z)
+        IFCViewPort.FixedRotationPoint = New WpfPoint3D(center.X, center.Y, center.Z)
         IFCViewPort.FixedRotationPointEnabled = True
     End Sub
 

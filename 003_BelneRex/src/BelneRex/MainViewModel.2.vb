@@ -1322,7 +1322,7 @@ Partial Public Class MainViewModel
         End Set
     End Property
 
-    Private _IFCMemberSearchNames As ObservableCollectionFast(Of String)
+    Private _IFCMemberSearchNames As New ObservableCollectionFast(Of String)
     Public Property IFCMemberSearchNames As ObservableCollectionFast(Of String)
         Get
             Return _IFCMemberSearchNames

@@ -290,6 +290,26 @@ Partial Public Class MainWindow
         End If
     End Sub
 
+#If False Then
+    ' Left out of the build: nothing calls ApplyPanelPositions, and ArmConductorClearance and these
+    ' PanelPositionEnum names are defined nowhere (see the README).
+    ''' <summary>
+    ''' Recalculates the conductor clearance of the panel once for each position listed here. A
+    ''' position added to PanelPositionEnum is not recalculated until a call for it is added.
+    ''' </summary>
+    Private Sub ApplyPanelPositions(Panel As PanelGrid)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.ShieldWire)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.UpperPhase)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.PhaseLevel)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.LeftPhase)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.RightPhase)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.LowerPhase)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.Pilot)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.UpperPilot)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.LowerPilot)
+        ArmConductorClearance(Panel, Pat_Enums.PanelPositionEnum.UnderBuild)
+    End Sub
+#End If
 
 End Class
 End Namespace

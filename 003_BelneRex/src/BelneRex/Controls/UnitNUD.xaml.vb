@@ -36,7 +36,7 @@ Partial Public Class UnitNUD
     ''' </summary>
     Public Shared ReadOnly UnitSystemProperty As DependencyProperty =
         DependencyProperty.Register(NameOf(UnitSystem), GetType(Pat_Enums.UnitSystemEnum), GetType(UnitNUD),
-            New PropertyMetadata(Pat_Enums.UnitSystemEnum.Millimeter))
+            New PropertyMetadata(Pat_Enums.UnitSystemEnum.Metric))
     Public Shared ReadOnly UnitLabelProperty As DependencyProperty =
         DependencyProperty.Register(NameOf(UnitLabel), GetType(String), GetType(UnitNUD),
             New PropertyMetadata(String.Empty))
