@@ -193,8 +193,11 @@ Partial Public Class MainWindow
     Private Const NoneDash As String = "-"
     Private Const OPEN_CROSS_ARM As String = "Open cross arm"
     Private Const OtherSettings As String = "otherSettings"
-    Private Const OutputDrawingFileExt As String = "{0}_{1}{2}.scr"
-    Private Const OutputLogFileExt As String = ".log"
+    ' The run's per-combination drawing files: same ".json" as the one-tower name RibBtnRun_Click checks.
+    Private Const OutputDrawingFileExt As String = "{0}_{1}{2}.json"
+    ' The output workbook template (Output_File_M, .xlsm) handed to 010 as Args(0): 010 writes its outputs
+    ' under this name with "RawTemp" taken out (Geometry.Main), e.g. TowerRawTemp.xlsm -> Tower.xlsm.
+    Private Const OutputLogFileExt As String = "RawTemp.xlsm"
     Private Const PANEL_BCA_PREFIX As String = "BCA"
     Private Const PANEL_FCA_PREFIX As String = "FCA"
     Private Const PANEL_LCA_PREFIX As String = "LCA"

@@ -101,7 +101,9 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Draws the tower in the main 3D view from the view model: the members of every rendered
     ''' panel of the slopes (PanelsGeometryModel3D) and, with withCombination, the panels of the
-    ''' selected tower combination (SlopesGeometryModel3D). drawModel False leaves the view empty.
+    ''' selected tower combination (SlopesGeometryModel3D). drawModel False keeps the slopes' lines
+    ''' shown, withCombination False keeps the combination's (the light redraws of the cross-arm and
+    ''' clearance inputs); neither empties the view.
     ''' </summary>
     Friend Sub RefreshDrawing(drawModel As Boolean, Optional withCombination As Boolean = True)
         If AppGlobals.ViewModel Is Nothing OrElse PanelsGeometryModel3D Is Nothing Then Return
@@ -114,14 +116,16 @@ Partial Public Class MainWindow
                     AddPanelLines(panelLines, panel)
                 Next
             Next
-            If withCombination AndAlso AppGlobals.ViewModel.TowCombSelected IsNot Nothing Then
+            PanelsGeometryModel3D.Geometry = panelLines.ToLineGeometry3D()
+        End If
+        If withCombination Then
+            If AppGlobals.ViewModel.TowCombSelected IsNot Nothing Then
                 For Each level In AppGlobals.ViewModel.TowCombSelected.TowCPanelsList
                     AddPanelLines(combinationLines, level.PanelObj)
                 Next
             End If
+            SlopesGeometryModel3D.Geometry = combinationLines.ToLineGeometry3D()
         End If
-        PanelsGeometryModel3D.Geometry = panelLines.ToLineGeometry3D()
-        SlopesGeometryModel3D.Geometry = combinationLines.ToLineGeometry3D()
     End Sub
 
     Private Shared Sub AddPanelLines(builder As HelixToolkit.Wpf.SharpDX.LineBuilder, panel As MainViewModel.PanelGrid)
@@ -135,7 +139,9 @@ Partial Public Class MainWindow
 
     ''' <summary>The drawing steps of ReadTowerWorkbook (run on the UI thread while a workbook loads).</summary>
     Private Sub DrawImagePlane()
-        RefreshDrawing(False)
+        ' A new workbook starts from an empty view.
+        PanelsGeometryModel3D.Geometry = New HelixToolkit.Wpf.SharpDX.LineBuilder().ToLineGeometry3D()
+        SlopesGeometryModel3D.Geometry = New HelixToolkit.Wpf.SharpDX.LineBuilder().ToLineGeometry3D()
     End Sub
 
     Private Sub DrawFV()
@@ -373,13 +379,14 @@ Partial Public Class MainWindow
 
     Partial Private Class SylezaProjectOpener
         ''' <summary>
-        ''' Opens the Syleza job at ProjectPath (a new job unless KeepOpen) on the UI thread and
-        ''' hands it to the window. Item1: opened; Item2: an information (not an error) result;
-        ''' Item3: the project path; Item4: the host's last open error.
+        ''' Opens the Syleza job at ProjectPath on the UI thread through the window's own
+        ''' TryOpenSylezaRun (run folder, arguments, job checks; it sets the window's SylezaModel),
+        ''' silent when KeepOpen (the ribbon's no-dialog flag, as ValidateSylezaPaths got it).
+        ''' Item1: opened; Item2: an information (not an error) result; Item3: the project path;
+        ''' Item4: the host's last open error.
         ''' </summary>
         Public Function OpenProject() As Tuple(Of Boolean, Boolean, String, String)
-            Dim opened As Boolean = StartSylezaAPI.SylezaStart(Not KeepOpen, New String() {ProjectPath})
-            If opened Then Window.SylezaModel = StartSylezaAPI.GetSylezaJob()
+            Dim opened As Boolean = Window.TryOpenSylezaRun(KeepOpen, ProjectPath)
             Return Tuple.Create(opened, False, ProjectPath, If(opened, String.Empty, StartSylezaAPI.GetSylezaLastOpenError()))
         End Function
     End Class
