@@ -489,7 +489,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub RibBtnAbout_Click(sender As Object, e As ExecutedRoutedEventArgs)
-        Dim AboutWindow As New AboutWindow(AppGlobals.ViewModel.AppVersion, UserName, CompanyName, EmailID, Location, LicenseEndDate, LICENSEPLAN) With {
+        Dim AboutWindow As New AboutWindow(AppGlobals.ViewModel.AppVersion, UserName, CompanyName, EmailID, Location, LicenseEndDate, AppGlobals.LICENSEPLAN) With {
             .Owner = Me
         }
         AboutWindow.ShowDialog()

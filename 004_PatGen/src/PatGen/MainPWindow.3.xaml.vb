@@ -344,6 +344,8 @@ Partial Public Class MainPWindow
 
     Public Async Sub UpdateViews(ViewNum As Integer, ByVal Operation As String)
         Await Task.Delay(200)
+        ' The view delete / edit / non-view work is ApplyViewChanges (MainWindow.4.xaml.vb), which nothing else calls.
+        ApplyViewChanges(ViewNum, Operation)
     End Sub
 
     ''' <summary>

@@ -411,7 +411,7 @@ Partial Public Class Tower
         _endElevation = 0
         ' For example, 4 slopes gives a _rowCursor of 14.
         _rowCursor = SlopeCount + 10
-        _dimensionType = If(Worksheet.Cell(4, 13).Value = StringTable.GetText111() Or Worksheet.Cell(4, 13).Value = StringTable.GetText0(), DimensionType.BackToBack, DimensionType.CenterToCenter)
+        _dimensionType = If(Worksheet.Cell(4, 13).Value = StringTable.GetText111() Or Worksheet.Cell(4, 13).Value = StringTable.GetText0(), DimensionType.Relative, DimensionType.Absolute)
         RowCount = Worksheet.LastRowUsed().RowNumber()
         ' _endElevation stays 0 when no row in column A contains the marker. The first matching
         ' row wins.

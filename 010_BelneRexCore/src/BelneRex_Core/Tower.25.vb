@@ -284,6 +284,11 @@ Partial Public Class Tower
 
         CenterToCenter = 1  ' valid input
 
+        ' The tower sheet's dimension setting (cell M4) that ReadSettingsFromSheet keeps in _dimensionType.
+        Relative = 2
+
+        Absolute = 3
+
     End Enum
 
 End Class

@@ -187,7 +187,7 @@ Partial Public Class Tower
             clr.PilotInslHardwareCapacity = If(Worksheet.Cell(i, 57).GetString = "", 0D, Worksheet.Cell(i, 57).Value) 'column BE
             ' Column AT wins over column BG, so a row flagged for both becomes BonnetPlate. Both
             ' cells must hold text CBool accepts, such as TRUE or FALSE.
-            clr.ClearanceType = If(CBool(Worksheet.Cell(i, 46).GetString), Pat_Enums.ClearanceTypeEnum.Ystring, If(CBool(Worksheet.Cell(i, 59).GetString), Pat_Enums.ClearanceTypeEnum.VString, Pat_Enums.ClearanceTypeEnum.Istring)) 'column AT, column BG
+            clr.ClearanceType = If(CBool(Worksheet.Cell(i, 46).GetString), Pat_Enums.ClearanceTypeEnum.Vstring, If(CBool(Worksheet.Cell(i, 59).GetString), Pat_Enums.ClearanceTypeEnum.Ystring, Pat_Enums.ClearanceTypeEnum.Istring)) 'column AT, column BG
             clr.VStringInsulator = New Pat_Arm.Clearance.Insulator("") With {
                 .HangarLength = If(Worksheet.Cell(i, 47).GetString = "", 0D, Worksheet.Cell(i, 47).Value), 'column AU
                 .MinInsulatorLength = If(Worksheet.Cell(i, 48).GetString = "", 0D, Worksheet.Cell(i, 48).Value), 'column AV
