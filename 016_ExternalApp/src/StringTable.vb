@@ -1,5 +1,6 @@
 ' The hidden string table that ExternalApp (StringResources), the output program (Resources / Localization) and PatGen (App.Text) read.
-' Its text is not part of the source: each accessor gives no text (String.Empty).
+' Its text is not part of the source: each hidden accessor gives no text (String.Empty); members with readable names hold
+' the plain values their callers need (worked out from the callers in 004 PatGen).
 Namespace Global.App.Text
 
     Public NotInheritable Class StringTable
@@ -384,11 +385,11 @@ Namespace Global.App.Text
         Public Shared ReadOnly Property D As String = String.Empty
         Public Shared ReadOnly Property E As String = String.Empty
         Public Shared ReadOnly Property F As String = String.Empty
-        Public Shared ReadOnly Property FieldSeparator As String = String.Empty
+        Public Shared ReadOnly Property FieldSeparator As String = ";"
         Public Shared ReadOnly Property G As String = String.Empty
-        Public Shared ReadOnly Property GetAddViewAction As String = String.Empty
+        Public Shared ReadOnly Property GetAddViewAction As String = "Edit"
         Public Shared ReadOnly Property GetBendingPreDefine As String = String.Empty
-        Public Shared ReadOnly Property GetBusyMessage As String = String.Empty
+        Public Shared ReadOnly Property GetBusyMessage As String = "Another command is still running. Finish or cancel it first."
         Public Shared ReadOnly Property GetCachedString1006 As String = String.Empty
         Public Shared ReadOnly Property GetCachedString1035 As String = String.Empty
         Public Shared ReadOnly Property GetCachedString1036 As String = String.Empty
@@ -585,43 +586,43 @@ Namespace Global.App.Text
         Public Shared ReadOnly Property GetCachedString985 As String = String.Empty
         Public Shared ReadOnly Property GetCachedString986 As String = String.Empty
         Public Shared ReadOnly Property GetCachedString989 As String = String.Empty
-        Public Shared ReadOnly Property GetCaption As String = String.Empty
-        Public Shared ReadOnly Property GetChainGroupTag As String = String.Empty
+        Public Shared ReadOnly Property GetCaption As String = "PatGen"
+        Public Shared ReadOnly Property GetChainGroupTag As String = "Cross"
         Public Shared ReadOnly Property GetDefaultMarker As String = String.Empty
         Public Shared ReadOnly Property GetDefaultText As String = String.Empty
-        Public Shared ReadOnly Property GetDeleteNodesChainGroupMessage As String = String.Empty
-        Public Shared ReadOnly Property GetDeletePromptEnd As String = String.Empty
-        Public Shared ReadOnly Property GetDeletePromptStart As String = String.Empty
-        Public Shared ReadOnly Property GetDeleteViewAction As String = String.Empty
-        Public Shared ReadOnly Property GetDelimiter As String = String.Empty
-        Public Shared ReadOnly Property GetEditUndoText As String = String.Empty
-        Public Shared ReadOnly Property GetEditViewAction As String = String.Empty
+        Public Shared ReadOnly Property GetDeleteNodesChainGroupMessage As String = "The node cannot be deleted: member {0} belongs to a cross member group."
+        Public Shared ReadOnly Property GetDeletePromptEnd As String = "?"
+        Public Shared ReadOnly Property GetDeletePromptStart As String = "Do you want to delete "
+        Public Shared ReadOnly Property GetDeleteViewAction As String = "Delete"
+        Public Shared ReadOnly Property GetDelimiter As String = ";"
+        Public Shared ReadOnly Property GetEditUndoText As String = "Edit text"
+        Public Shared ReadOnly Property GetEditViewAction As String = "Edit"
         Public Shared ReadOnly Property GetEmptyText As String = String.Empty
-        Public Shared ReadOnly Property GetErrorCaption As String = String.Empty
-        Public Shared ReadOnly Property GetFaceText As String = String.Empty
+        Public Shared ReadOnly Property GetErrorCaption As String = "Error"
+        Public Shared ReadOnly Property GetFaceText As String = "Side"
         Public Shared ReadOnly Property GetFallbackText As String = String.Empty
-        Public Shared ReadOnly Property GetFieldSeparator As String = String.Empty
+        Public Shared ReadOnly Property GetFieldSeparator As String = ";"
         Public Shared ReadOnly Property GetHeaderPrefix As String = String.Empty
-        Public Shared ReadOnly Property GetListDelimiter As String = String.Empty
-        Public Shared ReadOnly Property GetListSeparator As String = String.Empty
-        Public Shared ReadOnly Property GetMainTitle As String = String.Empty
-        Public Shared ReadOnly Property GetMemberSuffix1 As String = String.Empty
-        Public Shared ReadOnly Property GetMemberSuffix2 As String = String.Empty
-        Public Shared ReadOnly Property GetMemberSuffix3 As String = String.Empty
-        Public Shared ReadOnly Property GetMessageCaption As String = String.Empty
-        Public Shared ReadOnly Property GetNoSectionText As String = String.Empty
-        Public Shared ReadOnly Property GetPairedMemberType As String = String.Empty
-        Public Shared ReadOnly Property GetPanelTypeMarker As String = String.Empty
-        Public Shared ReadOnly Property GetPanelViewsName As String = String.Empty
-        Public Shared ReadOnly Property GetPatGenColorKey As String = String.Empty
-        Public Shared ReadOnly Property GetProductName As String = String.Empty
-        Public Shared ReadOnly Property GetProjectedPanelKey As String = String.Empty
-        Public Shared ReadOnly Property GetRedundantClassName As String = String.Empty
-        Public Shared ReadOnly Property GetSelectionUndoText As String = String.Empty
-        Public Shared ReadOnly Property GetSeparator As String = String.Empty
+        Public Shared ReadOnly Property GetListDelimiter As String = ";"
+        Public Shared ReadOnly Property GetListSeparator As String = ","
+        Public Shared ReadOnly Property GetMainTitle As String = "PatGen"
+        Public Shared ReadOnly Property GetMemberSuffix1 As String = "S_A_P"
+        Public Shared ReadOnly Property GetMemberSuffix2 As String = "S_Mem_Y_P"
+        Public Shared ReadOnly Property GetMemberSuffix3 As String = "S_Mem_XY_M"
+        Public Shared ReadOnly Property GetMessageCaption As String = "PatGen"
+        Public Shared ReadOnly Property GetNoSectionText As String = "none"
+        Public Shared ReadOnly Property GetPairedMemberType As String = "Cross"
+        Public Shared ReadOnly Property GetPanelTypeMarker As String = "*"
+        Public Shared ReadOnly Property GetPanelViewsName As String = "PanelViews"
+        Public Shared ReadOnly Property GetPatGenColorKey As String = "PatGen"
+        Public Shared ReadOnly Property GetProductName As String = "PatGen"
+        Public Shared ReadOnly Property GetProjectedPanelKey As String = "ARM"
+        Public Shared ReadOnly Property GetRedundantClassName As String = "R"
+        Public Shared ReadOnly Property GetSelectionUndoText As String = "Change selection"
+        Public Shared ReadOnly Property GetSeparator As String = ","
         Public Shared ReadOnly Property GetSingleSurfaceName As String = String.Empty
-        Public Shared ReadOnly Property GetSliderUndoText As String = String.Empty
-        Public Shared ReadOnly Property GetStatusReady As String = String.Empty
+        Public Shared ReadOnly Property GetSliderUndoText As String = "Move slider"
+        Public Shared ReadOnly Property GetStatusReady As String = "Ready"
         Public Shared ReadOnly Property GetString101 As String = String.Empty
         Public Shared ReadOnly Property GetString104 As String = String.Empty
         Public Shared ReadOnly Property GetString105 As String = String.Empty
@@ -1065,7 +1066,7 @@ Namespace Global.App.Text
         Public Shared ReadOnly Property GetString87 As String = String.Empty
         Public Shared ReadOnly Property GetString95 As String = String.Empty
         Public Shared ReadOnly Property GetString99 As String = String.Empty
-        Public Shared ReadOnly Property GetSymmetryTag As String = String.Empty
+        Public Shared ReadOnly Property GetSymmetryTag As String = "Outside"
         Public Shared ReadOnly Property GetText0 As String = String.Empty
         Public Shared ReadOnly Property GetText1 As String = String.Empty
         Public Shared ReadOnly Property GetText10 As String = String.Empty
@@ -1428,11 +1429,11 @@ Namespace Global.App.Text
         Public Shared ReadOnly Property GetText98 As String = String.Empty
         Public Shared ReadOnly Property GetText99 As String = String.Empty
         Public Shared ReadOnly Property GetTitle As String = String.Empty
-        Public Shared ReadOnly Property GetToggleUndoText As String = String.Empty
-        Public Shared ReadOnly Property GetViewCubeSixthFaceText As String = String.Empty
-        Public Shared ReadOnly Property GetViewNamePrefix As String = String.Empty
-        Public Shared ReadOnly Property GetViewPrefix As String = String.Empty
-        Public Shared ReadOnly Property GetViewsCaption As String = String.Empty
+        Public Shared ReadOnly Property GetToggleUndoText As String = "Toggle"
+        Public Shared ReadOnly Property GetViewCubeSixthFaceText As String = "D"
+        Public Shared ReadOnly Property GetViewNamePrefix As String = "Extra shape "
+        Public Shared ReadOnly Property GetViewPrefix As String = "Extra shape "
+        Public Shared ReadOnly Property GetViewsCaption As String = "Views"
         Public Shared ReadOnly Property H As String = String.Empty
         Public Shared ReadOnly Property I As String = String.Empty
         Public Shared ReadOnly Property O As String = String.Empty
