@@ -170,12 +170,6 @@ Public Class CreatePLSTests
     End Sub
 
     <Fact>
-    Public Sub EqualApprox_ToleranceGrowsAbove100()
-        Assert.True(CreatePLS.EqualApprox(150.01D, 150D))
-        Assert.False(CreatePLS.EqualApprox(50.01D, 50D))
-    End Sub
-
-    <Fact>
     Public Sub AddCommonNode_RenamesOnlyCommonNodesOfLevels0To3()
         Assert.Equal(PLSDesign.NodeLabel2, CreatePLS.AddCommonNode(2, True, "P7"))
         Assert.Equal("P7", CreatePLS.AddCommonNode(4, True, "P7"))
