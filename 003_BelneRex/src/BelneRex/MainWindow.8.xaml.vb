@@ -14,6 +14,20 @@ Partial Public Class MainWindow
 #End Region
 
 #Region "PanelSelected"
+#If False Then
+    ' Left out of the build with ApplyPanelPositions (MainWindow.37): nothing wires this handler and
+    ' ArmConductorClearance is defined nowhere (see the README).
+    Private Sub PanelsGrid_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
+        If BlockHandlers Or AppGlobals.ViewModel Is Nothing Then Return
+        AppGlobals.ViewModel.IsSaveChanges = False
+
+        ' Reads the panel from the stored slope and panel indexes rather than from the event
+        ' arguments.
+        Dim selectedItem = AppGlobals.ViewModel.SlopesList.Item(SlopeSelected).PanelsList.Item(PanelSelected)
+        If selectedItem Is Nothing Then Return
+        ApplyPanelPositions(selectedItem)
+    End Sub
+#End If
 
     Private Sub Item_Selected(sender As Object, e As Windows.RoutedEventArgs)
         If BlockHandlers Or AppGlobals.ViewModel Is Nothing Then Return
