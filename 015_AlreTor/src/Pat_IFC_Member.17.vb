@@ -106,18 +106,18 @@ Partial Public Class Pat_IFC_Member
         Public Property Residual As Double
     End Class
 
-    Private Class AttachedMemberAtNode
+    Private Class MemberSide
         Public Property Member As Pat_IFC_Member
         Public Property IsStartSide As Boolean
     End Class
 
-    Private Class ExtendedNodeGroup
+    Private Class CommonPointShift
         Public Property Member As Pat_IFC_Member
         Public Property IsStartSide As Boolean
         Public Property CommonNodeKey As String
         Public Property PrimaryMember As Pat_IFC_Member
         Public Property MovedMembers As List(Of Pat_IFC_Member)
-        Public Property MovedMemberSides As List(Of AttachedMemberAtNode)
+        Public Property MovedMemberSides As List(Of MemberSide)
     End Class
 
     Private Class MemberTerminationInfo

@@ -194,7 +194,7 @@ Partial Public Class Pat_IFC_Member
         Friend Function MapMember3(ByVal member As Pat_IFC_Member) As Pat_IFC_Member
             Return MemberMap(member)
         End Function
-        Private Function IsAffected(ByVal info As MovedMemberInfo) As Boolean
+        Private Function IsAffected(ByVal info As CommonPointShift) As Boolean
             ' A member that is itself in AffectedMembers counts as affected right away. Otherwise
             ' it is affected if any of the members it moved is in the set.
             If Not AffectedMembers.Contains(info.Member) Then
@@ -221,13 +221,13 @@ Partial Public Class Pat_IFC_Member
         Friend Function MapMember6(ByVal member As Pat_IFC_Member) As Pat_IFC_Member
             Return MemberMap(member)
         End Function
-        Private Function HasSideKey(ByVal info As MovedMemberInfo) As Boolean
+        Private Function HasSideKey(ByVal info As CommonPointShift) As Boolean
             Return SideKeys.Contains(GetMemberEndKey(info.Member, info.IsStartSide))
         End Function
         Friend Function IsAffectedMember(ByVal member As Pat_IFC_Member) As Boolean
             Return AffectedMembers.Contains(member)
         End Function
-        Private Function IsNotExcluded(ByVal info As MovedMemberInfo) As Boolean
+        Private Function IsNotExcluded(ByVal info As CommonPointShift) As Boolean
             Return Not IsAffectedBy(info, ExcludedMembers)
         End Function
         Friend Function IsSelected(ByVal member As Pat_IFC_Member) As Boolean
@@ -249,7 +249,7 @@ Partial Public Class Pat_IFC_Member
         Friend Function FindByConnection(ByVal connection As IFCMemConnect) As Pat_IFC_Member
             Return GetIFCMemberByConnection(Members, connection)
         End Function
-        Private Function IsNotExcluded(ByVal info As MovedMemberInfo) As Boolean
+        Private Function IsNotExcluded(ByVal info As CommonPointShift) As Boolean
             Return Not IsAffectedBy(info, ExcludedMembers)
         End Function
     End Class
@@ -263,7 +263,7 @@ Partial Public Class Pat_IFC_Member
             End If
         End Sub
 
-        Private Function MatchesTarget(ByVal info As MovedMemberInfo) As Boolean
+        Private Function MatchesTarget(ByVal info As CommonPointShift) As Boolean
             Return IsAffectedBy(info, Target)
         End Function
     End Class

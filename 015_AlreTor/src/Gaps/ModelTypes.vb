@@ -2,26 +2,6 @@
 Imports System.Windows.Media.Media3D
 
 ''' <summary>
-''' One side of a member whose common point moves with an offset, with the members that move with it.
-''' </summary>
-Friend Class CommonPointShift
-    Public Property Member As Pat_IFC_Member
-    Public Property IsStartSide As Boolean
-    Public Property CommonNodeKey As String
-    Public Property PrimaryMember As Pat_IFC_Member
-    Public Property MovedMembers As List(Of Pat_IFC_Member)
-    Public Property MovedMemberSides As List(Of MemberSide)
-End Class
-
-''' <summary>
-''' A member and the end of it that sits at a common node.
-''' </summary>
-Friend Class MemberSide
-    Public Property Member As Pat_IFC_Member
-    Public Property IsStartSide As Boolean
-End Class
-
-''' <summary>
 ''' The segment of another member that a member end connects to, at the connection node.
 ''' </summary>
 Friend Class SegmentConnection
