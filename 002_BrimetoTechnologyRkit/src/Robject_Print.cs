@@ -126,7 +126,7 @@ namespace Brimeto.Technology.Rkit {
         for (i = values.Count - 1; i >= 0; i--) {
           double   value = (double) values[i];
           // Doubles are written in 15-significant-digit general format.
-          bytes.AddRange(Encoding.Default.GetBytes($"{value:.15G} "));
+          bytes.AddRange(Encoding.Default.GetBytes(value.ToString("G15", CultureInfo.InvariantCulture) + " "));
         }
       }
       else if (type == ValueType.Int) {

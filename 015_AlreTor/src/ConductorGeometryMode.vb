@@ -4,12 +4,4 @@
 Public Enum ConductorGeometryMode
     Suspension
     Tension
-    ' Modes the BelneRex main window asks for (003 windows); the calculator rejects them as unsupported.
-    Auto
-    AutoSelect
-    [Default]
-    HangarToHangar
-    Match
-    SingleBundle
-    SingleSwing
 End Enum

@@ -69,7 +69,6 @@ Public Module Pat_Enums
         UpperPilot
         LowerPilot
         UnderBuild
-        Main
     End Enum
     Public Enum WindLoadEnum
         ''' <summary>

@@ -616,7 +616,7 @@ Namespace Global.App.Text
         Public Shared ReadOnly Property GetPanelViewsName As String = "PanelViews"
         Public Shared ReadOnly Property GetPatGenColorKey As String = "PatGen"
         Public Shared ReadOnly Property GetProductName As String = "PatGen"
-        Public Shared ReadOnly Property GetProjectedPanelKey As String = "ARM"
+        Public Shared ReadOnly Property GetProjectedPanelKey As String = "*A"
         Public Shared ReadOnly Property GetRedundantClassName As String = "R"
         Public Shared ReadOnly Property GetSelectionUndoText As String = "Change selection"
         Public Shared ReadOnly Property GetSeparator As String = ","

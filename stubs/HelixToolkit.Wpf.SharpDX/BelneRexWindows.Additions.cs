@@ -1,5 +1,5 @@
 // Stand-in additions for HelixToolkit.Wpf.SharpDX (the 3D renderer) that BelneRex's main window uses: the viewport's
-// routed view commands and the camera core's position and projection. Draws nothing.
+// routed view commands, the camera core's position and projection, and whether an element is drawn. Draws nothing.
 using System.Windows.Input;
 using global::SharpDX;
 
@@ -40,5 +40,11 @@ namespace HelixToolkit.Wpf.SharpDX
             float fov = (float)((persp?.FieldOfView ?? 45) * System.Math.PI / 180);
             return Matrix.PerspectiveFovRH(fov, aspectRatio, System.Math.Max(near, 0.001f), far);
         }
+    }
+
+    public abstract partial class Element3D
+    {
+        /// <summary>Whether the element is drawn (the angle labels bind it to the view model).</summary>
+        public bool IsRendering { get; set; } = true;
     }
 }

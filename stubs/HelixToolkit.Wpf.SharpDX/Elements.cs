@@ -118,9 +118,12 @@ namespace HelixToolkit.Wpf.SharpDX
 
     public partial class ObservableElement3DCollection : ObservableCollection<Element3D> { }
 
-    public abstract partial class Element3D : FrameworkElement
+    // As in HelixToolkit.Wpf.SharpDX 2.x, a scene element is a content element (Element3DCore : FrameworkContentElement), not a UIElement.
+    public abstract partial class Element3D : FrameworkContentElement
     {
         public int RenderOrder { get; set; }
+        public Visibility Visibility { get; set; } = Visibility.Visible;
+        public bool IsHitTestVisible { get; set; } = true;
     }
 
     [ContentProperty("Children")]
@@ -133,7 +136,9 @@ namespace HelixToolkit.Wpf.SharpDX
 
     public abstract partial class GeometryModel3D : Element3D
     {
-        public Geometry3D Geometry { get; set; }
+        // Dependency properties, as in the real library, so the XAML can bind them.
+        public static readonly DependencyProperty GeometryProperty = DependencyProperty.Register("Geometry", typeof(Geometry3D), typeof(GeometryModel3D));
+        public Geometry3D Geometry { get { return (Geometry3D)GetValue(GeometryProperty); } set { SetValue(GeometryProperty, value); } }
         public int DepthBias { get; set; }
         public bool IsTransparent { get; set; }
     }
@@ -167,7 +172,8 @@ namespace HelixToolkit.Wpf.SharpDX
 
     public abstract partial class Light3D : Element3D
     {
-        public Color Color { get; set; } = Colors.White;
+        public static readonly DependencyProperty ColorProperty = DependencyProperty.Register("Color", typeof(Color), typeof(Light3D), new PropertyMetadata(Colors.White));
+        public Color Color { get { return (Color)GetValue(ColorProperty); } set { SetValue(ColorProperty, value); } }
     }
 
     public partial class AmbientLight3D : Light3D { }

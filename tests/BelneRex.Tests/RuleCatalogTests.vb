@@ -14,6 +14,9 @@ Public Class RuleCatalogTests
         Assert.Equal(3, view.Rules.Count)
         Dim found = RuleReportBuilder.FilterRules(view.Rules, "merge, collinear")
         Assert.Single(found)
+        ' The texts say what ConnectionBuilder does: Divide splits at the center, Merge takes exactly two.
+        Assert.Single(RuleReportBuilder.FilterRules(view.Rules, "divide, center"))
+        Assert.Single(RuleReportBuilder.FilterRules(view.Rules, "merge, exactly two"))
         Assert.Equal(view.Rules.Count, RuleReportBuilder.FilterRules(view.Rules, "  ").Count)
     End Sub
 

@@ -58,7 +58,7 @@ namespace Brimeto.Tests
         [Fact]
         public void BinaryFormIsReadAndSavedBack()
         {
-            var input = Encoding.ASCII.GetBytes("RES 1.0\n4 part\0leg1\0COUNT\0LABEL\0O1 2 a3 I4 A4 2 S2 1 o$");
+            var input = Encoding.ASCII.GetBytes("RES 1.0\n5 part\0leg1\0COUNT\0LABEL\0HEIGHT\0O1 2 a3 I4 a5 D12.75 A4 2 S2 1 o$");
             var resource = new Resource();
             resource.SetGrammar(new PartGrammar());
             resource.Load(input);
@@ -72,6 +72,7 @@ namespace Brimeto.Tests
             again.Load(bytes);
             Assert.Equal(4, (int)again.Find("part", "leg1").GetAttribute("COUNT"));
             Assert.Equal("leg1", again.Find("part", "leg1").GetAttribute("LABEL", 1));
+            Assert.Equal(12.75, (double)again.Find("part", "leg1").GetAttribute("HEIGHT"));
         }
 
         [Fact]

@@ -493,9 +493,7 @@ Partial Public Class MainViewModel
     ''' </summary>
     Friend Sub OpenSupportMailDraft()
 
-        Dim v_FeedbackPayload As MailDraft = RuleReportBuilder.BuildReportMail(Me.BuildDiagnosticsReport(),
-                            "Is this rule still relevant",
-                            "Regards")
+        Dim v_FeedbackPayload As MailDraft = RuleReportBuilder.BuildReportMail(Me.BuildDiagnosticsReport())
 
         Try
 

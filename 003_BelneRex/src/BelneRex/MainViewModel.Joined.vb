@@ -9,11 +9,12 @@ Namespace BelneRex
 ''' </summary>
 Partial Public Class MainViewModel
 
-    ' Plane and panel type names MainWindow compares the panels with.
-    Public Const CrossArmLeft As String = "CrossArmLeft"
-    Public Const CrossArmRight As String = "CrossArmRight"
-    Public Const CrossArmFront As String = "CrossArmFront"
-    Public Const CrossArmBack As String = "CrossArmBack"
+    ' Plane and panel type names MainWindow compares the panels with; the cross-arm sides are the
+    ' side names the clearance drawing passes (CrossArmTypes).
+    Public Const CrossArmLeft As String = "Left"
+    Public Const CrossArmRight As String = "Right"
+    Public Const CrossArmFront As String = "Front"
+    Public Const CrossArmBack As String = "Back"
     Public Const BSegment As String = "BSegment"
     Public Const PYLON As String = "Pylon"
 
@@ -27,6 +28,18 @@ Partial Public Class MainViewModel
     ''' <summary>Name prefix and tag of the temporary node markers of a body-node pick.</summary>
     Public ReadOnly Property TempBodyNodeName As String = "TempBodyNode_"
     Public ReadOnly Property TempBodyNodeTag As String = "BelneRex.TempBodyNode"
+
+    ''' <summary>Captions and tool tips of MainWindow.xaml's clearance rows (plain texts from their names).</summary>
+    Public ReadOnly Property UI_Clearance As String = "Clearance"
+    Public ReadOnly Property UI_ClearanceIDTT As String = "Clearance ID"
+    Public ReadOnly Property UI_C1Ph As String = "C1 Ph"
+    Public ReadOnly Property UI_C1PhTT As String = "C1 Ph"
+    Public ReadOnly Property UI_C2Ph As String = "C2 Ph"
+    Public ReadOnly Property UI_C3Ph As String = "C3 Ph"
+    Public ReadOnly Property UI_UsePilot As String = "Use pilot"
+    Public ReadOnly Property UI_UsePilotTT As String = "Use pilot"
+    Public ReadOnly Property UI_VLoad As String = "V load"
+    Public ReadOnly Property UI_VLoadTT As String = "V load"
 
     ''' <summary>The design workbook whose Mirilio inputs are open (closed on New, Open and Close).</summary>
     Public Property DesignWorkbookName As String = String.Empty

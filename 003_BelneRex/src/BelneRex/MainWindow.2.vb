@@ -102,10 +102,6 @@ Partial Public Class MainWindow
                    ByVal _Location As String,
                    ByVal _LicenseEndDate As String,
                    ByVal MainArgs() As String)
-        ' This call is required by the designer.
-        InitializeComponent()
-        ' Add any initialization after the InitializeComponent() call.
-
         AppGlobals.LoggerFor().Information("Running MainWindow.New")
         ' Any failure during setup is reported, the log is flushed, and the process ends with End.
         ' The window is never shown half built.
@@ -254,6 +250,9 @@ Partial Public Class MainWindow
             ' The view model must exist here, because the steps below read IsDevConfig,
             ' IsOptiTower and PreferImperialUnits from it.
             AppGlobals.ViewModel = New MainViewModel
+            ' This call is required by the designer. It runs once the view model exists, because the
+            ' clearance rows of the XAML read it through {x:Static MainWindow.BO}.
+            InitializeComponent()
             DataContext = AppGlobals.ViewModel ' Bind the Central VM to the Main Window
             AppGlobals.ViewModel.AppVersion = _vers ' Set the Properties on The now global VM
             AppGlobals.LoggerFor().Debug("setting VM AppVersion = {AppVersion}", AppGlobals.ViewModel.AppVersion)
@@ -268,6 +267,7 @@ Partial Public Class MainWindow
             _OptiTowerRun = AppGlobals.ViewModel.IsOptiTower
 
             'Setup Default Library
+            Directory.CreateDirectory(AppDataDir)
             If File.Exists(InputDBIsEmpty) Then
                 ' A leftover empty-input marker from an earlier run is removed so it is not taken
                 ' as the state of this session.

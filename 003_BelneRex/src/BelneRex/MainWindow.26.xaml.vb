@@ -119,6 +119,13 @@ Namespace BelneRex
 
                 'Draw Image planes and load data into processing it
                 System.Windows.Application.Current.Dispatcher.Invoke(New Action(AddressOf DrawImagePlane))
+                ' Circuits and clearances are read from row i down, then the slopes; both touch the
+                ' window and its bound lists, so they run on the UI thread.
+                Dim loader As New ExcelDataLoader With {.PrimarySheet = towerWKSheet, .OwnerWindow = Me, .FirstRow = i, .FirstColumn = lastPopulatedRow}
+                System.Windows.Application.Current.Dispatcher.Invoke(Sub()
+                                                                         loader.LoadCircuitsAndClearances()
+                                                                         loader.ImportSlopes()
+                                                                     End Sub)
 
                 AppGlobals.LoggerFor(MainLoggerName).Debug(msgcb_DrawingFirstView)
                 OpenProgress.ReportProgress(50, "Draw First View", Nothing)

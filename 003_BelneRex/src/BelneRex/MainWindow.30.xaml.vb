@@ -54,6 +54,10 @@ Partial Public Class MainWindow
             If AppGlobals.ViewModel.RemoveTeklaObjects Then ExportPolyBeamAxes()
 
             UpdateTeklaModelProgress.ReportProgress(0, My.Resources.UI_Msg_CreatingTeklaModel, TV.Null_Pat_String)
+            ' Each member's Tekla part is made first; CreateBeamObject below fills it in and inserts it.
+            For Each member In AppGlobals.ViewModel.TowerIFCMembers
+                member.CreatingBeamObject()
+            Next
             ' This counts before the loop, so a count of 0 skips the loop and the percentage below
             ' never divides by zero.
             Dim CountTotal As Integer = AppGlobals.ViewModel.TowerIFCMembers.Where(Function(member) member.TeklaBeamObj IsNot Nothing).Count

@@ -68,6 +68,8 @@ Partial Public Class MainWindow
                     ' Cleared before the continuation command runs, so New, Open or Close does not
                     ' act on a stale pending Save As.
                     ClearPendingSaveAs()
+                    ' The input is saved: Run and the other commands no longer ask to save it.
+                    AppGlobals.ViewModel.IsSaveChanges = True
                     ' Only the listed action names trigger a command. ActionContinueWorking and
                     ' unrecognised values do nothing more.
                     Dim nextStep As String = result.ContinuationAction

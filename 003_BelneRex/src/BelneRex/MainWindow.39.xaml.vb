@@ -425,13 +425,13 @@ Partial Public Class MainWindow
         Dim boxClearanceData As Pat_Arm.ClearanceData = boxArm.ClearanceList(boxClearanceIndex)
         If boxClearanceData Is Nothing OrElse boxClearanceData.ConductorClearance Is Nothing Then Return
 
-        Dim boxClearanceMode As ConductorGeometryMode
+        Dim boxClearanceMode As ConductorGeometryMode?
         ' Only Standard and Narrow tower types are checked, compared without regard to case; any
         ' other type adds nothing to the report.
         If String.Equals(AppGlobals.ViewModel.ClearanceTowerType, EnumTowerType.Standard.ToString, StringComparison.OrdinalIgnoreCase) Then
-            boxClearanceMode = ConductorGeometryMode.SingleSwing
+            boxClearanceMode = If(boxClearanceData.ConductorClearance.HasTension, ConductorGeometryMode.Tension, ConductorGeometryMode.Suspension)
         ElseIf String.Equals(AppGlobals.ViewModel.ClearanceTowerType, EnumTowerType.Narrow.ToString, StringComparison.OrdinalIgnoreCase) Then
-            boxClearanceMode = ConductorGeometryMode.SingleBundle
+            boxClearanceMode = Nothing
         Else
             Exit Sub
         End If
@@ -442,8 +442,8 @@ Partial Public Class MainWindow
 
         ' Standard towers resolve the full conductor geometry and test every swing sample; Narrow
         ' towers test only the extreme node of the panel.
-        If boxClearanceMode = ConductorGeometryMode.SingleSwing Then
-            Dim boxGeometry = ConductorGeometryCalculator.Resolve(boxArm, boxClearanceIndex, boxPanel, boxClearanceMode, boxPositionFilter)
+        If boxClearanceMode.HasValue Then
+            Dim boxGeometry = ConductorGeometryCalculator.Resolve(boxArm, boxClearanceIndex, boxPanel, boxClearanceMode.Value, boxPositionFilter)
             If boxGeometry Is Nothing OrElse Not boxGeometry.IsResolved Then Exit Sub
             boxCalculatedHeight = ClearanceCalculator.EvaluateConductors(
                                 boxGeometry,

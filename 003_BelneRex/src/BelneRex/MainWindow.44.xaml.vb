@@ -305,10 +305,10 @@ Partial Public Class MainWindow
         Select Case conductorType
             Case Resources2.ResourceStrings.bv
                 geometryGrid = grid.LeftCrossArmGrid
-                panelPosition = Pat_Enums.PanelPositionEnum.LIP
+                panelPosition = Pat_Enums.PanelPositionEnum.LCA
             Case Resources2.ResourceStrings.bW
                 geometryGrid = grid.RightCrossArmGrid
-                panelPosition = Pat_Enums.PanelPositionEnum.RIP
+                panelPosition = Pat_Enums.PanelPositionEnum.RCA
             Case Resources2.ResourceStrings.bw
                 geometryGrid = grid.BackCrossArmGrid
                 panelPosition = Pat_Enums.PanelPositionEnum.BCA
@@ -317,7 +317,7 @@ Partial Public Class MainWindow
                 panelPosition = Pat_Enums.PanelPositionEnum.FCA
             Case Resources2.ResourceStrings.bs
                 geometryGrid = grid
-                panelPosition = Pat_Enums.PanelPositionEnum.Main
+                panelPosition = Pat_Enums.PanelPositionEnum.Horz
         End Select
 
         ' An unmatched conductor type, or a cross-arm grid that is not set, returns Nothing.

@@ -26,7 +26,7 @@ Partial Public Class MainWindow
 
         Dim ConductorClearance = CalcArm.ClearanceList(ClearanceListIndex).ConductorClearance
 
-        Dim gcr = ResolvePanelConductorGeometry(CoordIntX, CoordIntY, CalcArm, ClearanceListIndex, AC, ConductorGeometryMode.Auto)
+        Dim gcr = ResolvePanelConductorGeometry(CoordIntX, CoordIntY, CalcArm, ClearanceListIndex, AC, ConductorGeometryMode.Suspension)
 
         ' Built once per call and shared by every swing, since it does not depend on the swing
         ' angle.
@@ -180,7 +180,7 @@ Partial Public Class MainWindow
 
         Dim ConductorClearance = CalcArm.ClearanceList(ClearanceListIndex).ConductorClearance
 
-        Dim gcr = ResolvePanelConductorGeometry(CoordIntX, CoordIntY, CalcArm, ClearanceListIndex, AC, ConductorGeometryMode.Auto)
+        Dim gcr = ResolvePanelConductorGeometry(CoordIntX, CoordIntY, CalcArm, ClearanceListIndex, AC, ConductorGeometryMode.Suspension)
 
         Dim HangarDirectionVector As New Vector3D(0, Conn.y, Conn.z - ConductorClearance.SuspensionInsulator.TotalInsulatorLength - ConductorClearance.SuspensionInsulator.HangarLength)
 

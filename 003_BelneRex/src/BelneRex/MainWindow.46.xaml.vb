@@ -25,7 +25,7 @@ Partial Public Class MainWindow
         Dim firstYString As Boolean = True
         Dim yHangarPoint As New Vector3
         ' AutoSelect geometry feeds both the cached sample points and the per-swing jumper paths.
-        Dim geometry As ConductorGeometryResult = ResolvePanelConductorGeometry(gridIndex, panelIndex, arm, clearanceIndex, positionName, ConductorGeometryMode.AutoSelect)
+        Dim geometry As ConductorGeometryResult = ResolvePanelConductorGeometry(gridIndex, panelIndex, arm, clearanceIndex, positionName, ConductorGeometryMode.Tension)
         Dim direction As Integer
 
         ' The back view pairs Left with Up, and other positions pair Left with Down. Both

@@ -123,7 +123,7 @@ Partial Public Class MainWindow
 
         Dim clrncSwingPoints As List(Of Vector3D) = Nothing
         If Not geometryOnly Then
-            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.HangarToHangar), ConductorGeometrySource.Default, 0)
+            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.Suspension), ConductorGeometrySource.Default, 0)
         End If
 
         ' Fallback points start at the end of the To leg. This also covers geometryOnly, where no
@@ -255,7 +255,7 @@ Partial Public Class MainWindow
 
         Dim clrncSwingPoints As List(Of Vector3D) = Nothing
         If Not geometryOnly Then
-            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.HangarToHangar), ConductorGeometrySource.Default, 0)
+            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.Suspension), ConductorGeometrySource.Default, 0)
         End If
 
         If clrncSwingPoints Is Nothing Then clrncSwingPoints = arm.CalculateVStringBundleCondcutorPoints(clrncIndx, Me.ToWpfVector3D(swingInsulPointAddlLthLfTo), True, 1, 0)
@@ -310,7 +310,7 @@ Partial Public Class MainWindow
         If geometryOnly Then
             yIStringGeometry = Nothing
         Else
-            yIStringGeometry = Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.HangarToHangar)
+            yIStringGeometry = Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.Suspension)
         End If
 
         swingInsulPointStart = New SharpDX.Vector3(

@@ -17,7 +17,7 @@ Partial Public Class MainWindow
         ''' Shared instance whose methods back the cached delegates; HasAnyTowPanel binds
         ''' HasTowPanel through it, not through the instance being called.
         ''' </summary>
-        Public Shared ReadOnly Instance As DelegateCache
+        Public Shared ReadOnly Instance As New DelegateCache
         ''' <summary>
         ''' Filled on the first HasAnyTowPanel call and reused afterwards, so the delegate is built
         ''' once per application domain.

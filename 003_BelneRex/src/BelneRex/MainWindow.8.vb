@@ -37,7 +37,7 @@ Partial Public Class MainWindow
         angled *= If(Symb = Pat_Enums.CrossArmTypes.Front.ToString, -1, 1)
         Dim mInsulator As Pat_Arm.Clearance.Insulator = arm.ClearanceList(it).ConductorClearance.YStringInsulator
         Dim ArmTip As Pat_Node, xw As ConductorGeometryResult =
-            If(NoSwing, Nothing, ResolvePanelConductorGeometry(ag, aK, arm, it, Symb, ConductorGeometryMode.Default))
+            If(NoSwing, Nothing, ResolvePanelConductorGeometry(ag, aK, arm, it, Symb, ConductorGeometryMode.Suspension))
 
         Dim p11 As Vector3 = New Vector3(n1.x, n1.y, n1.z - mInsulator.HangarLength)
         ' Each leg runs down from p11 at the tilt angle. Example: tilt 30 and MinInsulatorLength 2

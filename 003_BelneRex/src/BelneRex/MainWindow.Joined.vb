@@ -4,6 +4,7 @@ Imports AlreTor
 Imports System.Collections.ObjectModel
 Imports System.Windows.Input
 Imports MemberTopology
+Imports HelixToolkit.Wpf.SharpDX
 
 Namespace BelneRex
 ''' <summary>
@@ -99,42 +100,144 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Draws the tower in the main 3D view from the view model: the members of every rendered
-    ''' panel of the slopes (PanelsGeometryModel3D) and, with withCombination, the panels of the
-    ''' selected tower combination (SlopesGeometryModel3D). drawModel False keeps the slopes' lines
-    ''' shown, withCombination False keeps the combination's (the light redraws of the cross-arm and
-    ''' clearance inputs); neither empties the view.
+    ''' Draws the tower in the main 3D view from the view model. drawModel or withCombination redraws
+    ''' the members of every rendered panel of the slopes and, with withCombination, of the selected
+    ''' tower combination, in the colours of ModelColor: Default puts the slopes' panels in
+    ''' PanelsGeometryModel3D and the combination's in SlopesGeometryModel3D, Banded every other panel
+    ''' in AlternatePanelLines, BmTr the beam panels in PanelBeamLines and the others in
+    ''' PanelTrussLines, PatGen every member in AlternatePanelLines in its class colour. Each panel's
+    ''' box goes to PanelBounds for the highlight, and the slope angle labels are redrawn. The
+    ''' clearance model is redrawn in every case (both False is the light redraw of the clearance
+    ''' inputs).
     ''' </summary>
     Friend Sub RefreshDrawing(drawModel As Boolean, Optional withCombination As Boolean = True)
-        If AppGlobals.ViewModel Is Nothing OrElse PanelsGeometryModel3D Is Nothing Then Return
-        Dim panelLines As New HelixToolkit.Wpf.SharpDX.LineBuilder()
-        Dim combinationLines As New HelixToolkit.Wpf.SharpDX.LineBuilder()
-        If drawModel Then
-            For Each slope In AppGlobals.ViewModel.SlopesList
-                If slope?.PanelsList Is Nothing Then Continue For
-                For Each panel In slope.PanelsList
-                    AddPanelLines(panelLines, panel)
+        Dim vm = AppGlobals.ViewModel
+        If vm Is Nothing OrElse PanelsGeometryModel3D Is Nothing Then Return
+        If drawModel OrElse withCombination Then
+            Dim panels = vm.SlopesList.Where(Function(s) s?.PanelsList IsNot Nothing).SelectMany(Function(s) s.PanelsList).ToList()
+            Dim bodyCount As Integer = panels.Count
+            If withCombination AndAlso vm.TowCombSelected IsNot Nothing Then panels.AddRange(vm.TowCombSelected.TowCPanelsList.Select(Function(l) l.PanelObj))
+            ' Slopes, combination, alternate (coloured per vertex), beam and truss lines.
+            Dim lines = Enumerable.Range(0, 5).Select(Function(i) New LineBuilder()).ToArray()
+            Dim colors As New Color4Collection()
+            PanelBounds.Clear()
+            PanelLookup.Clear()
+            For i As Integer = 0 To panels.Count - 1
+                Dim panel = panels(i)
+                If panel Is Nothing OrElse Not panel.Render OrElse panel.AllMembers Is Nothing Then Continue For
+                UpdatePanelBounds(panel)
+                Dim slot As Integer = If(i < bodyCount, 0, 1)
+                Select Case vm.ModelColor
+                    Case ModelColorBanded : slot = If(i Mod 2 = 0, 0, 2)
+                    Case ModelColorBmTr : slot = If(InStr(panel.PanelType, EnumPanelType.BeamPanel.ToString) > 0, 3, 4)
+                    Case ModelColorPatGen : slot = 2
+                End Select
+                For Each member In panel.AllMembers
+                    If member?.StartNode Is Nothing OrElse member.EndNode Is Nothing Then Continue For
+                    lines(slot).AddLine(New SharpDX.Vector3(CSng(member.StartNode.x), CSng(member.StartNode.y), CSng(member.StartNode.z)),
+                                        New SharpDX.Vector3(CSng(member.EndNode.x), CSng(member.EndNode.y), CSng(member.EndNode.z)))
+                    If slot = 2 Then colors.AddRange(Enumerable.Repeat(If(vm.ModelColor = ModelColorPatGen, MemberColor(member), BandColor), 2))
                 Next
             Next
-            PanelsGeometryModel3D.Geometry = panelLines.ToLineGeometry3D()
+            PanelsGeometryModel3D.Geometry = lines(0).ToLineGeometry3D()
+            SlopesGeometryModel3D.Geometry = lines(1).ToLineGeometry3D()
+            Dim alternate = lines(2).ToLineGeometry3D()
+            alternate.Colors = colors
+            vm.AlternatePanelLines = alternate
+            vm.PanelBeamLines = lines(3).ToLineGeometry3D()
+            vm.PanelTrussLines = lines(4).ToLineGeometry3D()
+            DrawAngleLabels()
         End If
-        If withCombination Then
-            If AppGlobals.ViewModel.TowCombSelected IsNot Nothing Then
-                For Each level In AppGlobals.ViewModel.TowCombSelected.TowCPanelsList
-                    AddPanelLines(combinationLines, level.PanelObj)
-                Next
-            End If
-            SlopesGeometryModel3D.Geometry = combinationLines.ToLineGeometry3D()
-        End If
+        DrawClearanceModel()
     End Sub
 
-    Private Shared Sub AddPanelLines(builder As HelixToolkit.Wpf.SharpDX.LineBuilder, panel As MainViewModel.PanelGrid)
-        If panel Is Nothing OrElse Not panel.Render OrElse panel.AllMembers Is Nothing Then Return
-        For Each member In panel.AllMembers
-            If member?.StartNode Is Nothing OrElse member.EndNode Is Nothing Then Continue For
-            builder.AddLine(New SharpDX.Vector3(CSng(member.StartNode.x), CSng(member.StartNode.y), CSng(member.StartNode.z)),
-                            New SharpDX.Vector3(CSng(member.EndNode.x), CSng(member.EndNode.y), CSng(member.EndNode.z)))
+    ''' <summary>Colour of the alternate bands of the Banded scheme.</summary>
+    Private Shared ReadOnly BandColor As New SharpDX.Color4(0F, 0.5F, 0F, 1.0F)
+
+    ''' <summary>
+    ''' PatGen colour of a member: the "R,G,B" of its class in MemColorList (as the IFC export reads
+    ''' it), else the text colour.
+    ''' </summary>
+    Private Function MemberColor(member As Pat_Member) As SharpDX.Color4
+        Dim rgb As String() = Split(If(MemColorList.FirstOrDefault(Function(c) c.Key = member.MClass).Value, String.Empty), ",")
+        Return If(rgb.Length < 3, GetTextColor(), New SharpDX.Color4(CSng(Val(rgb(0)) / 255), CSng(Val(rgb(1)) / 255), CSng(Val(rgb(2)) / 255), 1.0F))
+    End Function
+
+    ''' <summary>
+    ''' The transverse/longitudinal model's labels (ShowTranLongModel): each slope's TranSlopeAngle
+    ''' beside its panels on the transverse face and its LongSlopeAngle on the longitudinal face;
+    ''' ViewPort_CameraChanged shows the ones the view looks at. Empty while the model is off.
+    ''' </summary>
+    Private Sub DrawAngleLabels()
+        Dim tranText As New BillboardText3D()
+        Dim longText As New BillboardText3D()
+        For Each slope In If(AppGlobals.ViewModel.ShowTranLongModel, AppGlobals.ViewModel.SlopesList, Enumerable.Empty(Of MainViewModel.SlopeGrid)())
+            Dim boxes = slope.PanelsList.Where(Function(p) p?.PanelID IsNot Nothing AndAlso PanelBounds.ContainsKey(p.PanelID)).Select(Function(p) PanelBounds(p.PanelID)).ToList()
+            If Not boxes.Any() Then Continue For
+            Dim box = boxes.Aggregate(Function(a, b) SharpDX.BoundingBox.Merge(a, b))
+            Dim midZ As Single = (box.Minimum.Z + box.Maximum.Z) / 2
+            tranText.TextInfo.Add(New TextInfo With {.Text = slope.TranSlopeAngle.ToString("0.00") & ChrW(176), .Origin = New SharpDX.Vector3(box.Maximum.X, box.Minimum.Y, midZ), .Foreground = GetTextColor()})
+            longText.TextInfo.Add(New TextInfo With {.Text = slope.LongSlopeAngle.ToString("0.00") & ChrW(176), .Origin = New SharpDX.Vector3(box.Minimum.X, box.Maximum.Y, midZ), .Foreground = GetTextColor()})
         Next
+        AppGlobals.ViewModel.TranAnglesText = tranText
+        AppGlobals.ViewModel.LongAnglesText = longText
+    End Sub
+
+    ''' <summary>
+    ''' The clearance model (ShowClearanceModel): every clearance of every cross arm, from its nodes
+    ''' (FindClearanceNodes), is drawn into the clearance builders by the drawer of the tower type, the
+    ''' arm's direction (Left and Right along X) and the clearance type; each part then fills its view
+    ''' model geometry while its Show flag is set. The sides are named as UpdateClearanceNodes reads them.
+    ''' </summary>
+    Private Sub DrawClearanceModel()
+        Dim vm = AppGlobals.ViewModel
+        HangarLB = New LineBuilder()
+        StrainPlateLB = New LineBuilder()
+        InsulatorTubeMB = New MeshBuilder()
+        ConductorMB = New MeshBuilder()
+        GoodSwingMB = New MeshBuilder()
+        BadSwingMB = New MeshBuilder()
+        Dim tension As Boolean = vm.ClearanceTowerType = ResourceStrings.TensionTowerType
+        For s As Integer = 0 To If(vm.ShowClearanceModel, vm.SlopesList.Count - 1, -1)
+            For p As Integer = 0 To vm.SlopesList(s).PanelsList.Count - 1
+                Dim panel = vm.SlopesList(s).PanelsList(p)
+                Dim arms = {panel.LeftArm, panel.RightArm, panel.BackArm, panel.FrontArm}
+                Dim grids = {panel.LeftCrossArmGrid, panel.RightCrossArmGrid, panel.BackCrossArmGrid, panel.FrontCrossArmGrid}
+                Dim withArms = {panel.WithLeftCrossArm, panel.WithRightCrossArm, panel.WithBackCrossArm, panel.WithFrontCrossArm}
+                Dim planes = {New List(Of Polygon3D) From {panel.LArmBotPlane, panel.LDArmBotPlane, panel.LArmTopPlane, panel.LDArmTopPlane},
+                              New List(Of Polygon3D) From {panel.RArmBotPlane, panel.RDArmBotPlane, panel.RArmTopPlane, panel.RDArmTopPlane},
+                              New List(Of Polygon3D) From {panel.BArmBotPlane, panel.BDArmBotPlane, panel.BArmTopPlane, panel.BDArmTopPlane},
+                              New List(Of Polygon3D) From {panel.FArmBotPlane, panel.FDArmBotPlane, panel.FArmTopPlane, panel.FDArmTopPlane}}
+                For a As Integer = 0 To 3
+                    If Not withArms(a) OrElse arms(a) Is Nothing OrElse grids(a) Is Nothing Then Continue For
+                    Dim side As String = CType(a, Pat_Enums.CrossArmTypes).ToString()
+                    Dim alongX As Boolean = a < 2
+                    For k As Integer = 0 To arms(a).ClearanceList.Count - 1
+                        Dim n1, n2, n3 As Pat_Node
+                        FindClearanceNodes(grids(a), arms(a).ClearanceList(k), n1, n2, n3)
+                        If n1.Name Is Nothing Then Continue For
+                        Dim type = arms(a).ClearanceList(k).ConductorClearance.ClearanceType
+                        If tension AndAlso alongX Then
+                            DrawInsulatorSwings(s, p, arms(a), k, n1, n2, n3, planes(a), side)
+                        ElseIf tension Then
+                            DrawTensionClearance(s, p, arms(a), k, n1, n2, n3, planes(a), side)
+                        ElseIf type = Pat_Enums.ClearanceTypeEnum.Vstring Then
+                            If alongX Then BuildVStringXZ(s, p, arms(a), k, n2, n3, planes(a), side) Else BuildVStringYZ(s, p, arms(a), k, n2, n3, planes(a), side)
+                        ElseIf type = Pat_Enums.ClearanceTypeEnum.Ystring Then
+                            BuildYStringSwings(s, p, arms(a), k, n2, n3, planes(a), side)
+                        ElseIf type = Pat_Enums.ClearanceTypeEnum.Istring Then
+                            If alongX Then DrawSuspensionSwingX(s, p, arms(a), k, n1, planes(a), side) Else DrawSuspensionSwingY(s, p, arms(a), k, n1, planes(a), side)
+                        End If
+                    Next
+                Next
+            Next
+        Next
+        vm.HangarLines = If(vm.ShowHangarLines, HangarLB.ToLineGeometry3D(), Nothing)
+        vm.StrainPlateLines = If(vm.ShowStrainPlateLines, StrainPlateLB.ToLineGeometry3D(), Nothing)
+        vm.InsulatorLines = If(vm.ShowInsulatorLines, InsulatorTubeMB.ToMeshGeometry3D(), Nothing)
+        vm.ConductorGeometry = If(vm.ShowConductorGeometry, ConductorMB.ToMeshGeometry3D(), Nothing)
+        vm.GoodSpheres = If(vm.ShowSwingSpheres, GoodSwingMB.ToMeshGeometry3D(), Nothing)
+        vm.BadSpheres = If(vm.ShowSwingSpheres, BadSwingMB.ToMeshGeometry3D(), Nothing)
     End Sub
 
     ''' <summary>The drawing steps of ReadTowerWorkbook (run on the UI thread while a workbook loads).</summary>

@@ -35,7 +35,7 @@ Partial Public Class MainWindow
         ' Supplies the precomputed sample points and the oblique jumper paths. Each is used only
         ' when present, with a calculated fallback.
         Dim YStrainPointMatchRes = ResolvePanelConductorGeometry(ArmID, BayID, Geometry, ClearanceIndex, ConductorType, _
-                                                              ConductorGeometryMode.Match)
+                                                              ConductorGeometryMode.Tension)
         ' Gives +1 or -1. For Data conductors the counterclockwise case is positive, for others
         ' the clockwise case. Both gives +1 either way.
         Dim DevDirection = If(ConductorType = Pat_ConductorTypeEnum.Data.ToString,

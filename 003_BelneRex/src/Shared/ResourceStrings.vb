@@ -499,7 +499,8 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property ExtnSlopeWidLongName As String = "TxtExtnSlopeWidLong"
     Friend Shared ReadOnly Property ExtnSlopeWidTranName As String = "TxtExtnSlopeWidTran"
     Friend Shared ReadOnly Property Ey As String = String.Empty
-    Friend Shared ReadOnly Property FailedResult As String = "Failed result"
+    ' The run's failure result, which OnBackgroundWorkCompleted tests against SkippingFunctionalityInSpecificApp.
+    Friend Shared ReadOnly Property FailedResult As String = Global.BelneRex.FunctionNames.SkippingFunctionalityInSpecificApp
     Friend Shared ReadOnly Property FallbackParentReason As String = "Fallback parent reason"
     Friend Shared ReadOnly Property FieldSeparator As String = ", "
     Friend Shared ReadOnly Property FilteredMembersStatusFormat As String = "Showing {0} of {1} members"
@@ -641,7 +642,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property LegCornersButtonName As String = "ImgLegCorners"
     Friend Shared ReadOnly Property LegPanelsMismatchWarning As String = "Leg panels mismatch warning: {0}"
     Friend Shared ReadOnly Property LegPanelType As String = "LegPanelType"
-    Friend Shared ReadOnly Property LegTypeCell As String = "LegTypeCell"
+    Friend Shared ReadOnly Property LegTypeCell As String = "J2"
     Friend Shared ReadOnly Property LengthEqualizerFamilyReason As String = "Length equalizer family reason"
     Friend Shared ReadOnly Property LF As String = String.Empty
     Friend Shared ReadOnly Property LFlanF As String = "LFlanF"
@@ -763,8 +764,9 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property nbBolts1 As String = "nbBolts1"
     Friend Shared ReadOnly Property nbBolts2 As String = "nbBolts2"
     Friend Shared ReadOnly Property Nbpr_Tronc_L As String = "Nbpr_Tronc_L"
-    Friend Shared ReadOnly Property NegativeSwingSideX As String = "NegativeSwingSideX"
-    Friend Shared ReadOnly Property NegativeSwingSideY As String = "NegativeSwingSideY"
+    ' The sides whose swing angle is negated: Right as in BuildYStringSwings, Front as in DrawInsulatorChain.
+    Friend Shared ReadOnly Property NegativeSwingSideX As String = "Right"
+    Friend Shared ReadOnly Property NegativeSwingSideY As String = "Front"
     Friend Shared ReadOnly Property Nis As String = String.Empty
     Friend Shared ReadOnly Property Nis2 As String = "Nis2"
     Friend Shared ReadOnly Property No As String = String.Empty
@@ -879,7 +881,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property Placeholder_The As String = "Placeholder_The"
     Friend Shared ReadOnly Property PlaceholderText As String = "-"
     Friend Shared ReadOnly Property PlaceholderValue As String = "-"
-    Friend Shared ReadOnly Property PlateWidthSeparator As String = "/"
+    Friend Shared ReadOnly Property PlateWidthSeparator As String = "|"
     Friend Shared ReadOnly Property PList As String = "PanelsList"
     Friend Shared ReadOnly Property PM As String = String.Empty
     Friend Shared ReadOnly Property PN As String = String.Empty
@@ -969,7 +971,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property rL As String = String.Empty
     Friend Shared ReadOnly Property rN As String = String.Empty
     Friend Shared ReadOnly Property RotateFP As String = "RotateFP"
-    Friend Shared ReadOnly Property RowCountColumn As String = "D"
+    Friend Shared ReadOnly Property RowCountColumn As String = "B"
     Friend Shared ReadOnly Property rP As String = String.Empty
     Friend Shared ReadOnly Property rq As String = String.Empty
     Friend Shared ReadOnly Property rR As String = String.Empty
@@ -1028,8 +1030,8 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property SlopeProgressText As String = "Slope progress text"
     Friend Shared ReadOnly Property SlopeRasterNameFormat As String = "Slope raster name: {0}"
     Friend Shared ReadOnly Property SlopesMissingMessage As String = "Slopes missing message"
-    Friend Shared ReadOnly Property SlopeStackName As String = "UpdatePanelRows"
-    Friend Shared ReadOnly Property SlopeUpdateKey As String = "UpdateSlopeHeader"
+    Friend Shared ReadOnly Property SlopeStackName As String = "PanelCount"
+    Friend Shared ReadOnly Property SlopeUpdateKey As String = "Height"
     Friend Shared ReadOnly Property SlopeWidLongName As String = "TxtSlopeWidLong"
     Friend Shared ReadOnly Property SlopeWidTranName As String = "TxtSlopeWidTran"
     Friend Shared ReadOnly Property SlopeWithoutPanelsWarning As String = "Slope without panels warning: {0}"
@@ -1108,7 +1110,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property TopPanelType As String = "TopPanelType"
     Friend Shared ReadOnly Property TopWindLoadLevel As String = "Top"
     Friend Shared ReadOnly Property TotalC As String = "TotalCumulativeHeight"
-    Friend Shared ReadOnly Property TowerShapeCell As String = "TowerShapeCell"
+    Friend Shared ReadOnly Property TowerShapeCell As String = "G2"
     Friend Shared ReadOnly Property Tp As String = String.Empty
     Friend Shared ReadOnly Property TranSlopeAngle As String = "TranSlopeAngle"
     Friend Shared ReadOnly Property TrnWdthNis As String = "TrnWdthNis"
@@ -1135,7 +1137,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property UH As String = String.Empty
     Friend Shared ReadOnly Property UnattachedLevelWarning As String = "Unattached level warning: {0}"
     Friend Shared ReadOnly Property UndefinedPort As String = "Undefined port"
-    Friend Shared ReadOnly Property UnitSystemCell As String = "UnitSystemCell"
+    Friend Shared ReadOnly Property UnitSystemCell As String = "J4"
     Friend Shared ReadOnly Property UnknownCandidateMessage As String = "Unknown candidate message"
     Friend Shared ReadOnly Property UnknownMemberMessage As String = "Unknown member message"
     Friend Shared ReadOnly Property UnknownParticipantMessage As String = "Unknown participant message"

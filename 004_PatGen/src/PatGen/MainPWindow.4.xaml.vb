@@ -415,9 +415,10 @@ Partial Public Class MainPWindow
             Next
 
             ' Effective-length lines start with the member number, so they are applied only after
-            ' all members are rebuilt.
+            ' all members are rebuilt. The snapshot joins their fields with the field separator (as
+            ' Grouping reads them); AddEffecLenFromString splits on a tab, as in the library file.
             For Each effecLenLine As String In snapshot.EffecLenText
-                AddEffecLenFromString(effecLenLine)
+                AddEffecLenFromString(Replace(effecLenLine, StringTable.GetFieldSeparator(), ChrW(9)))
             Next
 
             ' Runs after views and their surfaces are rebuilt, so node surfaces reflect the

@@ -41,7 +41,8 @@ Friend Module HelperTexts
     Public Const GhostNodeTag As String = "GhostNode"
     Public Const SelectedNodePrefix As String = "SelNode_"
     Public Const SelectedNodeTag As String = "SelectedNode"
-    Public Const SelectedGhostNodePrefix As String = "SelGhostNode_"
+    ''' <summary>The one-character table entry that starts the names of the node models (MainPWindow).</summary>
+    Public ReadOnly SelectedGhostNodePrefix As String = App.Text.StringTable.GetString437()
     Public Const SelectedGhostNodeTag As String = "SelectedGhostNode"
     Public Const SelectedMemberPrefix As String = "SelMember_"
     Public Const SelectedMemberTag As String = "SelectedMember"

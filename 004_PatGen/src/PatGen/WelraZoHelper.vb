@@ -1,22 +1,25 @@
 Namespace WelraZo
 ''' <summary>
 ''' Panel types, default pattern names and the input checks of the New Pattern dialog.
-''' The default names hold none of the characters the dialog refuses.
+''' The default names hold none of the characters the dialog refuses. The types are the panel
+''' type codes that the Dimensions dialog tests ("*AH": the end width is tested inside "*A"; "C":
+''' the type without drawing, so without nodes and members); the other seven codes stand only in
+''' hidden text (LayoutFieldResolver's keys) and keep their names.
 ''' </summary>
 Public NotInheritable Class Helper
-    Public Const NodePanelType As String = "Node panel"
-    Public Const MemberPanelType As String = "Member panel"
-    Public Const WallPanelType As String = "Wall panel"
-    Public Const WallPanelOpeningType As String = "Wall panel opening"
-    Public Const BasementPanelType As String = "Basement panel"
-    Public Const BasementPanelOpeningType As String = "Basement panel opening"
-    Public Const FloorPanelType As String = "Floor panel"
-    Public Const BasementCladdingPanelType As String = "Basement cladding panel"
-    Public Const FloorPanelOpeningType As String = "Floor panel opening"
-    Public Const BasementFloorPanelOpeningType As String = "Basement floor panel opening"
-    Public Const BoardOnWallType As String = "Board on wall"
-    Public Const BoardOnWallOpeningType As String = "Board on wall opening"
-    Public Const BoardOnFloorType As String = "Board on floor"
+    Public Const NodePanelType As String = "CR"
+    Public Const MemberPanelType As String = "RR"
+    Public Const WallPanelType As String = "LR"
+    Public Const WallPanelOpeningType As String = "LA"
+    Public Const BasementPanelType As String = "GA"
+    Public Const BasementPanelOpeningType As String = "IN"
+    Public Const FloorPanelType As String = "HP"
+    Public Const BasementCladdingPanelType As String = "C"
+    Public Const FloorPanelOpeningType As String = "F"
+    Public Const BasementFloorPanelOpeningType As String = "LE"
+    Public Const BoardOnWallType As String = "RE"
+    Public Const BoardOnWallOpeningType As String = "*A"
+    Public Const BoardOnFloorType As String = "*AH"
     Public Const BoardOnFloorOpeningType As String = "Board on floor opening"
     Public Const FramePurlinType As String = "Frame purlin"
     Public Const FramePurlinOpeningType As String = "Frame purlin opening"

@@ -7,20 +7,29 @@ Public Enum FramingMemberEnum
 End Enum
 
 Partial Public Class Pat_View
-    ''' <summary>A view left out of the non-view-member check (not shown).</summary>
-    Public Property NotInView As Boolean
+    ''' <summary>
+    ''' A view left out of the non-view-member check: a default view, as the other checks of the
+    ''' same kind (ApplyViewChanges, Pat_PanelValidator) leave out IsDefault views.
+    ''' </summary>
+    Public ReadOnly Property NotInView As Boolean
+        Get
+            Return IsDefault
+        End Get
+    End Property
 
-    ''' <summary>A shown view: the other side of NotInView.</summary>
-    Public Property IsActive As Boolean
+    ''' <summary>A view that counts in the non-view-member check: the other side of NotInView.</summary>
+    Public ReadOnly Property IsActive As Boolean
         Get
             Return Not NotInView
         End Get
-        Set(value As Boolean)
-            NotInView = Not value
-        End Set
     End Property
 
-    Public Property FramingMember As FramingMemberEnum = FramingMemberEnum.No
+    ''' <summary>A view defined on the panel's own nodes (not a default view): its nodes may not be deleted.</summary>
+    Public ReadOnly Property FramingMember As FramingMemberEnum
+        Get
+            Return If(IsDefault, FramingMemberEnum.No, FramingMemberEnum.Yes)
+        End Get
+    End Property
 End Class
 
 Partial Public Class Pat_Member
