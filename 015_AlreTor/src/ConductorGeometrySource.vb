@@ -12,16 +12,4 @@ Public Enum ConductorGeometrySource
     TensionSupportPoint
     ' A panel's phase-1 clearance node taken as a sample (003 ConductorPanelClearanceHelper).
     TowerClearance1P
-    ' Sources the BelneRex main window selects samples by (003 windows); the calculator makes none of them.
-    ActualSwing
-    [Default]
-    HangarYITension1
-    LZ
-    Oblique
-    ObservingObjectsLeftRight
-    PointList
-    SearchSwing
-    SingleEndpointEnvelope
-    TangentToPilot
-    Y
 End Enum

@@ -482,7 +482,7 @@ Partial Public Class MainWindow
         ' A blank line separates each reported arm entry.
         boxReport.AppendLine()
 
-        If boxWorstSample.Source = ConductorGeometrySource.SingleEndpointEnvelope Then
+        If boxWorstSample.Source = ConductorGeometrySource.TowerClearance1P Then
             boxReport.AppendLine(String.Format(My.Resources.STR_AI_Log_Msg13,
                                              boxPanelPosition,
                                              boxClearanceName,
@@ -491,7 +491,7 @@ Partial Public Class MainWindow
                                              boxWorstCandidate.Deficit,
                                              boxAnalysisMode))
         Else
-            Dim boxRoleText = If(boxWorstSample.Role = ConductorPointRole.WireCenter,
+            Dim boxRoleText = If(boxWorstSample.Role = ConductorPointRole.LocalJumper,
                              My.Resources.STR_Validator_MakeChoice_3,
                              My.Resources.STR_ConsoleLogs_BetweenSeparator3)
             boxReport.AppendLine(String.Format(My.Resources.STR_AI_Log_Msg14,

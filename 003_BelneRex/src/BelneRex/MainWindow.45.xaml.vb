@@ -61,7 +61,7 @@ Partial Public Class MainWindow
 
             Dim isBadSwingClearanceSwing As Boolean = False
 
-            Dim ConductorPoints = GetConductorSamplePoints(gcr, ConductorGeometrySource.PointList, SwingIndex)
+            Dim ConductorPoints = GetConductorSamplePoints(gcr, ConductorGeometrySource.SuspensionIString, SwingIndex)
 
             ' Fallback when the resolved geometry has no sample points for this swing.
             If ConductorPoints Is Nothing Then
@@ -212,7 +212,7 @@ Partial Public Class MainWindow
 
             Dim isBadSwingClearanceSwing As Boolean = False
 
-            Dim ConductorPoints = GetConductorSamplePoints(gcr, ConductorGeometrySource.PointList, SwingIndex)
+            Dim ConductorPoints = GetConductorSamplePoints(gcr, ConductorGeometrySource.SuspensionIString, SwingIndex)
 
             If ConductorPoints Is Nothing Then
                 ConductorPoints = CalcArm.CalculateSuspensionBundleConductorPoints(ClearanceListIndex, New Vector3D(0, HangarPoint.Y, HangarPoint.Z),

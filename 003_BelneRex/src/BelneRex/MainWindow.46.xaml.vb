@@ -121,8 +121,8 @@ Partial Public Class MainWindow
         InsulatorTubeMB.AddCylinder(backMaxEnd, backLinksEnd, 0.03)
 
         'Need to get conductor points in here, either the cache or recalc
-        Dim pilotTangentPoints As List(Of Media3D.Vector3D) = GetConductorSamplePoints(geometry, ConductorGeometrySource.TangentToPilot, -1)
-        Dim swingPoints As List(Of Media3D.Vector3D) = GetConductorSamplePoints(geometry, ConductorGeometrySource.ActualSwing, -1)
+        Dim pilotTangentPoints As List(Of Media3D.Vector3D) = GetConductorSamplePoints(geometry, ConductorGeometrySource.TensionBackAttachment, -1)
+        Dim swingPoints As List(Of Media3D.Vector3D) = GetConductorSamplePoints(geometry, ConductorGeometrySource.TensionFrontAttachment, -1)
         ' If either cached list is missing, both lists are recomputed. pilotTangentPoints is
         ' passed in empty, and the later loops index it alongside swingPoints.
         If swingPoints Is Nothing OrElse pilotTangentPoints Is Nothing Then
@@ -390,7 +390,7 @@ Partial Public Class MainWindow
                     jumperLowPoint = Pat_Math.Rotation_3D(midPoint, jumperLowPoint, jumperAngle, 0, 0)
                     ' A cached path for this swing and conductor wins. The parabola through the
                     ' low point is only the fallback.
-                    Dim jumperPoints As List(Of Vector3) = GetConductorPathPoints(geometry, ConductorGeometrySource.SearchSwing, swingIndex, conductorIndex)
+                    Dim jumperPoints As List(Of Vector3) = GetConductorPathPoints(geometry, ConductorGeometrySource.TensionJumper, swingIndex, conductorIndex)
                     If jumperPoints Is Nothing Then
                         jumperPoints = CalculateParabolaPoints(swingPoints(conductorIndex), jumperLowPoint, pilotTangentPoints(conductorIndex), True, True, True)
                     End If

@@ -123,7 +123,7 @@ Partial Public Class MainWindow
 
         Dim clrncSwingPoints As List(Of Vector3D) = Nothing
         If Not geometryOnly Then
-            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.Suspension), ConductorGeometrySource.Default, 0)
+            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.Suspension), ConductorGeometrySource.SuspensionVString, 0)
         End If
 
         ' Fallback points start at the end of the To leg. This also covers geometryOnly, where no
@@ -255,7 +255,7 @@ Partial Public Class MainWindow
 
         Dim clrncSwingPoints As List(Of Vector3D) = Nothing
         If Not geometryOnly Then
-            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.Suspension), ConductorGeometrySource.Default, 0)
+            clrncSwingPoints = Me.GetConductorSamplePoints(Me.ResolvePanelConductorGeometry(towerIndx, armIndx, arm, clrncIndx, side, ConductorGeometryMode.Suspension), ConductorGeometrySource.SuspensionVString, 0)
         End If
 
         If clrncSwingPoints Is Nothing Then clrncSwingPoints = arm.CalculateVStringBundleCondcutorPoints(clrncIndx, Me.ToWpfVector3D(swingInsulPointAddlLthLfTo), True, 1, 0)
@@ -422,7 +422,7 @@ Partial Public Class MainWindow
                 Dim swingAnyConflict As Boolean = False
                 ' Resolved samples are chosen per swing index c. A Nothing result falls back to
                 ' points computed along this I-string from its hanger bottom to its end.
-                Dim clrncSwingPoints As List(Of Vector3D) = Me.GetConductorSamplePoints(yIStringGeometry, ConductorGeometrySource.HangarYITension1, c)
+                Dim clrncSwingPoints As List(Of Vector3D) = Me.GetConductorSamplePoints(yIStringGeometry, ConductorGeometrySource.SuspensionYString, c)
                 If clrncSwingPoints Is Nothing Then clrncSwingPoints = arm.CalculateSuspensionBundleConductorPoints(clrncIndx, New Vector3D(point9.X, 0, point9.Z), Me.ToWpfVector3D(point4), swingB.Angle, False, 1, 0)
 
                 ' With neither a drop angle nor a drop distance the zone is spheres at the points.

@@ -112,7 +112,7 @@ Partial Public Class MainWindow
                 ' shapes are drawn in a second pass once all points are checked.
                 Dim bad_swing = False
                 Dim points = GetConductorSamplePoints(xw,
-                                      ConductorGeometrySource.ObservingObjectsLeftRight, x)
+                                      ConductorGeometrySource.SuspensionYString, x)
 
                 If points Is Nothing Then
                     points = arm.CalculateSuspensionBundleConductorPoints(it, New System.Windows.Media.Media3D.Vector3D(0, q1.Y, q1.Z), ToWpfVector3D(q4), SwNoGo.Angle, True, 1, 0)

@@ -141,8 +141,8 @@ Partial Public Class MainWindow
 
         ' An index of -1 asks for points that do not depend on a swing. The same lists serve every
         ' swing below.
-        Dim YPointList = GetConductorSamplePoints(YStrainPointMatchRes, ConductorGeometrySource.Y, -1)
-        Dim LZPointList = GetConductorSamplePoints(YStrainPointMatchRes, ConductorGeometrySource.LZ, -1)
+        Dim YPointList = GetConductorSamplePoints(YStrainPointMatchRes, ConductorGeometrySource.TensionBackAttachment, -1)
+        Dim LZPointList = GetConductorSamplePoints(YStrainPointMatchRes, ConductorGeometrySource.TensionFrontAttachment, -1)
         ' Both lists are replaced when either is missing, so they stay paired. The loops below
         ' index YPointList with LZPointList's indices, so the call must leave YPointList with the
         ' same count.
@@ -358,7 +358,7 @@ Partial Public Class MainWindow
                     NewPilotPt = Pat_Math.Rotation_3D(MidPointtoPilot, NewPilotPt, CDec(AngleUnderInsulator), 0, 0)
                     ' A precomputed oblique path for this swing and bundle point takes precedence.
                     ' The parabola through the front, sag and back points is only the fallback.
-                    Dim YList = GetConductorPathPoints(YStrainPointMatchRes, ConductorGeometrySource.Oblique, SwingIndex, PtIndex)
+                    Dim YList = GetConductorPathPoints(YStrainPointMatchRes, ConductorGeometrySource.TensionJumper, SwingIndex, PtIndex)
                     If YList Is Nothing Then YList = CalculateParabolaPoints(LZPointList(PtIndex), NewPilotPt, YPointList(PtIndex), True, True, False)
                     ConductorMB.AddSphere(YList.FirstOrDefault, 0.05, 32, 32)
                     ConductorMB.AddTube(YList, 0.05, 16, False, False, False)

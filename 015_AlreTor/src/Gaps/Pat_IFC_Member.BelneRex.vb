@@ -22,6 +22,11 @@ Partial Public Class Pat_IFC_Member
         Return CreateTopologyCopies(sourceMap)
     End Function
 
+    ''' <summary>Relinks the splice connections of the bracing members once the marks are set (see AssignSpliceJointToMember).</summary>
+    Friend Shared Sub A(ByVal members As IEnumerable(Of Pat_IFC_Member))
+        AssignSpliceJointToMember(members)
+    End Sub
+
     ''' <summary>Puts back the automatic offsets taken by CaptureSnapshot (see ApplySnapshot).</summary>
     Friend Sub A(ByVal snapshot As Tuple(Of Nullable(Of Decimal), Nullable(Of Decimal)))
         ApplySnapshot(snapshot)
