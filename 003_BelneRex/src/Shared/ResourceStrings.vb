@@ -1186,8 +1186,8 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property WindCornerB As String = "B"
     Friend Shared ReadOnly Property WindCornerC As String = "C"
     Friend Shared ReadOnly Property WindCornerD As String = "D"
-    Friend Shared ReadOnly Property WindLoadOptionA As String = "Yes"
-    Friend Shared ReadOnly Property WindLoadOptionB As String = "No"
+    Friend Shared ReadOnly Property WindLoadOptionA As String = "Top"
+    Friend Shared ReadOnly Property WindLoadOptionB As String = "Base"
     Friend Shared ReadOnly Property X As String = String.Empty
     Friend Shared ReadOnly Property XclTblObj As String = "{0}{1}:{2}"
     Friend Shared ReadOnly Property Xf As String = String.Empty
