@@ -1,5 +1,6 @@
 // Stand-in additions for HelixToolkit.Wpf.SharpDX (the 3D renderer) that BelneRex's main window uses: the viewport's
 // routed view commands, the camera core's position and projection, and whether an element is drawn. Draws nothing.
+using System.Windows;
 using System.Windows.Input;
 using global::SharpDX;
 
@@ -45,6 +46,7 @@ namespace HelixToolkit.Wpf.SharpDX
     public abstract partial class Element3D
     {
         /// <summary>Whether the element is drawn (the angle labels bind it to the view model).</summary>
-        public bool IsRendering { get; set; } = true;
+        public static readonly DependencyProperty IsRenderingProperty = DependencyProperty.Register("IsRendering", typeof(bool), typeof(Element3D), new PropertyMetadata(true));
+        public bool IsRendering { get { return (bool)GetValue(IsRenderingProperty); } set { SetValue(IsRenderingProperty, value); } }
     }
 }

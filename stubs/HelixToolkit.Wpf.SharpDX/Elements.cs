@@ -145,7 +145,8 @@ namespace HelixToolkit.Wpf.SharpDX
 
     public abstract partial class MaterialGeometryModel3D : GeometryModel3D
     {
-        public Material Material { get; set; }
+        public static readonly DependencyProperty MaterialProperty = DependencyProperty.Register("Material", typeof(Material), typeof(MaterialGeometryModel3D));
+        public Material Material { get { return (Material)GetValue(MaterialProperty); } set { SetValue(MaterialProperty, value); } }
         public global::SharpDX.Direct3D11.CullMode CullMode { get; set; } = global::SharpDX.Direct3D11.CullMode.None;
     }
 
