@@ -77,7 +77,7 @@ namespace Xbim.Ifc2x3.MeasureResource
         public static implicit operator IfcLabel(string value) { return new IfcLabel(value); }
         public static implicit operator string(IfcLabel label) { return label._value; }
         public override string ToString() { return _value; }
-        public string ToStep() { return "IFCLABEL('" + (_value ?? string.Empty).Replace("'", "''") + "')"; }
+        public string ToStep() { return "IFCLABEL(" + Xbim.Ifc.StepWriter.Str(_value ?? string.Empty) + ")"; }
     }
 
     public partial struct IfcLengthMeasure : IIfcValue
@@ -87,7 +87,7 @@ namespace Xbim.Ifc2x3.MeasureResource
         public static implicit operator IfcLengthMeasure(double value) { return new IfcLengthMeasure(value); }
         public static implicit operator double(IfcLengthMeasure m) { return m._value; }
         public override string ToString() { return _value.ToString(CultureInfo.InvariantCulture); }
-        public string ToStep() { var r = _value.ToString("R", CultureInfo.InvariantCulture); if (r.IndexOfAny(new[] { '.', 'E' }) < 0) r += "."; return "IFCLENGTHMEASURE(" + r + ")"; }
+        public string ToStep() { return "IFCLENGTHMEASURE(" + Xbim.Ifc.StepWriter.Real(_value) + ")"; }
     }
 }
 namespace Xbim.Ifc4.Kernel
@@ -162,7 +162,7 @@ namespace Xbim.Ifc4.MeasureResource
         public static implicit operator IfcLabel(string value) { return new IfcLabel(value); }
         public static implicit operator string(IfcLabel label) { return label._value; }
         public override string ToString() { return _value; }
-        public string ToStep() { return "IFCLABEL('" + (_value ?? string.Empty).Replace("'", "''") + "')"; }
+        public string ToStep() { return "IFCLABEL(" + Xbim.Ifc.StepWriter.Str(_value ?? string.Empty) + ")"; }
     }
 
     public partial struct IfcLengthMeasure : IIfcValue
@@ -172,7 +172,7 @@ namespace Xbim.Ifc4.MeasureResource
         public static implicit operator IfcLengthMeasure(double value) { return new IfcLengthMeasure(value); }
         public static implicit operator double(IfcLengthMeasure m) { return m._value; }
         public override string ToString() { return _value.ToString(CultureInfo.InvariantCulture); }
-        public string ToStep() { var r = _value.ToString("R", CultureInfo.InvariantCulture); if (r.IndexOfAny(new[] { '.', 'E' }) < 0) r += "."; return "IFCLENGTHMEASURE(" + r + ")"; }
+        public string ToStep() { return "IFCLENGTHMEASURE(" + Xbim.Ifc.StepWriter.Real(_value) + ")"; }
     }
 }
 namespace Xbim.Ifc4x3.Kernel
@@ -247,7 +247,7 @@ namespace Xbim.Ifc4x3.MeasureResource
         public static implicit operator IfcLabel(string value) { return new IfcLabel(value); }
         public static implicit operator string(IfcLabel label) { return label._value; }
         public override string ToString() { return _value; }
-        public string ToStep() { return "IFCLABEL('" + (_value ?? string.Empty).Replace("'", "''") + "')"; }
+        public string ToStep() { return "IFCLABEL(" + Xbim.Ifc.StepWriter.Str(_value ?? string.Empty) + ")"; }
     }
 
     public partial struct IfcLengthMeasure : IIfcValue
@@ -257,6 +257,6 @@ namespace Xbim.Ifc4x3.MeasureResource
         public static implicit operator IfcLengthMeasure(double value) { return new IfcLengthMeasure(value); }
         public static implicit operator double(IfcLengthMeasure m) { return m._value; }
         public override string ToString() { return _value.ToString(CultureInfo.InvariantCulture); }
-        public string ToStep() { var r = _value.ToString("R", CultureInfo.InvariantCulture); if (r.IndexOfAny(new[] { '.', 'E' }) < 0) r += "."; return "IFCLENGTHMEASURE(" + r + ")"; }
+        public string ToStep() { return "IFCLENGTHMEASURE(" + Xbim.Ifc.StepWriter.Real(_value) + ")"; }
     }
 }

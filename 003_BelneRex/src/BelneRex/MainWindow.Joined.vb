@@ -159,7 +159,9 @@ Partial Public Class MainWindow
     ''' it), else the text colour.
     ''' </summary>
     Private Function MemberColor(member As Pat_Member) As SharpDX.Color4
-        Dim rgb As String() = Split(If(MemColorList.FirstOrDefault(Function(c) c.Key = member.MClass).Value, String.Empty), ",")
+        Dim value As String = Nothing
+        If member.MClass IsNot Nothing Then MemColorList.TryGetValue(member.MClass, value)
+        Dim rgb As String() = Split(If(value, String.Empty), ",")
         Return If(rgb.Length < 3, GetTextColor(), New SharpDX.Color4(CSng(Val(rgb(0)) / 255), CSng(Val(rgb(1)) / 255), CSng(Val(rgb(2)) / 255), 1.0F))
     End Function
 
