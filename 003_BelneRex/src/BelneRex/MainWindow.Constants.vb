@@ -342,7 +342,7 @@ Partial Public Class MainWindow
     Private Shared ReadOnly DefaultSpecs_M_File As String = IO.Path.Combine(AppDataDir, "Default_Specs_M.xlsx")
     Private Shared ReadOnly DefaultSpecs_I_File As String = IO.Path.Combine(AppDataDir, "Default_Specs_I.xlsx")
     Private Shared ReadOnly SpliceConnectionFile As String = IO.Path.Combine(AppDataDir, "SpliceConnection.json")
-    Private Shared ReadOnly XML_App_Options As String = IO.Path.Combine(AppDataDir, "AppOptions.xml")
+    Friend Shared ReadOnly XML_App_Options As String = IO.Path.Combine(AppDataDir, "AppOptions.xml")
     Private Shared ReadOnly XML_Library_Path As String = IO.Path.Combine(AppDataDir, "Library.xml")
     Private Shared ReadOnly InputDBIsEmpty As String = IO.Path.Combine(AppDataDir, "InputDB_Is_Empty")
     Private Shared ReadOnly SourceDatabaseFilesPath As String = AppDataDir

@@ -114,6 +114,7 @@ Partial Public Class MainWindow
         Dim vm = AppGlobals.ViewModel
         If vm Is Nothing OrElse PanelsGeometryModel3D Is Nothing Then Return
         If drawModel OrElse withCombination Then
+            LoadTowerPanels() ' TowerPanels follows the slopes and the selected combination.
             Dim panels = vm.SlopesList.Where(Function(s) s?.PanelsList IsNot Nothing).SelectMany(Function(s) s.PanelsList).ToList()
             Dim bodyCount As Integer = panels.Count
             If withCombination AndAlso vm.TowCombSelected IsNot Nothing Then panels.AddRange(vm.TowCombSelected.TowCPanelsList.Select(Function(l) l.PanelObj))

@@ -18,8 +18,8 @@ Friend NotInheritable Class M
     Public Const DefaultInputExcel As String = "Untitled"
     Public Const Title As String = "Temporary files deleted"
     Public Const vbLogShutDown As String = "BelneRex shut down"
-    ''' <summary>The XML copy of the user settings written when the main window closes.</summary>
-    Public Shared ReadOnly AppSettingsLocation As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "BelneRex", "UserSettings.xml")
+    ''' <summary>The XML copy of the user settings written when the main window closes and read back by its constructor.</summary>
+    Public Shared ReadOnly AppSettingsLocation As String = MainWindow.XML_App_Options
 End Class
 
 ''' <summary>The parameters the Save command gets before New, Open and Close; they lead the progress text.</summary>
