@@ -24,16 +24,16 @@ Partial Public Class MainWindow
         ' Marked unsaved before the rebuild, so the flag is already set if the rebuild throws.
         ViewModel.IsSaveChanges = False
         Dim Position As PanelPositionEnum
-        If chk.Name = "chkCAMirrorLeft" Then
+        If chk.Name = "LCAMirrored" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).LeftArm.IsMirrored = chk.IsChecked.Value
             Position = PanelPositionEnum.LCA
-        ElseIf chk.Name = "chkCAMirrorRight" Then
+        ElseIf chk.Name = "RCAMirrored" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).RightArm.IsMirrored = chk.IsChecked.Value
             Position = PanelPositionEnum.RCA
-        ElseIf chk.Name = "chkCAMirrorBack" Then
+        ElseIf chk.Name = "BCAMirrored" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).BackArm.IsMirrored = chk.IsChecked.Value
             Position = PanelPositionEnum.BCA
-        ElseIf chk.Name = "chkCAMirrorFront" Then
+        ElseIf chk.Name = "FCAMirrored" Then
             ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected).FrontArm.IsMirrored = chk.IsChecked.Value
             Position = PanelPositionEnum.FCA
         End If
@@ -53,7 +53,7 @@ Partial Public Class MainWindow
         With CurPanel
             ' A checkbox for an arm the panel lacks matches no branch, so the project is still
             ' marked unsaved but nothing is stored or refreshed.
-            If .WithLeftCrossArm AndAlso chk.Name = "chkCAWind-Leftpanel1" Then
+            If .WithLeftCrossArm AndAlso chk.Name = "LCAWindLoad" Then
                 .LeftArm.WindLoadAtTip = chk.IsChecked.Value
                 RefreshArmWindLoad(CurPanel, PanelPositionEnum.LCA, chk.IsChecked.Value)
                 If .WithRightCrossArm Then
@@ -71,7 +71,7 @@ Partial Public Class MainWindow
                         RefreshArmWindLoad(CurPanel, PanelPositionEnum.RCA, chk.IsChecked.Value)
                     End If
                 End If
-            ElseIf .WithRightCrossArm AndAlso chk.Name = "chkCAWind-Rightpanel1" Then
+            ElseIf .WithRightCrossArm AndAlso chk.Name = "RCAWindLoad" Then
                 .RightArm.WindLoadAtTip = chk.IsChecked.Value
                 RefreshArmWindLoad(CurPanel, PanelPositionEnum.RCA, chk.IsChecked.Value)
                 If .WithLeftCrossArm Then
@@ -83,7 +83,7 @@ Partial Public Class MainWindow
                         RefreshArmWindLoad(CurPanel, PanelPositionEnum.LCA, chk.IsChecked.Value)
                     End If
                 End If
-            ElseIf .WithBackCrossArm AndAlso chk.Name = "chkCAWind-Backpanel1" Then
+            ElseIf .WithBackCrossArm AndAlso chk.Name = "BCAWindLoad" Then
                 .BackArm.WindLoadAtTip = chk.IsChecked.Value
                 RefreshArmWindLoad(CurPanel, PanelPositionEnum.BCA, chk.IsChecked.Value)
                 If .WithFrontCrossArm Then
@@ -95,7 +95,7 @@ Partial Public Class MainWindow
                         RefreshArmWindLoad(CurPanel, PanelPositionEnum.FCA, chk.IsChecked.Value)
                     End If
                 End If
-            ElseIf .WithFrontCrossArm AndAlso chk.Name = "chkCAWind-Frontpanel1" Then
+            ElseIf .WithFrontCrossArm AndAlso chk.Name = "FCAWindLoad" Then
                 .FrontArm.WindLoadAtTip = chk.IsChecked.Value
                 RefreshArmWindLoad(CurPanel, PanelPositionEnum.FCA, chk.IsChecked.Value)
                 If .WithBackCrossArm Then
@@ -121,28 +121,28 @@ Partial Public Class MainWindow
         Dim Position As PanelPositionEnum
         ' Both body points of one arm map to the same position, so only that arm is rebuilt.
         With ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected)
-            If cmb.Name = "cmbCABody1PPointLeft" Then
+            If cmb.Name = "CmbLCABP1" Then
                 .LeftCABody1P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.LCA
-            ElseIf cmb.Name = "cmbCABody2PPointLeft" Then
+            ElseIf cmb.Name = "CmbLCABP2" Then
                 .LeftCABody2P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.LCA
-            ElseIf cmb.Name = "cmbCABody1PPointRight" Then
+            ElseIf cmb.Name = "CmbRCABP1" Then
                 .RightCABody1P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.RCA
-            ElseIf cmb.Name = "cmbCABody2PPointRight" Then
+            ElseIf cmb.Name = "CmbRCABP2" Then
                 .RightCABody2P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.RCA
-            ElseIf cmb.Name = "cmbCABody1PPointBack" Then
+            ElseIf cmb.Name = "CmbBCABP1" Then
                 .BackCABody1P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.BCA
-            ElseIf cmb.Name = "cmbCABody2PPointBack" Then
+            ElseIf cmb.Name = "CmbBCABP2" Then
                 .BackCABody2P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.BCA
-            ElseIf cmb.Name = "cmbCABody1PPointFront" Then
+            ElseIf cmb.Name = "CmbFCABP1" Then
                 .FrontCABody1P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.FCA
-            ElseIf cmb.Name = "cmbCABody2PPointFront" Then
+            ElseIf cmb.Name = "CmbFCABP2" Then
                 .FrontCABody2P = CStr(cmb.SelectedValue)
                 Position = PanelPositionEnum.FCA
             End If

@@ -144,8 +144,8 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' One handler serves several text boxes. Each box's Name must equal the panel property it
-    ''' edits, because routing compares tx.Name with NameOf. Renaming either side silently drops the
+    ''' One handler serves several text boxes. Each box's Name must equal the control name its
+    ''' branch compares tx.Name with through NameOf. Renaming either side silently drops the
     ''' edit.
     ''' </summary>
     Private Sub HorizontalValue_LostFocus(sender As Object, e As RoutedEventArgs)
@@ -160,34 +160,34 @@ Partial Public Class MainWindow
                 tx.Text = FormatDecimalTrimmed(CDec(tx.Text))
             End If
             ' Non-numeric text stores nothing and skips the rebuild.
-            If IsNumericText(tx.Text) Or tx.Text = Pat_Enums.uiValueRemoved.NoData And (InStr(tx.Name, NameOf(sel_panel.BWTLength)) Or InStr(tx.Name, NameOf(sel_panel.P4Length)) Or InStr(tx.Name, NameOf(sel_panel.P4Height))) Then
-                If tx.Name = NameOf(sel_panel.BWTLength) Then
+            If IsNumericText(tx.Text) Or tx.Text = Pat_Enums.uiValueRemoved.NoData And (InStr(tx.Name, NameOf(TxtBWTLen)) Or InStr(tx.Name, NameOf(TxtP4Length)) Or InStr(tx.Name, NameOf(TxtP4Height))) Then
+                If tx.Name = NameOf(TxtBWTLen) Then
                     sel_panel.BWTLength = CDbl(tx.Text)
                     ' Only BWTLength, BMHShift and BWTHeight also call CopyPanelProperties, each
                     ' with its own radio key.
                     CopyPanelProperties("RdoCARBP", -1, -1)
-                ElseIf tx.Name = NameOf(sel_panel.P4Length) Then
+                ElseIf tx.Name = NameOf(TxtP4Length) Then
                     sel_panel.P4Length = CDec(tx.Text)
-                ElseIf tx.Name = NameOf(sel_panel.P4Height) Then
+                ElseIf tx.Name = NameOf(TxtP4Height) Then
                     sel_panel.P4Height = CDec(tx.Text)
-                ElseIf tx.Name = NameOf(sel_panel.BMHeight) Then
+                ElseIf tx.Name = NameOf(TxtBHeight) Then
                     sel_panel.BMHeight = CDec(tx.Text)
-                ElseIf tx.Name = NameOf(sel_panel.BMHShift) Then
+                ElseIf tx.Name = NameOf(TxtBMHShift) Then
                     sel_panel.BMHShift = CDec(tx.Text)
                     CopyPanelProperties("RdoBMHandle", -1, -1)
-                ElseIf tx.Name = NameOf(sel_panel.KinkHeight) Then
+                ElseIf tx.Name = NameOf(TxtHorzKinkHgt) Then
                     ' Kink and BWT heights and widths are stored as text, so they can also hold
                     ' the NoData marker.
                     sel_panel.KinkHeight = tx.Text
                     TxtHorzKinkHgt.Foreground = Brushes.Black
-                ElseIf tx.Name = NameOf(sel_panel.KinkWidth) Then
+                ElseIf tx.Name = NameOf(TxtHorzKinkWid) Then
                     sel_panel.KinkWidth = tx.Text
                     TxtHorzKinkWid.Foreground = Brushes.Black
-                ElseIf tx.Name = NameOf(sel_panel.BWTHeight) Then
+                ElseIf tx.Name = NameOf(TxtBWTHgt) Then
                     sel_panel.BWTHeight = tx.Text
                     TxtBWTHgt.Foreground = Brushes.Black
                     CopyPanelProperties("RdoWTHandle", -1, -1)
-                ElseIf tx.Name = NameOf(sel_panel.UnequalPeak) Then
+                ElseIf tx.Name = NameOf(TxtBeamPeakDist) Then
                     TxtBeamPeakDist.Foreground = Brushes.Black
                     ' Same distance-plus-side format as the peak box above, but the side comes
                     ' from RdoBeamLeft.
@@ -199,40 +199,40 @@ Partial Public Class MainWindow
             ' NoData entered: BWTLength, P4Length, P4Height, BMHeight and BMHShift drop to 0 and
             ' do not rebuild. Kink height, kink width, BWT height and peak keep the NoData marker,
             ' turn grey and rebuild.
-            If tx.Name = NameOf(sel_panel.BWTLength) Then
+            If tx.Name = NameOf(TxtBWTLen) Then
                 sel_panel.BWTLength = 0
                 tx.Text = 0
                 CopyPanelProperties("RdoCARBP", -1, -1)
-            ElseIf tx.Name = NameOf(sel_panel.P4Length) Then
+            ElseIf tx.Name = NameOf(TxtP4Length) Then
                 sel_panel.P4Length = 0
                 tx.Text = 0
-            ElseIf tx.Name = NameOf(sel_panel.P4Height) Then
+            ElseIf tx.Name = NameOf(TxtP4Height) Then
                 sel_panel.P4Height = 0
                 tx.Text = 0
-            ElseIf tx.Name = NameOf(sel_panel.BMHeight) Then
+            ElseIf tx.Name = NameOf(TxtBHeight) Then
                 sel_panel.BMHeight = 0
                 tx.Text = 0
-            ElseIf tx.Name = NameOf(sel_panel.BMHShift) Then
+            ElseIf tx.Name = NameOf(TxtBMHShift) Then
                 sel_panel.BMHShift = 0
                 tx.Text = 0
                 CopyPanelProperties("RdoBMHandle", -1, -1)
-            ElseIf tx.Name = NameOf(sel_panel.KinkHeight) Then
+            ElseIf tx.Name = NameOf(TxtHorzKinkHgt) Then
                 sel_panel.KinkHeight = Pat_Enums.uiValueRemoved.NoData
                 TxtHorzKinkHgt.Foreground = Brushes.Gray
                 TxtHorzKinkHgt.Text = Pat_Enums.uiValueRemoved.NoData
                 RebuildTowerGeometry()
-            ElseIf tx.Name = NameOf(sel_panel.KinkWidth) Then
+            ElseIf tx.Name = NameOf(TxtHorzKinkWid) Then
                 sel_panel.KinkWidth = Pat_Enums.uiValueRemoved.NoData
                 TxtHorzKinkWid.Foreground = Brushes.Gray
                 TxtHorzKinkWid.Text = Pat_Enums.uiValueRemoved.NoData
                 RebuildTowerGeometry()
-            ElseIf tx.Name = NameOf(sel_panel.BWTHeight) Then
+            ElseIf tx.Name = NameOf(TxtBWTHgt) Then
                 sel_panel.BWTHeight = Pat_Enums.uiValueRemoved.NoData
                 TxtBWTHgt.Foreground = Brushes.Gray
                 TxtBWTHgt.Text = Pat_Enums.uiValueRemoved.NoData
                 CopyPanelProperties("RdoWTHandle", -1, -1)
                 RebuildTowerGeometry()
-            ElseIf tx.Name = NameOf(sel_panel.UnequalPeak) Then
+            ElseIf tx.Name = NameOf(TxtBeamPeakDist) Then
                 sel_panel.UnequalPeak = Pat_Enums.uiValueRemoved.NoData
                 TxtBeamPeakDist.Foreground = Brushes.Gray
                 TxtBeamPeakDist.Text = Pat_Enums.uiValueRemoved.NoData
@@ -276,7 +276,7 @@ Partial Public Class MainWindow
 
         AppGlobals.ViewModel.IsSaveChanges = False
         Dim sel_panel = AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected)
-        If ch.Name = NameOf(sel_panel.WithLeftIP) Then
+        If ch.Name = NameOf(ChkLIP) Then
             If ch.IsChecked Then
                 sel_panel.WithLeftIP = True
                 ' An existing grid is reused, so its WindLoadAtTip survives the toggle.
@@ -290,7 +290,7 @@ Partial Public Class MainWindow
                 ' earlier settings are lost.
                 sel_panel.LeftIPGrid = Nothing
             End If
-        ElseIf ch.Name = NameOf(sel_panel.WithRightIP) Then
+        ElseIf ch.Name = NameOf(ChkRIP) Then
             If ch.IsChecked Then
                 sel_panel.WithRightIP = True
                 If sel_panel.RightIPGrid Is Nothing Then
@@ -310,7 +310,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The combo's Name must equal LeftIPName or RightIPName. Any other name changes nothing, but
+    ''' The combo's Name must equal LIPName or RIPName. Any other name changes nothing, but
     ''' inner panels are still refreshed.
     ''' </summary>
     Private Sub InclinedPeakName_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
@@ -320,9 +320,9 @@ Partial Public Class MainWindow
         If combo Is Nothing Then Exit Sub
         AppGlobals.ViewModel.IsSaveChanges = False
         Dim sel_panel = AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected)
-        If combo.Name = NameOf(sel_panel.LeftIPName) Then
+        If combo.Name = NameOf(LIPName) Then
             sel_panel.LeftIPName = CStr(combo.SelectedItem)
-        ElseIf combo.Name = NameOf(sel_panel.RightIPName) Then
+        ElseIf combo.Name = NameOf(RIPName) Then
             sel_panel.RightIPName = CStr(combo.SelectedItem)
         End If
         sel_panel = Nothing
@@ -339,7 +339,7 @@ Partial Public Class MainWindow
         AppGlobals.ViewModel.IsSaveChanges = False
         Dim sel_panel = AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected)
         With sel_panel
-            If .LeftIPGrid IsNot Nothing AndAlso ch.Name = NameOf(.LeftIPGrid.WindLoadAtTip) Then
+            If .LeftIPGrid IsNot Nothing AndAlso ch.Name = NameOf(LIPWindLoad) Then
                 .LeftIPGrid.WindLoadAtTip = ch.IsChecked
                 ' AddIPGrid is given the ticked state directly, so the grid is rebuilt at once.
                 AddIPGrid(sel_panel, PanelPositionEnum.LIP, ch.IsChecked)
@@ -357,7 +357,7 @@ Partial Public Class MainWindow
                         AddIPGrid(sel_panel, PanelPositionEnum.RIP, ch.IsChecked)
                     End If
                 End If
-            ElseIf .RightIPGrid IsNot Nothing AndAlso ch.Name = NameOf(.RightIPGrid.WindLoadAtTip) Then
+            ElseIf .RightIPGrid IsNot Nothing AndAlso ch.Name = NameOf(RIPWindLoad) Then
                 .RightIPGrid.WindLoadAtTip = ch.IsChecked
                 AddIPGrid(sel_panel, PanelPositionEnum.RIP, ch.IsChecked)
                 If .LeftIPGrid IsNot Nothing Then

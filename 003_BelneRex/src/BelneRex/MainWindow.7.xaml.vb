@@ -272,20 +272,20 @@ Partial Public Class MainWindow
         AppGlobals.ViewModel.IsSaveChanges = False
         Dim dataGridBoundColumn = TryCast(e.Column, DataGridBoundColumn)
         If dataGridBoundColumn Is Nothing Then Return
-        ' The binding path tells which column was edited. BWT, TWT, TWL, Height and PanelCount are
-        ' the paths handled below.
+        ' The binding path tells which column was edited. BottomWebThickness, TopWebThickness,
+        ' TopWebLength, Height and PanelCount are the paths handled below.
         Dim columnBinding As String = TryCast(dataGridBoundColumn.Binding, Binding).Path.Path
         Dim rowIndex As Integer = e.Row.GetIndex()
         ' On a square tower, web length always mirrors web thickness at both the bottom and top of
         ' a slope.
         If (AppGlobals.ViewModel.TowerShape = TowShape.Square) Then
-            If (columnBinding = "BWT") Then
+            If (columnBinding = "BottomWebThickness") Then
                 AppGlobals.ViewModel.SlopesList(rowIndex).BottomWebLength = AppGlobals.ViewModel.SlopesList(rowIndex).BottomWebThickness
-            ElseIf (columnBinding = "TWT") Then
+            ElseIf (columnBinding = "TopWebThickness") Then
                 AppGlobals.ViewModel.SlopesList(rowIndex).TopWebLength = AppGlobals.ViewModel.SlopesList(rowIndex).TopWebThickness
             End If
         End If
-        If (columnBinding = "TWT") Then ' Updating the End of slope WT to start of next slope Bottom WT
+        If (columnBinding = "TopWebThickness") Then ' Updating the End of slope WT to start of next slope Bottom WT
             ' The top slope has no slope above it, so nothing is propagated from it.
             If rowIndex < AppGlobals.ViewModel.SlopesList.Count - 1 Then
                 AppGlobals.ViewModel.SlopesList(rowIndex + 1).BottomWebThickness = AppGlobals.ViewModel.SlopesList(rowIndex).TopWebThickness
@@ -293,7 +293,7 @@ Partial Public Class MainWindow
                     AppGlobals.ViewModel.SlopesList(rowIndex + 1).BottomWebLength = AppGlobals.ViewModel.SlopesList(rowIndex).TopWebThickness
                 End If
             End If
-        ElseIf (columnBinding = "TWL") Then
+        ElseIf (columnBinding = "TopWebLength") Then
             If rowIndex < AppGlobals.ViewModel.SlopesList.Count - 1 Then
                 AppGlobals.ViewModel.SlopesList(rowIndex + 1).BottomWebLength = AppGlobals.ViewModel.SlopesList(rowIndex).TopWebLength
             End If
