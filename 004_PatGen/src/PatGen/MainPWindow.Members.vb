@@ -87,12 +87,16 @@ Partial Public Class MainPWindow
     ''' <summary>
     ''' The controls that the code-behind declares itself (Friend WithEvents) carry no x:Name in
     ''' the XAML, which would declare them twice: each names its field in x:Uid and is bound here
-    ''' when the markup creates it. The 3D scene elements are content elements, not UIElements: the
-    ''' Uid is read through the property both share.
+    ''' when the markup creates it.
     ''' </summary>
     Private Sub DeclaredControl_Initialized(sender As Object, e As EventArgs)
         Dim field As PropertyInfo = GetType(MainPWindow).GetProperty(CStr(DirectCast(sender, DependencyObject).GetValue(UIElement.UidProperty)), BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
         field.SetValue(Me, sender)
+    End Sub
+
+    ''' <summary>The 3D scene elements are content elements, which take no x:Uid: this one is bound by its own handler.</summary>
+    Private Sub BillBoardJointErrors_Initialized(sender As Object, e As EventArgs)
+        BillBoardJointErrors = sender
     End Sub
 
     ''' <summary>The member number picked in the view (single-member pick).</summary>

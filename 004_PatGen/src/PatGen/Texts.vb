@@ -35,7 +35,8 @@ End Namespace
 Namespace PatGen
 ''' <summary>Names and tags of the selection overlay models in the 3D view.</summary>
 Friend Module HelperTexts
-    Public Const MemberPrefix As String = "M"
+    ''' <summary>The one-character table entry that starts the names of the member models (MainPWindow).</summary>
+    Public ReadOnly MemberPrefix As String = App.Text.StringTable.GetString440()
     Public Const NodeFPrefix As String = "F"
     Public Const GhostNodePrefix As String = "GhostNode_"
     Public Const GhostNodeTag As String = "GhostNode"

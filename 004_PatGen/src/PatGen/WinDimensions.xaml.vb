@@ -943,8 +943,8 @@ Partial Public Class WinDimensions
             ParentWin.DefVal.BodySlopeFaceNode = If(bodySlopeFaceNodeInView Is Nothing, "C", bodySlopeFaceNodeInView.FacePoint)
             ParentWin.DefVal.BodySlopeWidTran = CDec(If(TxtBodySlopeWidTran = "C", 0, TxtBodySlopeWidTran))
             ParentWin.DefVal.BodySlopeHgtTran = CDec(If(TxtBodySlopeHgtTran = "C", 0, TxtBodySlopeHgtTran))
-            ParentWin.DefVal.BodySlopeWidLong = CDec(If(TxtBodySlopeWidTran = "C", 0, TxtBodySlopeWidTran))
-            ParentWin.DefVal.BodySlopeHgtLong = CDec(If(TxtBodySlopeHgtTran = "C", 0, TxtBodySlopeHgtTran))
+            ParentWin.DefVal.BodySlopeWidLong = CDec(If(TxtBodySlopeWidLong = "C", 0, TxtBodySlopeWidLong))
+            ParentWin.DefVal.BodySlopeHgtLong = CDec(If(TxtBodySlopeHgtLong = "C", 0, TxtBodySlopeHgtLong))
 
 
             ParentWin.DefVal.GirdLenTran = CDec(TxtGWT)
