@@ -520,8 +520,8 @@ Partial Public Class MainWindow
 
     Private Sub RibBtnGeneral_Click(sender As Object, e As ExecutedRoutedEventArgs)
         Dim GeneralSettingsWindow As New GeneralSettingsWindow With {
-            .DataContext = AppGlobals.ViewModel,
             .Owner = Me,
+            .DataContext = AppGlobals.ViewModel,
             .TempExcelFileName = TempSpecsDataFile
         }
         GeneralSettingsWindow.ShowDialog()
