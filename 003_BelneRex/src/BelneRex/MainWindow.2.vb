@@ -344,7 +344,7 @@ Partial Public Class MainWindow
                         My.Settings.DefSpecsPath = DefaultSpecs_M_File
                     End If
 
-                    My.Settings.SpecsSelection = "DefaultSpecifications"
+                    My.Settings.SpecsSelection = EmbeddedDB
                 End If
                 AppGlobals.ViewModel.IncludeUniqueAngleGroups = True
                 AppGlobals.ViewModel.CreateCommonNode = True

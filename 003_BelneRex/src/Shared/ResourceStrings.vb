@@ -265,8 +265,8 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property BundleConductor7 As String = "BundleConductor7"
     Friend Shared ReadOnly Property BV As String = String.Empty
     Friend Shared ReadOnly Property bW As String = String.Empty
-    Friend Shared ReadOnly Property BWL As String = String.Empty
-    Friend Shared ReadOnly Property BWT As String = String.Empty
+    Friend Shared ReadOnly Property BWL As String = "BottomWebLength"
+    Friend Shared ReadOnly Property BWT As String = "BottomWebThickness"
     Friend Shared ReadOnly Property BwtColumn As String = "B"
     Friend Shared ReadOnly Property bX As String = String.Empty
     Friend Shared ReadOnly Property [By] As String = String.Empty
@@ -1119,9 +1119,9 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property tU As String = String.Empty
     Friend Shared ReadOnly Property tV As String = String.Empty
     Friend Shared ReadOnly Property tW As String = String.Empty
-    Friend Shared ReadOnly Property TWL As String = String.Empty
+    Friend Shared ReadOnly Property TWL As String = "TopWebLength"
     Friend Shared ReadOnly Property TwrSgm As String = "Twr sgm: {0}, {1}, {2}, {3}, {4}, {5}, {6}, {7}, {8}, {9}, {10}, {11}, {12}, {13}, {14}, {15}, {16}, {17}"
-    Friend Shared ReadOnly Property TWT As String = String.Empty
+    Friend Shared ReadOnly Property TWT As String = "TopWebThickness"
     Friend Shared ReadOnly Property TwtColumn As String = "C"
     Friend Shared ReadOnly Property tX As String = String.Empty
     Friend Shared ReadOnly Property TY As String = String.Empty
