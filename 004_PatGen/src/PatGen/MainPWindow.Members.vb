@@ -41,8 +41,8 @@ Partial Public Class MainPWindow
     Private Const BendDefStr As String = "1"
     ' View menu entry of the members that lie in no view.
     Private Const DefaultNonViewSurfaceName As String = "Non-view"
-    Private Const GhostNodeFaces As String = "Non-view faces"
-    Private Const ToolTipNonViewFaceNodes As String = "Members that lie in none of the panel's views"
+    Private Shared ReadOnly GhostNodeFaces As String = StringTable.GetString439()
+    Private Shared ReadOnly ToolTipNonViewFaceNodes As String = StringTable.GetString612()
 
     Private Const MainWindowTitle As String = "PatGen"
     Private Const ErrorCaption As String = "Error"
@@ -64,8 +64,10 @@ Partial Public Class MainPWindow
         _selectedMemberNumbers = New HashSet(Of String)
         NodesText = New List(Of String)
         MembersText = New List(Of String)
-        ' MemberColors holds key, tab, colour pairs joined by tabs, as SaveMemberColors writes it.
+        ' The shared defaults come first; MemberColors (key, tab, colour pairs joined by tabs, as
+        ' SaveMemberColors writes it) overrides the keys it lists.
         MemColorList = New Dictionary(Of String, String)
+        DefaultValues.SetDefaultMemberColors(MemColorList)
         Dim colorFields = Split(My.Settings.MemberColors, vbTab)
         For i As Integer = 0 To colorFields.Length - 2 Step 2
             MemColorList(colorFields(i)) = colorFields(i + 1)

@@ -636,17 +636,17 @@ Public Class WinMembersInfo
         ' "M" marks that nothing has been written yet. With TotalMem zero the text stays "M".
         MembersNum = "M"
         ' Each member takes one number, plus a second one on the outside face. Example: prefix 5,
-        ' TotalMem 2, Outside gives "5,M6,M7,M8". Inside gives "5,M6".
+        ' TotalMem 2, Outside gives "5,6,7,8". Inside gives "5,6".
         For i As Integer = 1 To TotalMem
             If MembersNum = "M" Then
                 MembersNum = CType(ParentWin.tempMemprefix, String)
                 ParentWin.tempMemprefix += 1
             Else
-                MembersNum = MembersNum & "," & "M" & CType(ParentWin.tempMemprefix, String)
+                MembersNum = MembersNum & "," & CType(ParentWin.tempMemprefix, String)
                 ParentWin.tempMemprefix += 1
             End If
             If SelectedFace = My.Resources.StrOutsideAxisFace Then
-                MembersNum = MembersNum & "," & "M" & CType(ParentWin.tempMemprefix, String)
+                MembersNum = MembersNum & "," & CType(ParentWin.tempMemprefix, String)
                 ParentWin.tempMemprefix += 1
             End If
         Next
