@@ -40,7 +40,7 @@ Partial Public Class MainPWindow
     Private Const DefaultStr As String = "Default"
     Private Const BendDefStr As String = "1"
     ' View menu entry of the members that lie in no view.
-    Private Const DefaultNonViewSurfaceName As String = "Non-view"
+    Private Shared ReadOnly DefaultNonViewSurfaceName As String = StringTable.GetString439()
     Private Shared ReadOnly GhostNodeFaces As String = StringTable.GetString439()
     Private Shared ReadOnly ToolTipNonViewFaceNodes As String = StringTable.GetString612()
 
