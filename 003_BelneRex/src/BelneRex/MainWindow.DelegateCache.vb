@@ -32,12 +32,12 @@ Partial Public Class MainWindow
             Return Not String.IsNullOrWhiteSpace(text)
         End Function
 
-        Friend Function GetEndpointPort(item As MemberNode) As String
-            Return item?.EndpointPort
+        Friend Function GetEndpointPort(item As MemberNode) As IFCMemberTopologyPort
+            Return ParsePort(item?.EndpointPort)
         End Function
 
-        Friend Function GetEndpointPortAlt(item As MemberNode) As String
-            Return item?.EndpointPort
+        Friend Function GetEndpointPortAlt(item As MemberNode) As IFCMemberTopologyPort
+            Return ParsePort(item?.EndpointPort)
         End Function
 
         Friend Function GetNodeId(item As MemberNode) As String

@@ -5,7 +5,7 @@ Friend NotInheritable Class Settings
     End Sub
 
     ''' <summary>Stands for a missing name or group ID in plans and log entries.</summary>
-    Friend Const NullKey As String = "(none)"
+    Friend Const NullKey As String = ""
     Friend Const EvaluationFailureReasonNullSpecification As String = "No operation group was specified."
     ''' <summary>Lane keys (upper case, as lanes are stored) that take their lanes first, in this order.</summary>
     Friend Const CapitalJoinOperationKey As String = "CAPITAL"

@@ -695,7 +695,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property MemberWithoutNodeId As String = "Member without node id"
     Friend Shared ReadOnly Property MergeClusterReason As String = "Merge cluster reason"
     Friend Shared ReadOnly Property MergeNeedsTwoMembers As String = "Merge needs two members"
-    Friend Shared ReadOnly Property MergeOperationKind As String = "MergeOperationKind"
+    Friend Shared ReadOnly Property MergeOperationKind As String = "Merge"
     Friend Shared ReadOnly Property Message_BootStart_Debug As String = "Boot start: {0}"
     Friend Shared ReadOnly Property Message_BootStart_Information As String = "Boot start: {0} {1} {2} {3} {4} {5} {6} {7}"
     Friend Shared ReadOnly Property Message_BootStarted_Information As String = "Boot started: {0} {1} {2} {3}"
@@ -747,7 +747,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property MissingValue As String = String.Empty
     Friend Shared ReadOnly Property MO As String = String.Empty
     Friend Shared ReadOnly Property MoveConnectionLanesFormat As String = "Move connection lanes: {0}"
-    Friend Shared ReadOnly Property MoveConnectionOperationKind As String = "MoveConnectionOperationKind"
+    Friend Shared ReadOnly Property MoveConnectionOperationKind As String = "MoveConnection"
     Friend Shared ReadOnly Property MoveConnectionStatusFormat As String = "Move connection status: {0}, {1}, {2}"
     Friend Shared ReadOnly Property MoveMemberNotSelected As String = "Move member not selected"
     Friend Shared ReadOnly Property MoveNeedsTwoMembers As String = "Move needs two members"

@@ -50,11 +50,11 @@ Partial Public Class Pat_IFC_Member
     End Property
 
     ''' <summary>
-    ''' Identity of the member within the tower: panel and member number.
+    ''' Identity of the member within the tower: its topology node ID.
     ''' </summary>
     Public ReadOnly Property Key As String
         Get
-            Return If(PanelID, "") & "::" & If(MemberNum, "")
+            Return TopologyNodeID
         End Get
     End Property
 
