@@ -46,13 +46,13 @@ Partial Public Class MainViewModel
 
     ''' <summary>
     ''' Recomputes the slope angles of every slope from its bottom and top web sizes over the height
-    ''' it uses: web thickness gives the transverse angle, web length the longitudinal one (degrees).
+    ''' it uses: web thickness gives the transverse angle, web length the longitudinal one (radians).
     ''' </summary>
     Public Sub CalculateSlops()
         For Each slope In SlopesList
             If slope Is Nothing OrElse slope.UsedHeight <= 0 Then Continue For
-            slope.TranSlopeAngle = CDec(Math.Atan2((slope.BottomWebThickness - slope.TopWebThickness) / 2, CDbl(slope.UsedHeight)) * 180 / Math.PI)
-            slope.LongSlopeAngle = CDec(Math.Atan2((slope.BottomWebLength - slope.TopWebLength) / 2, CDbl(slope.UsedHeight)) * 180 / Math.PI)
+            slope.TranSlopeAngle = CDec(Math.Atan2((slope.BottomWebThickness - slope.TopWebThickness) / 2, CDbl(slope.UsedHeight)))
+            slope.LongSlopeAngle = CDec(Math.Atan2((slope.BottomWebLength - slope.TopWebLength) / 2, CDbl(slope.UsedHeight)))
         Next
     End Sub
 

@@ -120,7 +120,7 @@ Partial Public Class MainWindow
         AppGlobals.ViewModel.IsSaveChanges = False
         dataGrid.Items.Refresh()
         RebuildTowerGeometry()
-        UpdatePanelStack("PanelGeom", row, 0)
+        UpdatePanelStack(My.Resources.L_UpdateSlopeHeader, row, 0)
         Cursor = Cursors.Arrow
     End Sub
     Private Shared Sub CanRemovePanel(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
@@ -163,7 +163,7 @@ Partial Public Class MainWindow
         Next
 
         RebuildTowerGeometry()
-        UpdatePanelStack("PanelGeom", row, 0)
+        UpdatePanelStack(My.Resources.L_UpdateSlopeHeader, row, 0)
     End Sub
 #End Region
 #Region "Panels AI UI"

@@ -144,9 +144,9 @@ Partial Public Class MainWindow
             If answer = MsgBoxResult.No Then
                 'Take Value from Grid
                 If TypeOf e.OriginalSource Is TextBox Then
-                    TxtTowComb.Value = AppGlobals.ViewModel.TowCombsList(TowCombSelectedID).Count
+                    TxtTowCombPanels.Value = AppGlobals.ViewModel.TowCombsList(TowCombSelectedID).Count
                 ElseIf TypeOf e.OriginalSource Is MahApps.Metro.Controls.NumericUpDown Then
-                    TxtTowComb.Value = AppGlobals.ViewModel.TowCombsList(TowCombSelectedID).Count + 1
+                    TxtTowCombPanels.Value = AppGlobals.ViewModel.TowCombsList(TowCombSelectedID).Count + 1
                 End If
                 Exit Sub
             Else

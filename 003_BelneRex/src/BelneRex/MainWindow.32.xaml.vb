@@ -259,6 +259,8 @@ Partial Public Class MainWindow
             ' or overruns in one slope never shift the slopes above it.
             CumHeightInTower = CDec(CumHeightInTower + Slope.Height)
         Next
+        ' Every slope's UsedHeight is set now, so its slope angles are worked out from it.
+        AppGlobals.ViewModel.CalculateSlops()
 
         ' The extension height is zeroed before the extension panels are regenerated.
         ExtensionsHeight = 0

@@ -47,9 +47,9 @@ Partial Public Class MainWindow
                         Else
                             ' Copy the slope from the extension slope list to avoid modifying the original element
                             _twCPGrid.SlopeObj = CType(_slpGrd.Clone(), SlopeGrid)
-                            ' The slope ID must contain a "." or indexing the split throws; the
-                            ' second segment is the slope number, so "3.2" gives "2".
-                            Dim curSlopeNumber As String = Split(_twCPGrid.SlopeObj.ID, ".")(1)
+                            ' The slope ID must contain a space or indexing the split throws; the
+                            ' second segment is the slope number, so "ESlope 2" gives "2".
+                            Dim curSlopeNumber As String = Split(_twCPGrid.SlopeObj.ID, " ")(1)
                             ' Counts only levels whose slope was found, so panel IDs number those
                             ' levels consecutively and skip empty or unknown ones.
                             towerCounter += 1

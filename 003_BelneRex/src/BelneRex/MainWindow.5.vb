@@ -419,10 +419,10 @@ Partial Public Class MainWindow
 
         Dim PanelHeightCellGrid As MainViewModel.PanelGrid = TryCast(SendingTextBox?.DataContext, MainViewModel.PanelGrid)
         If PanelHeightCellGrid Is Nothing Then Exit Sub
-        ' Location is "row.col" and both parts are 1-based. For example, "2.3" gives Row 1 and Col
-        ' 2. A Location without a "." throws IndexOutOfRangeException when part 1 is read.
-        Dim Row As Integer = CDbl(Split(PanelHeightCellGrid.Location, ".")(0)) - 1
-        Dim Col As Integer = CDbl(Split(PanelHeightCellGrid.Location, ".")(1)) - 1
+        ' Location is "row,col" and both parts are 1-based. For example, "2,3" gives Row 1 and Col
+        ' 2. A Location without a "," throws IndexOutOfRangeException when part 1 is read.
+        Dim Row As Integer = CDbl(Split(PanelHeightCellGrid.Location, Coma)(0)) - 1
+        Dim Col As Integer = CDbl(Split(PanelHeightCellGrid.Location, Coma)(1)) - 1
 
         ' Row and Col index SlopesList and PanelsList directly. They must be within range or the
         ' lookup throws.
@@ -435,8 +435,8 @@ Partial Public Class MainWindow
                 Dim bb2 As Expander = TryCast(bb1, Expander)
                 bDataGrid = TryCast(bb2?.Content, DataGrid)
 
-                ' Grid names use the 1-based row. For example, Row 1 matches "PanelsDataGrid2".
-                If bDataGrid IsNot Nothing AndAlso bDataGrid.Name = "PanelsDataGrid" & CStr(Row + 1) Then
+                ' Grid names use the 1-based row. For example, Row 1 matches "PGrid2".
+                If bDataGrid IsNot Nothing AndAlso bDataGrid.Name = My.Resources.L_PanelGrid & CStr(Row + 1) Then
 
                     Dim ColPanelHeight As DataGridRow = TryCast(bDataGrid.ItemContainerGenerator.ContainerFromIndex(Col), DataGridRow)
                     Dim PanelHeightCell As DataGridCell = TryCast(bDataGrid.Columns(0).GetCellContent(ColPanelHeight).Parent, DataGridCell)

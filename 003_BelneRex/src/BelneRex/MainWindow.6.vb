@@ -149,7 +149,7 @@ Namespace BelneRex
                         MemberTopology.AppGlobals.ViewModel.SlopesList(Row).PanelsList(Col).StrPanelHeight = txt.Text
                         MemberTopology.AppGlobals.ViewModel.SlopesList(Row).PanelsList(Col).PanelHeight = CDec(txt.Text)
                         RebuildTowerGeometry()
-                        UpdatePanelStack(NameOf(TxtP4Length), Row, 0)
+                        UpdatePanelStack(My.Resources.L_UpdateSlopeHeader, Row, 0)
                     End If
                 End If
             ElseIf txt IsNot Nothing AndAlso txt.Text = DoubleDash Then
@@ -355,7 +355,7 @@ Namespace BelneRex
                         Dim panelsGrid As DataGrid = TryCast(slopeExpander.Content, DataGrid)
 
                         ' Check if the DataGrid exists and matches the Row
-                        If panelsGrid IsNot Nothing AndAlso panelsGrid.Name = PanelDash & CStr(Row + 1) Then
+                        If panelsGrid IsNot Nothing AndAlso panelsGrid.Name = My.Resources.L_PanelGrid & CStr(Row + 1) Then
                             ' Locate the cell for the third column
 
                             ' Check if the DataGridCell exists and set its IsEnabled property
@@ -392,7 +392,7 @@ Namespace BelneRex
                 ' The panel stack is refreshed only for TopOnly, after the rebuild.
                 If thisPanel.PanelType = TopOnly Then
 
-                    UpdatePanelStack(NameOf(TxtP4Length), Row, 0)
+                    UpdatePanelStack(My.Resources.L_UpdateSlopeHeader, Row, 0)
                 End If
             End If
         End Sub

@@ -157,9 +157,9 @@ Partial Public Class MainWindow
                         ' ComboBox. Handlers added to the factory are attached to each generated
                         ' control.
                         Dim text As FrameworkElementFactory = New FrameworkElementFactory(GetType(TextBox))
-                        ' PropertyChanged pushes every keystroke into Height. The LostFocus
+                        ' PropertyChanged pushes every keystroke into StrPanelHeight. The LostFocus
                         ' handler then reacts once the user leaves the cell.
-                        text.SetBinding(TextBox.TextProperty, New Binding("Height") With {.Mode = BindingMode.TwoWay, .NotifyOnSourceUpdated = True, .NotifyOnTargetUpdated = True, .UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged})
+                        text.SetBinding(TextBox.TextProperty, New Binding("StrPanelHeight") With {.Mode = BindingMode.TwoWay, .NotifyOnSourceUpdated = True, .NotifyOnTargetUpdated = True, .UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged})
                         text.AddHandler(UIElement.LostFocusEvent, New RoutedEventHandler(AddressOf OnPanelHeightTextChanged))
                         text.AddHandler(UIElement.GotFocusEvent, New RoutedEventHandler(AddressOf PanelTextBoxGotFocus))
                         Pat_Enums.GetUnit("PH", AppGlobals.ViewModel.UnitSystem, False)
@@ -221,8 +221,8 @@ Partial Public Class MainWindow
                         HeaderedControlHelper.SetHeaderForeground(exp, Brushes.DarkSlateGray)
                         ' The expander is bound to the slope object itself, because the expander
                         ' has no DataContext pointing at the slope. Its open/closed state is kept
-                        ' in the slope's Expand property.
-                        exp.SetBinding(Expander.IsExpandedProperty, New Binding("Expand") With {.Source = AppGlobals.ViewModel.SlopesList(i - 1), .Mode = BindingMode.TwoWay, .UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged})
+                        ' in the slope's ArePanelsExpanded property.
+                        exp.SetBinding(Expander.IsExpandedProperty, New Binding(Resources2.ResourceStrings.ExpandedBindingPath()) With {.Source = AppGlobals.ViewModel.SlopesList(i - 1), .Mode = BindingMode.TwoWay, .UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged})
 
                         PanelStackContainer.Children.Add(exp)
                     Next

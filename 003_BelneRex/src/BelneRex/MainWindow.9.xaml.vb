@@ -58,18 +58,18 @@ Partial Public Class MainWindow
         If grid IsNot Nothing Then
 
             ' Clicking the same panel while the pane is open closes it; any other click reselects.
-            ' Location is "slope/panel", 1-based, so "2/3" gives slope index 1 and panel index 2.
+            ' Location is "slope,panel", 1-based, so "2,3" gives slope index 1 and panel index 2.
             ' Subtracting 1 from the split text relies on implicit numeric conversion, so a
-            ' non-numeric part throws. A Location without "/" throws at index (1).
-            If SlopeSelected = Split(grid.Location, "/")(0) - 1 And
-           PanelSelected = Split(grid.Location, "/")(1) - 1 AndAlso
+            ' non-numeric part throws. A Location without "," throws at index (1).
+            If SlopeSelected = Split(grid.Location, Coma)(0) - 1 And
+           PanelSelected = Split(grid.Location, Coma)(1) - 1 AndAlso
            FlyOutAdditionalInputs.IsOpen Then
                 FlyOutAdditionalInputs.IsOpen = False
             Else
                 ' These are zero-based indexes into SlopesList and PanelsList. The node lists,
                 ' model writes and highlight below all use them.
-                SlopeSelected = Split(grid.Location, "/")(0) - 1
-                PanelSelected = Split(grid.Location, "/")(1) - 1
+                SlopeSelected = Split(grid.Location, Coma)(0) - 1
+                PanelSelected = Split(grid.Location, Coma)(1) - 1
 
                 ' A ribbon panel gets no extra inputs. Instead, its height is cleared to 0 in the
                 ' model and its wind-load cells are disabled.
@@ -82,9 +82,9 @@ Partial Public Class MainWindow
                        .FirstOrDefault(Function(dg)
                                            ' & binds looser than +, so the index is incremented
                                            ' first. Slope index 1 therefore looks for
-                                           ' Cash.SDataGrid & "2", matching the 1-based grid
+                                           ' My.Resources.L_PanelGrid & "2", matching the 1-based grid
                                            ' names.
-                                           Return dg IsNot Nothing AndAlso dg.Name = Cash.SDataGrid &
+                                           Return dg IsNot Nothing AndAlso dg.Name = My.Resources.L_PanelGrid &
                                            SlopeSelected + 1
                                        End Function
                        )
@@ -808,7 +808,7 @@ Partial Public Class MainWindow
             ' Children that are not Expanders, or Expanders without a DataGrid, give Nothing and
             ' are skipped.
             Dim slopeDg As DataGrid = TryCast(TryCast(child, Expander)?.Content, DataGrid)
-            If slopeDg IsNot Nothing AndAlso slopeDg.Name = Cash.SDataGrid & SlopeSelected + 1 Then
+            If slopeDg IsNot Nothing AndAlso slopeDg.Name = My.Resources.L_PanelGrid & SlopeSelected + 1 Then
                 Dim dgRow As DataGridRow = TryCast(slopeDg.ItemContainerGenerator.ContainerFromIndex(PanelSelected), DataGridRow)
                 ' Column 1's content sits inside its DataGridCell, so Parent is the cell that
                 ' takes the border.

@@ -179,8 +179,8 @@ Partial Public Class MainWindow
             If Not boxes.Any() Then Continue For
             Dim box = boxes.Aggregate(Function(a, b) SharpDX.BoundingBox.Merge(a, b))
             Dim midZ As Single = (box.Minimum.Z + box.Maximum.Z) / 2
-            tranText.TextInfo.Add(New TextInfo With {.Text = slope.TranSlopeAngle.ToString("0.00") & ChrW(176), .Origin = New SharpDX.Vector3(box.Maximum.X, box.Minimum.Y, midZ), .Foreground = GetTextColor()})
-            longText.TextInfo.Add(New TextInfo With {.Text = slope.LongSlopeAngle.ToString("0.00") & ChrW(176), .Origin = New SharpDX.Vector3(box.Minimum.X, box.Maximum.Y, midZ), .Foreground = GetTextColor()})
+            tranText.TextInfo.Add(New TextInfo With {.Text = Pat_Math.ToDeg(slope.TranSlopeAngle).ToString("0.00") & ChrW(176), .Origin = New SharpDX.Vector3(box.Maximum.X, box.Minimum.Y, midZ), .Foreground = GetTextColor()})
+            longText.TextInfo.Add(New TextInfo With {.Text = Pat_Math.ToDeg(slope.LongSlopeAngle).ToString("0.00") & ChrW(176), .Origin = New SharpDX.Vector3(box.Minimum.X, box.Maximum.Y, midZ), .Foreground = GetTextColor()})
         Next
         AppGlobals.ViewModel.TranAnglesText = tranText
         AppGlobals.ViewModel.LongAnglesText = longText
