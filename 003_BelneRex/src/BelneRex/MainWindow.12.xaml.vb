@@ -81,15 +81,15 @@ Partial Public Class MainWindow
             ' nTowCombs 3 removes index 4, then index 3. The list and the ribbon items must share
             ' indices for the paired RemoveAt to hit the same combination.
             For i = AppGlobals.ViewModel.TowCombsList.Count - 1 To AppGlobals.ViewModel.nTowCombs Step -1
-                ' Releases the usage counts of the panels being removed. Names containing "x" are
-                ' leg combinations, "-" is an empty slot, and anything else is an extension panel.
+                ' Releases the usage counts of the panels being removed. Codes with TowerString are
+                ' leg combinations, BlankString an empty slot, and anything else an extension panel.
                 For Each PRow In AppGlobals.ViewModel.TowCombsList(i).TowCPanelsList
-                    If InStr(PRow.TowPanel, "x") Then
+                    If InStr(PRow.TowPanel, IGlobal.TowerString) Then
                         Dim LRow = AppGlobals.ViewModel.LegCombsList.
                                    Where(Function(X) X.LegCode = PRow.TowPanel).
                                    FirstOrDefault
                         If LRow IsNot Nothing Then LRow.UsingFlag -= 1
-                    ElseIf PRow.TowPanel <> "-" Then
+                    ElseIf PRow.TowPanel <> IGlobal.BlankString Then
                         Dim IRow = AppGlobals.ViewModel.ExtnPanelsList.
                                    Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                                    FirstOrDefault
@@ -233,12 +233,12 @@ Partial Public Class MainWindow
 
         ' Releases usage counts the same way as shrinking the count does.
         For Each PRow In AppGlobals.ViewModel.TowCombsList(selectedIndex).TowCPanelsList
-            If InStr(PRow.TowPanel, "x") Then
+            If InStr(PRow.TowPanel, IGlobal.TowerString) Then
                 Dim LRow = AppGlobals.ViewModel.LegCombsList.
                        Where(Function(X) X.LegCode = PRow.TowPanel).
                        FirstOrDefault
                 If LRow IsNot Nothing Then LRow.UsingFlag -= 1
-            ElseIf PRow.TowPanel <> "-" Then
+            ElseIf PRow.TowPanel <> IGlobal.BlankString Then
                 Dim IRow = AppGlobals.ViewModel.ExtnPanelsList.
                        Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                        FirstOrDefault
@@ -279,7 +279,7 @@ Partial Public Class MainWindow
 
         'Check for invalid combinations
         For Each PRow In AppGlobals.ViewModel.cbTowCombGridRow.TowCPanelsList
-            If InStr(PRow.TowPanel, "x") Then
+            If InStr(PRow.TowPanel, IGlobal.TowerString) Then
                 ' Every panel in the clipboard must still exist in the leg or extension lists. If
                 ' one does not, the clipboard is reset to its empty state.
                 If AppGlobals.ViewModel.LegCombsList.
@@ -287,7 +287,7 @@ Partial Public Class MainWindow
                             FirstOrDefault IsNot Nothing Then Continue For
                 InvalidCombinations = True
                 Exit For
-            ElseIf PRow.TowPanel <> "-" Then
+            ElseIf PRow.TowPanel <> IGlobal.BlankString Then
                 If AppGlobals.ViewModel.ExtnPanelsList.
                             Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                             FirstOrDefault Is Nothing Then
@@ -312,12 +312,12 @@ Partial Public Class MainWindow
         For Each PRow In AppGlobals.ViewModel.TowCombsList(iTow - 1).TowCPanelsList
             ' Pasted panels add to the usage counts, mirroring the decrements done by cut and
             ' remove.
-            If InStr(PRow.TowPanel, "x") Then
+            If InStr(PRow.TowPanel, IGlobal.TowerString) Then
                 Dim compRow = AppGlobals.ViewModel.LegCombsList.
                 Where(Function(X) X.LegCode = PRow.TowPanel).
                 FirstOrDefault
                 If compRow IsNot Nothing Then compRow.UsingFlag += 1
-            ElseIf PRow.TowPanel <> "-" Then
+            ElseIf PRow.TowPanel <> IGlobal.BlankString Then
                 Dim IRow = AppGlobals.ViewModel.ExtnPanelsList.
                 Where(Function(X) X.ExtnPanelCode = PRow.TowPanel).
                 FirstOrDefault

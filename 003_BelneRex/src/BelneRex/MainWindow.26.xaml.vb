@@ -119,12 +119,15 @@ Namespace BelneRex
 
                 'Draw Image planes and load data into processing it
                 System.Windows.Application.Current.Dispatcher.Invoke(New Action(AddressOf DrawImagePlane))
-                ' Circuits and clearances are read from row i down, then the slopes; both touch the
-                ' window and its bound lists, so they run on the UI thread.
+                ' Circuits and clearances are read from row i down, then the slopes, then the extension
+                ' block from three rows below the last slope's final panel; all touch the window and its
+                ' bound lists, so they run on the UI thread.
                 Dim loader As New ExcelDataLoader With {.PrimarySheet = towerWKSheet, .OwnerWindow = Me, .FirstRow = i, .FirstColumn = lastPopulatedRow}
                 System.Windows.Application.Current.Dispatcher.Invoke(Sub()
                                                                          loader.LoadCircuitsAndClearances()
                                                                          loader.ImportSlopes()
+                                                                         loader.RowCount = 8 + AppGlobals.ViewModel.nSlopes + AppGlobals.ViewModel.SlopesList.Take(AppGlobals.ViewModel.nSlopes).Sum(Function(s) s.PanelCount + 4)
+                                                                         loader.LoadSheetData()
                                                                      End Sub)
 
                 AppGlobals.LoggerFor(MainLoggerName).Debug(msgcb_DrawingFirstView)

@@ -63,7 +63,6 @@ Partial Public Class MainWindow
 
         Dim ViewPort As Viewport3DX
         If Me.MainView3D IsNot Nothing Then
-            If ViewModel.TowerText IsNot Nothing Then
                 ViewPort = MainView3D
 
                 If ViewModel.BGBLack = True Then  ' Switch From white to black
@@ -101,6 +100,7 @@ Partial Public Class MainWindow
                     ViewModel.LongAnglesText.TextInfo.Add(New TextInfo With {.Text = ti.Text, .Origin = ti.Origin, .Scale = ti.Scale, .Foreground = GetTextColor()})
                 Next
 
+            If ViewModel.TowerText IsNot Nothing Then
                 ' TowerText must hold at least two entries, and the two base width texts at least
                 ' one each. Only TowerText is checked for Nothing above.
                 Dim TempTextInfo1 As TextInfo = ViewModel.TowerText.TextInfo(0)

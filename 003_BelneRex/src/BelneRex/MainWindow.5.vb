@@ -35,12 +35,12 @@ Partial Public Class MainWindow
             Dim designOutputFile As String
 
             If AppGlobals.ViewModel.TowCombsList.Any Then
-                ' The file name suffix is "_TC" plus the selected tower combination ID padded to
+                ' The file name suffix is "_TC_" plus the selected tower combination ID padded to
                 ' two digits, then "_" and the description if IncludeDescription is set and the
                 ' description is not empty. For example, ID 3 with description "Tension" gives
-                ' "_TC03_Tension", and ID 12 with no description gives "_TC12". IDs of 100 or more
+                ' "_TC_03_Tension", and ID 12 with no description gives "_TC_12". IDs of 100 or more
                 ' are not trimmed.
-                Dim designOutputFileSuffix As String = $"_TC{If(AppGlobals.ViewModel.TowCombSelected.ID < 10, "0" & AppGlobals.ViewModel.TowCombSelected.ID, AppGlobals.ViewModel.TowCombSelected.ID)}{If(AppGlobals.ViewModel.IncludeDescription, If(AppGlobals.ViewModel.TowCombSelected.Description = String.Empty, String.Empty, "_" & AppGlobals.ViewModel.TowCombSelected.Description), String.Empty)}"
+                Dim designOutputFileSuffix As String = $"_TC_{If(AppGlobals.ViewModel.TowCombSelected.ID < 10, "0" & AppGlobals.ViewModel.TowCombSelected.ID, AppGlobals.ViewModel.TowCombSelected.ID)}{If(AppGlobals.ViewModel.IncludeDescription, If(AppGlobals.ViewModel.TowCombSelected.Description = String.Empty, String.Empty, "_" & AppGlobals.ViewModel.TowCombSelected.Description), String.Empty)}"
                 drawingInFileName = Path.GetFileNameWithoutExtension(InputFileNameFull)
                 designOutputFile = $"{drawingInFileName}{designOutputFileSuffix}{My.Resources.ReadDesignOutput_FileNameSuffix_BelneRexDesignOutputXLSM}"
                 AppGlobals.ViewModel.UpdatedDesignOutputFileName = Path.Combine(Path.GetDirectoryName(InputFileNameFull), designOutputFile)

@@ -283,7 +283,7 @@ Partial Public Class MainWindow
     Private Const ZERO As String = "0"
     Private Const Zero2 As String = "0.00"
     Private Const Zero3 As String = "0.000"
-    Private Const _PanelID As String = "{0}.{1}"
+    Private Const _PanelID As String = "Panel_{0}_{1}"
     Private Const clearanceSheetName As String = "Clearance"
     Private Const cs1b1 As String = ""
     Private Const cv1D As String = ""
