@@ -1494,7 +1494,7 @@ Partial Public Class MainViewModel
     ''' The Obs collection of ap/tc/min uplift load names to show under min uplift load name combobox
     ''' </summary>
     ''' <remarks></remarks>
-    Public Property CmbMinUpliftLoad As ObservableCollection(Of String)
+    Public Property UI_CmbVUpliftLoadList As ObservableCollection(Of String)
         Get
             Return _cmbMinUpliftLoad
         End Get
@@ -1503,7 +1503,7 @@ Partial Public Class MainViewModel
             ' held elsewhere.
             If Object.Equals(_cmbMinUpliftLoad, value) Then Exit Property
             _cmbMinUpliftLoad = value
-            NotifyPropertyChanged(NameOf(CmbMinUpliftLoad))
+            NotifyPropertyChanged(NameOf(UI_CmbVUpliftLoadList))
         End Set
     End Property
 #End Region

@@ -250,7 +250,7 @@ Partial Public Class MainViewModel
         CmbDimensionValues = New ObservableCollection(Of String)() From {Resources2.ResourceStrings.DimensionOptionA, Resources2.ResourceStrings.DimensionOptionB}
         ' The empty first entry lets the wind-load choice be left blank.
         CmbWindLoad = New ObservableCollection(Of String)() From {"", Resources2.ResourceStrings.WindLoadOptionA, Resources2.ResourceStrings.WindLoadOptionB}
-        CmbMinUpliftLoad = New ObservableCollection(Of String)() From {Resources2.ResourceStrings.MinUpliftOptionA, Resources2.ResourceStrings.MinUpliftOptionB}
+        UI_CmbVUpliftLoadList = New ObservableCollection(Of String)() From {Resources2.ResourceStrings.MinUpliftOptionA, Resources2.ResourceStrings.MinUpliftOptionB}
         CmbBundleConductorList = New ObservableCollection(Of String)() From {Resources2.ResourceStrings.BundleConductor1, Resources2.ResourceStrings.BundleConductor2, Resources2.ResourceStrings.BundleConductor3, Resources2.ResourceStrings.BundleConductor4, Resources2.ResourceStrings.BundleConductor5, Resources2.ResourceStrings.BundleConductor6, Resources2.ResourceStrings.BundleConductor7}
 
         ExtnSlopeNamesList = New ObservableCollection(Of String)()

@@ -274,7 +274,7 @@ Partial Public Class MainWindow
         ' If the name matches none of the four, LPosition keeps its default value and
         ' UpdateCaipPanels still runs with it.
         If ChkCAIP.Name = sh_LCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.LCA
+            LPosition = Pat_Enums.PanelPositionEnum.LCAIP
 
             ' An indeterminate (Nothing) state counts as unchecked and removes the peak.
             If ChkCAIP.IsChecked Then
@@ -305,7 +305,7 @@ Partial Public Class MainWindow
             End If
 
         ElseIf ChkCAIP.Name = sh_RCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.RCA
+            LPosition = Pat_Enums.PanelPositionEnum.RCAIP
 
             If ChkCAIP.IsChecked Then
                 UPanel.WithRightCAIP = True
@@ -328,7 +328,7 @@ Partial Public Class MainWindow
             End If
 
         ElseIf ChkCAIP.Name = sh_BCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.BCA
+            LPosition = Pat_Enums.PanelPositionEnum.BCAIP
 
             If ChkCAIP.IsChecked Then
                 UPanel.WithBackCAIP = True
@@ -351,7 +351,7 @@ Partial Public Class MainWindow
             End If
 
         ElseIf ChkCAIP.Name = sh_FCAIP Then
-            LPosition = Pat_Enums.PanelPositionEnum.FCA
+            LPosition = Pat_Enums.PanelPositionEnum.FCAIP
 
             If ChkCAIP.IsChecked Then
                 UPanel.WithFrontCAIP = True

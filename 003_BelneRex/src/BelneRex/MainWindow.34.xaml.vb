@@ -126,7 +126,7 @@ Partial Public Class MainWindow
 
 						Call BuildArmMembers(c, PanelPositionEnum.LCA)
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.LCA)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.LCAIP)
 
 					Catch ex As Exception
 						' An OPEN_CROSS_ARM error is passed over without a message only when both
@@ -251,7 +251,7 @@ Partial Public Class MainWindow
 							End With
 						Next
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.RCA)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.RCAIP)
 
 					Catch ex As Exception
 						' Same error handling as the left arm, with the right-arm message.
@@ -358,7 +358,7 @@ Partial Public Class MainWindow
 
 						Call BuildArmMembers(c, PanelPositionEnum.BCA)
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.BCA)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.BCAIP)
 
 					Catch ex As Exception
 						' Same error handling as the left arm, with the back-arm message.
@@ -476,7 +476,7 @@ Partial Public Class MainWindow
 							End With
 						Next
 
-						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.FCA)
+						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.FCAIP)
 
 					Catch ex As Exception
 						' Same error handling as the left arm, with the front-arm message.

@@ -182,11 +182,11 @@ Partial Public Class MainWindow
                     End If
 
                 ElseIf currentPosition = PanelPositionEnum.BCAIP And
-                    .WithLeftCAIP Then
+                    .WithBackCAIP Then
 
-                    AppGlobals.ViewModel.IsLeftCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.LeftCAIPGrid.BasicNodes.Any AndAlso Not .LeftCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
+                    AppGlobals.ViewModel.IsBackCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.BackCAIPGrid.BasicNodes.Any AndAlso Not .BackCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
 
-                    If AppGlobals.ViewModel.IsLeftCAIPWindEnabled = False Then
+                    If AppGlobals.ViewModel.IsBackCAIPWindEnabled = False Then
                         SetPanelWithWind(currentPanel, currentPosition, False)
                     ElseIf .WithFrontCAIP AndAlso (.BackCAIPGrid.BasicNodes.Count > 1 And .FrontCAIPGrid.BasicNodes.Count > 1) AndAlso
                             .BackCAIPGrid.BasicNodes(1).Z = .FrontCAIPGrid.BasicNodes(1).Z Then
@@ -216,11 +216,11 @@ Partial Public Class MainWindow
                     End If
 
                 ElseIf currentPosition = PanelPositionEnum.FCAIP And
-                    .WithLeftCAIP Then
+                    .WithFrontCAIP Then
 
-                    AppGlobals.ViewModel.IsLeftCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.LeftCAIPGrid.BasicNodes.Any AndAlso Not .LeftCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
+                    AppGlobals.ViewModel.IsFrontCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.FrontCAIPGrid.BasicNodes.Any AndAlso Not .FrontCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
 
-                    If AppGlobals.ViewModel.IsLeftCAIPWindEnabled = False Then
+                    If AppGlobals.ViewModel.IsFrontCAIPWindEnabled = False Then
                         SetPanelWithWind(currentPanel, currentPosition, False)
                     ElseIf .WithBackCAIP AndAlso (.FrontCAIPGrid.BasicNodes.Count > 1 And .BackCAIPGrid.BasicNodes.Count > 1) AndAlso
                             .FrontCAIPGrid.BasicNodes(1).Z = .BackCAIPGrid.BasicNodes(1).Z Then

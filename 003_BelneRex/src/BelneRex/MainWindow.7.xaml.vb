@@ -186,8 +186,8 @@ Partial Public Class MainWindow
                                                                             .CellTemplate = New DataTemplate() With {.VisualTree = comboWL}})
 
                         Dim btn As FrameworkElementFactory = New FrameworkElementFactory(GetType(Button))
-                        btn.SetBinding(Control.BackgroundProperty, New Binding("Background"))
-                        btn.SetBinding(Control.ForegroundProperty, New Binding("Foreground"))
+                        btn.SetBinding(Control.BackgroundProperty, New Binding("ButtonColor"))
+                        btn.SetBinding(Control.ForegroundProperty, New Binding("ButtonForeGroundColor"))
 
                         Dim tb1 As FrameworkElementFactory = New FrameworkElementFactory(GetType(TextBlock))
                         tb1.SetValue(TextBlock.TextProperty, GetMsg("cmnShowPanels_Header"))

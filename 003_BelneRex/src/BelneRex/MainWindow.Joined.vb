@@ -108,7 +108,8 @@ Partial Public Class MainWindow
     ''' PanelTrussLines, PatGen every member in AlternatePanelLines in its class colour. Each panel's
     ''' box goes to PanelBounds for the highlight, and the slope angle labels are redrawn. The
     ''' clearance model is redrawn in every case (both False is the light redraw of the clearance
-    ''' inputs).
+    ''' inputs). A panel's rendered cross-arm, inclined-peak and cross-arm-peak grids are drawn with
+    ''' it, and a leg level of the combination by its four corner panels (LegPanelsList).
     ''' </summary>
     Friend Sub RefreshDrawing(drawModel As Boolean, Optional withCombination As Boolean = True)
         Dim vm = AppGlobals.ViewModel
@@ -117,7 +118,7 @@ Partial Public Class MainWindow
             LoadTowerPanels() ' TowerPanels follows the slopes and the selected combination.
             Dim panels = vm.SlopesList.Where(Function(s) s?.PanelsList IsNot Nothing).SelectMany(Function(s) s.PanelsList).ToList()
             Dim bodyCount As Integer = panels.Count
-            If withCombination AndAlso vm.TowCombSelected IsNot Nothing Then panels.AddRange(vm.TowCombSelected.TowCPanelsList.Select(Function(l) l.PanelObj))
+            If withCombination AndAlso vm.TowCombSelected IsNot Nothing Then panels.AddRange(vm.TowCombSelected.TowCPanelsList.SelectMany(Function(l) If(l.LegPanelsList, New List(Of MainViewModel.PanelGrid) From {l.PanelObj})))
             ' Slopes, combination, alternate (coloured per vertex), beam and truss lines.
             Dim lines = Enumerable.Range(0, 5).Select(Function(i) New LineBuilder()).ToArray()
             Dim colors As New Color4Collection()
@@ -133,7 +134,8 @@ Partial Public Class MainWindow
                     Case ModelColorBmTr : slot = If(InStr(panel.PanelType, EnumPanelType.BeamPanel.ToString) > 0, 3, 4)
                     Case ModelColorPatGen : slot = 2
                 End Select
-                For Each member In panel.AllMembers
+                Dim grids As Pat_Panel() = {panel, panel.LeftCrossArmGrid, panel.RightCrossArmGrid, panel.BackCrossArmGrid, panel.FrontCrossArmGrid, panel.LeftIPGrid, panel.RightIPGrid, panel.LeftCAIPGrid, panel.RightCAIPGrid, panel.BackCAIPGrid, panel.FrontCAIPGrid}
+                For Each member In grids.Where(Function(g) g IsNot Nothing AndAlso g.Render AndAlso g.AllMembers IsNot Nothing).SelectMany(Function(g) g.AllMembers)
                     If member?.StartNode Is Nothing OrElse member.EndNode Is Nothing Then Continue For
                     lines(slot).AddLine(New SharpDX.Vector3(CSng(member.StartNode.x), CSng(member.StartNode.y), CSng(member.StartNode.z)),
                                         New SharpDX.Vector3(CSng(member.EndNode.x), CSng(member.EndNode.y), CSng(member.EndNode.z)))
@@ -508,10 +510,14 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub cmbWindLoad_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
-        ' The binding stores the level; a user's choice marks the tower changed and redraws.
+        ' The binding stores the level; a user's choice marks the tower changed, redraws and decides
+        ' again which arms and peaks of the panel (selected by CmbWindLoad_GotFocus) take wind.
         If BlockHandlers OrElse AppGlobals.ViewModel Is Nothing OrElse e.RemovedItems.Count = 0 Then Return
         AppGlobals.ViewModel.IsSaveChanges = False
         RefreshDrawing(True)
+        For Each position In {Pat_Enums.PanelPositionEnum.LCA, Pat_Enums.PanelPositionEnum.LCAIP, Pat_Enums.PanelPositionEnum.LIP, Pat_Enums.PanelPositionEnum.RCA, Pat_Enums.PanelPositionEnum.RCAIP, Pat_Enums.PanelPositionEnum.RIP, Pat_Enums.PanelPositionEnum.BCA, Pat_Enums.PanelPositionEnum.BCAIP, Pat_Enums.PanelPositionEnum.FCA, Pat_Enums.PanelPositionEnum.FCAIP}
+            SetPanelWithWind(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), position)
+        Next
     End Sub
 
     ''' <summary>Collects the error stream of the run (RunProcessInBackground) and echoes it to the console.</summary>

@@ -859,7 +859,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property PD As String = String.Empty
     Friend Shared ReadOnly Property PdfExtension As String = ".pdf"
     Friend Shared ReadOnly Property PE As String = String.Empty
-    Friend Shared ReadOnly Property PeakFormat As String = "Peak: {0}, {1}"
+    Friend Shared ReadOnly Property PeakFormat As String = "{0} {1}"
     Friend Shared ReadOnly Property PeakPanelTag As String = "Peak"
     Friend Shared ReadOnly Property PF As String = String.Empty
     Friend Shared ReadOnly Property PG As String = String.Empty
@@ -1147,7 +1147,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property UseFlag As String = "UsingFlag"
     Friend Shared ReadOnly Property ValidationsLoggerName As String = "ValidationsLoggerName"
     Friend Shared ReadOnly Property ValidationsRefreshErrorFormat As String = "Validations refresh error: {0}, {1}"
-    Friend Shared ReadOnly Property ValueSeparator As String = "/"
+    Friend Shared ReadOnly Property ValueSeparator As String = " "
     Friend Shared ReadOnly Property VerificationUnavailablePrefix As String = "Verification unavailable prefix"
     Friend Shared ReadOnly Property ViewCubeBack As String = "B"
     Friend Shared ReadOnly Property ViewCubeBottom As String = "B"

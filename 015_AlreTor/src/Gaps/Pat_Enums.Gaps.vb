@@ -28,10 +28,10 @@ Partial Public Module Pat_Enums
         Body
     End Enum
 
-    ''' <summary>The markers an unequal peak distance carries after its number (the text box's radio buttons).</summary>
+    ''' <summary>The markers an unequal peak distance carries after its number (the text box's radio buttons): a space and the side, as its readers split it ("300 Left").</summary>
     Public NotInheritable Class UnequalPeak
-        Public Const Left As String = "Left"
-        Public Const Right As String = "Right"
+        Public Const Left As String = " Left"
+        Public Const Right As String = " Right"
     End Class
 
     ''' <summary>The text a removed (empty) input shows and stores.</summary>
