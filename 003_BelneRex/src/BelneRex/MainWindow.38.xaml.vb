@@ -15,6 +15,16 @@ Partial Public Class MainWindow
 #Region "Wind Loading"
 
     ''' <summary>
+    ''' Decides wind loading for each arm, inclined peak and cross-arm peak position of the panel,
+    ''' from its wind level and its neighbours' in TowerPanels.
+    ''' </summary>
+    Private Sub SetPanelWithWind(currentPanel As PanelGrid)
+        For Each position In {PanelPositionEnum.LCA, PanelPositionEnum.LCAIP, PanelPositionEnum.LIP, PanelPositionEnum.RCA, PanelPositionEnum.RCAIP, PanelPositionEnum.RIP, PanelPositionEnum.BCA, PanelPositionEnum.BCAIP, PanelPositionEnum.FCA, PanelPositionEnum.FCAIP}
+            SetPanelWithWind(currentPanel, position)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Decides whether the part at currentPosition on this panel takes wind. It stores the result
     ''' on the view model, then writes it to the checkboxes through the Boolean overload. Nothing
     ''' changes when the panel is Nothing, the position matches no branch, or the panel has no part

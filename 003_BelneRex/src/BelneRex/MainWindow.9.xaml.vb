@@ -791,11 +791,8 @@ Partial Public Class MainWindow
                             ChkFBWTW.Visibility = Visibility.Collapsed
                         End If
 
-                        ' Wind loading of each arm, inclined peak and cross-arm peak the panel has,
-                        ' decided from its wind level and its neighbours' in TowerPanels.
-                        For Each position In {PanelPositionEnum.LCA, PanelPositionEnum.LCAIP, PanelPositionEnum.LIP, PanelPositionEnum.RCA, PanelPositionEnum.RCAIP, PanelPositionEnum.RIP, PanelPositionEnum.BCA, PanelPositionEnum.BCAIP, PanelPositionEnum.FCA, PanelPositionEnum.FCAIP}
-                            SetPanelWithWind(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), position)
-                        Next
+                        ' Wind loading of each arm, inclined peak and cross-arm peak the panel has.
+                        SetPanelWithWind(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected))
                     End With
                 End If
             End If

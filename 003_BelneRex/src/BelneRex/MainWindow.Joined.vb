@@ -515,9 +515,7 @@ Partial Public Class MainWindow
         If BlockHandlers OrElse AppGlobals.ViewModel Is Nothing OrElse e.RemovedItems.Count = 0 Then Return
         AppGlobals.ViewModel.IsSaveChanges = False
         RefreshDrawing(True)
-        For Each position In {Pat_Enums.PanelPositionEnum.LCA, Pat_Enums.PanelPositionEnum.LCAIP, Pat_Enums.PanelPositionEnum.LIP, Pat_Enums.PanelPositionEnum.RCA, Pat_Enums.PanelPositionEnum.RCAIP, Pat_Enums.PanelPositionEnum.RIP, Pat_Enums.PanelPositionEnum.BCA, Pat_Enums.PanelPositionEnum.BCAIP, Pat_Enums.PanelPositionEnum.FCA, Pat_Enums.PanelPositionEnum.FCAIP}
-            SetPanelWithWind(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected), position)
-        Next
+        SetPanelWithWind(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected))
     End Sub
 
     ''' <summary>Collects the error stream of the run (RunProcessInBackground) and echoes it to the console.</summary>
