@@ -49,6 +49,7 @@ Partial Public Class MainViewModel
         ClearanceTowerType = Pat_Arm.clearance_tower_type.Normal
         UI_CircuitList = New ObservableCollection(Of AlreTor.Pat_Arm.Circuit) From {New AlreTor.Pat_Arm.Circuit(1, String.Empty)}
         UI_ClearanceList = New ObservableCollection(Of AlreTor.Pat_Arm.Clearance) From {New AlreTor.Pat_Arm.Clearance(1, String.Empty)}
+        TowerIFCMembers = New ObservableCollectionFast(Of Pat_IFC_Member)
 
 
         'Member Size Tab----------------------------------------------------------------

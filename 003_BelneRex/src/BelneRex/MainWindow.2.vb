@@ -374,9 +374,9 @@ Partial Public Class MainWindow
             File.WriteAllBytes(TempEmptyExcelFile, My.Resources.Empty_Excel_File)
             File.SetAttributes(TempEmptyExcelFile, FileAttributes.Hidden)
             ' The specs file name comes from the temp file name. For example, tmpA1B2.tmp gives
-            ' TempSpecsFilePrefix & "tmpA1B2_Specs.csv" under TempBaseDir, so each window gets its
+            ' TempSpecsFilePrefix & "tmpA1B2_Specs.xlsx" under TempBaseDir, so each window gets its
             ' own specs file.
-            TempSpecsDataFile = Path.Combine(TempBaseDir, TempSpecsFilePrefix + Path.GetFileNameWithoutExtension(TempEmptyExcelFile) + "_Specs.csv")
+            TempSpecsDataFile = Path.Combine(TempBaseDir, TempSpecsFilePrefix + Path.GetFileNameWithoutExtension(TempEmptyExcelFile) + "_Specs.xlsx")
             AppGlobals.LoggerFor().Debug("TempSpecsDataFile = {DataFile}", TempSpecsDataFile)
 
             'Load Libraries

@@ -43,8 +43,12 @@ End Class
 
 Partial Public Class Pat_Arm
     Partial Public Class Clearance
-        ''' <summary>Point-to-point clearance distance the clearance sheet names the clearance by.</summary>
-        Public Property PointToPoint As Decimal
+        ''' <summary>The clearance's ID, under the name the workbook's clearance lookups use (the clearance cell holds the ID).</summary>
+        Public ReadOnly Property PointToPoint As Decimal
+            Get
+                Return ID
+            End Get
+        End Property
     End Class
 End Class
 
