@@ -58,9 +58,9 @@ End Module
 ''' <summary>Headers, key tips and icon resource keys of the Create Nodes split button.</summary>
 Friend NotInheritable Class ResourceHeaders
     Friend NotInheritable Class CreateNode
-        Public Const CreateIntermediate As String = "Intermediate node"
-        Public Const CreateCross As String = "Cross node"
-        Public Const CreateXRef As String = "X reference node"
+        Public Shared ReadOnly CreateIntermediate As String = App.Text.StringTable.GetString591()
+        Public Shared ReadOnly CreateCross As String = App.Text.StringTable.GetString588()
+        Public Shared ReadOnly CreateXRef As String = App.Text.StringTable.GetString600()
         Public Const CreatedIntermediate As String = "Create intermediate node"
         Public Const CreatedCross As String = "Create cross node"
         Public Const CreatedXref As String = "Create X reference node"
@@ -83,7 +83,7 @@ Friend NotInheritable Class General_Data
     ''' <summary>The design type that the by-class colouring shows in green.</summary>
     Public Const Design As String = "Design"
     Friend NotInheritable Class ModelColoring
-        Public Const ByClass As String = "ByClass"
+        Public Shared ReadOnly ByClass As String = App.Text.StringTable.GetString418()
     End Class
 End Class
 
