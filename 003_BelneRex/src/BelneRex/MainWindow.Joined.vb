@@ -500,22 +500,22 @@ Partial Public Class MainWindow
     End Class
 
     Private Sub CmbWindLoad_GotFocus(sender As Object, e As RoutedEventArgs)
-        ' The focused wind-load combo makes its panel the selected one ("slope,panel" location).
-        Dim panel = TryCast(TryCast(sender, FrameworkElement)?.DataContext, MainViewModel.PanelGrid)
-        If panel Is Nothing OrElse String.IsNullOrEmpty(panel.Location) Then Return
-        Dim parts = Split(panel.Location, Coma)
-        If parts.Length < 2 Then Return
-        SlopeSelected = CInt(parts(0)) - 1
-        PanelSelected = CInt(parts(1)) - 1
+        ' The focused wind-load combo leaves the selected panel (SlopeSelected/PanelSelected, the
+        ' flyout's) to PanelButtonClick.
     End Sub
 
     Private Sub cmbWindLoad_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
-        ' The binding stores the level; a user's choice marks the tower changed, redraws and decides
-        ' again which arms and peaks of the panel (selected by CmbWindLoad_GotFocus) take wind.
+        ' The binding stores the level; a user's choice marks the tower changed, redraws and, when
+        ' the combo's panel is the one the flyout has open, decides again which of its arms and
+        ' peaks take wind, with the handlers blocked as PanelButtonClick does.
         If BlockHandlers OrElse AppGlobals.ViewModel Is Nothing OrElse e.RemovedItems.Count = 0 Then Return
         AppGlobals.ViewModel.IsSaveChanges = False
         RefreshDrawing(True)
-        SetPanelWithWind(AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected))
+        Dim panel = TryCast(TryCast(sender, FrameworkElement)?.DataContext, MainViewModel.PanelGrid)
+        If Not FlyOutAdditionalInputs.IsOpen OrElse panel IsNot AppGlobals.ViewModel.SlopesList(SlopeSelected).PanelsList(PanelSelected) Then Return
+        BlockHandlers = True
+        SetPanelWithWind(panel)
+        BlockHandlers = False
     End Sub
 
     ''' <summary>Collects the error stream of the run (RunProcessInBackground) and echoes it to the console.</summary>

@@ -879,7 +879,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property PK As String = String.Empty
     Friend Shared ReadOnly Property PL As String = String.Empty
     Friend Shared ReadOnly Property Placeholder_The As String = "Placeholder_The"
-    Friend Shared ReadOnly Property PlaceholderText As String = "-"
+    Friend Shared ReadOnly Property PlaceholderText As String = "Max"
     Friend Shared ReadOnly Property PlaceholderValue As String = "-"
     Friend Shared ReadOnly Property PlateWidthSeparator As String = "|"
     Friend Shared ReadOnly Property PList As String = "PanelsList"
