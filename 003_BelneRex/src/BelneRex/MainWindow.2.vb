@@ -252,11 +252,12 @@ Partial Public Class MainWindow
             AppGlobals.ViewModel = New MainViewModel
             ' This call is required by the designer. It runs once the view model exists, because the
             ' clearance rows of the XAML read it through {x:Static MainWindow.BO}. BlockHandlers keeps
-            ' the handlers that the XAML raises while it builds the window (IsChecked="True") quiet.
+            ' the handlers that the XAML raises while it builds and binds the window (IsChecked="True",
+            ' the unit radios taking UnitSystem) quiet.
             BlockHandlers = True
             InitializeComponent()
-            BlockHandlers = False
             DataContext = AppGlobals.ViewModel ' Bind the Central VM to the Main Window
+            BlockHandlers = False
             AppGlobals.ViewModel.AppVersion = _vers ' Set the Properties on The now global VM
             AppGlobals.LoggerFor().Debug("setting VM AppVersion = {AppVersion}", AppGlobals.ViewModel.AppVersion)
 

@@ -60,8 +60,11 @@ Partial Public Class MainWindow
         ' are built.
         RibBtnTowerComb.IsEnabled = False
 
-        ' Defaults are applied after every list is cleared.
+        ' Defaults are applied after every list is cleared, with handlers blocked so the unit radios
+        ' following the default UnitSystem convert nothing.
+        BlockHandlers = True
         AppGlobals.ViewModel.SetDefaultValues()
+        BlockHandlers = False
 
         ' Redrawing is last so it reflects the reset state; callers that redraw later pass False.
         If redraw Then RefreshDrawing(True, True)

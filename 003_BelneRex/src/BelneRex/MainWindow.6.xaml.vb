@@ -28,15 +28,15 @@ Partial Public Class MainWindow
         Dim cCFDiaSqr As Decimal
         Dim cCFWt As Decimal
 
-        ' UnitSystem is read as the system the values are still stored in. USEnglish scales feet
-        ' to metres (10 ft × 1/3.280839895 ≈ 3.048 m), ft² to m² (1/10.76391) and lbf to newtons
-        ' (1 lbf × 1/0.224809 ≈ 4.448 N). UsMetric applies the inverse factors. Any other value
-        ' leaves all three factors at 0.
-        If AppGlobals.ViewModel.UnitSystem = Pat_Enums.UnitSystemEnum.Imperial Then
+        ' UnitSystem is read as the system just chosen (the radio's binding writes it before Checked
+        ' is raised); the values are still stored in the other one. Metric scales feet to metres
+        ' (10 ft × 1/3.280839895 ≈ 3.048 m), ft² to m² (1/10.76391) and lbf to newtons (1 lbf ×
+        ' 1/0.224809 ≈ 4.448 N). Imperial applies the inverse factors. Any other value gives 0.
+        If AppGlobals.ViewModel.UnitSystem = Pat_Enums.UnitSystemEnum.Metric Then
             cCF = 1D / 3.280839895D
             cCFDiaSqr = 1D / 10.76391D
             cCFWt = 1D / 0.224809D
-        ElseIf AppGlobals.ViewModel.UnitSystem = Pat_Enums.UnitSystemEnum.Metric Then
+        ElseIf AppGlobals.ViewModel.UnitSystem = Pat_Enums.UnitSystemEnum.Imperial Then
             cCF = 3.280839895D
             cCFDiaSqr = 10.76391D
             cCFWt = 0.224809D

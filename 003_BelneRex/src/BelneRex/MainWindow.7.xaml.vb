@@ -148,6 +148,10 @@ Partial Public Class MainWindow
                             .Command = ContextMenuCommands.P_Delete
                         })
                         cm.Items.Add(New Separator())
+                        cm.Items.Add(New MenuItem() With {
+                            .Header = GetMsg(HeaderShowAIPanels),
+                            .Command = ContextMenuCommands.P_ShowAIPanels
+                        })
 
                         grid.ContextMenu = cm
 

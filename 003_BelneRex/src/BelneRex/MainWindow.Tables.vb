@@ -63,7 +63,7 @@ Friend NotInheritable Class IGlobal
     Public Const DeleteRowMessage1 As String = "Delete the selected row?"
     Public Const LegTypeString As String = "Leg"
     Public Const LuWindFullLingoLookup As String = "Full"
-    Public Const TowerCombString As String = "Tower Combination"
+    Public Const TowerCombString As String = "TC"
     Public Const TowerString As String = "Tower"
 End Class
 
