@@ -588,6 +588,7 @@ Partial Public Class Pat_IFC_Member
         End If
 
         SetDefaultPoints()
+        Initialization()
         Me.PanelID = _PanelID
         Me.IsAuxilaryArm = _IsAuxilary
         Me.CrossMemNum = _CrossMemNum

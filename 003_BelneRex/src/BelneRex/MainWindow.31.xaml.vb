@@ -65,8 +65,9 @@ Partial Public Class MainWindow
                     Activate()
                     Return
                 Else
-                    ' Cleared before the continuation command runs, so New, Open or Close does not
-                    ' act on a stale pending Save As.
+                    ' A pending Save As pairs its inputs with the new file, then is cleared before the
+                    ' continuation command runs, so New, Open or Close does not act on a stale one.
+                    CommitPendingSaveAs()
                     ClearPendingSaveAs()
                     ' The input is saved: Run and the other commands no longer ask to save it.
                     AppGlobals.ViewModel.IsSaveChanges = True

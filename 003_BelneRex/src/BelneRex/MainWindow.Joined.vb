@@ -327,10 +327,11 @@ Partial Public Class MainWindow
         SaveProgress.ReportProgress(10, FunctionNames.SaveInputFileBGWTitle, argument)
         Dim report = SaveWorkflow.CreateSaveRequest(SaveWorkflow.CreateRunId(), InputFileNameFull)
         Try
-            ' The stage starts from the current input workbook, or from the empty template for a
-            ' new tower.
-            If IO.File.Exists(InputFileNameFull) Then
-                IO.File.Copy(InputFileNameFull, report.StageFilePath, True)
+            ' The stage starts from the current input workbook (the Save As source while a Save As
+            ' is pending), or from the empty template for a new tower.
+            Dim stageSource As String = If(String.IsNullOrWhiteSpace(_pendingMirilioSaveAsTargetTgiPath), InputFileNameFull, _pendingMirilioSaveAsSourceTgiPath)
+            If IO.File.Exists(stageSource) Then
+                IO.File.Copy(stageSource, report.StageFilePath, True)
             Else
                 IO.File.WriteAllBytes(report.StageFilePath, My.Resources.Empty_Excel_File)
             End If

@@ -16,7 +16,7 @@ Public Module AppGlobals
     Public Const Title As String = "BelneRex"
     ''' <summary>The name a new project carries until it is first saved.</summary>
     Public Const TempProjectName As String = "Untitled"
-    Public Const DefaultSourceFileName As String = "Untitled.xlsm"
+    Public Const DefaultSourceFileName As String = "Untitled.xlsx"
 
     ''' <summary>
     ''' Names of one cross-arm's controls: Name the auto end-width button, oName the

@@ -179,7 +179,7 @@ Namespace My
         End Property
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
-         Global.System.Configuration.DefaultSettingValueAttribute("")>
+         Global.System.Configuration.DefaultSettingValueAttribute("Default")>
         Public Property ModelColor() As String
             Get
                 Return CType(Me("ModelColor"), String)
