@@ -36,7 +36,9 @@ Partial Public Class CreatePLS
     ''' Reads the primary nodes of the node sheet (column 1 name, 2 symmetry, 3 to 5 X, Y, Z, 6
     ''' displacement). The first combination lists them all; every combination adds to its body
     ''' extension those from its EndZ up to 0, the same range AddSecondaryNodesForTOW takes, with the
-    ''' Z = 0 nodes marked as common diaphragm nodes and kept out of the primary list.
+    ''' Z = 0 nodes marked as common diaphragm nodes and kept out of the primary list. With leg panels
+    ''' each leg corner takes, as there, its quadrant's nodes from its EndZ up to the extension's
+    ''' EndZ (where every corner joins) and lists its fixed supports.
     ''' </summary>
     Public Sub AddPrimaryNodesForTOW(ByVal _xlPrimaryNodes As IXLWorksheet)
         Dim lastRow As Integer = If(_xlPrimaryNodes.LastRowUsed Is Nothing, 0, _xlPrimaryNodes.LastRowUsed.RowNumber)
@@ -46,7 +48,15 @@ Partial Public Class CreatePLS
                                          CDec(_xlPrimaryNodes.Cell(i, 4).Value), z, CStr(_xlPrimaryNodes.Cell(i, 6).Value), PLSDesign.EmptyIntString, PLSDesign.EmptyIntString) With {.IsCommonDiaNode = (z = 0)}
             If TowerCombID = 1 Then GlobalProperties.G_PrimaryNodesList.Add(node)
             If TowerCombID < 1 OrElse TowerCombID > GlobalProperties.G_FamilyManagerList.Count Then Continue For
-            Dim panel As ExtensionData = GlobalProperties.G_FamilyManagerList(TowerCombID - 1).Panel
+            Dim fm As FamilyManagerPLS = GlobalProperties.G_FamilyManagerList(TowerCombID - 1)
+            Dim panel As ExtensionData = fm.Panel
+            Dim corners As ExtensionData() = If(panel IsNot Nothing AndAlso fm.HasLegPanel, {fm.LegCorner1, fm.LegCorner2, fm.LegCorner3, fm.LegCorner4}, New ExtensionData() {})
+            For c As Integer = 0 To corners.Length - 1
+                If z > panel.EndZ OrElse z < corners(c).EndZ OrElse Not (EqualApprox(z, panel.EndZ) OrElse (node.X * If(c < 2, 1, -1) >= 0 AndAlso node.Y * If(c = 0 OrElse c = 3, 1, -1) >= 0)) Then Continue For
+                corners(c).UniqueNodesList.Add(node)
+                If z < panel.EndZ Then corners(c).PrimaryNodesList.Add(node)
+                If CStr(_xlPrimaryNodes.Cell(i, 6).Value) <> StringTable.GetString55() Then fm.FixedSupportNodesFm.Add(node.JointLabel & StringTable.GetString39())
+            Next
             If panel Is Nothing OrElse z > 0 OrElse z < panel.EndZ Then Continue For
             panel.UniqueNodesList.Add(node)
             If z < 0 Then panel.PrimaryNodesList.Add(node)
@@ -55,8 +65,9 @@ Partial Public Class CreatePLS
 
     ''' <summary>
     ''' Writes this combination's .tow file from the node, member and angle-group blocks built by
-    ''' AddSecondaryNodesForTOW, AddAngleMembersForTOW and AddAngleGroupsForTOW, then the fixed
-    ''' supports. The first combination also writes the companion files (angle, steel and bolt
+    ''' AddSecondaryNodesForTOW, AddAngleMembersForTOW and AddAngleGroupsForTOW, the angle library
+    ''' path (the line AddAngleGroupsForTOW keeps from when it rewrites the angle groups), then the
+    ''' fixed supports. The first combination also writes the companion files (angle, steel and bolt
     ''' libraries, cables, insulators, equipment, cans, LCG and LCA) when the PLS paths are set.
     ''' </summary>
     Public Sub WriteTowFile(ByVal ExtnHeight As Decimal, ByVal MainSheet As IXLWorksheet, ByVal PanelSheet As IXLWorksheet, ByVal MaterialSheet As IXLWorksheet,
@@ -72,6 +83,7 @@ Partial Public Class CreatePLS
             If _nodeReport IsNot Nothing Then writer.Write(_nodeReport.ToString())
             If _outputBuilder IsNot Nothing Then writer.Write(_outputBuilder.ToString())
             If _angleReport IsNot Nothing Then writer.Write(_angleReport.ToString())
+            writer.WriteLine(GlobalProperties.AngPath)
             writer.WriteLine(_nodeNames.Count)
             For Each name As String In _nodeNames
                 writer.WriteLine(name)

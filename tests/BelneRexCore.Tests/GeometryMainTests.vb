@@ -59,7 +59,7 @@ Public Class GeometryMainTests
         ' 0 output, 1 input, 2 library, 3 name by description, 4 clearance, 5 custom dimensions,
         ' 6 coloured drawing, 7 view columns, 8 OptiTower, 9 unique angle groups, 10 common node,
         ' 11 sort angle groups, 12 design members, 13-17 2D/3D scripts, 2D/3D DXF, individual .tow files.
-        Return {output, input, _dir, "True", "False", "False", "False", "4", optiTower.ToString(), "False", "False", "False", "False",
+        Return {output, input, _dir, "True", "False", "False", "False", "4", optiTower.ToString(), "False", "False", "True", "False",
                 "True", "True", "False", "False", "True"}
     End Function
 
@@ -76,6 +76,8 @@ Public Class GeometryMainTests
         Assert.Equal(Path.Combine(_dir, "User", "Tower_Legs.tow"), GlobalProperties.CommonTowName)
         ' Arguments 13 to 17 reach the run options.
         Assert.True(App.ExportOptions.FoldSplit AndAlso App.ExportOptions.FoldStress AndAlso App.ExportOptions.OV)
+        ' OptiTower turns on unique angle groups and common nodes; argument 11 sorts the angle groups.
+        Assert.True(App.ExportOptions.show_Ang_Grp_second_sheet AndAlso App.ExportOptions.DrawOptiTowerNodes AndAlso App.ExportOptions.show_reorder_Ang_Grp)
         ' The tower's first required sheet has a hidden name, so the run stops there.
         Assert.IsType(Of ArgumentException)(failure)
         Assert.Contains("LoadWorkbooks", failure.StackTrace)

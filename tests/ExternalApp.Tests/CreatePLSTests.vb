@@ -132,6 +132,51 @@ Public Class CreatePLSTests
     End Sub
 
     <Fact>
+    Public Sub AddPrimaryNodesForTOW_LegCornersTakeTheirQuadrantUpToThePanelEndZ()
+        Dim fm As New FamilyManagerPLS(1, "A", 0D) With {.Panel = New ExtensionData("E1", 4, 4, 0, 2, 2, -10), .HasLegPanel = True}
+        fm.LegCorner1 = New ExtensionData("C1", 2, 2, -10, 1, 1, -20)
+        fm.LegCorner2 = New ExtensionData("C2", 2, 2, -10, 1, 1, -20)
+        fm.LegCorner3 = New ExtensionData("C3", 2, 2, -10, 1, 1, -20)
+        fm.LegCorner4 = New ExtensionData("C4", 2, 2, -10, 1, 1, -20)
+        GlobalProperties.G_FamilyManagerList.Add(fm)
+        ' Q1 lies in corner 1's quadrant, Q3 in corner 3's, B at the panel's EndZ joins every corner, D is below them.
+        Dim ws = _book.AddWorksheet("Coordinates")
+        Dim rows = {New Object() {"Q1", "AL", 1, 2, -15, "N"}, New Object() {"Q3", "AL", -1, -2, -15, "N"}, New Object() {"B", "AL", -1, 2, -10, "N"}, New Object() {"D", "AL", 1, 2, -25, "N"}}
+        For r As Integer = 0 To rows.Length - 1
+            For c As Integer = 0 To 5
+                ws.Cell(r + 1, c + 1).Value = rows(r)(c)
+            Next
+        Next
+        NewExporter(1).AddPrimaryNodesForTOW(ws)
+
+        Assert.Equal({"Q1", "B"}, fm.LegCorner1.UniqueNodesList.Select(Function(n) n.JointLabel).ToArray())
+        Assert.Equal({"B"}, fm.LegCorner2.UniqueNodesList.Select(Function(n) n.JointLabel).ToArray())
+        Assert.Equal({"Q3"}, fm.LegCorner3.PrimaryNodesList.Select(Function(n) n.JointLabel).ToArray())
+        Assert.Equal({"B"}, fm.Panel.PrimaryNodesList.Select(Function(n) n.JointLabel).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub AddAngleGroupsForTOW_LastCombinationKeepsTheFirstTowFileFromTheAnglePathOn()
+        GlobalProperties.G_FamilyManagerList.AddRange({New FamilyManagerPLS(1, "A", 0D), New FamilyManagerPLS(2, "B", 3D)})
+        Dim angles = _book.AddWorksheet("Angle Groups")
+        Dim values As Object() = {"G1", "Leg", "L50x5", "S355", "1", "X", "1", "T", 100}
+        For c As Integer = 1 To values.Length
+            angles.Cell(1, c).Value = values(c - 1)
+        Next
+        Dim first = NewExporter(1)
+        GlobalProperties.SetPLSPaths(Path.Combine(_dir, "Out.xlsm"), Path.Combine(_dir, "Input_Tower.xlsx"))
+        first.AddSecondaryNodesForTOW(NodeSheet())
+        first.AddAngleGroupsForTOW(angles, Nothing, 2)
+        first.GetFixedSupportNodes("N1", PLSDesign.NodeSymm_LeftA)
+        first.WriteTowFile(0D, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+        NewExporter(2).AddAngleGroupsForTOW(angles, angles, 2)
+        ' The rewrite puts the first combination's angle groups back and keeps the angle path line and the fixed supports.
+        Dim lines = File.ReadAllLines(GlobalProperties.FirstCombTowName)
+        Assert.Equal({GlobalProperties.AngPath, "2", "N1", "NX"}, lines.Skip(lines.Length - 4).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub AddAngleMembersForTOW_LaterCombinationAddsOnlyDiaphragmMembersNotYetListed()
         GlobalProperties.G_AngleMembersList.Add(New AngleMembers("M1"))
         Dim pls = NewExporter(2)

@@ -6,8 +6,8 @@ Namespace Global.App
 ''' <summary>
 ''' The run options of the output program and the counters and lists that carry from one tower
 ''' combination to the next (missing from the first commit; members as the Tower code uses them).
-''' The options start off; ReadArgs takes those that BelneRex passes after the first thirteen
-''' arguments.
+''' The options that Geometry.Main reads are taken from it; ReadArgs takes those that BelneRex
+''' passes after the first thirteen arguments, the rest start off.
 ''' </summary>
 Public NotInheritable Class ExportOptions
 
@@ -20,7 +20,11 @@ Public NotInheritable Class ExportOptions
     Public Shared OV As Boolean
 
     ' ---- Options of the tower output ----
-    Public Shared OO As Boolean
+    Public Shared ReadOnly Property OO As Boolean
+        Get
+            Return Geometry.WithoutRed
+        End Get
+    End Property
     Public Shared OP As Boolean
     Public Shared OS As Boolean
     Public Shared ANGLMODELN As Boolean
@@ -30,10 +34,22 @@ Public NotInheritable Class ExportOptions
     Public Shared ResizeBOM As Boolean
     Public Shared CBProp As Boolean
     Public Shared UseUIClearances As Boolean
-    Public Shared DrawOptiTowerNodes As Boolean
+    Public Shared ReadOnly Property DrawOptiTowerNodes As Boolean
+        Get
+            Return Geometry.CreateCommonNode
+        End Get
+    End Property
     Public Shared show_ExtensionBased_Ang_Grp_Name As Boolean
-    Public Shared show_Ang_Grp_second_sheet As Boolean
-    Public Shared show_reorder_Ang_Grp As Boolean
+    Public Shared ReadOnly Property show_Ang_Grp_second_sheet As Boolean
+        Get
+            Return Geometry.IncludeUniqueAngleGroups
+        End Get
+    End Property
+    Public Shared ReadOnly Property show_reorder_Ang_Grp As Boolean
+        Get
+            Return Geometry.SortAngleGroups
+        End Get
+    End Property
 
     ''' <summary>The number of tower combinations of the run: with one, every run writes its .tow file.</summary>
     Public Shared ReadOnly Property Ol As Integer
@@ -41,9 +57,17 @@ Public NotInheritable Class ExportOptions
             Return Geometry.GlobalTowerCombCount
         End Get
     End Property
-    ''' <summary>The combination whose angle groups go to the second angle sheet.</summary>
-    Public Shared SecondTowerCombID As Integer
-    Public Shared AngleInfoWSSecond As IXLWorksheet
+    ''' <summary>The last combination: it sorts the second angle sheet and rewrites the first .tow's angle groups.</summary>
+    Public Shared ReadOnly Property SecondTowerCombID As Integer
+        Get
+            Return Geometry.GlobalTowerCombCount
+        End Get
+    End Property
+    Public Shared ReadOnly Property AngleInfoWSSecond As IXLWorksheet
+        Get
+            Return Geometry.TC1_AnglesDB
+        End Get
+    End Property
 
     ' ---- Counters and lists shared by the tower combinations of one run ----
     Public Shared OverLappingPanel As Integer
