@@ -61,6 +61,17 @@ Public Class CreatePLSTests
         Return ws
     End Function
 
+    ' Node coordinate rows: name, symmetry, X, Y, Z, displacement.
+    Private Function CoordinateSheet(ParamArray rows As Object()()) As IXLWorksheet
+        Dim ws = _book.AddWorksheet("Coordinates")
+        For r As Integer = 0 To rows.Length - 1
+            For c As Integer = 0 To 5
+                ws.Cell(r + 1, c + 1).Value = rows(r)(c)
+            Next
+        Next
+        Return ws
+    End Function
+
     Private Function NewExporter(combId As Integer) As CreatePLS
         Dim pls As New CreatePLS With {.TowerCombID = combId}
         GlobalProperties.SetCommonTowName(Path.Combine(_dir, "Out.xlsm"), Path.Combine(_dir, "Input_Tower.xlsx"))
@@ -114,14 +125,7 @@ Public Class CreatePLSTests
     Public Sub AddPrimaryNodesForTOW_PanelTakesNodesFromItsEndZUpToZero()
         GlobalProperties.G_FamilyManagerList.Add(New FamilyManagerPLS(1, "A", 0D))
         GlobalProperties.G_FamilyManagerList(0).Panel = New ExtensionData("E1", 4, 4, 0, 2, 2, -10)
-        ' Node coordinate rows: name, symmetry, X, Y, Z, displacement.
-        Dim ws = _book.AddWorksheet("Coordinates")
-        Dim rows = {New Object() {"P1", "AL", -1, 2, -10, "N"}, New Object() {"P2", "AL", -1, 2, 0, "N"}, New Object() {"P3", "AL", -1, 2, -11, "N"}}
-        For r As Integer = 0 To rows.Length - 1
-            For c As Integer = 0 To 5
-                ws.Cell(r + 1, c + 1).Value = rows(r)(c)
-            Next
-        Next
+        Dim ws = CoordinateSheet(New Object() {"P1", "AL", -1, 2, -10, "N"}, New Object() {"P2", "AL", -1, 2, 0, "N"}, New Object() {"P3", "AL", -1, 2, -11, "N"})
         NewExporter(1).AddPrimaryNodesForTOW(ws)
 
         Assert.Equal(3, GlobalProperties.G_PrimaryNodesList.Count)
@@ -140,13 +144,7 @@ Public Class CreatePLSTests
         fm.LegCorner4 = New ExtensionData("C4", 2, 2, -10, 1, 1, -20)
         GlobalProperties.G_FamilyManagerList.Add(fm)
         ' Q1 lies in corner 1's quadrant, Q3 in corner 3's, B at the panel's EndZ joins every corner, D is below them.
-        Dim ws = _book.AddWorksheet("Coordinates")
-        Dim rows = {New Object() {"Q1", "AL", 1, 2, -15, "N"}, New Object() {"Q3", "AL", -1, -2, -15, "N"}, New Object() {"B", "AL", -1, 2, -10, "N"}, New Object() {"D", "AL", 1, 2, -25, "N"}}
-        For r As Integer = 0 To rows.Length - 1
-            For c As Integer = 0 To 5
-                ws.Cell(r + 1, c + 1).Value = rows(r)(c)
-            Next
-        Next
+        Dim ws = CoordinateSheet(New Object() {"Q1", "AL", 1, 2, -15, "N"}, New Object() {"Q3", "AL", -1, -2, -15, "N"}, New Object() {"B", "AL", -1, 2, -10, "N"}, New Object() {"D", "AL", 1, 2, -25, "N"})
         NewExporter(1).AddPrimaryNodesForTOW(ws)
 
         Assert.Equal({"Q1", "B"}, fm.LegCorner1.UniqueNodesList.Select(Function(n) n.JointLabel).ToArray())
