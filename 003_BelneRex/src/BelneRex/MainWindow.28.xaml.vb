@@ -37,7 +37,7 @@ Partial Public Class MainWindow
 
         Try
             ' The read-back names the tower's members: those of every panel and grid RefreshDrawing draws.
-            ReplaceTowerMembers(TowerPanels.Where(Function(p) p IsNot Nothing AndAlso p.Render).SelectMany(Function(p) New Pat_Panel() {p, p.LeftCrossArmGrid, p.RightCrossArmGrid, p.BackCrossArmGrid, p.FrontCrossArmGrid, p.LeftIPGrid, p.RightIPGrid, p.LeftCAIPGrid, p.RightCAIPGrid, p.BackCAIPGrid, p.FrontCAIPGrid}).Where(Function(g) g IsNot Nothing AndAlso g.Render AndAlso g.IFC_Members IsNot Nothing).SelectMany(Function(g) g.IFC_Members))
+            ReplaceTowerMembers(TowerPanels.Where(Function(p) p IsNot Nothing AndAlso p.Render).SelectMany(Function(p) RenderedGrids(p)).Where(Function(g) g.IFC_Members IsNot Nothing).SelectMany(Function(g) g.IFC_Members))
             ReadOutputProgress.ReportProgress(10, ResourceStrings.ReadOutputMsg_OpeningChecks, ResourceStrings.InputField_Empty)
 
             TurnSheet = Nothing

@@ -134,8 +134,7 @@ Partial Public Class MainWindow
                     Case ModelColorBmTr : slot = If(InStr(panel.PanelType, EnumPanelType.BeamPanel.ToString) > 0, 3, 4)
                     Case ModelColorPatGen : slot = 2
                 End Select
-                Dim grids As Pat_Panel() = {panel, panel.LeftCrossArmGrid, panel.RightCrossArmGrid, panel.BackCrossArmGrid, panel.FrontCrossArmGrid, panel.LeftIPGrid, panel.RightIPGrid, panel.LeftCAIPGrid, panel.RightCAIPGrid, panel.BackCAIPGrid, panel.FrontCAIPGrid}
-                For Each member In grids.Where(Function(g) g IsNot Nothing AndAlso g.Render AndAlso g.AllMembers IsNot Nothing).SelectMany(Function(g) g.AllMembers)
+                For Each member In RenderedGrids(panel).Where(Function(g) g.AllMembers IsNot Nothing).SelectMany(Function(g) g.AllMembers)
                     If member?.StartNode Is Nothing OrElse member.EndNode Is Nothing Then Continue For
                     lines(slot).AddLine(New SharpDX.Vector3(CSng(member.StartNode.x), CSng(member.StartNode.y), CSng(member.StartNode.z)),
                                         New SharpDX.Vector3(CSng(member.EndNode.x), CSng(member.EndNode.y), CSng(member.EndNode.z)))
@@ -153,6 +152,11 @@ Partial Public Class MainWindow
         End If
         DrawClearanceModel()
     End Sub
+
+    ''' <summary>The panel and those of its arm, inclined-peak and cross-arm-peak grids that are drawn.</summary>
+    Private Shared Function RenderedGrids(panel As MainViewModel.PanelGrid) As IEnumerable(Of Pat_Panel)
+        Return New Pat_Panel() {panel, panel.LeftCrossArmGrid, panel.RightCrossArmGrid, panel.BackCrossArmGrid, panel.FrontCrossArmGrid, panel.LeftIPGrid, panel.RightIPGrid, panel.LeftCAIPGrid, panel.RightCAIPGrid, panel.BackCAIPGrid, panel.FrontCAIPGrid}.Where(Function(g) g IsNot Nothing AndAlso g.Render)
+    End Function
 
     ''' <summary>Colour of the alternate bands of the Banded scheme.</summary>
     Private Shared ReadOnly BandColor As New SharpDX.Color4(0F, 0.5F, 0F, 1.0F)
