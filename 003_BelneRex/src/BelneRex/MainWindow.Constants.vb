@@ -244,7 +244,7 @@ Partial Public Class MainWindow
     Private Const SK_GetInput_HalfCandy_Specs_CopySuccess As String = "Get input half candy specs copy success"
     Private Const SK_Log4Net As String = "BelneRex"
     Private Const SK_XlSheet_HalfCandyAutoElem_Sheet As String = "Auto Elements"
-    Private Const SK_xlSheet_UnitSystem_Cell As String = "Xl sheet unit system cell"
+    Private Const SK_xlSheet_UnitSystem_Cell As String = "K1"
     Private Const SK_xlSheet_UnitSystem_Val_Imperial As String = "Imperial"
     Private Const SameAsSlopes As String = "Same as slopes"
     Private Const SaveAs_Name As String = "SaveAs"
