@@ -130,49 +130,49 @@ Partial Public Class MainWindow
                     ' SelectedValuePath, not on SelectedItem.
                     .LeftArm.ClearanceList(.LeftArm.CSelectedID - 1).Clearance2P = clearanceCtrl.SelectedValue
 
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .LeftArm.ClearanceList(.LeftArm.CSelectedID - 1), C_LeftCA, CN1, CN2)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .LeftArm.ClearanceList(.LeftArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Left.ToString, CN1, CN2)
                 ElseIf clearanceCtrl.Name = LeftCA_3P Then
                     .LeftArm.ClearanceList(.LeftArm.CSelectedID - 1).Clearance3P = clearanceCtrl.SelectedValue
 
                     ' These are the same two variables as in the 2P branch, passed in the opposite
                     ' order.
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .LeftArm.ClearanceList(.LeftArm.CSelectedID - 1), C_LeftCA, CN2, CN1)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .LeftArm.ClearanceList(.LeftArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Left.ToString, CN2, CN1)
 
                 ElseIf clearanceCtrl.Name = RightCA_1P Then
                     .RightArm.ClearanceList(.RightArm.CSelectedID - 1).Clearance1P = clearanceCtrl.SelectedValue
                 ElseIf clearanceCtrl.Name = RightCA_2P Then
                     .RightArm.ClearanceList(.RightArm.CSelectedID - 1).Clearance2P = clearanceCtrl.SelectedValue
 
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .RightArm.ClearanceList(.RightArm.CSelectedID - 1), C_RightCA, CN1, CN2)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .RightArm.ClearanceList(.RightArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Right.ToString, CN1, CN2)
 
                 ElseIf clearanceCtrl.Name = RightCA_3P Then
                     .RightArm.ClearanceList(.RightArm.CSelectedID - 1).Clearance3P = clearanceCtrl.SelectedValue
 
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .RightArm.ClearanceList(.RightArm.CSelectedID - 1), C_RightCA, CN2, CN1)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .RightArm.ClearanceList(.RightArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Right.ToString, CN2, CN1)
 
                 ElseIf clearanceCtrl.Name = BackCA_1P Then
                     .BackArm.ClearanceList(.BackArm.CSelectedID - 1).Clearance1P = clearanceCtrl.SelectedValue
                 ElseIf clearanceCtrl.Name = BackCA_2P Then
                     .BackArm.ClearanceList(.BackArm.CSelectedID - 1).Clearance2P = clearanceCtrl.SelectedValue
 
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .BackArm.ClearanceList(.BackArm.CSelectedID - 1), C_BackCA, CN1, CN2)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .BackArm.ClearanceList(.BackArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Back.ToString, CN1, CN2)
 
                 ElseIf clearanceCtrl.Name = BackCA_3P Then
                     .BackArm.ClearanceList(.BackArm.CSelectedID - 1).Clearance3P = clearanceCtrl.SelectedValue
 
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .BackArm.ClearanceList(.BackArm.CSelectedID - 1), C_BackCA, CN2, CN1)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .BackArm.ClearanceList(.BackArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Back.ToString, CN2, CN1)
 
                 ElseIf clearanceCtrl.Name = FrontCA_1P Then
                     .FrontArm.ClearanceList(.FrontArm.CSelectedID - 1).Clearance1P = clearanceCtrl.SelectedValue
                 ElseIf clearanceCtrl.Name = FrontCA_2P Then
                     .FrontArm.ClearanceList(.FrontArm.CSelectedID - 1).Clearance2P = clearanceCtrl.SelectedValue
 
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .FrontArm.ClearanceList(.FrontArm.CSelectedID - 1), C_FrontCA, CN1, CN2)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .FrontArm.ClearanceList(.FrontArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Front.ToString, CN1, CN2)
 
                 ElseIf clearanceCtrl.Name = FrontCA_3P Then
                     .FrontArm.ClearanceList(.FrontArm.CSelectedID - 1).Clearance3P = clearanceCtrl.SelectedValue
 
-                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .FrontArm.ClearanceList(.FrontArm.CSelectedID - 1), C_FrontCA, CN2, CN1)
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .FrontArm.ClearanceList(.FrontArm.CSelectedID - 1), Pat_Enums.CrossArmTypes.Front.ToString, CN2, CN1)
 
                 ElseIf clearanceCtrl.Name = HorzBeamCA_1P Then
                     .HorzBeamArm.ClearanceList(.HorzBeamArm.CSelectedID - 1).Clearance1P = clearanceCtrl.SelectedValue

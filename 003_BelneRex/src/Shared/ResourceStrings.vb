@@ -386,7 +386,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property Decpx As String = "Decpx"
     Friend Shared ReadOnly Property Decpy As String = "Decpy"
     Friend Shared ReadOnly Property Decpz As String = "Decpz"
-    Friend Shared ReadOnly Property DefaultBundleType As String = "DefaultBundleType"
+    Friend Shared ReadOnly Property DefaultBundleType As String = Global.AlreTor.Pat_Lang.Lang_MenuItem.C1
     Friend Shared ReadOnly Property DefaultDimensionType As String = "ByLine"
     Friend Shared ReadOnly Property DefaultMaterial As String = "S355JR"
     Friend Shared ReadOnly Property DefaultText As String = String.Empty
@@ -781,7 +781,7 @@ Friend NotInheritable Class ResourceStrings
     Friend Shared ReadOnly Property NoMembersMessage As String = "No members message"
     Friend Shared ReadOnly Property NoMessage As String = String.Empty
     Friend Shared ReadOnly Property NoPanelHeightText As String = "No panel height text"
-    Friend Shared ReadOnly Property NoPattern As String = "NoPattern"
+    Friend Shared ReadOnly Property NoPattern As String = "--"
     Friend Shared ReadOnly Property NoSelectionText As String = "No member selected"
     Friend Shared ReadOnly Property NoSharedEnd As String = "No shared end"
     Friend Shared ReadOnly Property NoSlopeGridsWarning As String = "No slope grids warning"
