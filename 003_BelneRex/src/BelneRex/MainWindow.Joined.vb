@@ -726,8 +726,10 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' The geometry step of an IFC pass (BuildIFCGeometryItems): every active member in scope (all of
-    ''' them without a scope) becomes the resolver's current member and takes its geometry from its
-    ''' connected members; progress runs through [progressStart, progressEnd].
+    ''' them without a scope) becomes the resolver's current member and takes one segment on its present
+    ''' ends with its default ordered path, unless it holds a several-segment path or a kept user topology
+    ''' path; its direction and flange corners are then synced from its ends. Progress runs through
+    ''' [progressStart, progressEnd].
     ''' With preserveUserTopologyPaths the caller has already skipped the pass reset, so the members
     ''' keep their user topology paths.
     ''' </summary>
@@ -739,7 +741,11 @@ Partial Public Class MainWindow
         For i As Integer = 0 To inScope.Count - 1
             Dim member = inScope(i)
             model?.SetCurrentMember(member)
-            member.SetGeometryFromUpdatedConnectedMembers(AppGlobals.ViewModel.TowerIFCMembers)
+            If Not (preserveUserTopologyPaths AndAlso member.HasUserTopologyPath) AndAlso member.IFCSegments.Count <= 1 Then
+                member.SetIFCSegments(New List(Of Point3) From {New Point3(member.StartX, member.StartY, member.StartZ, TV.Null_Pat_String), New Point3(member.EndX, member.EndY, member.EndZ, TV.Null_Pat_String)}, Nothing)
+                member.IFCOrderedPath = member.IFCSegments.Select(Function(segment) New IFCMemberSegmentTraversal(segment)).ToList
+            End If
+            member.SyncMemberFromEndpoints()
             progress?.Invoke(progressStart + CInt(Math.Floor((i + 1) * CDec(progressEnd - progressStart) / Math.Max(1, inScope.Count))), header, member.Name)
         Next
     End Sub

@@ -97,10 +97,10 @@ Partial Public Class MainWindow
             Dim previousSignature = MemberSignatureSet.Create(untouchedMembers, 0.001D)
             Dim replayGeometryPass = New ConnectionResolver(AppGlobals.ViewModel.TowerIFCMembers, AddressOf Pat_IFC_Member.B, False)
             replayGeometryPass.RemoveMembers(reanchoredPanels)
-            BuildIFCGeometryItems(replayGeometryPass,
+            RefreshIFCGeometry(replayGeometryPass,
                 New ProgressReport(IFCGeometryPassReason.MemberTopologyReplay, "Reloading edited member panels...", 70, 84, True, True),
                 progressCallback,
-                reanchoredPanels, 0)
+                reanchoredPanels)
             Dim touchedSignature = MemberSignatureSet.Create(untouchedMembers, 0.001D)
             If Not previousSignature.IsEquivalentTo(touchedSignature) Then
                 Throw New InvalidOperationException("Touched-panel visual reload changed the discrete leg/contact geometry height.")
