@@ -439,18 +439,11 @@ Partial Public Class MainWindow
         RefreshDrawing(True)
     End Sub
 
-    ''' <summary>After a cross-arm inclined peak is rebuilt its nodes become the IP node list of that side.</summary>
+    ''' <summary>
+    ''' After a cross-arm inclined peak is rebuilt the side's CAIP point list stays the arm grid's
+    ''' nodes its fillers put there, so the two picked arm points stay on offer.
+    ''' </summary>
     Private Sub UpdateCAIPSheet(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum)
-        Dim arm As Pat_Arm = Nothing, grid As Pat_Panel = Nothing
-        GetArmAndGrid(panel, position, arm, grid)
-        If grid?.AllNodes Is Nothing Then Return
-        Dim nodes As New ObservableCollection(Of Pat_Node)(grid.AllNodes.Where(Function(n) n IsNot Nothing AndAlso Not n.IsGhost))
-        Select Case position
-            Case Pat_Enums.PanelPositionEnum.LCAIP : AppGlobals.ViewModel.CmbLCAIPNodes = nodes
-            Case Pat_Enums.PanelPositionEnum.RCAIP : AppGlobals.ViewModel.CmbRCAIPNodes = nodes
-            Case Pat_Enums.PanelPositionEnum.BCAIP : AppGlobals.ViewModel.CmbBCAIPNodes = nodes
-            Case Pat_Enums.PanelPositionEnum.FCAIP : AppGlobals.ViewModel.CmbFCAIPNodes = nodes
-        End Select
     End Sub
 
     ''' <summary>
