@@ -566,7 +566,7 @@ Partial Public Class MainWindow
 
                         Dim cr_Pnl As MainViewModel.PanelGrid
 
-                        ' A panel name containing the special marker (case-sensitive) that has leg
+                        ' A panel name containing the leg combination marker (case-sensitive) that has leg
                         ' panels takes one leg panel per pass, up to four. Any other panel adds
                         ' PanelObj once and leaves the loop.
                         If InStr(CrGr.TowPanel, sk_SpecStr_Special, CompareMethod.Binary) <> 0 AndAlso CrGr.LegPanelsList.Any() Then

@@ -331,7 +331,7 @@ Partial Public Class MainWindow
     Private Const sk_PanelSide_Front As String = "Front"
     Private Const sk_PanelSide_Left As String = "Left"
     Private Const sk_PanelSide_Right As String = "Right"
-    Private Const sk_SpecStr_Special As String = "Spec str special"
+    Private Const sk_SpecStr_Special As String = IGlobal.TowerString
     Private Const splitChar As String = ","
     Private Const strtextEmpty As String = ""
 

@@ -94,9 +94,9 @@ Partial Public Class MainWindow
         Return If(text, key)
     End Function
 
-    ''' <summary>The value a readable placeholder key stands for: the key itself ("NONE").</summary>
+    ''' <summary>The value a readable placeholder key stands for: "NONE" is the empty selection an unset point holds (C_NONE); any other key is itself.</summary>
     Private Overloads Function GetValue(key As String) As String
-        Return key
+        Return If(key = "NONE", C_NONE, key)
     End Function
 
     ''' <summary>

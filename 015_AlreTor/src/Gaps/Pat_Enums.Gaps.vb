@@ -15,10 +15,10 @@ Partial Public Module Pat_Enums
         Front
     End Enum
 
-    ''' <summary>Kinds of node the arm and body pickers offer.</summary>
+    ''' <summary>Kinds of node the arm and body pickers offer; a body node (Primary, Cartesian, NodeType.Body) is the 0 every node holds.</summary>
     Public Enum NodeTypeEnum
         Primary
-        Cartesian
+        Cartesian = Primary
         Insulator
         V_Insulator
         Y_Insulator
