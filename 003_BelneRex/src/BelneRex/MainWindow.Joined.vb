@@ -448,7 +448,7 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' Fills the node list the pick buttons of a side offer: the panel's own nodes on that side for
-    ''' the body and inclined peaks, the arm grid's nodes for a cross-arm inclined peak.
+    ''' the body and inclined peaks; a cross-arm inclined peak keeps the arm grid's nodes the flyout put there.
     ''' </summary>
     Private Sub GetBtnLeftNodeList(panel As MainViewModel.PanelGrid, position As Pat_Enums.PanelPositionEnum)
         If panel?.AllNodes Is Nothing Then Return
@@ -462,8 +462,6 @@ Partial Public Class MainWindow
                 AppGlobals.ViewModel.CmbBackBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.y <= 0))
             Case Pat_Enums.PanelPositionEnum.FCA
                 AppGlobals.ViewModel.CmbFrontBodyNodes = New ObservableCollection(Of Pat_Node)(bodyNodes.Where(Function(n) n.y >= 0))
-            Case Else
-                UpdateCAIPSheet(panel, position)
         End Select
     End Sub
 
