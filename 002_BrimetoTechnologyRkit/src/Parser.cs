@@ -97,9 +97,13 @@ namespace Brimeto.Technology.Rkit
         if (c2 == '*')
         {
           ReadChar();
-          // An unclosed block comment reads -1 forever and never finishes.
+          // An unclosed block comment is reported as an unexpected end of file.
           while (c != '*' || _reader.Peek() != '/')
+          {
             c = ReadChar();
+            if (c == -1)
+              throw new Exception(string.Format("{0}:{1}: unexpected end of file", _filename, _line));
+          }
           ReadChar();
         }
         else if (c2 == '/')
