@@ -147,7 +147,7 @@ namespace Brimeto.Technology.Rkit
       for (int i = 1; i < ResourceStrings.Count; i++)
       {
         string resstr = ResourceStrings[i];
-        bList.AddRange(System.Text.Encoding.Default.GetBytes(resstr));
+        bList.AddRange(Encoding.GetBytes(resstr));
         bList.Add(0);
       }
 
