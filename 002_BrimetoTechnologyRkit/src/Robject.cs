@@ -123,7 +123,7 @@ namespace Brimeto.Technology.Rkit {
     /// </summary>
     private void SetDefaults() {
       // Resource must be set before SetDefaults runs, since it reads the grammar.
-      if (Resource.Grammar != null) {
+      if (Resource.Grammar != null && Objects != null) {
         foreach (KeyValuePair<string, AttributeList> kv in Objects.Attributes) {
           AttributeList attList = kv.Value;
           string key = kv.Key;
@@ -308,7 +308,7 @@ namespace Brimeto.Technology.Rkit {
             child.Copy(o, child.Name, false);
           }
           else {
-            child.AddChild(o);
+            o.AddChild(child);
           }
         }
       }
