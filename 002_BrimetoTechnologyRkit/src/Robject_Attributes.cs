@@ -145,7 +145,7 @@ namespace Brimeto.Technology.Rkit {
         throw new Exception("GetAttribute: illegal attribute '" + type +
                            "' of object '" + Type + "'");
       }
-      else if (nr > 0 && (GetFlags(type) & 2) == 0) {
+      else if (nr > 0 && !IsRepeatable(type)) {
         throw new Exception("GetAttribute: attribute '" + type + "' of " +
                            "object '" + Type + "' is not repeatable");
       }
