@@ -421,17 +421,17 @@ namespace Syleza_API
 }
 
 /// <summary>
-/// x, y and z are static, so every Point3D instance shares one set of coordinates. Each constructor
-/// call overwrites the values that all existing instances see.
+/// x, y and z are instance fields, so every Point3D instance holds its own set of coordinates.
+/// Each constructor call sets only the values of the instance it creates.
 /// </summary>
 public class Point3D
 {
-	public static double x;
-	public static double y;
-	public static double z;
+	public double x;
+	public double y;
+	public double z;
 
 	/// <summary>
-	/// Sets the shared static coordinates, not fields belonging only to this instance.
+	/// Sets the coordinates belonging only to this instance.
 	/// </summary>
 	public Point3D( double _x , double _y , double _z )
 	{
