@@ -274,9 +274,9 @@ namespace API_Interface.CreationService
             MyCreationData.Points = points;
             MyCreationData.IgnoredParts = ignoredParts;
             MyCreationData.Material = material;
-            // The named argument selects the private overload with its default plane, which falls
-            // back to MyCreationData.Plane.
-            CreateBolts(undoMessage: undoMessage);
+            // Passing null makes CreateBolts fall back to the stored plane, together with the
+            // stored PlaneCoordinateType.
+            CreateBolts(null, MyCreationData.PlaneCoordinateType, undoMessage);
         }
 
         /// <summary>
@@ -288,10 +288,10 @@ namespace API_Interface.CreationService
         public int CreateBolt(string undoMessage = "")
         {
             // Returns the first id in Commands.IdBolts after execution, or 0 when that list is
-            // empty.
+            // empty or there are no connected parts.
             CreateBolts(MyCreationData.Plane, MyCreationData.PlaneCoordinateType, undoMessage);
             int result = 0;
-            if (MyJob.Commands.IdBolts.Count > 0)
+            if (MyCreationData.ConnectedParts.Count > 0 && MyJob.Commands.IdBolts.Count > 0)
                 result = MyJob.Commands.IdBolts[0];
             return result;
         }
@@ -346,6 +346,7 @@ namespace API_Interface.CreationService
             // position, and a valid n is replaced with IdBeam[n]. Ids of 100000 or more pass
             // through unchanged.
             MyJob.Commands.CommandList.Add("#WENN,IdBeam0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
+            MyJob.Commands.CommandList.Add("n=IdBeam0+1;");
             MyJob.Commands.CommandList.Add("#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
             MyJob.Commands.CommandList.Add("#ODER,#WENN,Ids[I]<100000;n=Ids[I];##;");
             MyJob.Commands.CommandList.Add("#WENN,n<=IdBeam0,Ids[I]=IdBeam[n];");
