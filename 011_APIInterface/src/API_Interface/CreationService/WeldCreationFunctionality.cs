@@ -74,16 +74,20 @@ namespace API_Interface.CreationService
             MyCreationData.MoveInYorZ = moveInYorZ;
             MyCreationData.DeltaYZ = deltaYZ;
 
-            // Passing null makes CreateWelds fall back to the stored plane, but the coordinate
-            // type is always Global here, not the stored PlaneCoordinateType.
-            CreateWelds(null, CoordinateType.Global, undoMessage);
+            // Passing null makes CreateWelds fall back to the stored plane, together with the
+            // stored PlaneCoordinateType.
+            CreateWelds(null, MyCreationData.PlaneCoordinateType, undoMessage);
         }
 
         /// <summary>
-        /// Returns the first id in IdWelds, or 0 when that list is empty.
+        /// Returns the first id in IdWelds, or 0 when that list is empty or there are no connected
+        /// parts.
         /// </summary>
         public int CreateWeld(string undoMessage = "")
         {
+            if (MyCreationData.ConnectedParts.Count < 1)
+                return 0;
+
             CreateWelds(MyCreationData.Plane, MyCreationData.PlaneCoordinateType, undoMessage);
 
             int i = 0;
@@ -132,6 +136,7 @@ namespace API_Interface.CreationService
             // IdBeam0 = 4 an id of -1 gives n = 4, the last beam. An id below 100000 is used as a
             // position in that list, and ids at or above 100000 are kept as they are.
             MyJob.Commands.CommandList.Add("#WENN,IdBeam0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
+            MyJob.Commands.CommandList.Add("n=IdBeam0+1;");
             MyJob.Commands.CommandList.Add("#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
             MyJob.Commands.CommandList.Add("#ODER,#WENN,Ids[I]<100000;n=Ids[I];##;");
             MyJob.Commands.CommandList.Add("#WENN,n<=IdBeam0,Ids[I]=IdBeam[n];");
@@ -148,12 +153,12 @@ namespace API_Interface.CreationService
                 MyJob.Commands.CommandList.Add("Vort='M';");
             else
                 MyJob.Commands.CommandList.Add("Vort='W';");
-            // Unlike the designation, non-empty additional text is written without quotes or
-            // cleaning, so it is read as a macro expression.
+            // Like the designation, non-empty additional text is written as a quoted string with
+            // quotes and semicolons removed.
             if (MyCreationData.AdditionalText == null || MyCreationData.AdditionalText.Length < 1)
                 MyJob.Commands.CommandList.Add("AddTxt='NEIN';");
             else
-                MyJob.Commands.CommandList.Add("AddTxt=" + MyCreationData.AdditionalText + ";");
+                MyJob.Commands.CommandList.Add("AddTxt='" + MyCreationData.AdditionalText.Replace("'", "").Replace(";", "") + "';");
 
             // Only a leading "R" counts as right; anything else, including an empty string,
             // becomes LINKS.
