@@ -88,16 +88,16 @@ namespace API_Interface.FunctionalityLayer
             CommandList.Add("ENDE;");
             // The plane is built from the three LOC3+1..3 points just defined above, so those
             // lines must come first.
-            CommandList.Add("EBENE:(LOC3+1-(LOC3+2)-(LOC3+3);");
+            CommandList.Add("EBENE:(LOC3+1)-(LOC3+2)-(LOC3+3);");
         }
 
         public void SwitchToPlane(Plane3D plane, CoordinateType planeCoordinateType = CoordinateType.Global)
         {
             if (plane != null && !plane.IsEmpty())
             {
-                // planeCoordinateType is not passed on, so the overload always uses its Global
-                // default; a null or empty plane adds no commands.
-                SwitchToPlane(plane.P1(), plane.P2(), plane.P3());
+                // planeCoordinateType is passed on to the overload; a null or empty plane adds no
+                // commands.
+                SwitchToPlane(plane.P1(), plane.P2(), plane.P3(), planeCoordinateType);
             }
         }
 
