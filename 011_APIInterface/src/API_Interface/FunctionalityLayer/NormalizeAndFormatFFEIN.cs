@@ -150,7 +150,7 @@ namespace API_Interface.FunctionalityLayer
                         {
                             int end = i;
                             while (end < line.Length && line[end] != ';') end++;
-                            items.Add(line.Substring(i, end - i + 1).Trim());
+                            items.Add(line.Substring(i, Math.Min(end - i + 1, line.Length - i)).Trim());
                             i = end;
                         }
                         else
@@ -186,7 +186,7 @@ namespace API_Interface.FunctionalityLayer
                     if (!string.IsNullOrWhiteSpace(cur.ToString())) items.Add(cur.ToString().Trim());
                     int end = i;
                     while (end < line.Length && line[end] != ';') end++;
-                    items.Add(line.Substring(i, (end - i) + 1).Trim());
+                    items.Add(line.Substring(i, Math.Min((end - i) + 1, line.Length - i)).Trim());
                     i = end;
                     cur.Clear();
                 }
