@@ -86,12 +86,10 @@ namespace API_Interface.Geometry
                 for (int i = 0; i <= resolution; i++)
                 {
                     double temp = i * angle;
-                    // The start angle is rounded to 2 decimals, and Cos/Sin are rounded the same
-                    // way, which moves points off the exact arc by up to about 0.005 times the
-                    // radius.
-                    temp = temp * Math.PI / 180 + Math.Round(angle_A,2);
-                    double _x = center.X + radius * Math.Round(Math.Cos(temp), 2);
-                    double _y = center.Y + radius * Math.Round(Math.Sin(temp), 2);
+                    // The start angle and Cos/Sin are used unrounded, so points lie on the arc.
+                    temp = temp * Math.PI / 180 + angle_A;
+                    double _x = center.X + radius * Math.Cos(temp);
+                    double _y = center.Y + radius * Math.Sin(temp);
                     points.Add(new Point2D(_x, _y));
                 }
                 return points;
