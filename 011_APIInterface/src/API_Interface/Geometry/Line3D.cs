@@ -43,8 +43,8 @@ namespace API_Interface.Geometry
 
         public Line3D(Line3D line)
         {
-            Start = line.Start;
-            End = line.End;
+            Start = new Point3D(line.Start);
+            End = new Point3D(line.End);
             LType = line.LType;
             m_empty = false;
         }
@@ -127,7 +127,7 @@ namespace API_Interface.Geometry
             double z = -Math.Sin(radians) * length;
             End.X = Start.X + x;
             End.Z = Start.Z + z;
-            setAngle2D(angle2D_val);
+            setAngle2D(-angle2D_val);
         }
 
         /// <summary>
@@ -172,6 +172,8 @@ namespace API_Interface.Geometry
         public bool Equals(Line3D other)
         {
             // Emptiness takes no part in equality.
+            if ((object)other == null)
+                return false;
             return Start.Equals(other.Start) && End.Equals(other.End) && LType.Equals(other.LType);
         }
 
