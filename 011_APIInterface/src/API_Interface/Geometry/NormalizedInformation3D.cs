@@ -781,8 +781,8 @@ namespace API_Interface.Geometry
                 return false;
             // After the plane is built, quadrant0 is tested for lying on its X axis. If it does
             // not, the vectors are parallel but offset (2). If it does, they are in line (3). The
-            // numbers are compared with (int)solution, so they must match the enum values of
-            // TwoParallelVectors and TwoInLineVectors.
+            // numbers are compared with the type asked for, (int)myType, so they must match the
+            // enum values of TwoParallelVectors and TwoInLineVectors.
             if (sol == -2)
             {
                 Point3D quall = new Point3D(quadrant0);
@@ -791,7 +791,7 @@ namespace API_Interface.Geometry
                     sol = 2;
                 else
                     sol = 3;
-                if ((myType != NormalizationType.Automatic) && ((int)solution != sol))
+                if ((myType != NormalizationType.Automatic) && ((int)myType != sol))
                     return false;
             }
             // GetPoints is indexed 0 to 3 below, with index 3 read as a point along the plane's Z.
