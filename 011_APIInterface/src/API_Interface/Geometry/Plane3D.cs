@@ -347,9 +347,9 @@ namespace API_Interface.Geometry
             var dzz = dbuf[8] - dbuf[2];
             double sa;
             double ca;
-            // Each angle is taken from Atan2 except when both of its inputs fall between -11 and
-            // -9. In that case the angle is forced to zero.
-            if ((dx > (-9.0)) || (dy > (-9.0)) || (dx < (-11.0)) || (dy < (-11.0)))
+            // Each angle is taken from Atan2 except when both of its inputs are zero. In that
+            // case the angle is set to zero.
+            if ((dx != 0.0) || (dy != 0.0))
             {
                 roz = Math.Atan2((-dy), dx);
                 // sa holds the cosine and ca the sine, despite the names. The projections below
@@ -366,7 +366,7 @@ namespace API_Interface.Geometry
             double cb;
             double sb;
             var dxx = dx * sa - dy * ca;
-            if ((dxx > (-9.0)) || (dz > (-9.0)) || (dxx < (-11.0)) || (dz < (-11.0)))
+            if ((dxx != 0.0) || (dz != 0.0))
             {
                 roy = Math.Atan2(dz, dxx);
                 sb = Math.Sin(roy);
@@ -380,7 +380,7 @@ namespace API_Interface.Geometry
             }
             var dxy = dxz * sa * sb - dyz * ca * sb - dzz * cb;
             var dyx = dxz * ca + dyz * sa;
-            if ((dxy > (-9.0)) || (dyx > (-9.0)) || (dxy < (-11.0)) || (dyx < (-11.0)))
+            if ((dxy != 0.0) || (dyx != 0.0))
                 rox = Math.Atan2(dxy, dyx);
             else
                 rox = 0.0;
@@ -576,8 +576,8 @@ namespace API_Interface.Geometry
                     // the X direction. The Y axis comes from Z x X.
                     if (_type == Plane3DType.GlobalZX)
                     {
-                        p[3] = Point3D.Subtract(p[1], p[0]);
-                        p[1] = Point3D.Subtract(p[3], p[0]);
+                        p[3] = Point3D.Subtract(p[3], p[0]);
+                        p[1] = Point3D.Subtract(p[1], p[0]);
                         p[2] = Point3D.VectorProduct(p[3], p[1]);
                     }
                     if (_type == Plane3DType.PlacementZXC)
