@@ -497,14 +497,12 @@ namespace API_Interface.Geometry
         }
 
         /// <summary>
-        /// Combines M, X and Y using the usual multiply-and-add hashing scheme.
+        /// Uses only M, because X and Y compare within a tolerance and cannot be hashed consistently.
         /// </summary>
         public override int GetHashCode()
         {
             var hashCode = 1750285931;
             hashCode = hashCode * -1521134295 + M.GetHashCode();
-            hashCode = hashCode * -1521134295 + X.GetHashCode();
-            hashCode = hashCode * -1521134295 + Y.GetHashCode();
             return hashCode;
         }
 
@@ -535,6 +533,7 @@ namespace API_Interface.Geometry
                 }
                 polyoffset.Add(bisectPoint);
             }
+            pin[pin.Count() - 2].Parallel(pin[pin.Count() - 1], ref point3, ref point4, distance);
             polyoffset.Add(new Point2D(point4));
             return polyoffset;
         }
