@@ -122,7 +122,7 @@ namespace API_Interface.Modelling
             // IdBeam, so -1 gives n = IdBeam0 and selects the last entry. A value from 1 to 99999
             // is a 1-based index into IdBeam. A value of 100000 or more is kept as the model id.
             MyJob.Commands.CommandList.Add("#WENN,IdBeam0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-            MyJob.Commands.CommandList.Add("#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
+            MyJob.Commands.CommandList.Add("n=IdBeam0+1;#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
             MyJob.Commands.CommandList.Add("#ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
             MyJob.Commands.CommandList.Add("#WENN,n<=IdBeam0,Ids[I]=IdBeam[n];");
             MyJob.Commands.CommandList.Add("##;##;");
@@ -185,7 +185,7 @@ namespace API_Interface.Modelling
                 }
                 MyJob.Commands.CommandList.Add(";");
                 MyJob.Commands.CommandList.Add("#WENN,IdBeam0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-                MyJob.Commands.CommandList.Add("#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
+                MyJob.Commands.CommandList.Add("n=IdBeam0+1;#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
                 MyJob.Commands.CommandList.Add("#ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
                 MyJob.Commands.CommandList.Add("#WENN,n<=IdBeam0,Ids[I]=IdBeam[n];");
                 MyJob.Commands.CommandList.Add("##;##;");
@@ -272,35 +272,35 @@ namespace API_Interface.Modelling
 
                 MyJob.Commands.CommandList.Add("  #FALL,1;");
                 MyJob.Commands.CommandList.Add("    #WENN,IdBeam0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-                MyJob.Commands.CommandList.Add("    #WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
+                MyJob.Commands.CommandList.Add("    n=IdBeam0+1;#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #WENN,n<=IdBeam0,Ids[I]=IdBeam[n];");
                 MyJob.Commands.CommandList.Add("    ##;##;");
                 MyJob.Commands.CommandList.Add("  ##;");
                 MyJob.Commands.CommandList.Add("  #FALL,2;");
                 MyJob.Commands.CommandList.Add("    #WENN,IdBolt0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-                MyJob.Commands.CommandList.Add("    #WENN,Ids[I]<0;#DANN,n=IdBolt0+1+Ids[I];##;");
+                MyJob.Commands.CommandList.Add("    n=IdBolt0+1;#WENN,Ids[I]<0;#DANN,n=IdBolt0+1+Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #WENN,n<=IdBolt0,Ids[I]=IdBolt[n];");
                 MyJob.Commands.CommandList.Add("    ##;##;");
                 MyJob.Commands.CommandList.Add("  ##;");
                 MyJob.Commands.CommandList.Add("  #FALL,3;");
                 MyJob.Commands.CommandList.Add("    #WENN,IdWeld0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-                MyJob.Commands.CommandList.Add("    #WENN,Ids[I]<0;#DANN,n=IdWeld0+1+Ids[I];##;");
+                MyJob.Commands.CommandList.Add("    n=IdWeld0+1;#WENN,Ids[I]<0;#DANN,n=IdWeld0+1+Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #WENN,n<=IdWeld0,Ids[I]=IdWeld[n];");
                 MyJob.Commands.CommandList.Add("    ##;##;");
                 MyJob.Commands.CommandList.Add("  ##;");
                 MyJob.Commands.CommandList.Add("  #FALL,4;");
                 MyJob.Commands.CommandList.Add("    #WENN,IdStru0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-                MyJob.Commands.CommandList.Add("    #WENN,Ids[I]<0;#DANN,n=IdStru0+1+Ids[I];##;");
+                MyJob.Commands.CommandList.Add("    n=IdStru0+1;#WENN,Ids[I]<0;#DANN,n=IdStru0+1+Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #WENN,n<=IdStru0,Ids[I]=IdStru[n];");
                 MyJob.Commands.CommandList.Add("    ##;##;");
                 MyJob.Commands.CommandList.Add("  ##;");
                 MyJob.Commands.CommandList.Add("  #FALL,5;");
                 MyJob.Commands.CommandList.Add("    #WENN,IdDbgr0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-                MyJob.Commands.CommandList.Add("    #WENN,Ids[I]<0;#DANN,n=IdDbgr0+1+Ids[I];##;");
+                MyJob.Commands.CommandList.Add("    n=IdDbgr0+1;#WENN,Ids[I]<0;#DANN,n=IdDbgr0+1+Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
                 MyJob.Commands.CommandList.Add("    #WENN,n<=IdDbgr0,Ids[I]=IdDbgr[n];");
                 MyJob.Commands.CommandList.Add("    ##;##;");
@@ -391,7 +391,7 @@ namespace API_Interface.Modelling
 
             MyJob.Commands.CommandList.Add(";");
             MyJob.Commands.CommandList.Add("#WENN,IdBeam0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-            MyJob.Commands.CommandList.Add("#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
+            MyJob.Commands.CommandList.Add("n=IdBeam0+1;#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
             MyJob.Commands.CommandList.Add("#ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
             MyJob.Commands.CommandList.Add("#WENN,n<=IdBeam0,Ids[I]=IdBeam[n];");
             MyJob.Commands.CommandList.Add("##;##;");
@@ -426,7 +426,7 @@ namespace API_Interface.Modelling
 
             MyJob.Commands.CommandList.Add(";");
             MyJob.Commands.CommandList.Add("#WENN,IdBeam0>0;#DANN,#SCHLEIFE,I=1,Ids0;");
-            MyJob.Commands.CommandList.Add("#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
+            MyJob.Commands.CommandList.Add("n=IdBeam0+1;#WENN,Ids[I]<0;#DANN,n=IdBeam0+1+Ids[I];##;");
             MyJob.Commands.CommandList.Add("#ODER,#WENN,Ids[I]>0 & Ids[I]<100000,n=Ids[I];##;");
             MyJob.Commands.CommandList.Add("#WENN,n<=IdBeam0,Ids[I]=IdBeam[n];");
             MyJob.Commands.CommandList.Add("##;##;");
