@@ -18,6 +18,7 @@ namespace Syleza.Api.DOM
         {
             currentIdent = ident;
             objectType = otype;
+            ObjectType = (int)otype;
             // The name table must be filled before GetAllInt, which iterates over it.
             InitIntList();
             GetAllInt();
