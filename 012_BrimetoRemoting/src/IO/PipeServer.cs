@@ -77,7 +77,7 @@ namespace Brimeto.Remoting.IO
 						NewConnectionWaitHandle = new EventWaitHandle( false, EventResetMode.AutoReset, PipeNames.GetNewConnectionWaitHandleName( name ), out bool createdNew1 );
 						if ( !createdNew1 )
 						{
-								Dispose();
+								DisposeHandles();
 								throw new InvalidOperationException( $"Mutex '{PipeNames.GetNewConnectionWaitHandleName( name )}' is already created." );
 						}
 
@@ -85,7 +85,7 @@ namespace Brimeto.Remoting.IO
 						ClientAccessSemaphore = new Semaphore( 0, 1, PipeNames.GetClientAccessSemaphoreName( name ), out bool createdNew2 );
 						if ( !createdNew2 )
 						{
-								Dispose();
+								DisposeHandles();
 								throw new InvalidOperationException( $"Semaphore '{PipeNames.GetClientAccessSemaphoreName( name )}' is already created." );
 						}
 
