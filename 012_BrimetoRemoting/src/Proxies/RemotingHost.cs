@@ -84,8 +84,8 @@ namespace Brimeto.Remoting.Proxies
 
 				updatedHandlers = CombineHandlers(existingHandlers, remoteHandler);
 				// Adding a handler already present returns the same array, so isFirst is true only
-				// when the set had exactly that one handler.
-				isFirst = updatedHandlers.Length == 1;
+				// when the set was empty before this add.
+				isFirst = updatedHandlers.Length == 1 && updatedHandlers != existingHandlers;
 			}
 			while (!EventHandlers.TryUpdate(eventHandlerId, updatedHandlers, existingHandlers));
 		}
