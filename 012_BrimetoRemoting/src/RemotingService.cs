@@ -1366,21 +1366,29 @@ namespace Brimeto.Remoting
             private void HandleReleaseChannel(IRemoteConnection c)
             {
                 ReleaseChannelCommand.Deserialize(c, out var name);
+                PipeServer reservedServer;
 
-                if (!ReservedServers.TryGetValue(name, out var reservedServer))
+                lock (ReservedServers)
                 {
-                    Trace.TraceError("Brimeto.Remoting: Server cannot release non-existent channel '{0}'.", name);
-                    return;
+                    if (!ReservedServers.TryGetValue(name, out reservedServer))
+                    {
+                        Trace.TraceError("Brimeto.Remoting: Server cannot release non-existent channel '{0}'.", name);
+                        return;
+                    }
+
+                    ReservedServers.Remove(name);
                 }
 
-                ReservedServers.Remove(name);
                 reservedServer.Dispose();
             }
 
             private PipeServer CreateReservedServer()
             {
                 var pipeServer = PipeServer.Start(RemotingGuid.NewGuid().ToString(), 1024, 32, OnDataConnection);
-                this.ReservedServers.Add(pipeServer.Name, pipeServer);
+                lock (this.ReservedServers)
+                {
+                    this.ReservedServers.Add(pipeServer.Name, pipeServer);
+                }
 
                 return pipeServer;
             }
