@@ -295,10 +295,12 @@ namespace DotNetKit.Env
                         }
 
                         // The target was deleted above, so Move can create it. When the whole temp
-                        // folder is moved, the Delete that follows throws and the unzip reports
-                        // false.
+                        // folder is moved, there is nothing left to delete.
                         Directory.Move(dropFolderInSubFolder, dropFolder);
-                        Directory.Delete(tempDropFolder, true);
+                        if (Directory.Exists(tempDropFolder))
+                        {
+                            Directory.Delete(tempDropFolder, true);
+                        }
                     }
 
                     return true;
@@ -343,10 +345,14 @@ namespace DotNetKit.Env
                 CreateNoWindow = true
             };
 
-            // Output is redirected but never read. The exit code is not checked, so a failed
-            // external unzip still counts as success.
+            // Output is read to the end so the tool never blocks, and a nonzero exit code throws.
             unzipper.Start();
+            unzipper.StandardOutput.ReadToEnd();
             unzipper.WaitForExit();
+            if (unzipper.ExitCode != 0)
+            {
+                throw new InvalidOperationException($"Unzip failed with exit code {unzipper.ExitCode}");
+            }
 
         }
     }
