@@ -49,9 +49,9 @@ namespace DotNetKit.Env
                 // empty if the environment line is missing. Aggregate would then throw.
                 File.WriteAllText(bypassIniFile, additionalIniFileContent.Aggregate((a, b) => a + "\r\n" + b));
             }
-            // Only runs when a role ini was written and the environment is not legacy. It reads
-            // bypassIniFile, so that file must already have been written above.
-            if (!string.IsNullOrEmpty(abypassIsOnRoleFilePath) && !isALegacyEnv) 
+            // Only runs when a role ini was written, a bypass ini is given and the environment is
+            // not legacy. It reads bypassIniFile, so that file must already have been written above.
+            if (!string.IsNullOrEmpty(abypassIsOnRoleFilePath) && !isALegacyEnv && !string.IsNullOrEmpty(bypassIniFile)) 
                 AddToDefinitionsToBypassIni(iniFileToWrite, bypassIniFile);
         }
 
@@ -356,11 +356,11 @@ namespace DotNetKit.Env
             var initFileContent = new List<string>();
             foreach (var fileContent in defaultInitFileContent)
             {
-                // This match is looser than in the full builder: any line that mentions XS_DIR or
-                // XSDATADIR is affected. envBaseDir is not normalised here.
+                // This match is looser than in the full builder: any line that mentions XS_DIR is
+                // affected. envBaseDir is not normalised here.
                 if (!fileContent.Contains("XS_DIR")) //we will skipp XS_DIR always because not needed and can be the cause of strange behaviours
                 {
-                    if (fileContent.Contains("XSDATADIR"))
+                    if (fileContent.Contains("set XSDATADIR="))
                     {
                         initFileContent.Add("set XSDATADIR=" + envBaseDir);
                     }
