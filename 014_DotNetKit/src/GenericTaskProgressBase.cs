@@ -152,9 +152,10 @@ namespace DotNetKit
                 throw new ArgumentNullException("update");
             }
 
-            // On the owning context the update is applied synchronously. Otherwise it is posted,
-            // so properties and events change only on that context, and only after Report returns.
-            if (this.context == SynchronizationContext.Current)
+            // On the owning context, or when none was captured, the update is applied synchronously.
+            // Otherwise it is posted, so properties and events change only on that context, and only
+            // after Report returns.
+            if (this.context == null || this.context == SynchronizationContext.Current)
             {
                 this.OnUpdate(update);
             }
