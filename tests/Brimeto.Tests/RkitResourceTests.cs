@@ -1,6 +1,7 @@
 using System.Collections;
 using System.IO;
 using System.Text;
+using System.Threading.Tasks;
 using Brimeto.Technology.Rkit;
 using Xunit;
 using ValueType = Brimeto.Technology.Rkit.ValueType;
@@ -81,6 +82,30 @@ namespace Brimeto.Tests
             var resource = new Resource();
             resource.SetGrammar(new PartGrammar());
             Assert.ThrowsAny<System.Exception>(() => resource.Load(Encoding.ASCII.GetBytes("RES 1.0\n0 X$")));
+        }
+
+        [Fact]
+        public void UnclosedBlockCommentEndsTheLoad()
+        {
+            var load = Task.Run(() => Assert.ThrowsAny<System.Exception>(() => Load("/* a leg member")));
+            Assert.True(load.Wait(5000));
+        }
+
+        [Fact]
+        public void RepeatedValueIsReadBackWithoutGrammar()
+        {
+            var leg = new Resource().Add("part", "leg1");
+            leg.SetAttribute("LABEL", "a", 0);
+            leg.SetAttribute("LABEL", "b", 1);
+            Assert.Equal("b", leg.GetAttribute("LABEL", 1));
+        }
+
+        [Fact]
+        public void ShallowCopyTakesTheChildren()
+        {
+            var tower = new Resource().Add("tower", "t1");
+            var leg = tower.AddChild("leg", "l1");
+            Assert.Same(leg, Assert.Single(tower.Copy(null, "t2", true).ChildList));
         }
 
         [Fact]
