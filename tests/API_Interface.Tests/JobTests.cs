@@ -96,6 +96,29 @@ namespace API_Interface.Tests
         }
 
         [Fact]
+        public void PlaneThroughThreePointsLeavesTheNextStatementApart()
+        {
+            var job = OpenNewJob();
+            job.Commands.ActionType = CommandsActionType.Single;
+            job.Commands.Initialize(null, CoordinateType.Global, 0, "");
+            job.Commands.SwitchToPlane(new Point3D(0, 0, 0), new Point3D(1000, 0, 0), new Point3D(0, 1000, 0));
+            job.Commands.Execute(2, true, true);
+
+            var script = Syleza.Core.Layer.CStoreLayer.ExecutedCommands.Last().Split('\n').Select(l => l.TrimEnd('\r')).ToList();
+            Assert.Equal("%aEBENE:LOC1-LOC2-LOC3;", script.Last());
+        }
+
+        [Fact]
+        public void ScriptEndingInAnOpenPointsHeaderIsSent()
+        {
+            var job = OpenNewJob();
+
+            job.ExecuteFFEIN(new List<string> { "PUNKTE:MITZ" }, 2, false, false);
+
+            Assert.Equal("%aPUNKTE:MITZ", Syleza.Core.Layer.CStoreLayer.ExecutedCommands.Last());
+        }
+
+        [Fact]
         public void PhaseSearchBelowOneFindsNothing()
         {
             var job = OpenNewJob();
