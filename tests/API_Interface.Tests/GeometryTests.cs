@@ -67,5 +67,39 @@ namespace API_Interface.Tests
             var point = new Point3D(5, 5, 5);
             Assert.False(plane.GetPerpendicularPoint(ref point));
         }
+
+        [Fact]
+        public void PolylineOffsetOfOneEdgeEndsAtTheOffsetEdgeEnd()
+        {
+            var pin = new List<Point2D> { new Point2D(0, 0), new Point2D(100, 0) };
+
+            var offset = Point2D.Parallel2Polygon2D(10, pin);
+
+            Assert.Equal(2, offset.Count);
+            Assert.Equal(100.0, offset[1].X, 6);
+            Assert.Equal(10.0, offset[1].Y, 6);
+        }
+
+        [Fact]
+        public void ShorterLineComparesBelowLongerLine()
+        {
+            var shorter = new Line3D(new Point3D(0, 0, 0), new Point3D(10, 0, 0));
+            var longer = new Line3D(new Point3D(0, 0, 0), new Point3D(20, 0, 0));
+
+            Assert.Equal(-1, shorter.CompareTo(longer));
+        }
+
+        [Fact]
+        public void GlobalZXPlaneTakesZFromSecondPointAndXFromThird()
+        {
+            var plane = new Plane3D(new Point3D(100, 200, 300), new Point3D(100, 200, 1300), new Point3D(1100, 200, 300), Plane3DType.GlobalZX);
+            var point = new Point3D(105, 207, 309);
+
+            Assert.True(plane.TransformIntoLocalPlane(ref point));
+
+            Assert.Equal(5.0, point.X, 6);
+            Assert.Equal(7.0, point.Y, 6);
+            Assert.Equal(9.0, point.Z, 6);
+        }
     }
 }
