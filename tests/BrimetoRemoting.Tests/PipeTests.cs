@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Text;
+using System.Threading;
 using Brimeto.Remoting.IO;
 using Xunit;
 
@@ -48,6 +49,23 @@ namespace BrimetoRemoting.Tests
         public void ConnectingToNoServerFails()
         {
             Assert.Throws<Brimeto.Remoting.RemotingIOException>(() => PipeClient.Connect("brimeto-none-" + Guid.NewGuid().ToString("N")));
+        }
+
+        [Fact]
+        public void StartOnATakenConnectionEventFailsAndLeavesTheNameFree()
+        {
+            var name = "brimeto-test-" + Guid.NewGuid().ToString("N");
+            // Someone else already holds the server's new-connection event ("<name>$S").
+            using (new EventWaitHandle(false, EventResetMode.AutoReset, name + "$S"))
+            {
+                Assert.Throws<InvalidOperationException>(() => PipeServer.Start(name, 64, 4, stream => { }));
+            }
+
+            // The failed start released its pipe and event, so the name can be served now.
+            using (PipeServer.Start(name, 64, 4, stream => { }))
+            {
+                Assert.True(PipeClient.Exists(name));
+            }
         }
     }
 }
