@@ -95,7 +95,7 @@ End Namespace
 
 Namespace Global.Configuration
 ''' <summary>
-''' The text table MainWindow.9 imports as Cash (Configuration.Cash), defined nowhere: plain values
+''' The text table MainWindow.PanelButtons.vb imports as Cash (Configuration.Cash), defined nowhere: plain values
 ''' worked out from the names.
 ''' </summary>
 Friend NotInheritable Class Cash

@@ -312,7 +312,7 @@ Friend NotInheritable Class MirilioMessages
     End Sub
 End Class
 
-''' <summary>The commands of the panel grids' context menus (MainWindow.7.xaml.vb binds them).</summary>
+''' <summary>The commands of the panel grids' context menus (MainWindow.SlopesInput.vb binds them).</summary>
 Public NotInheritable Class ContextMenuCommands
     Private Sub New()
     End Sub
@@ -324,7 +324,7 @@ End Class
 End Namespace
 
 Namespace BelneRex
-''' <summary>The prompt MainWindow.19 shows before clearances are removed (bc.HB.UI_ClearanceRemove).</summary>
+''' <summary>The prompt MainWindow.CrossArmCircuits.vb shows before clearances are removed (bc.HB.UI_ClearanceRemove).</summary>
 Friend NotInheritable Class bc
     Private Sub New()
     End Sub

@@ -15,7 +15,7 @@ Partial Public Class MainWindow
 
 #Region "PanelSelected"
 #If False Then
-    ' Left out of the build with ApplyPanelPositions (MainWindow.37): nothing wires this handler and
+    ' Left out of the build with ApplyPanelPositions (MainWindow.CrossArmsUI.vb): nothing wires this handler and
     ' ArmConductorClearance is defined nowhere (see the README).
     Private Sub PanelsGrid_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         If BlockHandlers Or AppGlobals.ViewModel Is Nothing Then Return
