@@ -10,7 +10,7 @@ Namespace BelneRex
 Partial Public Class IFCViewerWindow
 
     ''' <summary>
-    ''' Written for this build: the validation report (IFCViewerWindow.5.xaml.vb) calls its lambdas through
+    ''' Written for this build: the validation report (IFCViewerWindow.MultiSelectionAndReport.vb) calls its lambdas through
     ''' DelegateCache.SharedInstance and LengthMatcher, which no file defines. Each member does what its name
     ''' and its one caller say; the length rule is the one OffsetSolver applies to mirrored members.
     ''' </summary>
@@ -314,7 +314,7 @@ End Namespace
 
 Namespace CommonUI
     ''' <summary>
-    ''' Written for this build: the viewer's search and selection messages (IFCViewerWindow.3.xaml.vb) read through
+    ''' Written for this build: the viewer's search and selection messages (IFCViewerWindow.SearchAndVisibility.vb) read through
     ''' CommonUI.ELANG, which no file defines. Readable names: plain values from the names and the callers.
     ''' </summary>
     Friend NotInheritable Class ELANG
@@ -330,7 +330,7 @@ End Namespace
 
 Namespace BelneRex
     ''' <summary>
-    ''' Written for this build: the member summary of the validation report (IFCViewerWindow.7, BuildMemberSummary) reads
+    ''' Written for this build: the member summary of the validation report (IFCViewerWindow.SettingsApply.vb, BuildMemberSummary) reads
     ''' IsDropModeEnabled, AssemblyPos and IFCMember.IFCMemberThickness / FirstCoatingName from each member, and no file
     ''' defines them. They read what the member holds: a member merged into its continuous neighbour is left out (as the
     ''' IFC export leaves it out), its mark is its member number, its plate thickness is its profile's, and its material
@@ -367,7 +367,7 @@ End Namespace
 Namespace BelneRex
 Partial Public Class MainViewModel
     ''' <summary>
-    ''' Written for this build (IFCViewerWindow.7 calls it after a settings refresh that left no member; no file defines it):
+    ''' Written for this build (IFCViewerWindow.SettingsApply.vb calls it after a settings refresh that left no member; no file defines it):
     ''' with no tower member left, the IFC viewer and the Mirilio settings window that show them are closed.
     ''' </summary>
     Friend Sub CloseTowerAndMirilioWindowIfNoMember()
