@@ -1,7 +1,7 @@
 Namespace BelneRex
 ''' <summary>
-''' Readable message texts of the feedback button (IFCDetailingRulesWindow); written for this build,
-''' the first commit uses them and defines none. Values follow their names and callers.
+''' Readable message texts of the feedback button (IFCDetailingRulesWindow).
+''' Values follow their names and callers.
 ''' </summary>
 Friend NotInheritable Class AppStrings
     Private Sub New()

@@ -5,7 +5,7 @@ Imports MemberTopology
 
 Namespace BelneRex
 ''' <summary>
-''' The program's start (written for this build; the first commit had none). It follows PatGen's
+''' The program's start. It follows PatGen's
 ''' Application: the licence is validated first and only a valid licence reaches MainWindow; a
 ''' refused licence opens NewActivationWindow to request one and is checked again after it.
 ''' </summary>

@@ -3,8 +3,8 @@ Imports AlreTor
 
 Namespace BelneRex
 ''' <summary>
-''' HF.ReadCalculationParameters, which LoadCalculationLibraryAsync calls and no file defines
-''' (written for this build): reads the panel library through AlreTor.PanelLibraryCache and sorts its
+''' HF.ReadCalculationParameters, which LoadCalculationLibraryAsync calls:
+''' reads the panel library through AlreTor.PanelLibraryCache and sorts its
 ''' panel headers into the name lists of the view model, timing each step for the log.
 ''' </summary>
 Friend NotInheritable Class HF

@@ -1,7 +1,7 @@
 Namespace BelneRex
 ''' <summary>
 ''' The clearance inputs window MainWindow opens (RibBtnClearance_Click) and whose CmbCircuitName
-''' it notifies after a unit change; written for this build, bound to the view model.
+''' it notifies after a unit change; bound to the view model.
 ''' </summary>
 Partial Public Class ClearanceInputsWindow
     ''' <summary>

@@ -2,8 +2,8 @@ Imports System.Windows
 
 Namespace BelneRex
 ''' <summary>
-''' Keeps the one ConsoleOutputWindow of the program (written for this build: the callers use it
-''' and no file defined it). Output of the run arrives on worker threads, so every call goes
+''' Keeps the one ConsoleOutputWindow of the program.
+''' Output of the run arrives on worker threads, so every call goes
 ''' through the window's dispatcher.
 ''' </summary>
 Public Module ConsoleOutputManager

@@ -10,8 +10,8 @@ Namespace BelneRex
 Partial Public Class IFCViewerWindow
 
     ''' <summary>
-    ''' Written for this build: the validation report (IFCViewerWindow.MultiSelectionAndReport.vb) calls its lambdas through
-    ''' DelegateCache.SharedInstance and LengthMatcher, which no file defines. Each member does what its name
+    ''' The validation report (IFCViewerWindow.MultiSelectionAndReport.vb) calls its lambdas through
+    ''' DelegateCache.SharedInstance and LengthMatcher. Each member does what its name
     ''' and its one caller say; the length rule is the one OffsetSolver applies to mirrored members.
     ''' </summary>
     Partial Friend NotInheritable Class DelegateCache
@@ -114,7 +114,7 @@ Partial Public Class IFCViewerWindow
         End Function
     End Class
 
-    ' ---- Written for this build: members the viewer's pieces call and no file defines. ----
+    ' ---- Members the viewer's other pieces call. ----
 
     ''' <summary>Names of view-model properties whose change redraws the viewer (OnViewModelPropertyChanged).</summary>
     Friend NotInheritable Class IFCProjectPropertyNames
@@ -314,8 +314,8 @@ End Namespace
 
 Namespace CommonUI
     ''' <summary>
-    ''' Written for this build: the viewer's search and selection messages (IFCViewerWindow.SearchAndVisibility.vb) read through
-    ''' CommonUI.ELANG, which no file defines. Readable names: plain values from the names and the callers.
+    ''' The viewer's search and selection messages (IFCViewerWindow.SearchAndVisibility.vb) read through
+    ''' CommonUI.ELANG. Readable names: plain values from the names and the callers.
     ''' </summary>
     Friend NotInheritable Class ELANG
         Public Const MIRILIO_UI_Global_Information As String = "Information"
@@ -330,9 +330,9 @@ End Namespace
 
 Namespace BelneRex
     ''' <summary>
-    ''' Written for this build: the member summary of the validation report (IFCViewerWindow.SettingsApply.vb, BuildMemberSummary) reads
-    ''' IsDropModeEnabled, AssemblyPos and IFCMember.IFCMemberThickness / FirstCoatingName from each member, and no file
-    ''' defines them. They read what the member holds: a member merged into its continuous neighbour is left out (as the
+    ''' The member summary of the validation report (IFCViewerWindow.SettingsApply.vb, BuildMemberSummary) reads
+    ''' IsDropModeEnabled, AssemblyPos and IFCMember.IFCMemberThickness / FirstCoatingName from each member.
+    ''' They read what the member holds: a member merged into its continuous neighbour is left out (as the
     ''' IFC export leaves it out), its mark is its member number, its plate thickness is its profile's, and its material
     ''' stands for the finish.
     ''' </summary>
@@ -367,7 +367,7 @@ End Namespace
 Namespace BelneRex
 Partial Public Class MainViewModel
     ''' <summary>
-    ''' Written for this build (IFCViewerWindow.SettingsApply.vb calls it after a settings refresh that left no member; no file defines it):
+    ''' IFCViewerWindow.SettingsApply.vb calls it after a settings refresh that left no member:
     ''' with no tower member left, the IFC viewer and the Mirilio settings window that show them are closed.
     ''' </summary>
     Friend Sub CloseTowerAndMirilioWindowIfNoMember()

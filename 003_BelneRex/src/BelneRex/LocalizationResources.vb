@@ -1,6 +1,6 @@
 Namespace Global.Localization
 ''' <summary>
-''' The readable texts MainWindow's Syleza and drawing jobs read as Localization.Resources, defined nowhere:
+''' The readable texts MainWindow's Syleza and drawing jobs read as Localization.Resources:
 ''' plain values worked out from each name and its caller (format strings get the placeholders their caller fills).
 ''' </summary>
 Friend NotInheritable Class Resources

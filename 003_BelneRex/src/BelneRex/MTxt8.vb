@@ -1,6 +1,6 @@
 Namespace BelneRex
 ''' <summary>
-''' Hidden text accessor that the code calls and no file defines: declared once where its caller
+''' Hidden text accessor that the code calls: declared once where its caller
 ''' looks for it. It gives no text (see the README on hidden strings).
 ''' </summary>
 Friend Module MTxt8
@@ -12,7 +12,7 @@ End Namespace
 
 Namespace BelneRex
 ''' <summary>
-''' Hidden text accessors MainWindow calls unqualified and no file defines: declared once, with the
+''' Hidden text accessors MainWindow calls unqualified: declared once, with the
 ''' callers' signatures; they give no text.
 ''' </summary>
 Friend Module HiddenTexts
@@ -95,7 +95,7 @@ End Namespace
 
 Namespace Global.Configuration
 ''' <summary>
-''' The text table MainWindow.PanelButtons.vb imports as Cash (Configuration.Cash), defined nowhere: plain values
+''' The text table MainWindow.PanelButtons.vb imports as Cash (Configuration.Cash): plain values
 ''' worked out from the names.
 ''' </summary>
 Friend NotInheritable Class Cash

@@ -4,8 +4,7 @@ Imports PatGen
 
 Namespace BelneRex
 ''' <summary>
-''' Members of MainViewModel that MainWindow uses and no piece of the first commit defines (written
-''' for this build from the callers).
+''' Members of MainViewModel that MainWindow uses.
 ''' </summary>
 Partial Public Class MainViewModel
 

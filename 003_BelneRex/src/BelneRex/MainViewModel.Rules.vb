@@ -1,7 +1,6 @@
 Namespace BelneRex
 ''' <summary>
-''' The rule-catalog members the IFC viewer calls on the view model and no piece
-''' defines (written for this build).
+''' The rule-catalog members the IFC viewer calls on the view model.
 ''' </summary>
 Partial Public Class MainViewModel
 

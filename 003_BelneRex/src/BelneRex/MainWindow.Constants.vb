@@ -1,7 +1,7 @@
 Namespace BelneRex
 Partial Public Class MainWindow
 
-    ' Constants MainWindow reads and no file defines (written for this build). Readable names hold plain values worked
+    ' Constants MainWindow reads. Readable names hold plain values worked
     ' out from the name and its callers; short scrambled names are hidden texts and give String.Empty (see the README).
     ' The tower sheet's columns are those 010 reads the same fields from (Tower.4.vb BuildPanels, Tower.3.vb and
     ' Geometry.vb); on the clearance sheet the same constants run F to P in the order ReadTowerWorkbook reads a row. The

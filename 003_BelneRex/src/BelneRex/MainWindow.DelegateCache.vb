@@ -5,8 +5,8 @@ Imports RuleCatalog
 Namespace BelneRex
 Partial Public Class MainWindow
     ''' <summary>
-    ''' The selectors of DelegateCache that MainWindow's topology and dependency code calls and no
-    ''' piece defines (written for this build): each reads the one field its name gives.
+    ''' The selectors of DelegateCache that MainWindow's topology and dependency code calls:
+    ''' each reads the one field its name gives.
     ''' </summary>
     Partial Friend NotInheritable Class DelegateCache
         Public Shared MemberNameSelector As Func(Of Pat_IFC_Member, String)

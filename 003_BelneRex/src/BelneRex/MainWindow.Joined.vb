@@ -8,8 +8,7 @@ Imports HelixToolkit.Wpf.SharpDX
 
 Namespace BelneRex
 ''' <summary>
-''' Members of MainWindow that its callers use and no piece of the first commit defines (written
-''' for this build from the callers and the code beside them).
+''' Members of MainWindow that its callers use.
 ''' </summary>
 Partial Public Class MainWindow
 

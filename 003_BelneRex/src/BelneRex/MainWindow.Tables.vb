@@ -1,5 +1,5 @@
 Namespace BelneRex
-' Texts and names MainWindow reads from these tables and no file defines (written for this build).
+' Texts and names MainWindow reads from these tables.
 ' Readable members hold plain values worked out from their names and callers (button names are the
 ' names of MainWindow.xaml's elements; WPFElements gives the elements themselves); E2.eW is a hidden text and gives String.Empty.
 

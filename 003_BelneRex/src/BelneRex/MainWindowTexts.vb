@@ -1,7 +1,7 @@
 Namespace BelneRex
 ''' <summary>
-''' Readable texts that MainWindow reads under the short names M, A and Ttr and no file defines
-''' (written for this build; values follow each name and its caller).
+''' Readable texts that MainWindow reads under the short names M, A and Ttr
+''' (values follow each name and its caller).
 ''' </summary>
 Friend NotInheritable Class M
     Private Sub New()

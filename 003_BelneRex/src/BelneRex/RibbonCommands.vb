@@ -2,8 +2,8 @@ Imports System.Windows.Input
 
 Namespace BelneRex
 ''' <summary>
-''' The ribbon's routed commands (written for this build; the first commit uses them and defines
-''' none). MainWindow.xaml binds each to its Executed/CanExecute handlers and to its ribbon button.
+''' The ribbon's routed commands.
+''' MainWindow.xaml binds each to its Executed/CanExecute handlers and to its ribbon button.
 ''' </summary>
 Public NotInheritable Class RibbonCommands
     Private Sub New()

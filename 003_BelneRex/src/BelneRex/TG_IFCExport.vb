@@ -177,7 +177,7 @@ Public Class TG_IFCExport
         Next
 
         ' Fallback to default behavior if no specific version matches
-        ' Mended for this build: the classes stand in the schema's sub-namespaces as Ifc<Name> (Xbim.Ifc4.ProductExtension.IfcColumn).
+        ' The classes stand in the schema's sub-namespaces as Ifc<Name> (Xbim.Ifc4.ProductExtension.IfcColumn).
         Return If(ifcAssembly.GetType($"{ifcNamespaceBase}.{_TypeName}"), ifcAssembly.GetTypes().FirstOrDefault(Function(t) Not t.IsInterface AndAlso t.Namespace IsNot Nothing AndAlso t.Namespace.StartsWith(ifcNamespaceBase & ".", StringComparison.Ordinal) AndAlso (t.Name = _TypeName OrElse t.Name = "Ifc" & _TypeName)))
 
     End Function

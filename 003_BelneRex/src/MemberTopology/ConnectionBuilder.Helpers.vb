@@ -3,9 +3,9 @@ Imports BelneRex
 
 Namespace MemberTopology
 ''' <summary>
-''' Written for this build: the state objects and delegate targets that BuildOperation, ValidateLanes,
-''' ProcessLanes and ValidateOutputs (ConnectionBuilder.Lanes.vb) create and bind by name, and which no file
-''' defined. Each one holds what its caller stores in it; a new one starts from the previous one's values.
+''' The state objects and delegate targets that BuildOperation, ValidateLanes,
+''' ProcessLanes and ValidateOutputs (ConnectionBuilder.Lanes.vb) create and bind by name.
+''' Each one holds what its caller stores in it; a new one starts from the previous one's values.
 ''' </summary>
 Partial Friend NotInheritable Class ConnectionBuilder
 
@@ -217,7 +217,7 @@ Friend NotInheritable Class StringExtensions
     Friend Const EMPTY As String = ""
 End Class
 
-''' <summary>Hidden string table read by ConnectionBuilder.Anchors.vb: no text (see BUILD.md).</summary>
+''' <summary>Hidden string table read by ConnectionBuilder.Anchors.vb: no text (see the README).</summary>
 Friend NotInheritable Class ILang
     Private Sub New()
     End Sub
@@ -232,7 +232,7 @@ Friend NotInheritable Class ILang
         Ny As String = String.Empty, TV As String = String.Empty
 End Class
 
-''' <summary>Hidden format table read by ConnectionBuilder.Anchors.vb: no text (see BUILD.md).</summary>
+''' <summary>Hidden format table read by ConnectionBuilder.Anchors.vb: no text (see the README).</summary>
 Friend NotInheritable Class TIConstants
     Private Sub New()
     End Sub

@@ -314,7 +314,7 @@ Namespace MemberTopology
     Friend NotInheritable Class TopologyView
         ''' <summary>
         ''' Every node ID the lane touches: sources, participants and outputs (a move lane has only
-        ''' participants). Written for this build: MainWindow.CADLink reads it.
+        ''' participants). MainWindow.CADLink reads it.
         ''' </summary>
         Friend ReadOnly Property AffectedMemberNodeIDs As IEnumerable(Of String)
             Get

@@ -483,8 +483,8 @@ Namespace MemberTopology
         End Function
 
         ''' <summary>
-        ''' Members that have design-group data, grouped by that design group (written for this build:
-        ''' the IFC viewer widens a selection to the whole design group through it).
+        ''' Members that have design-group data, grouped by that design group
+        ''' (the IFC viewer widens a selection to the whole design group through it).
         ''' </summary>
         Friend Shared Function GroupByDesignGroup(ByVal members As IEnumerable(Of Pat_IFC_Member)) As IEnumerable(Of IGrouping(Of DesignGroup, Pat_IFC_Member))
             Return If(members, Enumerable.Empty(Of Pat_IFC_Member)()).Where(Function(item As Pat_IFC_Member) item?.DesignGroupData IsNot Nothing).GroupBy(Function(item As Pat_IFC_Member) item.DesignGroupData)

@@ -2,7 +2,7 @@ Imports AlreTor
 
 Namespace MemberTopology
 ''' <summary>
-''' Written for this build (MainWindow.InsulatorChain.vb CalculateClearanceAngles calls it; no file defined it): the
+''' MainWindow.InsulatorChain.vb CalculateClearanceAngles calls it: the
 ''' body node an arm's clearance line aims at, and the projection the arm lacks when that line is
 ''' steeper than the last rigid-string angle allows.
 ''' </summary>
@@ -41,7 +41,7 @@ Friend NotInheritable Class SlopeSolver
 End Class
 
 ''' <summary>
-''' Written for this build (MainWindow.OutputProcess.vb shows it when the output program fails): the text of a
+''' MainWindow.OutputProcess.vb shows it when the output program fails: the text of a
 ''' failed run for the user.
 ''' </summary>
 Friend NotInheritable Class ErrorMessages

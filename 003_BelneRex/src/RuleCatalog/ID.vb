@@ -1,5 +1,5 @@
 Namespace RuleCatalog
-''' <summary>Hidden string table read by IfcClasses.vb: no text (see BUILD.md).</summary>
+''' <summary>Hidden string table read by IfcClasses.vb: no text (see the README).</summary>
 Friend NotInheritable Class ID
     Private Sub New()
     End Sub

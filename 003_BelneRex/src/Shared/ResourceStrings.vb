@@ -1,7 +1,7 @@
 Namespace Resources2
 ''' <summary>
 ''' The part's string table. Members with scrambled names are hidden strings: they give String.Empty
-''' (see BUILD.md). Members with readable names hold plain values worked out from their names and callers.
+''' (see the README). Members with readable names hold plain values worked out from their names and callers.
 ''' Names that differ only in letter case are one member in Visual Basic.
 ''' </summary>
 Friend NotInheritable Class ResourceStrings

@@ -2661,7 +2661,7 @@ Namespace My.Resources
 End Namespace
 
 Namespace ProgramFunctions.My.Resources
-    ''' <summary>Hidden strings read under this older resource name: no text (see BUILD.md).</summary>
+    ''' <summary>Hidden strings read under this older resource name: no text (see the README).</summary>
     Friend Module HiddenResources
         Friend ReadOnly Property awAnima() As String
             Get
