@@ -411,11 +411,11 @@ Partial Public Class MainWindow
         ' No events allowed during the initial screen load. Specified controls will have their code activated on every form load. 
     End Sub
 
-    Private Sub PanelTextBoxGotFocus(ba As Object, bb As RoutedEventArgs)
+    Private Sub PanelTextBoxGotFocus(sender As Object, e As RoutedEventArgs)
         Dim bDataGrid As DataGrid
 
-        Dim SendingTextBox As TextBox = TryCast(ba, TextBox)
-        DirectCast(System.Windows.Application.Current, BelneRex.Application).TextBox_SelectAll(SendingTextBox, bb)
+        Dim SendingTextBox As TextBox = TryCast(sender, TextBox)
+        DirectCast(System.Windows.Application.Current, BelneRex.Application).TextBox_SelectAll(SendingTextBox, e)
 
         Dim PanelHeightCellGrid As MainViewModel.PanelGrid = TryCast(SendingTextBox?.DataContext, MainViewModel.PanelGrid)
         If PanelHeightCellGrid Is Nothing Then Exit Sub
@@ -431,9 +431,9 @@ Partial Public Class MainWindow
         ' Rectangular panels do not use the height, wind load level or panel type cells, so those
         ' cells are disabled.
         If CurrentList.PanelType = "Rectangular" Then
-            For Each bb1 As UIElement In PanelStackContainer.Children
-                Dim bb2 As Expander = TryCast(bb1, Expander)
-                bDataGrid = TryCast(bb2?.Content, DataGrid)
+            For Each child As UIElement In PanelStackContainer.Children
+                Dim panelExpander As Expander = TryCast(child, Expander)
+                bDataGrid = TryCast(panelExpander?.Content, DataGrid)
 
                 ' Grid names use the 1-based row. For example, Row 1 matches "PGrid2".
                 If bDataGrid IsNot Nothing AndAlso bDataGrid.Name = My.Resources.L_PanelGrid & CStr(Row + 1) Then

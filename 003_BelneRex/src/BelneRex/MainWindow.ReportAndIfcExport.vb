@@ -9,10 +9,10 @@ Namespace BelneRex
 Partial Public Class MainWindow
     Inherits RibbonWindow
 
-    Private Sub WriteMemberReport(ByVal ba As Object, ByVal bb As DoWorkEventArgs)
+    Private Sub WriteMemberReport(ByVal sender As Object, ByVal e As DoWorkEventArgs)
         Try
             ' The argument is the report path. False means any existing file is overwritten.
-            Using writer As New StreamWriter(CStr(bb.Argument), False)
+            Using writer As New StreamWriter(CStr(e.Argument), False)
                 Dim layerList = Resources2.ResourceStrings.LayerListPrefix()
 
                 For Each className As String In MemColorList.Keys
@@ -62,21 +62,21 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
-    Private Sub ExportIfcInBackground(ByVal ba As Object, ByVal bb As DoWorkEventArgs)
+    Private Sub ExportIfcInBackground(ByVal sender As Object, ByVal e As DoWorkEventArgs)
         Try
             ' The argument is an array holding the target file name first and the schema version
             ' second.
-            Dim fileName As String = CStr(bb.Argument(0))
-            Dim schema = CType(bb.Argument(1), XbimSchemaVersion)
+            Dim fileName As String = CStr(e.Argument(0))
+            Dim schema = CType(e.Argument(1), XbimSchemaVersion)
             Dim exporter = New TG_IFCExport With {.Author = UserName, .Organization = CompanyName, .AppVersion = AppGlobals.ViewModel.AppVersion, .IFCSchema = schema, .MemColorList = MemColorList}
             exporter.ExportMembers(fileName, AppGlobals.ViewModel.TowerIFCMembers.ToList())
-            bb.Result = fileName
+            e.Result = fileName
         Catch ex As Exception
             AppGlobals.LoggerFor(Resources2.ResourceStrings.IfcExportLoggerName()).Error(ex, ex.Message)
             MsgBox(ex.Message, MsgBoxStyle.Critical, Resources2.ResourceStrings.ErrorCaption())
             ' The result is the file name on success and False on failure, so the completed
             ' handler has to check its type.
-            bb.Result = False
+            e.Result = False
         End Try
     End Sub
 End Class

@@ -80,35 +80,35 @@ Partial Public Class MainWindow
         ''' first. For example, LastColumn 10 and RowCount 2 compare against row 12 of the circuit
         ''' column.
         ''' </summary>
-        Friend Function MatchCircuitA(ByVal ba As AlreTor.Pat_Arm.Circuit) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnA() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchCircuitA(ByVal circuit As AlreTor.Pat_Arm.Circuit) As Boolean
+            Return circuit.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnA() & CStr(LastColumn + RowCount)).Value2
         End Function
-        Friend Function MatchCircuitB(ByVal ba As AlreTor.Pat_Arm.Circuit) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnB() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchCircuitB(ByVal circuit As AlreTor.Pat_Arm.Circuit) As Boolean
+            Return circuit.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnB() & CStr(LastColumn + RowCount)).Value2
         End Function
         ''' <summary>
         ''' This uses the same row rule as MatchCircuitA, but reads the first clearance column.
         ''' </summary>
-        Friend Function MatchClearanceA(ByVal ba As AlreTor.Pat_Arm.Clearance) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnA() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchClearanceA(ByVal clearance As AlreTor.Pat_Arm.Clearance) As Boolean
+            Return clearance.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnA() & CStr(LastColumn + RowCount)).Value2
         End Function
-        Friend Function MatchCircuitC(ByVal ba As AlreTor.Pat_Arm.Circuit) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnC() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchCircuitC(ByVal circuit As AlreTor.Pat_Arm.Circuit) As Boolean
+            Return circuit.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnC() & CStr(LastColumn + RowCount)).Value2
         End Function
-        Friend Function MatchClearanceB(ByVal ba As AlreTor.Pat_Arm.Clearance) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnB() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchClearanceB(ByVal clearance As AlreTor.Pat_Arm.Clearance) As Boolean
+            Return clearance.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnB() & CStr(LastColumn + RowCount)).Value2
         End Function
-        Friend Function MatchCircuitD(ByVal ba As AlreTor.Pat_Arm.Circuit) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnD() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchCircuitD(ByVal circuit As AlreTor.Pat_Arm.Circuit) As Boolean
+            Return circuit.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnD() & CStr(LastColumn + RowCount)).Value2
         End Function
-        Friend Function MatchClearanceC(ByVal ba As AlreTor.Pat_Arm.Clearance) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnC() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchClearanceC(ByVal clearance As AlreTor.Pat_Arm.Clearance) As Boolean
+            Return clearance.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnC() & CStr(LastColumn + RowCount)).Value2
         End Function
-        Friend Function MatchCircuitE(ByVal ba As AlreTor.Pat_Arm.Circuit) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnE() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchCircuitE(ByVal circuit As AlreTor.Pat_Arm.Circuit) As Boolean
+            Return circuit.ID = PrimarySheet.Range(Resources2.ResourceStrings.CircuitColumnE() & CStr(LastColumn + RowCount)).Value2
         End Function
-        Friend Function MatchClearanceD(ByVal ba As AlreTor.Pat_Arm.Clearance) As Boolean
-            Return ba.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnD() & CStr(LastColumn + RowCount)).Value2
+        Friend Function MatchClearanceD(ByVal clearance As AlreTor.Pat_Arm.Clearance) As Boolean
+            Return clearance.ID = PrimarySheet.Range(Resources2.ResourceStrings.ClearanceColumnD() & CStr(LastColumn + RowCount)).Value2
         End Function
         ''' <summary>
         ''' The index comes from the LastRow field, which after ImportSlopes finishes holds nSlopes
