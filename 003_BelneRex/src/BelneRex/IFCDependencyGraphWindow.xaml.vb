@@ -157,10 +157,9 @@ Partial Public Class IFCDependencyGraphWindow
 			_Cards.Add(ifcDependencyExpansionNode3.Id, button)
 			GraphCanvas.Children.Add(button)
 		Next
-		' These literals are card width plus margin. Keep them in step with _CardWidth and
-		' _CardHeight.
-		GraphCanvas.Width = _Positions.Values.Max(Function(ByVal c) c.X) + 220.0 + 24.0
-		GraphCanvas.Height = _Positions.Values.Max(Function(ByVal c) c.Y) + 112.0 + 24.0
+		' The canvas reaches one card and a 24 px margin past the farthest card.
+		GraphCanvas.Width = _Positions.Values.Max(Function(ByVal c) c.X) + _CardWidth + 24.0
+		GraphCanvas.Height = _Positions.Values.Max(Function(ByVal c) c.Y) + _CardHeight + 24.0
 		NavigationStatusText.Text = If(_VisibleIds Is Nothing, String.Format(AllMembersStatusFormat, _Nodes.Count), String.Format(FilteredMembersStatusFormat, _Positions.Count, _Nodes.Count))
 	End Sub
 

@@ -33,9 +33,8 @@ Partial Public Class MainWindow
                             MemberTopology.AppGlobals.ViewModel.UseCustomDimensions, MemberTopology.AppGlobals.ViewModel.ColoredDwg, MemberTopology.AppGlobals.ViewModel.ViewColumns, isOptiTower, isOptiTower OrElse MemberTopology.AppGlobals.ViewModel.IncludeUniqueAngleGroups,
                             isOptiTower OrElse MemberTopology.AppGlobals.ViewModel.CreateCommonNode, MemberTopology.AppGlobals.ViewModel.SortAngleGroups, MemberTopology.AppGlobals.ViewModel.DesignMembers, MemberTopology.AppGlobals.ViewModel.Create2DScr, MemberTopology.AppGlobals.ViewModel.Create3DScr, MemberTopology.AppGlobals.ViewModel.Create2DDxf, MemberTopology.AppGlobals.ViewModel.Create3DDxf,
                             MemberTopology.AppGlobals.ViewModel.CreateIndividualTowFiles)
-            Dim info As ProcessStartInfo = startInfo
             Using proc As New Process()
-                proc.StartInfo = info
+                proc.StartInfo = startInfo
                 proc.EnableRaisingEvents = True
                 AddHandler proc.OutputDataReceived, AddressOf DelegateCache.Instance.AppendOutputLine
                 AddHandler proc.ErrorDataReceived, AddressOf capture.OnOutputReceived

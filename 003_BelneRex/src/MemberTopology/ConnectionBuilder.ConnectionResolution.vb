@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
                 End If
                 ' A difference of 0.0005 or less counts as no movement. Any one lane moving is
                 ' enough to make the plan a move.
-                If Math.Abs(offset - currentOffset) > 0.0005D Then
+                If Math.Abs(offset - currentOffset) > OffsetTolerance Then
                     moved = True
                 End If
                 views.Add(view)

@@ -200,7 +200,7 @@ Partial Friend NotInheritable Class ConnectionBuilder
 
                 ' The move is applied only when the requested offset differs from the current
                 ' signed offset by more than 0.0005 mm. Otherwise the lane changes nothing.
-                If Math.Abs(plan.ConnectionOffsetMillimeters - GetSignedOffset(joint, entry, GetPortPoint(participants(0), lane.ParticipantPorts(0)))) > 0.0005D Then
+                If Math.Abs(plan.ConnectionOffsetMillimeters - GetSignedOffset(joint, entry, GetPortPoint(participants(0), lane.ParticipantPorts(0)))) > OffsetTolerance Then
                     Dim textKey = FormatPair(plan.OperationGroupID, joint.BasisID)
                     Dim connectionHash = ComputeConnectionHash(plan, lane, joint)
                     Dim storedHash As String = Nothing

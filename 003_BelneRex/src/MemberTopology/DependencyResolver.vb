@@ -213,7 +213,7 @@ Friend NotInheritable Class DependencyResolver
 
             ' Словарь состояний неперемещаемых элементов до перемещения
             Dim currentAndSavedMovedDict As IReadOnlyDictionary(Of AlreTor.Pat_IFC_Member, MemberSnapshot) = lstActulaMembers _
-                .ToDictionary(Function(q) q, Function(q) MemberSnapshot.CreateForUi(q, 0.000001D), IdentityComparer(Of AlreTor.Pat_IFC_Member).Instance)
+                .ToDictionary(Function(q) q, Function(q) MemberSnapshot.CreateForUi(q, MemberSnapshot.DefaultTolerance), IdentityComparer(Of AlreTor.Pat_IFC_Member).Instance)
 
             ' The callback may change only the members passed to it. Both checks below compare
             ' every other member before and after this call, and any difference aborts the
@@ -233,7 +233,7 @@ Friend NotInheritable Class DependencyResolver
 
                 ' This is a second, finer check using the 0.000001 snapshot tolerance. A member
                 ' counts as disturbed if either the coarse signature or the snapshot differs.
-                If Not currentAndSavedMovedDict(actualMember).Equals(MemberSnapshot.CreateForUi(actualMember, 0.000001D)) Then
+                If Not currentAndSavedMovedDict(actualMember).Equals(MemberSnapshot.CreateForUi(actualMember, MemberSnapshot.DefaultTolerance)) Then
                     ProcessedMembers.Add(actualMember)
                 End If
 
@@ -261,7 +261,7 @@ Friend NotInheritable Class DependencyResolver
 
                 VisitedMembers.Add(movedElement)
 
-                Dim currentSnapshot As MemberSnapshot = MemberSnapshot.CreateForUi(movedElement, 0.000001D)
+                Dim currentSnapshot As MemberSnapshot = MemberSnapshot.CreateForUi(movedElement, MemberSnapshot.DefaultTolerance)
 
                 ' CurrentValues starts from InitialValues, so on a member's first move this
                 ' compares it with its initial snapshot.

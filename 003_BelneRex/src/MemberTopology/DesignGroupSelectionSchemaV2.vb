@@ -28,7 +28,7 @@ Namespace MemberTopology
         End Property
 
         Friend Shared Function Create(ByVal membersOrdered As IEnumerable(Of Pat_IFC_Member),
-                                      Optional ByVal _CoordinateTolerance As Decimal = 0.000001D) As MemberSignatureSet
+                                      Optional ByVal _CoordinateTolerance As Decimal = MemberSnapshot.DefaultTolerance) As MemberSignatureSet
             If membersOrdered Is Nothing Then
                 Throw New ArgumentNullException("membersOrdered")
             End If

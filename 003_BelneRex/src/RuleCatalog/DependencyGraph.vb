@@ -325,7 +325,7 @@ Namespace RuleCatalog
             For Each orderedMember As Pat_IFC_Member In orderedMembersCopy
                 ' Signatures are captured once, here, against the accepted members. Later edits to
                 ' those members do not change them.
-                dependencySignatures.Add(orderedMember, MemberSnapshot.CreateForUi(orderedMember, 0.000001D))
+                dependencySignatures.Add(orderedMember, MemberSnapshot.CreateForUi(orderedMember, MemberSnapshot.DefaultTolerance))
             Next
 
             _acceptedDependencySignatures = New System.Collections.ObjectModel.ReadOnlyDictionary(Of Pat_IFC_Member, MemberSnapshot)(dependencySignatures)
