@@ -5,7 +5,7 @@ Namespace Global.App
 
 ''' <summary>
 ''' The run options of the output program and the counters and lists that carry from one tower
-''' combination to the next (missing from the first commit; members as the Tower code uses them).
+''' combination to the next.
 ''' The options that Geometry.Main reads are taken from it; ReadArgs takes those that BelneRex
 ''' passes after the first thirteen arguments, the rest start off.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The text file writer of the member, drawing and script files (missing from the first commit):
+''' The text file writer of the member, drawing and script files:
 ''' WriteLine writes a line, Append writes text as it is (a script piece that carries its own line
 ''' ends), Close flushes and closes the file.
 ''' </summary>

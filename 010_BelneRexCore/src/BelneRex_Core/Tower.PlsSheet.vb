@@ -2,7 +2,7 @@ Imports ClosedXML.Excel
 Imports DecimalPoints
 Imports Resources
 
-' Members of Tower that its code calls and the first commit does not hold (issue 6).
+' Members of Tower that its code calls.
 Namespace BelneRex_Core
 Partial Public Class Tower
 

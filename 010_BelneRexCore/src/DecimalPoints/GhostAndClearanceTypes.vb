@@ -1,8 +1,7 @@
 Imports AlreTor
 
 ' Types that the ghost-node resolver (AliasResolver), the clearance drawing (DrawingWriter,
-' ArmDrawing) and the Tower code use and the first commit does not hold; members as their callers
-' use them.
+' ArmDrawing) and the Tower code use.
 Namespace DecimalPoints
 
 ''' <summary>
