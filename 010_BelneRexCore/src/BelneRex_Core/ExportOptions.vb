@@ -20,7 +20,7 @@ Public NotInheritable Class ExportOptions
     Public Shared OV As Boolean
 
     ' ---- Options of the tower output ----
-    Public Shared ReadOnly Property OO As Boolean
+    Public Shared ReadOnly Property WithoutRed As Boolean
         Get
             Return Geometry.WithoutRed
         End Get
@@ -52,7 +52,7 @@ Public NotInheritable Class ExportOptions
     End Property
 
     ''' <summary>The number of tower combinations of the run: with one, every run writes its .tow file.</summary>
-    Public Shared ReadOnly Property Ol As Integer
+    Public Shared ReadOnly Property TowerCombCount As Integer
         Get
             Return Geometry.GlobalTowerCombCount
         End Get

@@ -255,15 +255,15 @@ Partial Public Class Tower
                 GlobalProperties.G_CommonDiaphragmStatus = GlobalProperties.AddStatus.Done
             End If
             RunTimedStep(StringTable.GetText54(), AddressOf FillReport)
-            If ExportOptions.OO Then
-                RunTimedStep(StringTable.GetText55(), AddressOf O)
+            If ExportOptions.WithoutRed Then
+                RunTimedStep(StringTable.GetText55(), AddressOf WritePrimarySheet)
             End If
             RunTimedStep(StringTable.GetText56(), AddressOf FillOutputSheet)
             RunTimedStep(StringTable.GetText57(), AddressOf WriteReport2)
             RunTimedStep(StringTable.GetText58(), AddressOf FillPanelSheet)
             RunTimedStep(StringTable.GetText59(), AddressOf WritePanelReport)
             RunTimedStep(StringTable.GetText60(), AddressOf WriteReport)
-            If FileCleanup.IsEligible(IsOptiTower, ExportOptions.OV, ExportOptions.Ol, PLSData.TowerCombID) Then
+            If FileCleanup.IsEligible(IsOptiTower, ExportOptions.OV, ExportOptions.TowerCombCount, PLSData.TowerCombID) Then
                 ' The material column is checked only for the first combination, and before the
                 ' tower file is written.
                 If PLSData.TowerCombID <= 1 Then
@@ -393,7 +393,7 @@ Partial Public Class Tower
             ' _leftArmSheet is deleted before saving so it is not written to the file.
             _leftArmSheet.Delete()
         End If
-        If Not ExportOptions.OO AndAlso PrimarySheet IsNot Nothing Then
+        If Not ExportOptions.WithoutRed AndAlso PrimarySheet IsNot Nothing Then
             PrimarySheet.Delete()
         End If
         MainSheet.Cell(1, 1).SetActive(True)

@@ -168,7 +168,7 @@ Partial Public Class Tower
     End Sub
 
     Private Sub BuildPanelGeometry(whatPanel As Panel, Optional mirror As String = "")
-        whatPanel.WithoutRed = ExportOptions.OO
+        whatPanel.WithoutRed = ExportOptions.WithoutRed
         ' CreateGeometry gets True for the GetText223 and GetText235 cases. The coordinate flips
         ' below apply only to GetText184 (x) and GetText235 (y).
         whatPanel.CreateGeometry(LibraryPath, mirror = StringTable.GetText223() Or mirror = StringTable.GetText235())
@@ -292,7 +292,7 @@ Partial Public Class Tower
         Dim ArmPanel As New Pat_Panel
         ArmPanel.CreateGeometry(Arm1.PanelPattern, LibraryPath, ArmX, ArmY, LegX,
                         LegY, ArmZ, LegZ, 0, 0, 0, 0, 0, False,
-                        CStr(0), 0, CStr(0), 0, 0, 0, 0, StringTable.GetText0(), 0, 0, 0, 0, Arm1, ExportOptions.OO, Arm1.IsAuxilary)
+                        CStr(0), 0, CStr(0), 0, 0, 0, 0, StringTable.GetText0(), 0, 0, 0, 0, Arm1, ExportOptions.WithoutRed, Arm1.IsAuxilary)
         ' The panel type, views and node lists are replaced with the arm panel's. Members,
         ' AllMembers, AllSubMembers and IFC_Members are appended to whatever Arm1 already holds.
         Arm1.PanelType = DirectCast(ArmPanel, PanelsInfo).PanelType

@@ -118,10 +118,10 @@ Namespace BelneRex_Core
                         ' symmetric member gives 2 * 2 = 4.
                         _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor
                         _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.Members(memberIndex).Length3D
-                        ' With OO on, rows whose class equals GetText363 take columns 7 to 9 from
+                        ' With WithoutRed on, rows whose class equals GetText363 take columns 7 to 9 from
                         ' PrimarySheet up to PrimaryLastRow. All other rows read SecondarySheet at
                         ' SecondaryRow, and their column 9 formula also refers to MainSheet.
-                        If ExportOptions.OO And currentPanel.Members(memberIndex).MClass = StringTable.GetText363() Then
+                        If ExportOptions.WithoutRed And currentPanel.Members(memberIndex).MClass = StringTable.GetText363() Then
                             _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                             _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                             _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -204,7 +204,7 @@ Namespace BelneRex_Core
                             ' rows together still count 1.
                             _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / If(currentPanel.LeftIP.SameIP, 2, 1)
                             _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.LeftIP.Members(memberIndex).Length3D
-                            If ExportOptions.OO And currentPanel.LeftIP.Members(memberIndex).MClass = StringTable.GetText363() Then
+                            If ExportOptions.WithoutRed And currentPanel.LeftIP.Members(memberIndex).MClass = StringTable.GetText363() Then
                                 _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                 _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                 _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -270,7 +270,7 @@ Namespace BelneRex_Core
                                 _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / 2
                                 _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.LeftIP.Members(memberIndex).Length3D
                             End If
-                            If ExportOptions.OO And currentPanel.RightIP.Members(memberIndex).MClass = StringTable.GetText363() Then
+                            If ExportOptions.WithoutRed And currentPanel.RightIP.Members(memberIndex).MClass = StringTable.GetText363() Then
                                 _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                 _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                 _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -397,7 +397,7 @@ Namespace BelneRex_Core
                             ' supply the other half from these same members.
                             _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / If(currentPanel.LeftArm.SameArm, 2, 1)
                             _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.LeftArm.Members(memberIndex).Length3D
-                            If ExportOptions.OO And currentPanel.LeftArm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                            If ExportOptions.WithoutRed And currentPanel.LeftArm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                 _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                 _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                 _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -454,7 +454,7 @@ Namespace BelneRex_Core
                                 ' right arm insulator rows supply the other half.
                                 _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / If(currentPanel.LeftIP_Arm.SameIP_Arm, 2, 1)
                                 _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.LeftIP_Arm.Members(memberIndex).Length3D
-                                If ExportOptions.OO And currentPanel.LeftIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                                If ExportOptions.WithoutRed And currentPanel.LeftIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                     _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                     _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                     _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -550,7 +550,7 @@ Namespace BelneRex_Core
                                 _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / 2
                                 _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.LeftArm.Members(memberIndex).Length3D
                             End If
-                            If ExportOptions.OO And currentPanel.RightArm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                            If ExportOptions.WithoutRed And currentPanel.RightArm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                 _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                 _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                 _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -611,7 +611,7 @@ Namespace BelneRex_Core
                                     _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / 2
                                     _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.LeftIP_Arm.Members(memberIndex).Length3D
                                 End If
-                                If ExportOptions.OO And currentPanel.RightIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                                If ExportOptions.WithoutRed And currentPanel.RightIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                     _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                     _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                     _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -723,7 +723,7 @@ Namespace BelneRex_Core
                             ' half from the back members.
                             _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / If(currentPanel.BackArm.SameArm, 2, 1)
                             _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.BackArm.Members(memberIndex).Length3D
-                            If ExportOptions.OO And currentPanel.BackArm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                            If ExportOptions.WithoutRed And currentPanel.BackArm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                 _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                 _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                 _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -780,7 +780,7 @@ Namespace BelneRex_Core
                                 ' insulator rows add the other half.
                                 _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / If(currentPanel.BackIP_Arm.SameIP_Arm, 2, 1)
                                 _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.BackIP_Arm.Members(memberIndex).Length3D
-                                If ExportOptions.OO And currentPanel.BackIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                                If ExportOptions.WithoutRed And currentPanel.BackIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                     _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                     _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                     _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -870,7 +870,7 @@ Namespace BelneRex_Core
                                 _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / 2
                                 _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.BackArm.Members(memberIndex).Length3D
                             End If
-                            If ExportOptions.OO And currentPanel.FrontArm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                            If ExportOptions.WithoutRed And currentPanel.FrontArm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                 _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                 _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                 _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()
@@ -931,7 +931,7 @@ Namespace BelneRex_Core
                                     _platformDetailSheet.Cell(currentRow, 5).Value = multiplier * symmetryFactor / 2
                                     _platformDetailSheet.Cell(currentRow, 6).Value = currentPanel.BackIP_Arm.Members(memberIndex).Length3D
                                 End If
-                                If ExportOptions.OO And currentPanel.FrontIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
+                                If ExportOptions.WithoutRed And currentPanel.FrontIP_Arm.Members(memberIndex).MClass = StringTable.GetText363() Then
                                     _platformDetailSheet.Cell(currentRow, 7).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText593()
                                     _platformDetailSheet.Cell(currentRow, 8).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText594()
                                     _platformDetailSheet.Cell(currentRow, 9).FormulaA1 = StringTable.CachedText590() & currentRow & StringTable.CachedText591() & PrimarySheet.Name & StringTable.CachedText592() & PrimaryLastRow & StringTable.CachedText595()

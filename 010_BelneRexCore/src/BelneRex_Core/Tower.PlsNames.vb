@@ -168,7 +168,7 @@ Namespace BelneRex_Core
                     If lhsPanel.Members(i).IsContinuosGroup = False Then
                         ' This skip comes after the names were copied, so skipped members keep
                         ' their new names but get no row and add nothing to the class counters.
-                        If (ExportOptions.OO = True) And (currentAction.MClass = StringTable.GetText363()) Then Continue For
+                        If (ExportOptions.WithoutRed = True) And (currentAction.MClass = StringTable.GetText363()) Then Continue For
 
                         kl_r_Sheet.GetCell(angleRow, 1).FormulaA1 = currentAction.GroupNameFormula
                         kl_r_Sheet.GetCell(angleRow, 2).FormulaA1 = currentAction.GroupDesc

@@ -99,7 +99,7 @@ Partial Public Class Tower
     ''' option is on: the same header and rows as the connection list, under the primary class
     ''' name. SecondaryRow keeps the connection list's value.
     ''' </summary>
-    Private Sub O()
+    Private Sub WritePrimarySheet()
         If PrimarySheet Is Nothing Then Return
         Dim connectionRows As Integer = SecondaryRow
         WriteSheetHeaderAndRows(PrimarySheet, StringTable.GetText363())
