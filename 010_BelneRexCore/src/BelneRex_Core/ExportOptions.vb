@@ -5,7 +5,7 @@ Namespace Global.App
 
 ''' <summary>
 ''' The run options of the output program and the counters and lists that carry from one tower
-''' combination to the next (missing from the first commit; members as the Tower code uses them).
+''' combination to the next.
 ''' The options that Geometry.Main reads are taken from it; ReadArgs takes those that BelneRex
 ''' passes after the first thirteen arguments, the rest start off.
 ''' </summary>
@@ -20,7 +20,7 @@ Public NotInheritable Class ExportOptions
     Public Shared OV As Boolean
 
     ' ---- Options of the tower output ----
-    Public Shared ReadOnly Property OO As Boolean
+    Public Shared ReadOnly Property WithoutRed As Boolean
         Get
             Return Geometry.WithoutRed
         End Get
@@ -52,7 +52,7 @@ Public NotInheritable Class ExportOptions
     End Property
 
     ''' <summary>The number of tower combinations of the run: with one, every run writes its .tow file.</summary>
-    Public Shared ReadOnly Property Ol As Integer
+    Public Shared ReadOnly Property TowerCombCount As Integer
         Get
             Return Geometry.GlobalTowerCombCount
         End Get
