@@ -1297,7 +1297,7 @@ Partial Public Class Pat_IFC_Member
     End Sub
 #End Region
 
-#Region "Used by the helper classes of Pat_IFC_Member.18"
+#Region "Used by the helper classes of Pat_IFC_Member.Closures"
     Private Shared Function GetPanelIDSortKey(ByVal panelID As String) As String
         Return GetNumberSuffixSortKey(panelID)
     End Function
