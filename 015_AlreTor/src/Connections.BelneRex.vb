@@ -1,4 +1,4 @@
-' Names of the member connections that BelneRex's connection builder (003) reads and no file defines.
+' Names of the member connections that BelneRex's connection builder (003) reads.
 
 Partial Public Class IFCMemConnect
     ''' <summary>The connected member as BelneRex names it: its panel (node) and its member number (beam).</summary>

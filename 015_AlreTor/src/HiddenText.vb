@@ -1,4 +1,4 @@
-' Names of the hidden text table that the code reads and no file defines. Their text is hidden,
+' Names of the hidden text table that the code reads. Their text is hidden,
 ' so each gives no text.
 Friend Module HiddenText
     Public ReadOnly Property dH As String

@@ -1,4 +1,4 @@
-' One straight piece of an IFC member (no file of the first commit defines it; written from its callers).
+' One straight piece of an IFC member.
 Imports System.Windows.Media.Media3D
 
 ''' <summary>

@@ -1,4 +1,4 @@
-' Types the model's files use and no file of the first commit defines, written from their callers.
+' Types the model's files use.
 Imports System.Windows.Media.Media3D
 
 ''' <summary>

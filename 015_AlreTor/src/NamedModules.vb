@@ -1,5 +1,5 @@
-' Named constant classes and small helpers that the model's files reach by name and no file of the
-' first commit defines. Values are worked out from the names and from what the callers do with them.
+' Named constant classes and small helpers that the model's files reach by name.
+' Values are worked out from the names and from what the callers do with them.
 Imports System.Windows.Media.Media3D
 
 ''' <summary>

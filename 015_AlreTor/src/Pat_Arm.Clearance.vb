@@ -1,4 +1,4 @@
-' Members of Pat_Arm.Clearance that the output program (010) reads and no file defines.
+' Members of Pat_Arm.Clearance that the output program (010) reads.
 Partial Public Class Pat_Arm
     Partial Public Class Clearance
         ''' <summary>A tapped clearance is left out of the string and insulator sheets (010 Tower.7).</summary>

@@ -1,9 +1,9 @@
-' Constants of the model that its files use by name and no file of the first commit defines.
+' Constants of the model that its files use by name.
 ' Each value is worked out from its name and its callers: codes such as panel types, surfaces and
 ' node names take their own name as text; separators, operators and message formats take the text
 ' their callers split on or fill.
-' A class, not a module: other parts reach the names as Pat_Common.X only (a module put them in scope
-' unqualified and captured the callers' local names); AlreTor imports the class in its .vbproj.
+' A class, not a module: other parts reach the names as Pat_Common.X only (a module would put them in scope
+' unqualified and capture the callers' local names); AlreTor imports the class in its .vbproj.
 Public NotInheritable Class Pat_Common
     Public Const _240 As String = "240"
     Public Const _A As String = ""

@@ -1,7 +1,6 @@
-' Members of Pat_IFC_Member that BelneRex (003: MemberTopology, RuleCatalog, the IFC viewer) calls
-' and no file defines. The short names (A, B, C, F, G) are the class's scrambled aliases: each hands
-' over to the named member that does the work; the list helpers of the viewer are written from
-' their callers.
+' Members of Pat_IFC_Member that BelneRex (003: MemberTopology, RuleCatalog, the IFC viewer) calls.
+' The short names (A, B, C, F, G) are the class's scrambled aliases: each hands
+' over to the named member that does the work.
 Imports System.Windows.Media.Media3D
 
 Partial Public Class Pat_IFC_Member

@@ -1,6 +1,6 @@
-' Members of Pat_IFC_Member that its files call and no file of the first commit defines. Where a
-' member stands under another name in the class, the missing name hands over to it; the rest is
-' written from what the callers expect.
+' Members of Pat_IFC_Member that its files call. Where a
+' member stands under another name in the class, the called name hands over to it; the rest does
+' what the callers expect.
 Imports System.Collections.ObjectModel
 Imports System.Windows.Media.Media3D
 

@@ -1,4 +1,4 @@
-' Fields and steps of Pat_Panel that its files use and no file of the first commit defines.
+' Fields and steps of Pat_Panel that its files use.
 
 Partial Public Class Pat_Panel
     ' The three nodes of the inclined three-point peak plane and the nodes picked for it.

@@ -1,4 +1,4 @@
-' Connection records for the Syleza host (no file of the first commit defines them; written from their callers).
+' Connection records for the Syleza host.
 
 ''' <summary>
 ''' A named connection; its field values are text as the host takes them.

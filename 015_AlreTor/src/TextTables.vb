@@ -1,4 +1,4 @@
-' Text tables the model reads by name and no file of the first commit defines.
+' Text tables the model reads by name.
 
 ''' <summary>
 ''' Placeholder names of nodes, panel types, surfaces and affixes. The names say nothing of the text

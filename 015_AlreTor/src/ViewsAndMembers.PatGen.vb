@@ -1,4 +1,4 @@
-' Members of Pat_View and Pat_Member that PatGen (004) reads and no file defines.
+' Members of Pat_View and Pat_Member that PatGen (004) reads.
 
 ''' <summary>Whether a view is a framing view: its nodes may not be deleted (004 MainPWindow.2).</summary>
 Public Enum FramingMemberEnum

@@ -1,4 +1,4 @@
-' Members the BelneRex main window (003 windows) reads on model types and no file defines. Plain state
+' Members the BelneRex main window (003 windows) reads on model types. Plain state
 ' unless noted: nothing in the model sets them, the window code reads and sets them.
 
 Partial Public Class Pat_Node

@@ -1,4 +1,4 @@
-' Members of the hidden text table that the code calls and no file defines (hd.ij, also reached as
+' Members of the hidden text table that the code calls (hd.ij, also reached as
 ' Bkend, erS and strings). The table's text is hidden, so each gives no text.
 Namespace Global.hd
 Partial Friend Class ij
