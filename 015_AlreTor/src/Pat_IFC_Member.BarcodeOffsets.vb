@@ -7,8 +7,8 @@ Imports BOC = BaseOperationContract
 Partial Public Class Pat_IFC_Member
     Inherits Pat_Member
 
-    Private Dr As Boolean
-    Private DS As Boolean
+    Private StartNodeProgression As Boolean
+    Private EndNodeProgression As Boolean
     ''' <summary>
     ''' Compared against squared lengths, so any vector shorter than about 1e-6 is treated as zero.
     ''' </summary>
@@ -328,12 +328,12 @@ Partial Public Class Pat_IFC_Member
         'Records which side of this member progresses through the given common node.
         If TryGetMemberSideAtCommonNode(CommonNode, VB_IsStartSide) = False Then Return
 
-        ' Dr records the start side and DS the end side. A node that touches neither end records
-        ' nothing.
+        ' StartNodeProgression records the start side and EndNodeProgression the end side. A node
+        ' that touches neither end records nothing.
         If VB_IsStartSide = True Then
-            Dr = True
+            StartNodeProgression = True
         Else
-            DS = True
+            EndNodeProgression = True
         End If
 
     End Sub
@@ -345,7 +345,7 @@ Partial Public Class Pat_IFC_Member
         'Returns True only when this member really progresses through "CommonNode".
         If TryGetMemberSideAtCommonNode(CommonNode, VB_IsStartSide) = False Then Return False
 
-        Return If(VB_IsStartSide = True, Dr, DS)
+        Return If(VB_IsStartSide = True, StartNodeProgression, EndNodeProgression)
 
     End Function
 

@@ -218,10 +218,10 @@ Partial Public Class Pat_IFC_Member
             Return result
         End If
 
-        ' Any side value other than hd.ij.ea() selects the end node, end connections and DQ.
+        ' Any side value other than hd.ij.ea() selects the end node, end connections and EndConnectedMember.
         Dim sideNode As Pat_Node = If(side = hd.ij.ea(), PG_StartNode, PG_EndNode)
         Dim connections As List(Of IFCMemConnect) = If(side = hd.ij.ea(), StartIFCMemConnect, EndIFCMemConnect)
-        Dim adjacentMember As Pat_IFC_Member = If(side = hd.ij.ea(), Dp, DQ)
+        Dim adjacentMember As Pat_IFC_Member = If(side = hd.ij.ea(), StartConnectedMember, EndConnectedMember)
 
         ' Every early return hands back a default ThicknessOffsetResult, with no source
         ' members and zero values.

@@ -6,11 +6,11 @@ Partial Public Class Pat_IFC_Member
     Implements IDisposable
     Implements INotifyPropertyChanged
 
-    Private Dk As Point3
-    Private DL As Point3
+    Private StartPointAfterOffsets As Point3
+    Private EndPointAfterOffsets As Point3
 
-    Private Dp As Pat_IFC_Member
-    Private DQ As Pat_IFC_Member
+    Private StartConnectedMember As Pat_IFC_Member
+    Private EndConnectedMember As Pat_IFC_Member
 
 
     Private dn As ht
@@ -168,28 +168,28 @@ Partial Public Class Pat_IFC_Member
 
         If _memberResolver IsNot Nothing Then
 
-            Dp = Nothing
-            DQ = Nothing
+            StartConnectedMember = Nothing
+            EndConnectedMember = Nothing
 
-            Dim vQ As Boolean = False
+            Dim anyLinked As Boolean = False
 
-            Dim vQ1 As Pat_IFC_Member = _memberResolver.Invoke(PrimStartConnBeamID)
-            If vQ1 IsNot Nothing AndAlso Not ReferenceEquals(vQ1, Me) AndAlso
-               ResolveConnectionOrientation(vQ1, PG_StartNode, PG_StartNode, True) Then
+            Dim startMember As Pat_IFC_Member = _memberResolver.Invoke(PrimStartConnBeamID)
+            If startMember IsNot Nothing AndAlso Not ReferenceEquals(startMember, Me) AndAlso
+               ResolveConnectionOrientation(startMember, PG_StartNode, PG_StartNode, True) Then
 
-                Dp = vQ1
-                vQ = True
+                StartConnectedMember = startMember
+                anyLinked = True
             End If
 
-            Dim vQ2 As Pat_IFC_Member = _memberResolver.Invoke(PrimEndConnBeamID)
-            If vQ2 IsNot Nothing AndAlso Not ReferenceEquals(vQ2, Me) AndAlso
-               ResolveConnectionOrientation(vQ2, PG_EndNode, PG_EndNode, False) Then
+            Dim endMember As Pat_IFC_Member = _memberResolver.Invoke(PrimEndConnBeamID)
+            If endMember IsNot Nothing AndAlso Not ReferenceEquals(endMember, Me) AndAlso
+               ResolveConnectionOrientation(endMember, PG_EndNode, PG_EndNode, False) Then
 
-                DQ = vQ2
-                vQ = True
+                EndConnectedMember = endMember
+                anyLinked = True
             End If
 
-            If vQ Then
+            If anyLinked Then
                 SyncMemberFromEndpoints()
             End If
 
@@ -323,8 +323,8 @@ Partial Public Class Pat_IFC_Member
         AEY = vY1
         AEZ = vZ1
 
-        Dk = New Point3(StartX, StartY, StartZ, Members.CoordinateSystem)
-        DL = New Point3(EndX, EndY, EndZ, Members.CoordinateSystem)
+        StartPointAfterOffsets = New Point3(StartX, StartY, StartZ, Members.CoordinateSystem)
+        EndPointAfterOffsets = New Point3(EndX, EndY, EndZ, Members.CoordinateSystem)
 
         SyncMemberFromEndpoints()
 

@@ -13,7 +13,7 @@ Partial Public Class Pat_Panel
 #Region "Properties"
 
     Private dr As Integer
-    Private dw As Boolean 'bIsDSymmPanel
+    Private IsDSymmPanel As Boolean 'bIsDSymmPanel
 #End Region
 
     Private Sub CreatePartnerMembers()
@@ -209,7 +209,7 @@ Partial Public Class Pat_Panel
             viewnode2 = Split(SurfacesData(i), Char_SemiColumn)(2)
             viewnode3 = Split(SurfacesData(i), Char_SemiColumn)(3)
 
-            If dw Then
+            If IsDSymmPanel Then
                 Replace_X_Y_Symmetry(viewnode1, viewnode2, viewnode3)
             End If
 
