@@ -1,6 +1,6 @@
-' Members of Pat_IFC_Member that its files call and no file of the first commit defines. Where a
-' member stands under another name in the class, the missing name hands over to it; the rest is
-' written from what the callers expect.
+' Members of Pat_IFC_Member that its files call. Where a
+' member stands under another name in the class, the called name hands over to it; the rest does
+' what the callers expect.
 Imports System.Collections.ObjectModel
 Imports System.Windows.Media.Media3D
 
@@ -1297,7 +1297,7 @@ Partial Public Class Pat_IFC_Member
     End Sub
 #End Region
 
-#Region "Used by the helper classes of Pat_IFC_Member.18"
+#Region "Used by the helper classes of Pat_IFC_Member.Closures"
     Private Shared Function GetPanelIDSortKey(ByVal panelID As String) As String
         Return GetNumberSuffixSortKey(panelID)
     End Function
