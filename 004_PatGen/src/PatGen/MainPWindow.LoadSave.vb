@@ -344,7 +344,7 @@ Partial Public Class MainPWindow
 
     Public Async Sub UpdateViews(ViewNum As Integer, ByVal Operation As String)
         Await Task.Delay(200)
-        ' The view delete / edit / non-view work is ApplyViewChanges (MainWindow.4.xaml.vb), which nothing else calls.
+        ' The view delete / edit / non-view work is ApplyViewChanges (MainWindow.ViewChanges.vb), which nothing else calls.
         ApplyViewChanges(ViewNum, Operation)
     End Sub
 
