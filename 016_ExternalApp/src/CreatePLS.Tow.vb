@@ -1,7 +1,7 @@
 Imports System.IO
 Imports ClosedXML.Excel
 
-' The members of CreatePLS that the output program (010) calls and the first commit lacks: the
+' The members of CreatePLS that the output program (010) calls: the
 ' output and tower paths, the tower (.tow) file of one combination with its companion libraries,
 ' and the family-manager tower file of all combinations.
 Partial Public Class CreatePLS

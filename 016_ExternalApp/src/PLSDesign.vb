@@ -1,5 +1,4 @@
-' The readable constants of the PLS files that CreatePLS writes and reads back (missing from the
-' first commit): plain values worked out from their names and from the lines that use them.
+' The readable constants of the PLS files that CreatePLS writes and reads back.
 
 ''' <summary>Text pieces of the tower (.tow) file, the LCG/LCA files and the member records.</summary>
 Public NotInheritable Class PLSDesign

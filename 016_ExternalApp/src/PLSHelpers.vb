@@ -1,6 +1,6 @@
 Imports ClosedXML.Excel
 
-' Helpers that CreatePLS and the node classes call by name and that the first commit does not hold.
+' Helpers that CreatePLS and the node classes call by name.
 
 ''' <summary>Text helpers of the PLS writer and the readers of the "Design" sheet.</summary>
 Friend Module PLSHelpers

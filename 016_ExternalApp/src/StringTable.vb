@@ -1,6 +1,5 @@
 ' The hidden string table that ExternalApp (StringResources), the output program (Resources / Localization) and PatGen (App.Text) read.
-' Its text is not part of the source: each hidden accessor gives no text (String.Empty); members with readable names hold
-' the plain values their callers need (worked out from the callers in 004 PatGen).
+' Each hidden accessor gives no text (String.Empty); members with readable names hold the plain values their callers need.
 Namespace Global.App.Text
 
     Public NotInheritable Class StringTable

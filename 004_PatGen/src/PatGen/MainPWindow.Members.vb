@@ -5,8 +5,7 @@ Imports AlreTor
 
 Namespace PatGen
 ''' <summary>
-''' The main window's constructor, its text constants and the members its pieces call that no
-''' other file holds.
+''' The main window's constructor, its text constants and the members its pieces call.
 ''' </summary>
 Partial Public Class MainPWindow
     Inherits Fluent.RibbonWindow

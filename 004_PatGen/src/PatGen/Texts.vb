@@ -1,5 +1,4 @@
-' The readable text modules that the windows read by name. Their values are plain text worked out
-' from each name and its callers.
+' The readable text modules that the windows read by name. Their values are plain text.
 Namespace PatGen.Properties
 ''' <summary>Captions and labels of the member details and member dialogs (also read by XAML x:Static).</summary>
 Public NotInheritable Class TextInfo

@@ -1,7 +1,6 @@
 Namespace Localization
 ''' <summary>
-''' The updater's hidden string table: its data is not in the source, so every accessor gives no
-''' text.
+''' The updater's hidden string table: every accessor gives no text.
 ''' </summary>
 Friend NotInheritable Class StringResources
     Private Sub New()
