@@ -279,7 +279,7 @@ Partial Public Class MainPWindow
 
         MemberPrefix = tempMemprefix
         Dim outM = New List(Of Pat_Member)(CADPanel.Members)
-        Dim Tmmtp As Integer = 0
+        Dim newIndex As Integer = 0
         Dim TMcnnType As New Dictionary(Of String, List(Of String))
 
         For Each itm In Splittedmem
@@ -290,9 +290,9 @@ Partial Public Class MainPWindow
                     ' UI.MembersNum. For face S110 it also hands them to entry i plus the old
                     ' count. With 3 old numbers, old entry 0 feeds new entries 0 and 3. Old
                     ' members beyond the length of the new list pass nothing on.
-                    If Split(UI.MembersNum, StringTable.S228).Length > Tmmtp Then
+                    If Split(UI.MembersNum, StringTable.S228).Length > newIndex Then
 
-                        TMcnnType(Split(UI.MembersNum, StringTable.S228)(Tmmtp)) = New List(Of String) From {
+                        TMcnnType(Split(UI.MembersNum, StringTable.S228)(newIndex)) = New List(Of String) From {
                             outM(mm).PG_EffecLenType,
                             outM(mm).PG_Rxfac,
                             outM(mm).PG_Ryfac,
@@ -301,7 +301,7 @@ Partial Public Class MainPWindow
                         }
 
                         If UI.MFace = StringTable.S110 Then
-                            TMcnnType(Split(UI.MembersNum, StringTable.S228)(Tmmtp + Splittedmem.Length)) = New List(Of String) From {
+                            TMcnnType(Split(UI.MembersNum, StringTable.S228)(newIndex + Splittedmem.Length)) = New List(Of String) From {
                             outM(mm).PG_EffecLenType,
                             outM(mm).PG_Rxfac,
                             outM(mm).PG_Ryfac,
@@ -310,7 +310,7 @@ Partial Public Class MainPWindow
                         }
 
                         End If
-                        Tmmtp = Tmmtp + 1
+                        newIndex = newIndex + 1
                     End If
 
                     CADPanel.Members.Remove(outM(mm))
@@ -376,28 +376,28 @@ Partial Public Class MainPWindow
             Return
         End If
 
-        ' indc gathers the trimmed member numbers once each, and sntm gathers record indices once
-        ' each.
-        Dim indc As New HashSet(Of String)(StringComparer.Ordinal)
-        Dim sntm As New List(Of Integer)()
+        ' memberNumbers gathers the trimmed member numbers once each, and recordIndices gathers record
+        ' indices once each.
+        Dim memberNumbers As New HashSet(Of String)(StringComparer.Ordinal)
+        Dim recordIndices As New List(Of Integer)()
 
         ' Loop through each selected member and mark it for deletion
         For Each mem In selectedMembers
-            Dim Intlop As Boolean = False
+            Dim isFound As Boolean = False
 
             For mm = 0 To MembersText.Count - 1
                 If PanelNumbering.MatchesFirstEntry(MembersText(mm), mem.MemberNum) Then
 
-                    Intlop = True
+                    isFound = True
 
-                    If Not sntm.Contains(mm) Then
-                        sntm.Add(mm)
+                    If Not recordIndices.Contains(mm) Then
+                        recordIndices.Add(mm)
                     End If
 
                     Dim Splmem() As String = Split(Split(MembersText(mm), StringTable.S105)(0), StringTable.S228)
                     For Each v In Splmem
                         ' Use HashSet for fast deduplication
-                        indc.Add(v.Trim())
+                        memberNumbers.Add(v.Trim())
                     Next
 
                     Exit For
@@ -405,7 +405,7 @@ Partial Public Class MainPWindow
             Next mm
 
             ' Stop the deletion if the member is not found in the member list
-            If Intlop = False Then
+            If isFound = False Then
                 Exit Function
             End If
         Next
@@ -414,19 +414,19 @@ Partial Public Class MainPWindow
         Dim ms As String = StringTable.S114
 
         ' When this returns False, ms carries the message that is shown and nothing is deleted.
-        If Not TryFindMemberName(DirectCast(indc, IEnumerable(Of String)), ms) Then
+        If Not TryFindMemberName(DirectCast(memberNumbers, IEnumerable(Of String)), ms) Then
             ShowTimedNotification(ms, False)
             Exit Function
         End If
 
         ' Delete members from the CAD panel.
-        For Each itm In sntm.OrderByDescending(Function(t) t)
+        For Each itm In recordIndices.OrderByDescending(Function(t) t)
             MembersText.RemoveAt(itm)
         Next
 
         ' The loop works on a copy because members are removed from CADPanel.Members during it.
         Dim outm = New List(Of Pat_Member)(CADPanel.Members)
-        For Each selm In indc
+        For Each selm In memberNumbers
             For mm = outm.Count - 1 To 0 Step -1
                 If selm = outm(mm).MemberNum Then
 
