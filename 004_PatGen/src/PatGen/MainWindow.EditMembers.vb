@@ -414,7 +414,7 @@ Partial Public Class MainPWindow
         Dim ms As String = StringTable.S114
 
         ' When this returns False, ms carries the message that is shown and nothing is deleted.
-        If Not TryFindMemberName(DirectCast(memberNumbers, IEnumerable(Of String)), ms) Then
+        If Not TryFindMemberName(memberNumbers, ms) Then
             ShowTimedNotification(ms, False)
             Exit Function
         End If
