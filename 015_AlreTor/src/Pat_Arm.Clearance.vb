@@ -1,7 +1,7 @@
 ' Members of Pat_Arm.Clearance that the output program (010) reads.
 Partial Public Class Pat_Arm
     Partial Public Class Clearance
-        ''' <summary>A tapped clearance is left out of the string and insulator sheets (010 Tower.7).</summary>
+        ''' <summary>A tapped clearance is left out of the string and insulator sheets (010 Tower.ClearanceSheets).</summary>
         Public Property Tapped As Boolean
 
         ''' <summary>
@@ -19,7 +19,7 @@ Partial Public Class Pat_Arm
         End Function
     End Class
 
-    ' Default texts of BelneRex's view model (003 MainViewModel.5) for its clearance tower type and its
+    ' Default texts of BelneRex's view model (003 MainViewModel.DefaultsAndCatalog) for its clearance tower type and its
     ' dimension type, both String settings; each text is its own name, as the other setting names.
     Public NotInheritable Class clearance_tower_type
         Public Const Normal As String = "Normal"

@@ -1,4 +1,4 @@
-' Names of Pat_Enums that BelneRex's view model (003 MainViewModel.5) reads.
+' Names of Pat_Enums that BelneRex's view model (003 MainViewModel.DefaultsAndCatalog) reads.
 Partial Public Module Pat_Enums
     ''' <summary>Tower shape texts (the view model keeps the shape as a String); each text is its own name.</summary>
     Public NotInheritable Class TowerShapeEnum

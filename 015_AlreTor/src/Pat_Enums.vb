@@ -3,7 +3,7 @@ Public Module Pat_Enums
         Istring = 1
         Vstring = 2
         Ystring = 3
-        ' Clearances to the conductor itself / entered by hand, with no insulator node (003 MainWindow.37).
+        ' Clearances to the conductor itself / entered by hand, with no insulator node (003 MainWindow.CrossArmsUI).
         isConductor
         isManual
     End Enum
@@ -58,7 +58,7 @@ Public Module Pat_Enums
         NeutralOn_PhaseOnly
         Single_AllPhase
         Single_NeutralOn_PhaseOnly
-        ' Conductor positions whose clearance BelneRex recalculates one by one (003 MainWindow.37).
+        ' Conductor positions whose clearance BelneRex recalculates one by one (003 MainWindow.CrossArmsUI).
         ShieldWire
         UpperPhase
         PhaseLevel

@@ -1,6 +1,6 @@
 ' Members of Pat_View and Pat_Member that PatGen (004) reads.
 
-''' <summary>Whether a view is a framing view: its nodes may not be deleted (004 MainPWindow.2).</summary>
+''' <summary>Whether a view is a framing view: its nodes may not be deleted (004 MainPWindow.DeleteNodes).</summary>
 Public Enum FramingMemberEnum
     No = 0
     Yes

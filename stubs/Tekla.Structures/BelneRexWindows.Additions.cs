@@ -1,5 +1,5 @@
 // Stand-in additions for the CAD host's API that BelneRex's main window uses: the small vector and 3x3 matrix of
-// Tekla.Common.Geometry (MainWindow.42 rotates a unit vector with them). Plain arithmetic, no host.
+// Tekla.Common.Geometry (MainWindow.TeklaConnections rotates a unit vector with them). Plain arithmetic, no host.
 namespace Tekla.Common.Geometry
 {
     public partial struct Vector3

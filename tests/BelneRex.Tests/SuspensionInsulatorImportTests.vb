@@ -1,6 +1,6 @@
 Imports AlreTor
 
-' The clearance import (MainWindow.63) creates each suspension insulator with ResourceStrings.SuspensionName;
+' The clearance import (MainWindow.CircuitsAndClearances) creates each suspension insulator with ResourceStrings.SuspensionName;
 ' the window cannot load here, so its insulator is made as that import makes it.
 Public Class SuspensionInsulatorImportTests
     <Fact>

@@ -3,7 +3,7 @@ Partial Public Class MainWindow
 
     ' Constants MainWindow reads. Readable names hold plain values worked
     ' out from the name and its callers; short scrambled names are hidden texts and give String.Empty (see the README).
-    ' The tower sheet's columns are those 010 reads the same fields from (Tower.4.vb BuildPanels, Tower.3.vb and
+    ' The tower sheet's columns are those 010 reads the same fields from (Tower.BodyPanels.vb BuildPanels, Tower.ClearanceInput.vb and
     ' Geometry.vb); on the clearance sheet the same constants run F to P in the order ReadTowerWorkbook reads a row. The
     ' old-layout clearance columns and the single header cells (read as Range(xRow & xColumn): letter, then row) have no
     ' reader elsewhere: they are plain free cells.
