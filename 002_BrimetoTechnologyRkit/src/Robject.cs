@@ -128,7 +128,7 @@ namespace Brimeto.Technology.Rkit {
           AttributeList attList = kv.Value;
           string key = kv.Key;
 
-          if ((attList.Flags & 16) == 0) {
+          if ((attList.Flags & Aflag.Hasdefault) == 0) {
             RemoveAttribute(key);
           }
           else {

@@ -28,7 +28,7 @@ namespace Brimeto.Technology.Rkit {
       int flags = GetFlags(type);
 
       // Bit 16 of the grammar flags marks that a default value exists.
-      if ((flags & 16) != 0) {
+      if ((flags & Aflag.Hasdefault) != 0) {
         result = true;
       }
       return result;
@@ -59,7 +59,7 @@ namespace Brimeto.Technology.Rkit {
       // Without a grammar every attribute is treated as repeatable. Bit 2 of the flags marks
       // repeatable attributes.
       return Resource.Grammar == null ||
-             (GetFlags(type) & 2) != 0;
+             (GetFlags(type) & Aflag.Repeatable) != 0;
     }
 
     /// <summary>
@@ -70,7 +70,7 @@ namespace Brimeto.Technology.Rkit {
     /// <returns>True if attribute is defined as runtime</returns>
     public bool IsRuntime(string type) {
       // Bit 8 marks runtime attributes. These are skipped by both the text and the byte writers.
-      return (GetFlags(type) & 8) != 0;
+      return (GetFlags(type) & Aflag.Runtime) != 0;
     }
 
     /// <summary>
@@ -81,7 +81,7 @@ namespace Brimeto.Technology.Rkit {
     /// <returns>True if attribute is obligatory</returns>
     public bool IsObligatory(string type) {
       // Bit 1 marks obligatory attributes. Reset keeps these and resets them to their defaults.
-      return (GetFlags(type) & 1) != 0;
+      return (GetFlags(type) & Aflag.Obligatory) != 0;
     }
 
     /// <summary>
@@ -161,7 +161,7 @@ namespace Brimeto.Technology.Rkit {
       if (result == null && Resource.Grammar != null) {
         bool isDefaultAvailable;
         AttributeList attList = Objects.Attributes[type];
-        isDefaultAvailable = (attList.Flags & 16) != 0;
+        isDefaultAvailable = (attList.Flags & Aflag.Hasdefault) != 0;
 
         switch (attList.Domain.Type) {
         case ValueType.Pointer:
@@ -423,7 +423,7 @@ namespace Brimeto.Technology.Rkit {
 
         // Pointer, Name, Pfunction, List, Tuple and Multiform domains have no case here, so a
         // defaulted attribute of those types is left unchanged.
-        if ((attList.Flags & 16) == 0) {
+        if ((attList.Flags & Aflag.Hasdefault) == 0) {
           RemoveAttribute(type);
         }
         else {
