@@ -220,10 +220,7 @@ namespace Syleza_API
 
 		public static List<int> GetProfileGeometricIntData( int Identnumber )
 		{
-			List<int> temp2 = q3_dll_Interop.GetProfileGeometricIntValue(Identnumber);
-			return
-				temp2
-			;
+			return q3_dll_Interop.GetProfileGeometricIntValue(Identnumber);
 		}
 
 		public static List<double> GetProfileGeometricDoubleData( int Identnumber )
@@ -386,13 +383,7 @@ namespace Syleza_API
 		/// </summary>
 		public static string GetStringAttByIndex( int Identnumber , int Index )
 		{
-			string strVal=null;
-			strVal=null;
-			strVal = (
-				q3_dll_Interop.GetStringAttByIndex(Identnumber,Index));
-			return
-				strVal
-			;
+			return q3_dll_Interop.GetStringAttByIndex(Identnumber,Index);
 		}
 
 		public static ValueType GetDoubleAttByIndex( int Identnumber , int Index )
