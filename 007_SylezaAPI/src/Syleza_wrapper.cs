@@ -230,13 +230,13 @@ namespace Syleza_API
 			// first call and three from the second give five entries, with the center of gravity
 			// at indices 2 to 4. Callers index by position, so swapping the two calls shifts every
 			// index.
-			List<double> temp4 = q3_dll_Interop.GetProfileVolumeandSurface(Identnumber);
-			List<double> temp5 = q3_dll_Interop.GetProfileCenterofGravity(Identnumber);
+			List<double> volumeAndSurface = q3_dll_Interop.GetProfileVolumeandSurface(Identnumber);
+			List<double> centerOfGravity = q3_dll_Interop.GetProfileCenterofGravity(Identnumber);
 			// AddRange adds to the list returned by the first interop call rather than to a new
 			// list.
-			temp4.AddRange(temp5);
+			volumeAndSurface.AddRange(centerOfGravity);
 			return
-				temp4
+				volumeAndSurface
 			;
 		}
 

@@ -89,25 +89,25 @@ namespace API_Interface.CreationService
                 });
 
             List<double> tmpPoints = new List<double>();
-            // gfg is the number of points sent. It drops from 3 to 2 when the three points only
+            // pointCount is the number of points sent. It drops from 3 to 2 when the three points only
             // rebuild the reference plane. The third point then served as a plane definer and not
             // as a path point.
-            int gfg = MyCreationData.Points.Count;
+            int pointCount = MyCreationData.Points.Count;
 
-            if (gfg == 3)
+            if (pointCount == 3)
             {
                 Plane3D pln = new Plane3D(MyCreationData.Points[0], MyCreationData.Points[1], MyCreationData.Points[2],
                     Plane3DType.GlobalXY);
                 if (!pln.IsEmpty() && !MyCreationData.Plane.IsEmpty())
                 {
                     if (pln.Equals(MyCreationData.Plane))
-                        gfg = 2;
+                        pointCount = 2;
                 }
             }
 
             // Reversal is only applied to a two-point path. Three or more points keep their given
             // order.
-            if ((gfg == 2) && (MyCreationData.ReverseDirection))
+            if ((pointCount == 2) && (MyCreationData.ReverseDirection))
             {
                 tmpPoints.Add(MyCreationData.Points[1].X);
                 tmpPoints.Add(MyCreationData.Points[1].Y);
@@ -119,7 +119,7 @@ namespace API_Interface.CreationService
             }
             else
             {
-                for (int i = 0; i < gfg; i++)
+                for (int i = 0; i < pointCount; i++)
                 {
                     tmpPoints.Add(MyCreationData.Points[i].X);
                     tmpPoints.Add(MyCreationData.Points[i].Y);

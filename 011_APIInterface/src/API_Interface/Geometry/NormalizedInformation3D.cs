@@ -785,9 +785,9 @@ namespace API_Interface.Geometry
             // enum values of TwoParallelVectors and TwoInLineVectors.
             if (sol == -2)
             {
-                Point3D quall = new Point3D(quadrant0);
-                temp.TransformIntoLocalPlane(ref quall);
-                if (Math.Abs(quall.Y) > myEps || Math.Abs(quall.Z) > myEps)
+                Point3D localQuadrant0 = new Point3D(quadrant0);
+                temp.TransformIntoLocalPlane(ref localQuadrant0);
+                if (Math.Abs(localQuadrant0.Y) > myEps || Math.Abs(localQuadrant0.Z) > myEps)
                     sol = 2;
                 else
                     sol = 3;

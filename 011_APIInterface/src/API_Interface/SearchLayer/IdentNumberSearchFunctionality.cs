@@ -145,10 +145,10 @@ namespace API_Interface.SearchLayer
 
             for (int i = 0; i < IdentNumbers.Count; i++)
             {
-                List<int> tmpret = Search_JobLayer.GetWeldsOfBeam(IdentNumbers[i]);
+                List<int> weldsOfBeam = Search_JobLayer.GetWeldsOfBeam(IdentNumbers[i]);
                 // Dictionary.Add throws ArgumentException if the same ident appears twice in the
                 // input.
-                WeldsOfListofBeams.Add(IdentNumbers[i], tmpret);
+                WeldsOfListofBeams.Add(IdentNumbers[i], weldsOfBeam);
             }
         }
 
@@ -162,8 +162,8 @@ namespace API_Interface.SearchLayer
 
             for (int i = 0; i < IdentNumbers.Count; i++)
             {
-                List<int> tmpret = Search_JobLayer.GetBoltsOfBeam(IdentNumbers[i]);
-                BoltsOfListofBeams.Add(IdentNumbers[i], tmpret);
+                List<int> boltsOfBeam = Search_JobLayer.GetBoltsOfBeam(IdentNumbers[i]);
+                BoltsOfListofBeams.Add(IdentNumbers[i], boltsOfBeam);
             }
         }
 
