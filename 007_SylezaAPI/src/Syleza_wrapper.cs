@@ -220,10 +220,7 @@ namespace Syleza_API
 
 		public static List<int> GetProfileGeometricIntData( int Identnumber )
 		{
-			List<int> temp2 = q3_dll_Interop.GetProfileGeometricIntValue(Identnumber);
-			return
-				temp2
-			;
+			return q3_dll_Interop.GetProfileGeometricIntValue(Identnumber);
 		}
 
 		public static List<double> GetProfileGeometricDoubleData( int Identnumber )
@@ -233,13 +230,13 @@ namespace Syleza_API
 			// first call and three from the second give five entries, with the center of gravity
 			// at indices 2 to 4. Callers index by position, so swapping the two calls shifts every
 			// index.
-			List<double> temp4 = q3_dll_Interop.GetProfileVolumeandSurface(Identnumber);
-			List<double> temp5 = q3_dll_Interop.GetProfileCenterofGravity(Identnumber);
+			List<double> volumeAndSurface = q3_dll_Interop.GetProfileVolumeandSurface(Identnumber);
+			List<double> centerOfGravity = q3_dll_Interop.GetProfileCenterofGravity(Identnumber);
 			// AddRange adds to the list returned by the first interop call rather than to a new
 			// list.
-			temp4.AddRange(temp5);
+			volumeAndSurface.AddRange(centerOfGravity);
 			return
-				temp4
+				volumeAndSurface
 			;
 		}
 
@@ -386,13 +383,7 @@ namespace Syleza_API
 		/// </summary>
 		public static string GetStringAttByIndex( int Identnumber , int Index )
 		{
-			string strVal=null;
-			strVal=null;
-			strVal = (
-				q3_dll_Interop.GetStringAttByIndex(Identnumber,Index));
-			return
-				strVal
-			;
+			return q3_dll_Interop.GetStringAttByIndex(Identnumber,Index);
 		}
 
 		public static ValueType GetDoubleAttByIndex( int Identnumber , int Index )
