@@ -1,4 +1,4 @@
-// 007_SylezaAPI also declares a Point3D in the global namespace (static coordinates), which would
+// 007_SylezaAPI also declares a Point3D in the global namespace, which would
 // hide API_Interface.Geometry.Point3D in every file that imports API_Interface.Geometry. 007 is
 // therefore referenced under the extern alias SylezaAPI, and its Syleza_API namespace is brought
 // back here for all files: qualified (Syleza_API.Profile_FuncionalityLayer...) and imported.

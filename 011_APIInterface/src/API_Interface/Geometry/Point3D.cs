@@ -5,7 +5,7 @@ namespace API_Interface.Geometry
 {
     /// <summary>
     /// A point in 3D with its own X, Y and Z, and an integer mark M (PolygonPoint and ArcPoint
-    /// derive from it). Not the global Point3D of 007_SylezaAPI, whose coordinates are static.
+    /// derive from it). Not the global Point3D of 007_SylezaAPI.
     /// A point made with no coordinates is empty (all three at Double.MaxValue, as Point2D).
     /// </summary>
     public class Point3D : IEquatable<Point3D>
