@@ -83,7 +83,7 @@ Public Class AI_Panel_Data
         ' blue, all with white text.
         ViewCubeTexture = CType(
                 BitmapExtensions.CreateViewBoxTexture(
-                EffectsManager, "Left", "Right", "Top", "Bottom", "Front", "Rear",
+                EffectsManager, "Front", "Rear", "Left", "Right", "Top", "Bottom",
                 New SharpDX.Color4(0F, 0.6F, 0F, 1F), ' front color
                 New SharpDX.Color4(0F, 0.6F, 0F, 1F), ' rear color
                 New SharpDX.Color4(0.7F, 0F, 0F, 1F), ' left color
