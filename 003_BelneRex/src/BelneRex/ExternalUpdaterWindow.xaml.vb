@@ -48,6 +48,7 @@ Public Class ExternalUpdaterWindow
 		Me.Dispatcher.Invoke(Sub()
 								TxtStatus.Text = _Message
 								PbrStatus.Value = _Progress
+                                _LatestVersionStr = _LatestVersStr
                                 TxtLatestVersion.Text = ReleaseVersionFormat.ToDisplayVersion(_LatestVersStr)
 								Visibility = If(_IsVisible, Windows.Visibility.Visible, Windows.Visibility.Hidden)
 								Refresh()
