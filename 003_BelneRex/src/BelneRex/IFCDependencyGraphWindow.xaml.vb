@@ -135,7 +135,7 @@ Partial Public Class IFCDependencyGraphWindow
 		GraphCanvas.Height = 0.0
 		If _Nodes.Count = 0 Then Return
 		Dim num As Double = 0.0
-		For Each ifcDependencyExpansionNode In _Snapshot.Nodes.Where(Function(ByVal c) Not c.ParentId.HasValue)
+		For Each ifcDependencyExpansionNode In _Snapshot.Nodes.Where(Function(ByVal c) Not c.ParentId.HasValue OrElse Not _Nodes.ContainsKey(c.ParentId.Value))
 			If _VisibleIds Is Nothing OrElse _VisibleIds.Contains(ifcDependencyExpansionNode.Id) Then
 				LayoutNode(ifcDependencyExpansionNode, 0, num)
 				' Adds a 0.35-row gap between root trees. If the first tree ends with e = 2, the
@@ -334,7 +334,7 @@ Partial Public Class IFCDependencyGraphWindow
 		' to selected node.
 		Do
 			list.Add(ifcDependencyExpansionNode2)
-			If Not ifcDependencyExpansionNode2.ParentId.HasValue Then Exit Do
+			If Not ifcDependencyExpansionNode2.ParentId.HasValue OrElse Not _Nodes.ContainsKey(ifcDependencyExpansionNode2.ParentId.Value) Then Exit Do
 			ifcDependencyExpansionNode2 = _Nodes(ifcDependencyExpansionNode2.ParentId.Value)
 		Loop
 		list.Reverse()
@@ -402,7 +402,7 @@ Partial Public Class IFCDependencyGraphWindow
 				hashSet.Add(ifcDependencyExpansionNode.Id)
 			Next
 			Dim ifcDependencyExpansionNode2 As IFCDependencyExpansionNode = _Nodes(num)
-			While ifcDependencyExpansionNode2.ParentId IsNot Nothing
+			While ifcDependencyExpansionNode2.ParentId IsNot Nothing AndAlso _Nodes.ContainsKey(ifcDependencyExpansionNode2.ParentId.Value)
 				ifcDependencyExpansionNode2 = _Nodes(ifcDependencyExpansionNode2.ParentId.Value)
 				hashSet.Add(ifcDependencyExpansionNode2.Id)
 			End While
