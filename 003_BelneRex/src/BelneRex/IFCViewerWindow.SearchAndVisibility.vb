@@ -201,9 +201,15 @@ Partial Public Class IFCViewerWindow
   End Sub
   Private Sub UpdateIsolationToggles()
     Dim currentSelected = SelectedMembers
-    ' Isolation toggles are synced only while isolation is active. Otherwise they keep their
-    ' current state.
+    ' Isolation toggles are synced only while isolation is active. Otherwise they are cleared.
     If Not _IsIsolationActive Then
+      _IsUpdatingIsolationToggleState = True
+      Try
+        If SingleIsolateCheckBox IsNot Nothing Then SingleIsolateCheckBox.IsChecked = False
+        If MultiIsolateCheckBox IsNot Nothing Then MultiIsolateCheckBox.IsChecked = False
+      Finally
+        _IsUpdatingIsolationToggleState = False
+      End Try
       Return
     End If
 
