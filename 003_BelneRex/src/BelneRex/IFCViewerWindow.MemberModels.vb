@@ -299,6 +299,7 @@ Partial Public Class IFCViewerWindow
         ' axis, a generic perpendicular is used.
         If flangeADirection.LengthSquared() < VectorEpsilonSquared Then flangeADirection = GetPerpendicularDirection(axisDirection)
         flangeADirection = ProjectOntoAxisPlane(flangeADirection, axisDirection)
+        If flangeADirection.LengthSquared() < VectorEpsilonSquared Then flangeADirection = GetPerpendicularDirection(axisDirection)
 
         If flangeBDirection.LengthSquared() < VectorEpsilonSquared Then flangeBDirection = Vector3.Cross(axisDirection, flangeADirection)
         flangeBDirection = ProjectOntoAxisPlane(flangeBDirection, axisDirection)
