@@ -566,10 +566,9 @@ Partial Public Class MainViewModel
 
             ' Length field and units:
             NotifyPropertyChanged(NameOf(LengthUnitSuffix))
-            NotifyPropertyChanged(LengthUnitSuffix)
 
             ' Mass and weight fields and units:
-            NotifyPropertyChanged(WeightUnitSuffix)
+            NotifyPropertyChanged(NameOf(WeightUnitSuffix))
 
             ' Changing the result units counts as an unsaved edit. This line runs only when the
             ' value really changed, because assigning the current unit system again leaves through
