@@ -1083,14 +1083,18 @@ Partial Public Class MainViewModel
                 ' clone.
                 If Me.LeftArm IsNot Nothing Then CloneObject.LeftArm = Me.LeftArm.Clone
                 If Me.RightArm IsNot Nothing Then CloneObject.RightArm = Me.RightArm.Clone
+                If Me.BackArm IsNot Nothing Then CloneObject.BackArm = Me.BackArm.Clone
+                If Me.FrontArm IsNot Nothing Then CloneObject.FrontArm = Me.FrontArm.Clone
 
-                ' Only the left and right cross-arm, CAIP and IP grids are replaced.
-                ' BackCrossArmGrid, FrontCrossArmGrid, BackCAIPGrid and FrontCAIPGrid remain the
-                ' same instances as in the source.
+                ' Every cross-arm, CAIP and IP grid is replaced.
                 If Me.LeftCrossArmGrid IsNot Nothing Then CloneObject.LeftCrossArmGrid = Me.LeftCrossArmGrid.BaseClone
                 If Me.LeftCAIPGrid IsNot Nothing Then CloneObject.LeftCAIPGrid = Me.LeftCAIPGrid.BaseClone
                 If Me.RightCrossArmGrid IsNot Nothing Then CloneObject.RightCrossArmGrid = Me.RightCrossArmGrid.BaseClone
                 If Me.RightCAIPGrid IsNot Nothing Then CloneObject.RightCAIPGrid = Me.RightCAIPGrid.BaseClone
+                If Me.BackCrossArmGrid IsNot Nothing Then CloneObject.BackCrossArmGrid = Me.BackCrossArmGrid.BaseClone
+                If Me.BackCAIPGrid IsNot Nothing Then CloneObject.BackCAIPGrid = Me.BackCAIPGrid.BaseClone
+                If Me.FrontCrossArmGrid IsNot Nothing Then CloneObject.FrontCrossArmGrid = Me.FrontCrossArmGrid.BaseClone
+                If Me.FrontCAIPGrid IsNot Nothing Then CloneObject.FrontCAIPGrid = Me.FrontCAIPGrid.BaseClone
                 If Me.LeftIPGrid IsNot Nothing Then CloneObject.LeftIPGrid = Me.LeftIPGrid.BaseClone
                 If Me.RightIPGrid IsNot Nothing Then CloneObject.RightIPGrid = Me.RightIPGrid.BaseClone
             End If
