@@ -296,6 +296,7 @@ Partial Public Class MainWindow
                 ' keeping the smaller number.
                 If TypeOf e.OriginalSource Is System.Windows.Controls.TextBox Then TxtExtnPanels.Value = CDbl(AppGlobals.ViewModel.nEPanels)
                 If TypeOf e.OriginalSource Is NumericUpDown Then TxtExtnPanels.Value = CDbl(AppGlobals.ViewModel.nEPanels + 1)
+                BlockHandlers = False
                 Exit Sub
 ' Reached only when every panel that would be removed is unused.
 ChangeValue:
