@@ -252,6 +252,7 @@ Partial Public Class MainWindow
         AppGlobals.ViewModel.TowCombsList(selectedIndex).TowCPanelsList = New ObservableCollection(Of MainViewModel.TowCombPanelsGrid)
         AppGlobals.ViewModel.TowCombsList(selectedIndex).ExtnHeight = 0
         AppGlobals.ViewModel.TowCombsList(selectedIndex).Count = 0
+        AppGlobals.ViewModel.IsSaveChanges = False
         CType(RibBtnTowerComb.Items(selectedIndex), Fluent.MenuItem).Description = My.Resources.Str004
         CType(RibBtnTowerComb.Items(selectedIndex), Fluent.MenuItem).ToolTip = My.Resources.Str004
         RebuildTowerGeometry()
