@@ -21,10 +21,12 @@ Partial Public Class MainWindow
 #End Region
 
     Public Sub ImageButton_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        ' GetTempFileName creates an empty file on disk, and Replace only changes the path string,
-        ' so the image is written to a second file beside it. Replace acts on every match of the
-        ' extension text in the path, not just the end.
-        Dim ImagePath As String = Path.GetTempFileName().Replace(Resources2.ResourceStrings.TempFileExtension, Resources2.ResourceStrings.ImageFileExtension)
+        ' GetTempFileName creates an empty file on disk, which is removed here, and Replace only
+        ' changes the path string, so the image is written to a second file beside it. Replace acts
+        ' on every match of the extension text in the path, not just the end.
+        Dim TempFilePath As String = Path.GetTempFileName()
+        Dim ImagePath As String = TempFilePath.Replace(Resources2.ResourceStrings.TempFileExtension, Resources2.ResourceStrings.ImageFileExtension)
+        File.Delete(TempFilePath)
         ' The path is recorded before any save, so it stays listed even when saving fails or
         ' nothing is saved.
         TempImagePathsList.Add(ImagePath)
