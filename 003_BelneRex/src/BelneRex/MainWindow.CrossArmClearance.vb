@@ -181,6 +181,9 @@ Partial Public Class MainWindow
 
                     UpdateClearanceNodes(SlopeSelected, PanelSelected, .HorzBeamArm.ClearanceList(.HorzBeamArm.CSelectedID - 1), C_HorzBeam, CN1, CN2)
                 ElseIf clearanceCtrl.Name = HorzBeamCA_3P Then
+                    .HorzBeamArm.ClearanceList(.HorzBeamArm.CSelectedID - 1).Clearance3P = clearanceCtrl.SelectedValue
+
+                    UpdateClearanceNodes(SlopeSelected, PanelSelected, .HorzBeamArm.ClearanceList(.HorzBeamArm.CSelectedID - 1), C_HorzBeam, CN2, CN1)
                 End If
             End With
 
