@@ -26,7 +26,7 @@ Partial Public Class MainWindow
                 Return
             End If
             ' Values already contained are skipped, so repeated assignments add nothing.
-            If Not _WindLoadAt.Contains(value) Then
+            If Array.IndexOf(_WindLoadAt.Split(New String() {Resources2.ResourceStrings.n()}, StringSplitOptions.None), value) < 0 Then
                 ' The first entry follows c(); later ones are joined with n().
                 _WindLoadAt &= If(_WindLoadAt = Resources2.ResourceStrings.c(), Resources2.ResourceStrings.c(), Resources2.ResourceStrings.n()) & value
             End If
