@@ -453,7 +453,7 @@ Namespace BelneRex
                                             TowerPanel.LeftCAIP1 = towerWKSheet.Range(LeftCACheck1PCol & col + rowOffset).Value2
                                             TowerPanel.LeftCAIP2 = towerWKSheet.Range(LeftCACheck2PCol & col + rowOffset).Value2
 
-                                            TowerPanel.LeftCAIPGrid.WindLoadAtTip = towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2.ToString.Contains(13)
+                                            TowerPanel.LeftCAIPGrid.WindLoadAtTip = Convert.ToString(towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2).Contains(13)
                                             TowerPanel.LeftCAIPGrid.PanelPattern = towerWKSheet.Range(LeftcrossArmIPCol & col + rowOffset).Value2    'attribute variable to store x-arm i.p panel pattern
                                             If Not TowerPanel.LeftCAIPGrid.PanelPattern = MainAbortText Then
 
@@ -644,7 +644,7 @@ Namespace BelneRex
                                             TowerPanel.RightCAIPWidth = towerWKSheet.Range(RightCACheckWidthCol & col + rowOffset).Value2
                                             TowerPanel.RightCAIP1 = towerWKSheet.Range(RightCACheck1PCol & col + rowOffset).Value2
                                             TowerPanel.RightCAIP2 = towerWKSheet.Range(RightCACheck2PCol & col + rowOffset).Value2
-                                            TowerPanel.RightCAIPGrid.WindLoadAtTip = towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2.ToString.Contains(13)
+                                            TowerPanel.RightCAIPGrid.WindLoadAtTip = Convert.ToString(towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2).Contains(13)
                                             TowerPanel.RightCAIPGrid.PanelPattern = towerWKSheet.Range(RightCACheckIPCol & col + rowOffset).Value2    'attribute variable to store x-arm i.p panel pattern
                                             If Not TowerPanel.RightCAIPGrid.PanelPattern = MainAbortText Then
 
@@ -691,7 +691,7 @@ Namespace BelneRex
                                     TowerPanel.BackArm.EndWidth = Split(towerWKSheet.Range(BackEndWidthCol & col + rowOffset).Value2, CharMaintAbort)(0)
                                     TowerPanel.BackArm.IsEndWidthAuto = If(InStr(towerWKSheet.Range(BackEndWidthCol & col + rowOffset).Value2, CharMaintAbort) <> 0, Split(towerWKSheet.Range(BackEndWidthCol & col + rowOffset).Value2, CharMaintAbort)(1), False)
                                     TowerPanel.BackArm.TipHeight = towerWKSheet.Range(BackTipHeihtCol & col + rowOffset).Value2
-                                    TowerPanel.BackArm.WindLoadAtTip = (towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2.ToString.Contains(14))
+                                    TowerPanel.BackArm.WindLoadAtTip = (Convert.ToString(towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2).Contains(14))
                                     If _OldFormat = False Then
                                         ' In the new layout the back circuit ID sits in
                                         ' MinUpliftLoadOldVer, while the old-layout left arm reads
@@ -780,7 +780,7 @@ Namespace BelneRex
                                             TowerPanel.BackCAIP1 = towerWKSheet.Range(BackCACheck1Pcol & col + rowOffset).Value2
                                             TowerPanel.BackCAIP2 = towerWKSheet.Range(BackCACheck2Pcol & col + rowOffset).Value2
 
-                                            TowerPanel.BackCAIPGrid.WindLoadAtTip = towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2.ToString.Contains(15)
+                                            TowerPanel.BackCAIPGrid.WindLoadAtTip = Convert.ToString(towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2).Contains(15)
                                             TowerPanel.BackCAIPGrid.PanelPattern = towerWKSheet.Range(BackCACheckIPcol & col + rowOffset).Value2    'attribute variable to store x-arm i.p panel pattern
                                             If Not TowerPanel.BackCAIPGrid.PanelPattern = MainAbortText Then
 
@@ -830,7 +830,7 @@ Namespace BelneRex
                                 TowerPanel.FrontArm.IsEndWidthAuto = If(InStr(towerWKSheet.Range(FrontEndwidthCol & col + rowOffset).Value2, CharMaintAbort) <> 0, Split(towerWKSheet.Range(FrontEndwidthCol & col + rowOffset).Value2, CharMaintAbort)(1), False)
                                 TowerPanel.FrontArm.TipHeight = towerWKSheet.Range(FrontTipHeihtCol & col + rowOffset).Value2
 
-                                TowerPanel.FrontArm.WindLoadAtTip = towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2.ToString.Contains(14)
+                                TowerPanel.FrontArm.WindLoadAtTip = Convert.ToString(towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2).Contains(14)
 
                                 If Not _OldFormat Then
                                     If (CStr(towerWKSheet.Range(FrontConductorCircuitcol & col + rowOffset).Value2) <> MainAbortText) Then
@@ -915,7 +915,7 @@ Namespace BelneRex
                                         TowerPanel.FrontCAIPWidth = towerWKSheet.Range(FrontCAipWidthCol & col + rowOffset).Value2
                                         TowerPanel.FrontCAIP1 = towerWKSheet.Range(FrontCAip1Pcol & col + rowOffset).Value2
                                         TowerPanel.FrontCAIP2 = towerWKSheet.Range(FrontCAip2Pcol & col + rowOffset).Value2
-                                        TowerPanel.FrontCAIPGrid.WindLoadAtTip = towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2.ToString.Contains(15)
+                                        TowerPanel.FrontCAIPGrid.WindLoadAtTip = Convert.ToString(towerWKSheet.Range(WindLoadAtTipCol & col + rowOffset).Value2).Contains(15)
                                         TowerPanel.FrontCAIPGrid.PanelPattern = towerWKSheet.Range(FrontCAipIPCol & col + rowOffset).Value2    'attribute variable to store x-arm i.p panel pattern
 
                                         If Not TowerPanel.FrontCAIPGrid.PanelPattern = MainAbortText Then
@@ -979,6 +979,7 @@ Namespace BelneRex
                 ' Any exception from the reads lands here, including COM errors, CDec on text and
                 ' missing split parts. Panels updated before the failure are not rolled back, and
                 ' the title is reset as on the wrong-format path.
+                IsOpeningFile = False
                 AppGlobals.LoggerFor(MainLoggerName).Error(ex, ex.Message)
                 MsgBox(ex.Message, vbCritical, MessageBoxErrorTitle)
                 AppGlobals.ViewModel.IsSaveChanges = True
