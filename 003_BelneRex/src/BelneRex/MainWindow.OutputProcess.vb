@@ -87,7 +87,7 @@ Partial Public Class MainWindow
                 If capture.LogBuilder.Length = 0 Then
                     ConsoleOutputManager.AppendLine(Resources2.ResourceStrings.ErrorPrefix() & message)
                 End If
-                errorDisplay.ErrorText = MemberTopology.ErrorMessages.Describe(capture.LogBuilder.ToString)
+                errorDisplay.ErrorText = MemberTopology.ErrorMessages.Describe(message)
                 System.Windows.Application.Current.Dispatcher.Invoke(New Action(AddressOf errorDisplay.ShowErrorBox))
             Else
                 e.Result = inputFile
