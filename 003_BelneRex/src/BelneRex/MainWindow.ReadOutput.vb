@@ -217,7 +217,10 @@ Partial Public Class MainWindow
                     Exit Sub
                 End If
 
-                ' Every row up to the last used cell is read; no blank rows are skipped here.
+                ' Rows with an empty sketch reference, such as blank rows below the data, are
+                ' skipped.
+                If CStr(XNSheet.Cells(r, SketchReferenceColumnIndex).Value) = ResourceStrings.InputField_Empty Then Continue For
+
                 GroupName = XNSheet.Cells(r, XNColumnIndex).Value
                 AngleType = XNSheet.Cells(r, SketchReferenceColumnIndex).Value
                 AngleSize = XNSheet.Cells(r, BeamCodeColumnIndex).Value
