@@ -359,11 +359,11 @@ Partial Public Class MainWindow
                                                     ' The vertical leg is the first start-node secondary
                                                     ' of the ladder, found in the ladder's panel.
                                                     Dim VerticalLegMember = AppGlobals.ViewModel.TowerIFCMembers.FirstOrDefault(Function(o) o.MemberNum = PrimBeamID_Start.SecStartConnBeamIDs.FirstOrDefault.MemberNum And o.PanelID = PrimBeamID_Start.PanelID)
-                                                    Dim ArmMember = AppGlobals.ViewModel.TowerIFCMembers.FirstOrDefault(Function(o) o.MemberNum = curMember.MemberNum And o.PanelID = curMember.PanelID)
+                                                    Dim ArmMember = AppGlobals.ViewModel.TowerIFCMembers.FirstOrDefault(Function(o) o IsNot curMember And o.MemberNum = curMember.MemberNum And o.PanelID = curMember.PanelID)
 
                                                     ladAndArmmembers.Add(VerticalLegMember)
                                                     ladAndArmmembers.Add(ArmMember)
-                                                    ' This marks the first member with curMember's
+                                                    ' This marks the first other member with curMember's
                                                     ' MemberNum and PanelID, so that member will not
                                                     ' start its own tip connection later.
                                                     ArmMember.Already_Used_In_TipConnection = True
