@@ -98,7 +98,9 @@ Partial Public Class MainWindow
         ElseIf dia.WindowTitle = My.Resources.BGW_Title_Generating_Output_Files Then
             ' The console is hidden whether or not the job was cancelled.
             If AppGlobals.ViewModel.AutoCloseConsole Then ConsoleOutputManager.HideWindow()
-            If Not e.Cancelled Then
+            If e.Error IsNot Nothing Then
+                AppGlobals.LoggerFor(LogNames.MainWindow).Error(e.Error, e.Error.Message)
+            ElseIf Not e.Cancelled Then
                 If e.Result <> FunctionNames.SkippingFunctionalityInSpecificApp Then
                     If AppGlobals.ViewModel.OpenOutputFolder Then
                         If MessageBox.Show(FunctionMsgs.Generating_Output_Files_BGW_Open_Output_Folder, AppWarningMsgs.AppTitle, MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No, MessageBoxOptions.DefaultDesktopOnly) = MessageBoxResult.Yes Then
@@ -149,7 +151,7 @@ Partial Public Class MainWindow
                 _SuppressReadOutputErrorMessages = False
             End Try
         ElseIf dia.WindowTitle = My.Resources.BGW_Title_Creating_IFC_Model Then
-            If e.Result.ToString() <> FunctionNames.SkippingFunctionalityInSpecificApp Then
+            If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso e.Result.ToString() <> FunctionNames.SkippingFunctionalityInSpecificApp Then
                 If AppGlobals.ViewModel.OpenIFCFile Then
                     If MessageBox.Show(FunctionMsgs.Generating_IFC_Model_BGW_Open_File, AppWarningMsgs.AppTitle, MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No, MessageBoxOptions.DefaultDesktopOnly) = MessageBoxResult.Yes Then
                         ' The result path is opened with its associated application.
