@@ -171,6 +171,7 @@ Partial Public Class MainWindow
                                         ' BlockHandlers stays True while the insulator lists and
                                         ' combo selections are replaced below.
                                         BlockHandlers = True
+                                        Try
 
                                         ' Only visible nodes whose Remarks mark them as span, V or
                                         ' Y insulator nodes are offered in the three lists.
@@ -225,7 +226,9 @@ Partial Public Class MainWindow
                                                 cls.Clearance3P = normal
                                             End If
                                         Next
-                                        BlockHandlers = False
+                                        Finally
+                                            BlockHandlers = False
+                                        End Try
                                     End If
 
                                 Catch ex As Exception
