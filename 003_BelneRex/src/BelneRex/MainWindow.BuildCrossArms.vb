@@ -37,6 +37,7 @@ Partial Public Class MainWindow
 					c.LeftArm.OArmSlope.SlopeHeight = If(c.LSlopeOHeight = ZERO, 0.0, c.LSlopeOHeight)
 					c.LeftArm.OArmSlope.SlopeBotWidth = If(c.LSlopeWidth = ZERO, 0.0, c.LSlopeWidth)
 					c.LeftArm.OArmSlope.SlopeTopWidth = If(c.LSlopeOWidth = ZERO, 0.0, c.LSlopeOWidth)
+					Dim lFlipped As Boolean = False
 					Try
 						' When the first body node is higher than the second, the three heights
 						' are negated for geometry creation and negated back after the combos are
@@ -46,6 +47,7 @@ Partial Public Class MainWindow
 							c.LeftArm.TipHeight *= -1
 							c.LeftArm.OArmSlope.SlopeHeightShift *= -1
 							c.LeftArm.OArmSlope.SlopeHeight *= -1
+							lFlipped = True
 						End If
 						If c.LeftArm.IsEndWidthAuto Then
 							' Linear body width at the tip height, rounded to 5 places. This runs
@@ -122,6 +124,7 @@ Partial Public Class MainWindow
 							c.LeftArm.TipHeight *= -1
 							c.LeftArm.OArmSlope.SlopeHeightShift *= -1
 							c.LeftArm.OArmSlope.SlopeHeight *= -1
+							lFlipped = False
 						End If
 
 						Call BuildArmMembers(c, PanelPositionEnum.LCA)
@@ -129,6 +132,11 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.LCAIP)
 
 					Catch ex As Exception
+						If lFlipped Then
+							c.LeftArm.TipHeight *= -1
+							c.LeftArm.OArmSlope.SlopeHeightShift *= -1
+							c.LeftArm.OArmSlope.SlopeHeight *= -1
+						End If
 						' An OPEN_CROSS_ARM error is passed over without a message only when both
 						' body names are equal. Any other failure is logged, shown to the user,
 						' and clears the pattern, so the next call skips this arm until a pattern
@@ -168,11 +176,13 @@ Partial Public Class MainWindow
 					c.RightArm.OArmSlope.SlopeHeight = If(c.RSlopeOHeight = ZERO, 0.0, c.RSlopeOHeight)
 					c.RightArm.OArmSlope.SlopeBotWidth = If(c.RSlopeWidth = ZERO, 0.0, c.RSlopeWidth)
 					c.RightArm.OArmSlope.SlopeTopWidth = If(c.RSlopeOWidth = ZERO, 0.0, c.RSlopeOWidth)
+					Dim rFlipped As Boolean = False
 					Try
 						If t.z > b.z Then
 							c.RightArm.TipHeight *= -1
 							c.RightArm.OArmSlope.SlopeHeightShift *= -1
 							c.RightArm.OArmSlope.SlopeHeight *= -1
+							rFlipped = True
 						End If
 						If c.RightArm.IsEndWidthAuto Then
 							' Same tip-width interpolation as the left arm, using the sign-flipped
@@ -234,6 +244,7 @@ Partial Public Class MainWindow
 							c.RightArm.TipHeight *= -1
 							c.RightArm.OArmSlope.SlopeHeightShift *= -1
 							c.RightArm.OArmSlope.SlopeHeight *= -1
+							rFlipped = False
 						End If
 
 						Call BuildArmMembers(c, PanelPositionEnum.RCA)
@@ -254,6 +265,11 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.RCAIP)
 
 					Catch ex As Exception
+						If rFlipped Then
+							c.RightArm.TipHeight *= -1
+							c.RightArm.OArmSlope.SlopeHeightShift *= -1
+							c.RightArm.OArmSlope.SlopeHeight *= -1
+						End If
 						' Same error handling as the left arm, with the right-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.RightCABody1P <> c.RightCABody2P Then
 							Dim s = String.Format(pMsg_RightCrossArm_Panel_Error, g.ID, c.ID, c.RightArm.PanelPattern, pBCA, pBCA, ex.Message)
@@ -290,11 +306,13 @@ Partial Public Class MainWindow
 					c.BackArm.OArmSlope.SlopeHeight = If(c.BSlopeOHeight = ZERO, 0.0, c.BSlopeOHeight)
 					c.BackArm.OArmSlope.SlopeBotWidth = If(c.BSlopeWidth = ZERO, 0.0, c.BSlopeWidth)
 					c.BackArm.OArmSlope.SlopeTopWidth = If(c.BSlopeOWidth = ZERO, 0.0, c.BSlopeOWidth)
+					Dim bFlipped As Boolean = False
 					Try
 						If t.z > b.z Then
 							c.BackArm.TipHeight *= -1
 							c.BackArm.OArmSlope.SlopeHeightShift *= -1
 							c.BackArm.OArmSlope.SlopeHeight *= -1
+							bFlipped = True
 						End If
 						If c.BackArm.IsEndWidthAuto Then
 							' Same tip-width interpolation as the left arm, using the sign-flipped
@@ -354,6 +372,7 @@ Partial Public Class MainWindow
 							c.BackArm.TipHeight *= -1
 							c.BackArm.OArmSlope.SlopeHeightShift *= -1
 							c.BackArm.OArmSlope.SlopeHeight *= -1
+							bFlipped = False
 						End If
 
 						Call BuildArmMembers(c, PanelPositionEnum.BCA)
@@ -361,6 +380,11 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.BCAIP)
 
 					Catch ex As Exception
+						If bFlipped Then
+							c.BackArm.TipHeight *= -1
+							c.BackArm.OArmSlope.SlopeHeightShift *= -1
+							c.BackArm.OArmSlope.SlopeHeight *= -1
+						End If
 						' Same error handling as the left arm, with the back-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.BackCABody1P <> c.BackCABody2P Then
 							Dim s = String.Format(pMsg_BackCrossArm_Panel_Error, g.ID, c.ID, c.BackArm.PanelPattern, pBCA, pBCA, ex.Message)
@@ -397,11 +421,13 @@ Partial Public Class MainWindow
 					c.FrontArm.OArmSlope.SlopeHeight = If(c.FSlopeOHeight = ZERO, 0.0, c.FSlopeOHeight)
 					c.FrontArm.OArmSlope.SlopeBotWidth = If(c.FSlopeWidth = ZERO, 0.0, c.FSlopeWidth)
 					c.FrontArm.OArmSlope.SlopeTopWidth = If(c.FSlopeOWidth = ZERO, 0.0, c.FSlopeOWidth)
+					Dim fFlipped As Boolean = False
 					Try
 						If t.z > b.z Then
 							c.FrontArm.TipHeight *= -1
 							c.FrontArm.OArmSlope.SlopeHeightShift *= -1
 							c.FrontArm.OArmSlope.SlopeHeight *= -1
+							fFlipped = True
 						End If
 						If c.FrontArm.IsEndWidthAuto Then
 							c.FrontArm.EndWidth = Math.Round(c.TopWidthY + (c.BaseWidthY - c.TopWidthY) * (c.TopHeightZ - c.BaseHeightZ - If(c.FrontArm.IsInverted, c.TopHeightZ - c.BaseHeightZ - c.FrontArm.TipHeight, c.FrontArm.TipHeight)) / (c.TopHeightZ - c.BaseHeightZ), 5)
@@ -459,6 +485,7 @@ Partial Public Class MainWindow
 							c.FrontArm.TipHeight *= -1
 							c.FrontArm.OArmSlope.SlopeHeightShift *= -1
 							c.FrontArm.OArmSlope.SlopeHeight *= -1
+							fFlipped = False
 						End If
 
 						Call BuildArmMembers(c, PanelPositionEnum.FCA)
@@ -479,6 +506,11 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.FCAIP)
 
 					Catch ex As Exception
+						If fFlipped Then
+							c.FrontArm.TipHeight *= -1
+							c.FrontArm.OArmSlope.SlopeHeightShift *= -1
+							c.FrontArm.OArmSlope.SlopeHeight *= -1
+						End If
 						' Same error handling as the left arm, with the front-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.FrontCABody1P <> c.FrontCABody2P Then
 							Dim s = String.Format(pMsg_FrontCrossArm_Panel_Error, g.ID, c.ID, c.FrontArm.PanelPattern, pBCA, pBCA, ex.Message)
