@@ -68,7 +68,7 @@ Partial Public Class MainWindow
                     .LeftIPGrid.TopHeightZ = .LeftIPGrid.BaseHeightZ + .LeftIPHeight
 
                     'IF P7P4 IS NOT ACTIVE OR WITH MORE THAN 2 NODES, P4H & P7H become same due to form design automation.
-                    Dim Zbbp4 As Decimal = If(.P4Height <> 0 Or (.P4Height = 0 And .BasicNodes.Count < 3), .PanelHeight - .P4Height, .PanelHeight - (.BasicNodes(3).z - .BaseHeightZ))
+                    Dim Zbbp4 As Decimal = If(.P4Height <> 0 Or (.P4Height = 0 And .BasicNodes.Count < 4), .PanelHeight - .P4Height, .PanelHeight - (.BasicNodes(3).z - .BaseHeightZ))
 
                     ' When P4Height is zero and BasicNodes has enough nodes, the P4 level comes
                     ' from node 3's z, measured from the panel base.
@@ -126,7 +126,7 @@ Partial Public Class MainWindow
                     .RightIPGrid.TopWidthY = 0
                     .RightIPGrid.TopHeightZ = .RightIPGrid.BaseHeightZ + .RightIPHeight
 
-                    Dim Zbbp4 As Decimal = If(.P4Height <> 0 Or (.P4Height = 0 And .BasicNodes.Count < 3), .PanelHeight - .P4Height, .PanelHeight - (.BasicNodes(3).z - .BaseHeightZ))
+                    Dim Zbbp4 As Decimal = If(.P4Height <> 0 Or (.P4Height = 0 And .BasicNodes.Count < 4), .PanelHeight - .P4Height, .PanelHeight - (.BasicNodes(3).z - .BaseHeightZ))
 
                     Try
                         .RightIPGrid.PanelID = .PanelID & RsMV
@@ -136,7 +136,7 @@ Partial Public Class MainWindow
                         .RightIPGrid.Render = True
                         Call RefreshInnerPanel(TP, PanelPositionEnum.RIP)
                     Catch ex As Exception
-                        Dim msg As String = String.Format(RsMV, BP.ID, .ID, .RightIPName, RsAE, RsAE, ex.Message)
+                        Dim msg As String = String.Format(RsMU, BP.ID, .ID, .RightIPName, RsAE, RsAE, ex.Message)
                         AppGlobals.LoggerFor(RsMt).Error(ex, msg)
                         MsgBox(msg, vbCritical, RsMB)
                         .RightIPName = RsMO
