@@ -372,6 +372,11 @@ Partial Public Class MainWindow
                             Dim newPanel As New MainViewModel.PanelGrid(SlopeGridIndex + 1 & My.Resources.L_PanelGridDelimeter & i)
                             AppGlobals.ViewModel.SlopesList(SlopeGridIndex).PanelsList.Add(newPanel)
 
+                            'The former last panel of the last slope is no longer the bottom panel
+                            If SlopeGridIndex = AppGlobals.ViewModel.SlopesList.Count - 1 AndAlso i > 1 AndAlso AppGlobals.ViewModel.SlopesList(SlopeGridIndex).PanelsList(i - 2).WindLoadLevel = My.Resources.L_WindLoadLevel_Bottom Then
+                                AppGlobals.ViewModel.SlopesList(SlopeGridIndex).PanelsList(i - 2).WindLoadLevel = If(SlopeGridIndex = 0 And i = 2, My.Resources.L_WindLoadLevel_Top, newPanel.WindLoadLevel)
+                            End If
+
                             'Determine the top wind load level of the first panel
                             If SlopeGridIndex = 0 And i = 1 Then
                                 AppGlobals.ViewModel.SlopesList(SlopeGridIndex).PanelsList(i - 1).WindLoadLevel = My.Resources.L_WindLoadLevel_Top
