@@ -299,10 +299,12 @@ Partial Public Class MainWindow
                             End If
                         Else
                             MsgBox(My.Resources.RibBtnRun_InputFileNotExists & InputFileNameFull & My.Resources.RibBtnRun_InputFileNoTExistsPostfix, MsgBoxStyle.Information, My.Resources.RibBtnRun_InputFileNotExistsTitle)
+                            If File.Exists(TempFilePath) Then File.Delete(TempFilePath)
                             Exit Sub
                         End If
                     Catch ex As Exception
                         MsgBox(My.Resources.RibBtnRun_InputFileNotExists & InputFileNameFull & My.Resources.RibBtnRun_InputFileIsOpen, MsgBoxStyle.Information, My.Resources.RibBtnRun_InputFileNotExistsTitle)
+                        If File.Exists(TempFilePath) Then File.Delete(TempFilePath)
                         Exit Sub
                     End Try
 
