@@ -141,8 +141,10 @@ Partial Public Class MainWindow
 				Dim handler = New Tekla.Structures.Catalogs.CatalogHandler()
 				Dim matIt As Tekla.Structures.Catalogs.MaterialItemEnumerator = handler.GetMaterialItems
 
-				' The lists are not cleared here, so connecting again appends the catalog items
-				' again. An exception midway leaves the lists partly filled.
+				' The lists are cleared first, so connecting again does not repeat the catalog
+				' items. An exception midway leaves the lists partly filled.
+				AppGlobals.ViewModel.TeklaSteelList.Clear()
+				AppGlobals.ViewModel.TeklaProfileList.Clear()
 				While matIt.MoveNext()
 					Dim matItem = matIt.Current
 					If matItem.Type = Tekla.Structures.Catalogs.MaterialItem.MaterialItemTypeEnum.MATERIAL_STEEL Then
