@@ -45,7 +45,7 @@ Partial Public Class MainWindow
                     match._target.Name = info.PLSName & ResourceStrings.PrimaryNameSuffix()
                     lastPlsName = info.PLSName
                     match._target.DesignGroupData = info.DesignGroupData
-                    If match._target.PanelID.Contains(ResourceStrings.CornerPanelKeyA()) Or match._target.PanelID.Contains(ResourceStrings.CornerPanelKeyB()) AndAlso (InStr(match._target.MClass, ResourceStrings.GroupedClassKey()) Or InStr(match._target.MClass, ResourceStrings.ArmClassKey())) <> 0 Then
+                    If (match._target.PanelID.Contains(ResourceStrings.CornerPanelKeyA()) Or match._target.PanelID.Contains(ResourceStrings.CornerPanelKeyB())) AndAlso (InStr(match._target.MClass, ResourceStrings.GroupedClassKey()) Or InStr(match._target.MClass, ResourceStrings.ArmClassKey())) <> 0 Then
                         ' The flag stays set for all later unmatched members until another matched
                         ' corner-panel member resets it.
                         isFourMemberCorner = (info.MembersCount = 4)
