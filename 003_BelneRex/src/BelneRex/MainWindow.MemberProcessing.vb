@@ -28,6 +28,7 @@ Partial Public Class MainWindow
                                                AppGlobals.ViewModel.TowerIFCMembers.FirstOrDefault(Function(x) mem.StartIFCMemConnect(0).Id.StartsWith(x.InitialID) OrElse
                                                                                                 mem.StartIFCMemConnect(0).Id.StartsWith(x.FinalID)),
                                                Resolver.FindMemberByConnection(mem.StartIFCMemConnect(0)))
+                    If PairedMember Is Nothing Then Continue For
 
                     ' All four vectors are copied from the pair before the check below, so any
                     ' mirroring works on the copied values.
