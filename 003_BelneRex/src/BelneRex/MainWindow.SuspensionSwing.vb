@@ -128,9 +128,9 @@ Partial Public Class MainWindow
                         ElseIf ConductorClearance.SuspensionInsulator.DownDropDistance <> 0 Then
                             NetDownDropDistance = ConductorClearance.SuspensionInsulator.DownDropDistance
                             ' With the drop given as a distance, the stored value is d divided by
-                            ' the horizontal run W/2 + d·tan(slope). This ratio is what the panel
-                            ' check receives as the drop angle.
-                            DownDropAngle = NetDownDropDistance / (BaseWidth_Y / 2 + NetDownDropDistance * Math.Tan(AppGlobals.ViewModel.SlopesList(CoordInt).LongSlopeAngle))
+                            ' the horizontal run W/2 + d·tan(slope). The angle whose tangent is
+                            ' this ratio, in degrees, is what the panel check receives.
+                            DownDropAngle = CDec(Math.Atan(NetDownDropDistance / (BaseWidth_Y / 2 + NetDownDropDistance * Math.Tan(AppGlobals.ViewModel.SlopesList(CoordInt).LongSlopeAngle))) * 180 / Math.PI)
                         End If
 
                         ' The width is taken again at the dropped height, because the face is
@@ -263,7 +263,7 @@ Partial Public Class MainWindow
                             NetDownDropDistance = Math.Tan(AlreTor.Pat_Math.ToRad(DownDropAngle)) * CDec(BaseWidth_X) / 2 / (1 - Math.Tan(AppGlobals.ViewModel.SlopesList(CoordInt).TranSlopeAngle) * Math.Tan(AlreTor.Pat_Math.ToRad(DownDropAngle)))
                         ElseIf ConductorClearance.SuspensionInsulator.DownDropDistance <> 0 Then
                             NetDownDropDistance = ConductorClearance.SuspensionInsulator.DownDropDistance
-                            DownDropAngle = NetDownDropDistance / (BaseWidth_X / 2 + NetDownDropDistance * Math.Tan(AppGlobals.ViewModel.SlopesList(CoordInt).TranSlopeAngle))
+                            DownDropAngle = CDec(Math.Atan(NetDownDropDistance / (BaseWidth_X / 2 + NetDownDropDistance * Math.Tan(AppGlobals.ViewModel.SlopesList(CoordInt).TranSlopeAngle))) * 180 / Math.PI)
                         End If
                         ' Width again at the dropped height.
                         BaseWidth_X = CDec(PanelGrid.TopWidthX) + (PanelGrid.BaseWidthX - PanelGrid.TopWidthX) * (CSng(PanelGrid.PanelHeight) - (tempOp.Z - CSng(NetDownDropDistance) - CSng(PanelGrid.BaseHeightZ))) / CSng(PanelGrid.PanelHeight)
