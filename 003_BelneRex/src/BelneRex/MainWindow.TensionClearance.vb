@@ -310,9 +310,9 @@ Partial Public Class MainWindow
                         ConductorMB.AddTube(backSpan, 0.05, 16, False, False, False)
                         ConductorMB.AddSphere(backSpan.LastOrDefault, 0.05)
 
-                        ' hitsTower is declared per swing, not per conductor. Once one conductor
-                        ' in a swing hits, every later conductor in that swing goes to BadSwingMB
-                        ' without being checked.
+                        ' hitsTower is declared per swing but reset for each conductor, so every
+                        ' conductor in a swing is checked on its own.
+                        hitsTower = False
                         If swing.Radius > 0 Then
                             For Each spanPoint As Vector3 In frontSpan
                                 If SphereHitsTowerPlanes(gridIndex, panelIndex, spanPoint, swing.Radius, towerPlanes, positionName) Then
@@ -400,6 +400,7 @@ Partial Public Class MainWindow
 
                     ' A zero radius draws the jumper but skips both the clearance check and the
                     ' envelope.
+                    hitsTower = False
                     If swing.Radius > 0 Then
                         For Each jumperPoint As Vector3 In jumperPoints
                             If SphereHitsTowerPlanes(gridIndex, panelIndex, jumperPoint, swing.Radius, towerPlanes, positionName) Then
