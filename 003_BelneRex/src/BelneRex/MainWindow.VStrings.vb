@@ -476,7 +476,7 @@ Partial Public Class MainWindow
                                 vDrpDist = Math.Tan(Pat_Math.ToRad(vDrpAngl)) * thicknessB / 2 / (1 - Math.Tan(ConnectionSolving.AppGlobals.ViewModel.SlopesList(pIndx).LongSlopeAngle) * Math.Tan(Pat_Math.ToRad(vDrpAngl)))
                             ElseIf Not ystrInsul.DownDropDistance = Nothing Then
                                 vDrpDist = ystrInsul.DownDropDistance
-                                vDrpAngl = vDrpDist / (thicknessB / 2 + vDrpDist * Math.Tan(ConnectionSolving.AppGlobals.ViewModel.SlopesList(pIndx).LongSlopeAngle))
+                                vDrpAngl = Math.Atan(vDrpDist / (thicknessB / 2 + vDrpDist * Math.Tan(ConnectionSolving.AppGlobals.ViewModel.SlopesList(pIndx).LongSlopeAngle))) * 180 / Math.PI
 
                             End If
 
