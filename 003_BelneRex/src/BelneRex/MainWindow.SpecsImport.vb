@@ -309,13 +309,17 @@ Partial Public Class MainWindow
                     K = -(P1.X * (P2.X - P1.X) + P1.Y * (P2.Y - P1.Y)) /
                                              ((P2.X - P1.X) ^ 2 + (P2.Y - P1.Y) ^ 2)
 
+                Else
+
+                    K = -1
+
                 End If
 
                 If K >= 0 And K <= 1 Then
 
                     ' Distance from the rod axis to the edge line in XY; for the same edge it is
-                    ' |2*2 - 0*(-1)| / 2 = 2. An edge with no XY extent falls back to the distance
-                    ' to P1.
+                    ' |2*2 - 0*(-1)| / 2 = 2. An edge with no XY extent is left to the vertex
+                    ' tests below.
                     Dim perp2Bolt As Decimal
 
                     If Not (EqualApprox(P1.X, P2.X, 0.00002D) And EqualApprox(P1.Y, P2.Y, 0.00002D)) Then
@@ -336,7 +340,7 @@ Partial Public Class MainWindow
                         ' Half-chord where the rod circle of the given radius cuts the edge line:
                         ' sqrt(radius² - d²), written as d / tan(asin(d / radius)). With radius 5
                         ' and distance 3, asin(0.6) has tangent 0.75, so Diff1 = 4.
-                        Dim Diff1 = perp2Bolt / Math.Tan(Math.Asin(perp2Bolt / radius))
+                        Dim Diff1 = If(perp2Bolt = 0, CDbl(radius), perp2Bolt / Math.Tan(Math.Asin(perp2Bolt / radius)))
 
                         Dim P1Perp2WallCenter As Point = Point_Along_the_2D_Line(PerpPntOnBolt.X,
                                                                                  PerpPntOnBolt.Y,
