@@ -28,7 +28,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub ReportOutputProgress(percent As Integer, text As String, description As String)
-        ReadOutputProgress.ReportProgress(100, text, description)
+        ReadOutputProgress.ReportProgress(percent, text, description)
     End Sub
 
     Friend NotInheritable Partial Class CanonicalMemberSet
