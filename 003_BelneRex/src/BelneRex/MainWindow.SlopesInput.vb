@@ -79,13 +79,14 @@ Partial Public Class MainWindow
                     ElseIf (TypeOf e.OriginalSource Is NumericUpDown) Then
                         TxtSlopes.Value = AppGlobals.ViewModel.nSlopes + 1
                     End If
+                    BlockHandlers = False
                     Return
                 End If
             End If
             ' The count is stored before the lists are resized, and the loops below read their
             ' bounds from it.
             AppGlobals.ViewModel.nSlopes = enteredValue
-            If (AppGlobals.ViewModel.nSlopes > 0) Then
+            If (AppGlobals.ViewModel.nSlopes >= 0) Then
                 If (AppGlobals.ViewModel.SlopesList.Count < AppGlobals.ViewModel.nSlopes) Then
                     For i As Integer = AppGlobals.ViewModel.SlopesList.Count + 1 To AppGlobals.ViewModel.nSlopes
                         AppGlobals.ViewModel.SlopesList.Add(New MainViewModel.SlopeGrid("Slope " + CStr(i)))
@@ -251,7 +252,7 @@ Partial Public Class MainWindow
                 End If
 
                 ' The sketch is redrawn only when at least one slope remains.
-                RebuildTowerGeometry()
+                If (AppGlobals.ViewModel.nSlopes > 0) Then RebuildTowerGeometry()
             End If
         Else
             AppGlobals.LoggerFor("MainWindow").Debug("TxtSlopes_LostFocus : Empty")
