@@ -173,7 +173,7 @@ Partial Public Class MainWindow
                                 (1 - Tan(MemberTopology.AppGlobals.ViewModel.SlopesList(panel_index).TranSlopeAngle) * Tan(Pat_Math.ToRad(slope_angle))))
                             ElseIf YIInsulator.DownDropDistance <> 0 Then
                                 down_by = YIInsulator.DownDropDistance
-                                slope_angle = CDec(down_by / (CDec(ConductorWidth / 2) + down_by * Tan(MemberTopology.AppGlobals.ViewModel.SlopesList(panel_index).TranSlopeAngle)))
+                                slope_angle = CDec(Pat_Math.ToDeg(Atan(down_by / (CDec(ConductorWidth / 2) + down_by * Tan(MemberTopology.AppGlobals.ViewModel.SlopesList(panel_index).TranSlopeAngle)))))
                             End If
                             ' Width is taken again at the dropped height so the line ends on the
                             ' body face; this is done once, not iterated.
