@@ -62,10 +62,10 @@ Partial Public Class MainWindow
                             If CType(AppGlobals.ViewModel.TowerIFCMembers(oIfc), Pat_Member).OrderNodesArray(m).IsEqual(ifcMem.StartX / 1000, ifcMem.StartY / 1000, ifcMem.StartZ / 1000, 0.00002D) Then
                                 Dim isStartConnected As Boolean = False
                                 ' For an earlier member already merged, the link is skipped if
-                                ' StartIFCMemConnect already holds an entry whose key equals that
-                                ' member's value in nodeIFCNumDic.
+                                ' StartIFCMemConnect already holds an entry for its merge partner,
+                                ' whose member number is that member's value in nodeIFCNumDic.
                                 If nodeIFCNumDic.ContainsKey(AppGlobals.ViewModel.TowerIFCMembers(oIfc).PanelID & Tag & AppGlobals.ViewModel.TowerIFCMembers(oIfc).MemberNum) Then
-                                    If CType(ifcMem, Pat_Member).StartIFCMemConnect.Any(Function(k) (k.PanelID & Tag & k.MemberNum) = nodeIFCNumDic(AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).PanelID & Tag & AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).MemberNum)) Then
+                                    If CType(ifcMem, Pat_Member).StartIFCMemConnect.Any(Function(k) (k.PanelID & Tag & k.MemberNum) = AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).PanelID & Tag & nodeIFCNumDic(AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).PanelID & Tag & AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).MemberNum)) Then
                                         isStartConnected = True
                                     End If
                                 End If
@@ -106,7 +106,7 @@ Partial Public Class MainWindow
                                 If nodeIFCNumDic.ContainsKey(AppGlobals.ViewModel.TowerIFCMembers(oIfc).PanelID & Tag & AppGlobals.ViewModel.TowerIFCMembers(oIfc).MemberNum) Then
                                     ' Continue For moves on to the next node m, not to the next
                                     ' earlier member.
-                                    If CType(ifcMem, Pat_Member).EndIFCMemConnect.Any(Function(k) (k.PanelID & Tag & k.MemberNum) = nodeIFCNumDic(AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).PanelID & Tag & AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).MemberNum)) Then Continue For
+                                    If CType(ifcMem, Pat_Member).EndIFCMemConnect.Any(Function(k) (k.PanelID & Tag & k.MemberNum) = AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).PanelID & Tag & nodeIFCNumDic(AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).PanelID & Tag & AppGlobals.ViewModel.TowerIFCMembers(currentLookThroughMemberOrderIndex).MemberNum)) Then Continue For
                                 End If
                                 CType(ifcMem, Pat_Member).EndIFCMemConnect.Add(New IFCMemConnect(AppGlobals.ViewModel.TowerIFCMembers(oIfc).PanelID, AppGlobals.ViewModel.TowerIFCMembers(oIfc).MemberNum, AppGlobals.ViewModel.TowerIFCMembers(oIfc).MClass, CType(AppGlobals.ViewModel.TowerIFCMembers(oIfc), Pat_Member).Surface))
 
