@@ -155,7 +155,7 @@ Partial Public Class MainWindow
             scopeFilter = New ExclusionFilter(scopeFilter)
             scopeFilter.PanelTypeIndex = replayLookup
             Dim sourceSeed As MemberDesignSettings = Nothing
-            If Not designSeedsByNodeID.TryGetValue(sourceNodeID, sourceSeed) Then
+            If designSeedsByNodeID Is Nothing OrElse Not designSeedsByNodeID.TryGetValue(sourceNodeID, sourceSeed) Then
                 Continue For
             End If
 
