@@ -23,8 +23,8 @@ Partial Public Class MainWindow
             ' SlopesList is logged and checked only after this call.
             CType(OwnerWindow.TxtSlopes, UIElement).RaiseEvent(New RoutedEventArgs(UIElement.LostFocusEvent))
             AppGlobals.LoggerFor(Resources2.ResourceStrings.LoggerSource()).Debug(Resources2.ResourceStrings.SlopeListLogMessage(), AppGlobals.ViewModel.SlopesList.Count)
-            ' This only logs the mismatch, and the loop below still indexes SlopesList up to
-            ' nSlopes - 1.
+            ' This only logs the mismatch, and the loop below stops at the last entry that
+            ' SlopesList holds.
             If AppGlobals.ViewModel.nSlopes <> 0 AndAlso Not AppGlobals.ViewModel.SlopesList.Any Then AppGlobals.LoggerFor(Resources2.ResourceStrings.LoggerSource()).Error(Resources2.ResourceStrings.SlopesMissingMessage())
             ' True when the cell holds either the default or the alternate text.
             AppGlobals.ViewModel.WithRedundants = (PrimarySheet.Range(Resources2.ResourceStrings.CrossBracingCell()).Value2 = Resources2.ResourceStrings.DefaultValueText() Or PrimarySheet.Range(Resources2.ResourceStrings.CrossBracingCell()).Value2 = Resources2.ResourceStrings.AlternateValueText())
@@ -46,9 +46,9 @@ Partial Public Class MainWindow
             OwnerWindow.ChkAutoSlope.IsChecked = False
             ' LastRow is a field used as the loop counter, so each slope is read from sheet row
             ' LastRow + 5. For example, slope 3 is read from row 8 into SlopesList index 2. The
-            ' loop needs SlopesList to hold at least nSlopes entries, and a count of zero reads no
+            ' loop reads no more than the entries SlopesList holds, and a count of zero reads no
             ' rows.
-            For LastRow = 1 To AppGlobals.ViewModel.nSlopes 'Put the data in the project
+            For LastRow = 1 To Math.Min(AppGlobals.ViewModel.nSlopes, AppGlobals.ViewModel.SlopesList.Count) 'Put the data in the project
                 ' This is the same fixed cell on every pass, so all slopes use one column layout.
                 ' The Else layout takes the lengths from the height and panel columns, and the
                 ' height and panel count from the Low columns.
