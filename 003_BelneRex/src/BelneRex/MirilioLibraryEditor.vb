@@ -87,7 +87,8 @@ Public NotInheritable Class MirilioLibraryEditor
 
                 For Each FieldName In NewLibrary.Fields
                     Dim SerializedValue As Object = Nothing
-                    If (SerializedRow IsNot Nothing AndAlso SerializedRow.TryGetValue(FieldName, SerializedValue)) Then
+                    If (SerializedRow IsNot Nothing AndAlso (SerializedRow.TryGetValue(FieldName, SerializedValue) _
+                            OrElse SerializedRow.TryGetValue(If(SerializedRow.Keys.FirstOrDefault(Function(k) String.Equals(k, FieldName, StringComparison.OrdinalIgnoreCase)), FieldName), SerializedValue))) Then
                         Row(FieldName) = NormalizeValue(SerializedValue)
                     End If
                 Next
