@@ -167,7 +167,7 @@ Public Class ModifyFlangeWindow
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
         ' Items must match the row strings exactly, since the combo columns bind by SelectedItem.
         ' A row value not in a list shows no selection.
-        CmbFlangeDirection.ItemsSource = New ObservableCollection(Of String) From {"Leg", "ITPI", "OTPO"}
+        CmbFlangeDirection.ItemsSource = New ObservableCollection(Of String) From {"Leg", "ITPI", "ITPO", "OTPI", "OTPO"}
         CmbBoltDia.ItemsSource = New ObservableCollection(Of String) From {"12", "16", "20", "24"}
 
         ' A fresh copy of every tower member in model order. Grid edits stay here until Update.
