@@ -223,6 +223,9 @@ Namespace RuleCatalog
                     geometryChangedMembers.Add(changedMember)
                 End If
 
+                ' A member that is itself directly changed is never recorded as pulled in.
+                geometryChangedMemberIdsByMember.Remove(changedMember)
+
                 ' Only a SectionProfile change expands to children, and only when a resolver is
                 ' supplied.
                 If (normalizedChanges.GetFields(changedMember) And MirilioMemberInputFields.SectionProfile) <> Nothing AndAlso childResolver IsNot Nothing Then
