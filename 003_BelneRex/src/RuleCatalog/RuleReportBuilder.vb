@@ -359,7 +359,7 @@ Friend Module RuleReportBuilder
         End If
 
         Dim version As String = BelneRex.ReleaseVersionFormat.ToDisplayVersion(NormalizeSingleLine(current.AppVersion, 100))
-        Dim subject As String = "BelneRex Feedback - " & If(String.IsNullOrWhiteSpace(version), "", " | " & version)
+        Dim subject As String = "BelneRex Feedback" & If(String.IsNullOrWhiteSpace(version), "", " - " & version)
 
         Dim builder As New StringBuilder()
         builder.AppendLine("A BelneRex settings guide issue has been found.")
@@ -620,14 +620,12 @@ Friend Module RuleReportBuilder
 
 #Region " Feedback Mail Helper "
     Private Function GetProjectFileName(ByVal projectName As String) As String
-        Dim normalized As String = NormalizeSingleLine(projectName, MaxValueLength)
-
-        If String.IsNullOrWhiteSpace(normalized) Then
+        If String.IsNullOrWhiteSpace(projectName) Then
             Return ""
         End If
 
         ' Path.GetFileName cuts everything up to the last directory separator.
-        Return Path.GetFileName(normalized.Replace("/"c, Path.DirectorySeparatorChar))
+        Return NormalizeSingleLine(Path.GetFileName(projectName.Trim().Replace("/"c, Path.DirectorySeparatorChar)), MaxValueLength)
     End Function
     Private Sub ValidateStringList(ByVal values As IEnumerable(Of String),
                        ByVal prefix As String,
