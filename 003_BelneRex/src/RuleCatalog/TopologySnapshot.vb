@@ -453,10 +453,11 @@ Friend NotInheritable Class TopologySnapshot
                 String.Format(Resources2.ResourceStrings.Ua(), memberLabel))
         End If
 
-        ' User paths use the stored order. Auto-routed members use the order GetOrderedIFCPath
+        ' User paths and unfrozen anchors use the stored order, which the captured anchor indices
+        ' refer to. Frozen anchors on auto-routed members use the order GetOrderedIFCPath
         ' computes now.
         Dim orderedTraversals =
-            If(m_HasUserTopologyPath,
+            If(m_HasUserTopologyPath OrElse Not FreezesAnchorPoints,
                m_TargetMember.IFCOrderedPath,
                m_TargetMember.GetOrderedIFCPath())
         If orderedTraversals Is Nothing Then
@@ -572,8 +573,12 @@ Friend NotInheritable Class TopologySnapshot
 
             Dim anchorStation As Decimal = 0D
             For priorIndex = 0 To traversalIndex - 1
-                Dim priorStart = orderedTraversals(priorIndex).GetStartPoint()
-                Dim priorEnd = orderedTraversals(priorIndex).GetEndPoint()
+                Dim priorStart = orderedTraversals(priorIndex)?.GetStartPoint()
+                Dim priorEnd = orderedTraversals(priorIndex)?.GetEndPoint()
+                If priorStart Is Nothing OrElse priorEnd Is Nothing Then
+                    Throw New InvalidOperationException(
+                        String.Format(Resources2.ResourceStrings.UG(), memberLabel, anchorIndex))
+                End If
                 anchorStation += priorStart.Distance(priorEnd.x, priorEnd.y, priorEnd.z)
             Next
 
