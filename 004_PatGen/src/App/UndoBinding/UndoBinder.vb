@@ -43,6 +43,8 @@ Friend Class UndoBinder
     Private Sub RegisterTree(c As DependencyObject)
         If c Is Nothing Then Return
         Attach(c)
+        ' A spinner or list is recorded as a whole, so the parts inside its template are not hooked.
+        If TypeOf c Is NumericUpDown OrElse TypeOf c Is ComboBox Then Return
 
         Dim num As Integer
 
