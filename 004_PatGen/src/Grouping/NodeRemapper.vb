@@ -130,7 +130,7 @@ Friend NotInheritable Class NodeRemapper
 
         Dim toks = nodeRefs.Split(","c)
         For index As Integer = 0 To toks.Length - 1
-            toks(index) = RemapName(toks(index), nodeMap)
+            toks(index) = RemapName(toks(index).Trim(), nodeMap)
         Next
 
         Return String.Join(ActiveCommaWithSpace, toks)
