@@ -71,7 +71,7 @@ Partial Public Class Application
 
         ' The exception stays unhandled, so the process still ends after these boxes.
         e.Handled = False
-        MainWindow.Close()
+        If MainWindow IsNot Nothing Then MainWindow.Close()
     End Sub
 
 End Class
