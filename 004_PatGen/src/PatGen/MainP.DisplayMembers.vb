@@ -95,9 +95,6 @@ Partial Public Class MainPWindow
                     .StartNode = Nnodes(i)
                     .EndNode = Nnodes(i + 1)
                 End If
-                ' OrphanFlag counts the members that use a node.
-                .StartNode.OrphanFlag += 1
-                .EndNode.OrphanFlag += 1
                 .Divisions = Split(MemberTextLine, comma)(4)
                 ' Any panel type containing VWPanel is given a vertical direction, whatever its
                 ' end nodes.
@@ -181,6 +178,9 @@ Partial Public Class MainPWindow
                         Next
                     End If
                 End If
+                ' OrphanFlag counts the members that use a node.
+                .StartNode.OrphanFlag += 1
+                .EndNode.OrphanFlag += 1
                 ' A member on this surface is flagged as lying outside every view unless one of
                 ' the shown views accepts its two end nodes.
                 If .Surface = StringTable.GetString519() Then
@@ -244,8 +244,6 @@ Partial Public Class MainPWindow
                             .StartNode = CADPanel.FindNode(Nnodes(i).FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
                             .EndNode = CADPanel.FindNode(Nnodes(i + 1).FacePoint, Pat_Enums.NodeNameEnum.DefaultName, False)
                         End If
-                        .StartNode.OrphanFlag += 1
-                        .EndNode.OrphanFlag += 1
                         .Divisions = Split(MemberTextLine, comma)(4)
                         ' The paired member runs across the primary. A vertical primary gives a
                         ' perpendicular pair, and any other direction gives a vertical pair.
@@ -311,6 +309,8 @@ Partial Public Class MainPWindow
                                 Next
                             End If
                         End If
+                        .StartNode.OrphanFlag += 1
+                        .EndNode.OrphanFlag += 1
                         If .Surface = StringTable.GetString519() Then
                             .IsNonViewMember = True
                             For Each vw As Pat_View In CADPanel.Views.Where(Function(n As Pat_View) Not n.NotInView)
