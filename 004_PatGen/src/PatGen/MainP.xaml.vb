@@ -596,7 +596,7 @@ Partial Public Class MainPWindow
 
                     NodesText.Add(StringTable.GetString524())
 
-                    NodePrefix = 5
+                    NodePrefix = 3
                 End If
             End If
         End If
