@@ -474,9 +474,9 @@ Public Class MainPViewModel
         orthoCamera.LookDirection = New Vector3D(0, 100, 0)
         orthoCamera.UpDirection = New Vector3D(0, 0, 1)
         orthoCamera.NearPlaneDistance = 0.1
-        ' An infinite far plane means no part of a model is clipped however far it extends. The
+        ' A finite far plane of 1000, HelixToolkit's default, keeps depth values distinct. The
         ' near plane stays at 0.1.
-        orthoCamera.FarPlaneDistance = Double.PositiveInfinity
+        orthoCamera.FarPlaneDistance = 1000
         Camera = orthoCamera
         
         ' All components start as NaN rather than zero, so the initial value cannot be mistaken
