@@ -355,14 +355,15 @@ Partial Public Class MainPWindow
                     ElseIf NType = StringTable.GetString588() Then
                         Pat_Math.ComputeCrossPoint(newFacePoint, startFP, endFP, .FindNode(p1pmesN.FacePoint, Nothing, False), .FindNode(p1pmesN2.FacePoint, Nothing, False), StringTable.GetString4())
                     ElseIf InStr(NType, StringTable.GetString589()) Then
-                        ' NType is reassigned here, so later loop passes see the swapped value,
-                        ' not the one passed in.
+                        ' The swapped value is kept in a local copy, so later loop passes
+                        ' still see the one passed in.
+                        Dim faceNType As String = NType
                         If NType = StringTable.GetString599() Then
-                            NType = StringTable.GetString600()
+                            faceNType = StringTable.GetString600()
                         ElseIf NType = StringTable.GetString600() Then
-                            NType = StringTable.GetString599()
+                            faceNType = StringTable.GetString599()
                         End If
-                        Pat_Math.ComputeRefPoint(newFacePoint, startFP, endFP, .FindNode(p1pmesN.FacePoint, Nothing, False), NType)
+                        Pat_Math.ComputeRefPoint(newFacePoint, startFP, endFP, .FindNode(p1pmesN.FacePoint, Nothing, False), faceNType)
 
                     End If
 
@@ -375,7 +376,7 @@ Partial Public Class MainPWindow
                         Next
                         If NSymm = StringTable.GetString195() Or NSymm = StringTable.GetString316() Then
                             For NN = 0 To .AllNodes.Count - 1
-                                If Math.Round(newFacePoint.x, 3) = Math.Round(.AllNodes(NN).x, 3) And Math.Round(newFacePoint.y, 3) = Math.Round(.AllNodes(NN).y, 3) And Math.Round(newFacePoint.z, 3) = Math.Round(.AllNodes(NN).z, 3) Then
+                                If Math.Round(-newFacePoint.x, 3) = Math.Round(.AllNodes(NN).x, 3) And Math.Round(newFacePoint.y, 3) = Math.Round(.AllNodes(NN).y, 3) And Math.Round(newFacePoint.z, 3) = Math.Round(.AllNodes(NN).z, 3) Then
                                     MsgBox(StringTable.GetString594() & .AllNodes(NN).Name, , StringTable.GetString134())
                                     GoTo Node_Error
                                 End If
@@ -383,7 +384,7 @@ Partial Public Class MainPWindow
                         End If
                         If NSymm = StringTable.GetString195() Or NSymm = StringTable.GetString317() Then
                             For NN = 0 To .AllNodes.Count - 1
-                                If Math.Round(newFacePoint.x, 3) = Math.Round(.AllNodes(NN).x, 3) And Math.Round(newFacePoint.y, 3) = Math.Round(.AllNodes(NN).y, 3) And Math.Round(newFacePoint.z, 3) = Math.Round(.AllNodes(NN).z, 3) Then
+                                If Math.Round(newFacePoint.x, 3) = Math.Round(.AllNodes(NN).x, 3) And Math.Round(-newFacePoint.y, 3) = Math.Round(.AllNodes(NN).y, 3) And Math.Round(newFacePoint.z, 3) = Math.Round(.AllNodes(NN).z, 3) Then
                                     MsgBox(StringTable.GetString596() & .AllNodes(NN).Name, , StringTable.GetString134())
                                     GoTo Node_Error
                                 End If
