@@ -20,13 +20,11 @@ Partial Public Class MainPWindow
     End Sub
 
     ''' <summary>
-    ''' HashSet has no defined order, so when several names are selected this compares against
-    ''' whichever one enumeration yields first, not necessarily the one picked first. With an empty
-    ''' set FirstOrDefault returns Nothing, and the VB string = operator treats Nothing as equal to
-    ''' an empty string, so a node whose name is empty or Nothing still matches.
+    ''' This checks the node name against every name in the set, so each selected name counts.
+    ''' With an empty set no node matches, including one whose name is empty or Nothing.
     ''' </summary>
     Private Function IsSelectedNodeByName1(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection2()
@@ -34,7 +32,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName2(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection3()
@@ -42,7 +40,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName3(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection4()
@@ -50,7 +48,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName4(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection5()
@@ -58,7 +56,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName5(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection6()
@@ -66,7 +64,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName6(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection7()
@@ -74,11 +72,11 @@ Partial Public Class MainPWindow
     End Sub
 
     ''' <summary>
-    ''' This uses the same single-entry match as the node helpers. With several member numbers
-    ''' selected only one arbitrary entry is compared, and an empty set compares against Nothing.
+    ''' This checks the member number against every entry in the set, so each selected member
+    ''' counts, and an empty set matches no member.
     ''' </summary>
     Private Function IsSelectedMember(member As Pat_Member) As Boolean
-        Return member.MemberNum = _selectedMemberNumbers.FirstOrDefault()
+        Return _selectedMemberNumbers.Contains(member.MemberNum)
     End Function
 
     Private Sub CancelPendingSelection8()
@@ -94,7 +92,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName7(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection11()
@@ -102,7 +100,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName8(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection12()
@@ -110,7 +108,7 @@ Partial Public Class MainPWindow
     End Sub
 
     Private Function IsSelectedNodeByName9(node As Pat_Node) As Boolean
-        Return node.Name = _selectedNodeNames.FirstOrDefault()
+        Return _selectedNodeNames.Contains(node.Name)
     End Function
 
     Private Sub CancelPendingSelection13()
