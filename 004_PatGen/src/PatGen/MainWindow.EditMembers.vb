@@ -101,6 +101,8 @@ Partial Public Class MainPWindow
             End If
         Next memn
 
+        If memn >= MembersText.Count Then Exit Function
+
         Dim st = Split(MembersText(memn), StringTable.S105)(0)
         Dim Splittedmem() As String = Split(st, StringTable.S228)
 
@@ -219,7 +221,7 @@ Partial Public Class MainPWindow
 
                         Else
                             mem.IsNonViewMember = False
-                            If CADPanel.Members.Where(Function(lm) lm.IsNonViewMember = False).Count <> 0 Then Exit For
+                            If CADPanel.Members.Where(Function(lm) lm.IsNonViewMember = True).Count <> 0 Then Exit For
 
                             ' There is nothing to remove when no non-view menu entry exists.
                             If ViewModel.SplitPanelViews.FirstOrDefault(Function(t) t.Tag.ToString.Contains(DefaultNonViewSurfaceName)) Is Nothing Then Exit For
