@@ -185,7 +185,7 @@ Public Class WinEditViews : Implements INotifyPropertyChanged
             MessageBox.Show(StringTable.GetBusyMessage(), StringTable.GetViewsCaption(), MessageBoxButton.OK, MessageBoxImage.Information)
         Else
             ' No is the default button, so pressing Enter does not delete.
-            If MessageBox.Show(StringTable.GetDeletePromptStart() & Temp_View.Name & StringTable.GetDeletePromptEnd(), StringTable.GetViewsCaption(), MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No, MessageBoxOptions.DefaultDesktopOnly) = MessageBoxResult.Yes Then
+            If MessageBox.Show(Me, StringTable.GetDeletePromptStart() & Temp_View.Name & StringTable.GetDeletePromptEnd(), StringTable.GetViewsCaption(), MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.Yes Then
                 ' Temp_View keeps its old ID after removal, and that ID still gives the index sent
                 ' to UpdateViews.
                 PanelViews.Remove(Temp_View)
