@@ -327,8 +327,10 @@ Public Class WinEffecLen
 
   Private Sub Window_PreviewKeyDown(sender As Object, e As KeyEventArgs)
     ' Space pressed anywhere, even inside an input field, clicks OK. The window's preview event
-    ' fires before the focused control's.
+    ' fires before the focused control's. Focus moves to OK first, so the field's LostFocus
+    ' refreshes its error flag before the checks.
     If e.Key = Key.Space Then
+      btnOK.Focus()
       ' This goes through BtnOK_Click, so the same error checks apply.
       btnOK.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
       e.Handled = True
