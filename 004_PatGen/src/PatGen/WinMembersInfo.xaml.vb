@@ -112,8 +112,8 @@ Public Class WinMembersInfo
     Public TotalMem As Integer
     Public EditCall As Boolean = False
     ''' <summary>
-    ''' Any class selection change sets this, including the one made from code while loading. It is
-    ''' never cleared.
+    ''' Any class selection change sets this, including the one made from code while loading.
+    ''' Window_Loaded clears it once loading is done, so only later changes count.
     ''' </summary>
     Private IsMClassChanged As Boolean = False
 
@@ -502,6 +502,7 @@ Public Class WinMembersInfo
             ' After having initialized ItemsSource (surface items and selected index resets on ItemsSource change)
             ApplySurfaceAutoDetection()
         End If
+        IsMClassChanged = False
 
         _dialogUndoContext.RegisterRoot(Me)
     End Sub
@@ -538,8 +539,14 @@ Public Class WinMembersInfo
         MSymm = SelectedSymmetry
         Mtype = SelectedDesign
         MSurface = SelectedSurface
-        ' CType throws if the group text is empty or not numeric. Nothing here catches it.
-        Mgroup = CType(TxtGroupNo, Integer)
+        ' CType throws if the group text is empty or not numeric. The dialog then stays open.
+        Try
+            Mgroup = CType(TxtGroupNo, Integer)
+        Catch ex As Exception When TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+            MessageBox.Show("Please enter a valid group number.",
+                            My.Resources.StrCaption, MessageBoxButton.OK, MessageBoxImage.Information, MessageBoxResult.OK, MessageBoxOptions.DefaultDesktopOnly)
+            Return
+        End Try
 
         ' if class is changed : disable checking if member group already exists with class different from MCls 
         If Not (EditCall = True And IsMClassChanged = True) Then
