@@ -356,7 +356,7 @@ Public Class WinNodesInfo
                 Dim componentString = components(i)
                 If componentString <> Provis.Nulla Then
                     Dim componentValue As Decimal
-                    If Not Decimal.TryParse(componentString, componentValue) Then
+                    If Not Decimal.TryParse(componentString, NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, componentValue) Then
                         e.Handled = True
                     End If
                 End If
