@@ -84,6 +84,11 @@ Public Class WinSavePattern
 
     Private Sub Save_Click(sender As Object, e As RoutedEventArgs)
         Dim L_PanelName As String
+        ' No library was chosen at load, so there is nothing to save into.
+        If PlibPath = My.Resources.ERRORstring Then
+            MsgBox(My.Resources.PLIBLoadedOpen1 & My.Settings.SaveLibPath & My.Resources.PLIBLoadedSave2, MsgBoxStyle.Critical, My.Resources.mWarning)
+            Exit Sub
+        End If
         ' A name equal to the ERRORstring sentinel counts as no name.
         If N_PanelName = My.Resources.ERRORstring Then
             MsgBox(My.Resources.SaveEmptyName, MsgBoxStyle.OkOnly, My.Resources.mWarning)
