@@ -255,8 +255,8 @@ Public Class KeyCabinetClient
             End If
 
             ' A new temp folder and manifest copy are made unless the copy from an earlier call is
-            ' still on disk.
-            If String.IsNullOrWhiteSpace(_LatestVersionSignedManifestPath) OrElse Not File.Exists(_LatestVersionSignedManifestPath) Then
+            ' still on disk and its folder holds no installer yet.
+            If String.IsNullOrWhiteSpace(_LatestVersionSignedManifestPath) OrElse Not File.Exists(_LatestVersionSignedManifestPath) OrElse File.Exists(Path.Combine(_AppsTempDirectory, _LatestVersionInfo.FileName)) Then
                 Await LoadLatestVersionInfo()
             End If
 
@@ -602,7 +602,7 @@ Public Class KeyCabinetClient
                     'Now one way to cancel this last phase of updating is to close the application. 
                     ' Hence in that case user does not respond around that. But we need to continue. 
                     ' Without this statement still - allowupdateflag will be false. 
-                    ReportProgress.Invoke(ApiConstants.Preparing, 10, True, UManager.LatestVersion.ToString) 'Use actual version
+                    ReportProgress?.Invoke(ApiConstants.Preparing, 10, True, UManager.LatestVersion.ToString) 'Use actual version
                     Await Task.Delay(300) ' Short pause for UI feedback
 
                     Tlog.Debug(ApiConstants.LogAskingForDownloadDir)
@@ -622,11 +622,11 @@ Public Class KeyCabinetClient
                         End If
                     End If
 
-                    ReportProgress.Invoke(ApiConstants.GettingSetup, 25, True, UManager.LatestVersion.ToString) 'Use actual version
+                    ReportProgress?.Invoke(ApiConstants.GettingSetup, 25, True, UManager.LatestVersion.ToString) 'Use actual version
                     Await Task.Delay(300) ' Pause for UI feedback
 
                     Tlog.Debug(ApiConstants.LogStartingMsiDownloadPhase)
-                    ReportProgress.Invoke(ApiConstants.Downloading, 40, True, UManager.LatestVersion.ToString) 'Use actual version
+                    ReportProgress?.Invoke(ApiConstants.Downloading, 40, True, UManager.LatestVersion.ToString) 'Use actual version
                     Await Task.Delay(300) ' Pause for UI feedback
 
                     ' Waits for the updater to exit. A non-zero exit code throws and is handled by
@@ -636,7 +636,7 @@ Public Class KeyCabinetClient
                     AllowUpdateFlag = False 'This is required not for user to install now. The reason is even before this function exits, the windows setup will come.
                     'So if user continued now to install then we will come out of the application.
                     Tlog.Debug(ApiConstants.LogInstallerHandoff)
-                    ReportProgress.Invoke(ApiConstants.Installing, 95, True, UManager.LatestVersion.ToString) 'Use actual version
+                    ReportProgress?.Invoke(ApiConstants.Installing, 95, True, UManager.LatestVersion.ToString) 'Use actual version
 
                     ' Reached only after the updater exited with code 0.
                     Application.Current.Shutdown()
@@ -699,7 +699,7 @@ Public Class KeyCabinetClient
                 Throw New InvalidDataException(ApiConstants.ErrorSignedManifestMissing)
             End If
 
-            ReportProgress.Invoke(ApiConstants.StartingInstaller, 70, True, UManager.LatestVersion.ToString) 'Use actual version
+            ReportProgress?.Invoke(ApiConstants.StartingInstaller, 70, True, UManager.LatestVersion.ToString) 'Use actual version
 
             Dim psi As ProcessStartInfo
             ' Each argument is quoted on its own, so paths with spaces arrive intact.
