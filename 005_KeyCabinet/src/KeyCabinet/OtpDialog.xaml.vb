@@ -30,6 +30,7 @@ Partial Public Class OtpDialog
             .Interval = TimeSpan.FromSeconds(1)
         }
         AddHandler _timer.Tick, AddressOf OnTimerTick
+        AddHandler Me.Closed, Sub(s, args) _timer.Stop()
         _timer.Start()
 
         UpdateTimerDisplay()
