@@ -226,15 +226,17 @@ Public Class ViewerNotificationWindow
             .Duration = TimeSpan.FromMilliseconds(220)
         }
 
-        BeginAnimation(OpacityProperty, fadeAnimation)
-        m_shellTransform.BeginAnimation(TranslateTransform.YProperty, moveAnimation)
+        If Not m_isClosing Then
+            BeginAnimation(OpacityProperty, fadeAnimation)
+            m_shellTransform.BeginAnimation(TranslateTransform.YProperty, moveAnimation)
+        End If
 
         ' Restacks the whole owner now that this window's real size is known.
         ViewerNotificationService.RefreshNotifications(m_request.Owner)
 
         ' Without a positive timeout the window stays until the close button, Escape or
         ' CloseNotification closes it.
-        If m_request.Timeout.HasValue AndAlso m_request.Timeout.Value > TimeSpan.Zero Then
+        If m_request.Timeout.HasValue AndAlso m_request.Timeout.Value > TimeSpan.Zero AndAlso Not m_isClosing Then
             Dim progressAnimation As DoubleAnimation = New DoubleAnimation() With {
                 .From = 0,
                 .To = 1,
