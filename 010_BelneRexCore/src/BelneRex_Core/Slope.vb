@@ -13,7 +13,16 @@ Public Class Slope
     Public SlopeHt As Double
     Public nPanels As Integer
     Public panels As New List(Of BelneRex_Core.Panel)
-    Public Shape As String = If(AlreTor.Pat_Math.EqualApprox(CDec(BaseWidthX), CDec(BaseWidthY), 0.00002D), StringTable.CachedText487(), StringTable.CachedText471())
+    Private mShape As String
+    Public Property Shape As String
+        Get
+            If mShape IsNot Nothing Then Return mShape
+            Return If(AlreTor.Pat_Math.EqualApprox(CDec(BaseWidthX), CDec(BaseWidthY), 0.00002D), StringTable.CachedText487(), StringTable.CachedText471())
+        End Get
+        Set(value As String)
+            mShape = value
+        End Set
+    End Property
     Public CG As Double
 
     Public ExtnPrimPoint As Boolean
