@@ -83,6 +83,7 @@ Namespace BelneRex_Core
                             FirstNote = currentPanel.Node2P
                         End If
                         If secondNoteZ <= currentPanel.BasicNodes(1).z Then
+                            secondNoteZ = currentPanel.BasicNodes(1).z
                             If InStr(DirectCast(currentPanel, PanelsInfo).PanelType, StringTable.GetText205()) <> 0 Then
                                 SecondNote = StringTable.GetText0()
                             ElseIf InStr(DirectCast(currentPanel, PanelsInfo).PanelType, StringTable.GetText207()) <> 0 Then
@@ -240,7 +241,7 @@ Namespace BelneRex_Core
                         ' The right insulator sets SecondNote from its own Node2P, and only when
                         ' the left insulator is not SameIP. In that SameIP case, SecondNote was
                         ' already derived from the left panel above.
-                        If (Not currentPanel.LeftIP?.SameIP And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersTwo).Last()) AndAlso secondNoteZ <= currentPanel.RightIP.BasicNodes(1).z Then
+                        If (Not If(currentPanel.LeftIP?.SameIP, False) And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersTwo).Last()) AndAlso secondNoteZ <= currentPanel.RightIP.BasicNodes(1).z Then
                             secondNoteZ = currentPanel.RightIP.BasicNodes(1).z
                             SecondNote = currentPanel.RightIP.Node2P
                         End If
@@ -491,7 +492,7 @@ Namespace BelneRex_Core
                         ' When the left arm is SameArm, SecondNote is derived in the left arm
                         ' block instead, so this block skips it. The right arm is checked against
                         ' node 2 and, for a fixed-height double slope, nodes 3 and 4.
-                        If Not currentPanel.LeftArm?.SameArm And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersFive).Last() Then
+                        If Not If(currentPanel.LeftArm?.SameArm, False) And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersFive).Last() Then
                             If secondNoteZ <= currentPanel.RightArm.BasicNodes(2).z Then
                                 secondNoteZ = currentPanel.RightArm.BasicNodes(2).z
                                 SecondNote = currentPanel.RightArm.Node3P
@@ -584,7 +585,7 @@ Namespace BelneRex_Core
                         If currentPanel.RightIP_Arm IsNot Nothing Then
                             ' The right arm insulator sets SecondNote from its own Node2P, unless
                             ' the left arm insulator is SameIP_Arm and has already mirrored it.
-                            If (Not currentPanel.LeftIP_Arm?.SameIP_Arm And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersSix).Last()) AndAlso secondNoteZ <= currentPanel.RightIP_Arm.BasicNodes(1).z Then
+                            If (Not If(currentPanel.LeftIP_Arm?.SameIP_Arm, False) And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersSix).Last()) AndAlso secondNoteZ <= currentPanel.RightIP_Arm.BasicNodes(1).z Then
                                 secondNoteZ = currentPanel.RightIP_Arm.BasicNodes(1).z
                                 SecondNote = currentPanel.RightIP_Arm.Node2P
                             End If
@@ -817,7 +818,7 @@ Namespace BelneRex_Core
                         ' The front arm sets _footerText directly only when the back arm is not
                         ' SameArm. Otherwise the back arm block has already mirrored it from
                         ' _headerText.
-                        If Not currentPanel.BackArm?.SameArm And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersNine).Last() Then
+                        If Not If(currentPanel.BackArm?.SameArm, False) And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersNine).Last() Then
                             If footerZ <= currentPanel.FrontArm.BasicNodes(2).z Then
                                 footerZ = currentPanel.FrontArm.BasicNodes(2).z
                                 _footerText = currentPanel.FrontArm.Node3P
@@ -905,7 +906,7 @@ Namespace BelneRex_Core
                             ' The front arm insulator sets _footerText only when the back arm
                             ' insulator is not SameIP_Arm and this panel is the last one passing
                             ' PanelTypeDiffersTen.
-                            If (Not currentPanel.BackIP_Arm?.SameIP_Arm And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersTen).Last()) AndAlso footerZ <= currentPanel.FrontIP_Arm.BasicNodes(1).z Then
+                            If (Not If(currentPanel.BackIP_Arm?.SameIP_Arm, False) And _slopes(slopeIndex - 1).panels(panelIndex - 1) Is TowerPanels.Where(AddressOf PredicateCache.Instance.PanelTypeDiffersTen).Last()) AndAlso footerZ <= currentPanel.FrontIP_Arm.BasicNodes(1).z Then
                                 footerZ = currentPanel.FrontIP_Arm.BasicNodes(1).z
                                 _footerText = currentPanel.FrontIP_Arm.Node2P
                             End If
