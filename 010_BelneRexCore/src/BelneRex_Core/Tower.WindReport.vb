@@ -115,10 +115,10 @@ Partial Public Class Tower
 
         For Idx = 0 To Heights.Count - 1
 
-            ' Pnt starts at 0 and moves only when a new distinct height is met, so heights within
-            ' 0.00002 of it share one column. For example, sorted 1.0, 1.00001, 2.5 give Cnt 1, 1,
-            ' 2 and columns 3, 3, 4.
-            If Not Pat_Math.EqualApprox(Pnt, Heights(Idx), 0.00002) Then
+            ' Pnt takes the first height and moves only when a new distinct height is met, so
+            ' heights within 0.00002 of it share one column. For example, sorted 1.0, 1.00001, 2.5
+            ' give Cnt 1, 1, 2 and columns 3, 3, 4.
+            If Idx = 0 OrElse Not Pat_Math.EqualApprox(Pnt, Heights(Idx), 0.00002) Then
                 Pnt = Heights(Idx)
                 Cnt += 1
             End If
