@@ -131,9 +131,13 @@ Partial Public Class Tower
                                 If Pat_Math.EqualApprox(curPanel.BaseHeightZ, CDec(WindLevels(0).ELev), 0.00002D) Then
                                     EndT = True
                                     p.Cell(kt, 30).FormulaA1 = StringTable.CachedText731() & kt + 1 & StringTable.CachedText732() & LastPanelCategoryStartRow
-                                    ' This writes the row for slope 0's first panel, not the
-                                    ' current panel.
-                                    WriteWindLoadRows(_slopes(0).panels(0), kt, p, _frontIPSheet, IsHeading, PP2, PP3, SupNodes, InfNodes)
+                                    ' This writes the row for slope 0's first non-246 panel, not
+                                    ' the current panel.
+                                    If _slopes(0).panels(0).PanelType <> StringTable.GetText246() Then
+                                        WriteWindLoadRows(_slopes(0).panels(0), kt, p, _frontIPSheet, IsHeading, PP2, PP3, SupNodes, InfNodes)
+                                    ElseIf _slopes(0).panels.Count > 1 Then
+                                        WriteWindLoadRows(_slopes(0).panels(1), kt, p, _frontIPSheet, IsHeading, PP2, PP3, SupNodes, InfNodes)
+                                    End If
                                     SupNodes = StringTable.GetText0()
                                     InfNodes = StringTable.GetText0()
                                     kt += 1
@@ -513,9 +517,12 @@ Partial Public Class Tower
                         Else
                             PP3 = _slopes(i).panels(J)
                             ' This uses the panel after the matched one in TowerPanels, skipping
-                            ' one 246-type panel, so index jj + 1 (or jj + 2) must exist.
+                            ' one 246-type panel. Nothing is written when no such panel exists.
                             jj = TowerPanels.FindIndex(New Predicate(Of Panel)(AddressOf cursor.MatchesSamePanelId))
-                            WriteWindLoadRows(If(TowerPanels(jj + 1).PanelType <> StringTable.GetText246(), TowerPanels(jj + 1), TowerPanels(jj + 2)), kt, p, _frontIPSheet, IsHeading, PP2, PP3, StringTable.GetText0(), StringTable.GetText0())
+                            wpi = If(jj < TowerPanels.Count - 1, If(TowerPanels(jj + 1).PanelType <> StringTable.GetText246(), TowerPanels(jj + 1), If(jj < TowerPanels.Count - 2, TowerPanels(jj + 2), Nothing)), Nothing)
+                            If wpi IsNot Nothing Then
+                                WriteWindLoadRows(wpi, kt, p, _frontIPSheet, IsHeading, PP2, PP3, StringTable.GetText0(), StringTable.GetText0())
+                            End If
                         End If
                     End If
 
