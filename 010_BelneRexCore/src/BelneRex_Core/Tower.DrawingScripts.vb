@@ -79,6 +79,7 @@ Partial Public Class Tower
         Next
         If ExportOptions.FoldStress Then
             sr = New LineWriter(MemberFilePath)
+            Try
             sr.WriteLine(StringTable.GetCachedString755())
 
             ' Remove drops the final character of StrMatDef, which is the last character of the
@@ -274,7 +275,9 @@ Partial Public Class Tower
             sr.WriteLine(StringTable.GetCachedString761())
 
             ' sr is opened and closed only on this path and stays Nothing when FoldStress is off.
+            Finally
             sr.Close()
+            End Try
         End If
 
         ' vList and _armLayouts are reset on every call, even when no drawing file is requested.
@@ -302,6 +305,7 @@ Partial Public Class Tower
 
             If ExportOptions.FoldSplit Then
                 srSplit = New LineWriter(MemberFileSplitPath)
+                Try
                 srSplit.WriteLine(StringTable.GetCachedString755())
                 srSplit.WriteLine(StrMatDef + StringTable.GetCachedString762())
 
@@ -923,7 +927,7 @@ Line_Continue:
                             WritePanelLabels(srSplit, xk4, zk4, xk4, zk5, 1000, xk4, xk5, 1, True, False, StringTable.CachedText493())
 
                             WritePanelLabels(srSplit, xk4 + 300, If(zj2 < zk4, zj2, zk4), xk4 + 300, If(zj2 < zk4, zk4, zj2), 1000, xk4, xk4, 1, True, False, StringTable.CachedText493())
-                            WritePanelLabels(srSplit, xk2 + 500, If(zj2 < zk4, zj2, zk2), xk2 + 500, If(zj2 < zk4, zk2, zj2), 1000, xk2, xk2, 1, True, False, StringTable.CachedText493())
+                            WritePanelLabels(srSplit, xk2 + 500, If(zj2 < zk2, zj2, zk2), xk2 + 500, If(zj2 < zk2, zk2, zj2), 1000, xk2, xk2, 1, True, False, StringTable.CachedText493())
                             WritePanelLabels(srSplit, xk3, If(zk3 < zk5, zk5, zk3) + 1000, xk5, If(zk3 < zk5, zk5, zk3) + 1000, -500, zk3, zk5, 1, False, False, StringTable.CachedText493())
                             WritePanelLabels(srSplit, xj2, zj2 - 600, xk2, zj2 - 600, -500, zj2, zk2, 1, False, False, StringTable.CachedText493())
                         End If
@@ -2035,7 +2039,9 @@ Line_Continue:
                 ' GetCachedString761 ends the drawing file after any clearance drawing. srSplit is
                 ' closed only here.
                 srSplit.WriteLine(StringTable.GetCachedString761())
+                Finally
                 srSplit.Close()
+                End Try
             End If
 
         End If
