@@ -212,33 +212,34 @@ Partial Public Class Tower
         ' Ghost state is cleared before the run and again in Finally, so a failed step does not
         ' leave ghosts behind for the next run.
         RunTimedStep(StringTable.GetText38(), AddressOf ClearGhosts)
-        RunTimedStep(StringTable.GetText39(), AddressOf LoadWorkbooks)
-        RunTimedStep(StringTable.GetText40(), AddressOf ReadSettingsFromSheet)
-        RunTimedStep(StringTable.GetText41(), AddressOf LoadSheetInputs)
-        If IsClearance Then
-            RunTimedStep(StringTable.GetText42(), AddressOf LoadFromWorksheet)
-        End If
-        RunTimedStep(StringTable.GetText43(), AddressOf BuildPanels)
-        RunTimedStep(StringTable.GetText44(), AddressOf BuildTowerPanels)
-        RunTimedStep(StringTable.GetText45(), AddressOf CheckGhostNodes)
-        ' _hasGhosts is set by CheckGhostNodes just above. The ghost helpers return early while it
-        ' is False.
-        LoggerHelper.CreateLogger(StringTable.GetText46()).Information(StringTable.GetText47(), _hasGhosts, PLSData.TowerCombID)
-        RunTimedStep(StringTable.GetText48(),
-            Sub()
-                ' The arrays are sized as slope count by largest panel count. With no slopes or no
-                ' panels, the matching dimension has length zero.
-                _panelCountB = 0
-                For s As Integer = 0 To _slopes.Count - 1
-                    If _panelCountB < _slopes(s).panels.Count Then
-                        _panelCountB = _slopes(s).panels.Count
-                    End If
-                Next
-                PanelFormulas = New String(_slopes.Count - 1, _panelCountB - 1) {}
-                PanelLabels = New String(_slopes.Count - 1, _panelCountB - 1) {}
-                PanelIndices = New Integer(_slopes.Count - 1, _panelCountB - 1) {}
-            End Sub)
+        Dim workbooksReleased As Boolean = False
         Try
+            RunTimedStep(StringTable.GetText39(), AddressOf LoadWorkbooks)
+            RunTimedStep(StringTable.GetText40(), AddressOf ReadSettingsFromSheet)
+            RunTimedStep(StringTable.GetText41(), AddressOf LoadSheetInputs)
+            If IsClearance Then
+                RunTimedStep(StringTable.GetText42(), AddressOf LoadFromWorksheet)
+            End If
+            RunTimedStep(StringTable.GetText43(), AddressOf BuildPanels)
+            RunTimedStep(StringTable.GetText44(), AddressOf BuildTowerPanels)
+            RunTimedStep(StringTable.GetText45(), AddressOf CheckGhostNodes)
+            ' _hasGhosts is set by CheckGhostNodes just above. The ghost helpers return early while it
+            ' is False.
+            LoggerHelper.CreateLogger(StringTable.GetText46()).Information(StringTable.GetText47(), _hasGhosts, PLSData.TowerCombID)
+            RunTimedStep(StringTable.GetText48(),
+                Sub()
+                    ' The arrays are sized as slope count by largest panel count. With no slopes or no
+                    ' panels, the matching dimension has length zero.
+                    _panelCountB = 0
+                    For s As Integer = 0 To _slopes.Count - 1
+                        If _panelCountB < _slopes(s).panels.Count Then
+                            _panelCountB = _slopes(s).panels.Count
+                        End If
+                    Next
+                    PanelFormulas = New String(_slopes.Count - 1, _panelCountB - 1) {}
+                    PanelLabels = New String(_slopes.Count - 1, _panelCountB - 1) {}
+                    PanelIndices = New Integer(_slopes.Count - 1, _panelCountB - 1) {}
+                End Sub)
             If ExportOptions.OS And UI_ClearanceList.Any() Then
                 RunTimedStep(StringTable.GetText49(), AddressOf ExportClearances)
             End If
@@ -275,13 +276,28 @@ Partial Public Class Tower
                     End Sub)
             End If
             RunTimedStep(StringTable.GetText64(), AddressOf FinalizeWorkbooks)
+            workbooksReleased = True
             RunTimedStep(StringTable.GetText65(), AddressOf GenerateReportFiles)
         Finally
             ' This runs even when a step throws. The total time is logged after it.
             RunTimedStep(StringTable.GetText66(), AddressOf ClearGhosts)
+            If Not workbooksReleased Then
+                ReleaseWorkbooks()
+            End If
             totalStopwatch.Stop()
             LoggerHelper.CreateLogger(StringTable.GetText46()).Information(StringTable.GetText67(), Math.Round(totalStopwatch.Elapsed.TotalMilliseconds, 1), PLSData.TowerCombID)
         End Try
+    End Sub
+
+    Private Sub ReleaseWorkbooks()
+        If _inputWorkbook IsNot Nothing Then
+            _inputWorkbook.Dispose()
+            _inputWorkbook = Nothing
+        End If
+        If _isExporting AndAlso _outputWorkbook IsNot Nothing Then
+            _outputWorkbook.Dispose()
+        End If
+        _outputWorkbook = Nothing
     End Sub
 
     Private Sub RunPreparationSteps()
@@ -324,6 +340,8 @@ Partial Public Class Tower
     Private Sub LoadWorkbooks()
         ' _inputWorkbook is opened from OutputFilePath, and this is the workbook that
         ' FinalizeWorkbooks saves.
+        _inputWorkbook = Nothing
+        _outputWorkbook = Nothing
         RunTimedStep(StringTable.GetText74(), Sub() _inputWorkbook = New XLWorkbook(OutputFilePath))
         ' When no workbook is supplied, this run opens one from InputFilePath and owns it
         ' (_isExporting True), so FinalizeWorkbooks disposes it. A supplied workbook is only
@@ -425,7 +443,8 @@ Partial Public Class Tower
 
     Private Sub LoadSheetInputs()
         Try
-            _columnCursor = MainSheet.LastRowUsed().RowNumber()
+            Dim lastUsedRow As IXLRow = MainSheet.LastRowUsed()
+            _columnCursor = If(lastUsedRow Is Nothing, 0, lastUsedRow.RowNumber())
             If _columnCursor = 0 Then
                 Throw New Exception(StringTable.GetText113())
             End If
