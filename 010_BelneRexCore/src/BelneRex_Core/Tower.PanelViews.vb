@@ -330,9 +330,6 @@ Partial Public Class Tower
 
                     'Draw the Marking for Front Arm Outer Slope of Stepped Front Arm
 
-                    WritePanelLabels(pAutoCadOp, GridXOffset + front_step_X, (GridYOffset + front_end_Y) - 1300, GridXOffset - front_step_X, (GridYOffset + front_end_Y) - 1300 _
-                        , 500, GridYOffset + front_end_Y, GridYOffset + front_end_Y, 1, False, True, StringTable.CachedText493())
-
                     If Not t.FrontArm.IsInverted And t.FrontArm.OArmSlope.SlopeBotWidth <> t.FrontArm.EndWidth _
                        OrElse t.FrontArm.IsInverted And t.FrontArm.OArmSlope.SlopeTopWidth <> t.FrontArm.EndWidth Then
 
@@ -502,8 +499,8 @@ Partial Public Class Tower
                 If CStr(r.RightIP_Arm.Views(i).SNum) = ViewName Then Exit For
             Next
 
-            ' The right IP arm lookup sets no view angles, so its members are drawn with ViewZAng
-            ' and ViewXAng at 0, which is no rotation. viewArrow also stays 0.
+            ' The right IP arm lookup reads XAng, ZAng and ViewArrowAng, as the right IP lookup
+            ' does.
             right_orig_X = -1 * r.RightIP_Arm.Views(i).AngleStartPoint.x
             right_orig_Y = r.RightIP_Arm.Views(i).AngleStartPoint.y
             right_orig_Z = r.RightIP_Arm.Views(i).AngleStartPoint.z
@@ -511,6 +508,10 @@ Partial Public Class Tower
             right_end_X = -1 * r.RightIP_Arm.Views(i).AngleEndPoint.x
             right_end_Y = r.RightIP_Arm.Views(i).AngleEndPoint.y
             right_end_Z = r.RightIP_Arm.Views(i).AngleEndPoint.z
+
+            ViewXAng = r.RightIP_Arm.Views(i).XAng
+            ViewZAng = r.RightIP_Arm.Views(i).ZAng
+            viewArrow = r.RightIP_Arm.Views(i).ViewArrowAng
 
         ElseIf s.PanelPattern <> StringTable.GetText169() And SecondaryViewName = StringTable.GetCachedString783() Then
             'Case  Back IParm
@@ -1505,10 +1506,9 @@ Partial Public Class Tower
                 line_end_X = right_end_X
                 line_end_Z = right_end_Z
                 If r.RightIP_Arm.Views(i).IsDefault Then IsDefaultView = True
-                ' For the right IP arm, IsIPReversed toggles the stored flag. The left, back and
-                ' front IP arms use their flag as stored.
-                If r.RightIP_Arm.IsIPReversed Then r.RightIP_Arm.Views(i).ReverseDirection = Not r.RightIP_Arm.Views(i).ReverseDirection
-                ArrowDirection = If(r.RightIP_Arm.Views(i).ReverseDirection, -1, 1)
+                ' For the right IP arm, IsIPReversed inverts the direction given by the stored
+                ' flag. The left, back and front IP arms use their flag as stored.
+                ArrowDirection = If(r.RightIP_Arm.Views(i).ReverseDirection Xor r.RightIP_Arm.IsIPReversed, -1, 1)
             Else
                 line_orig_X = right_orig_X
                 line_orig_Z = right_orig_Z
