@@ -194,6 +194,8 @@ Partial Public Class Tower
                 If anyRight Then
                     If Not anyLeft Then
                         caseValue = 2.ToString
+                        If sheet.Name = StringTable.GetText98() Then .Cell(targetRow, 2).Value = caseValue
+                        targetRow += 1
                     Else
                         caseValue = 4.ToString
                     End If
