@@ -58,9 +58,6 @@ Partial Public Class Tower
         If Not withPilot AndAlso clearance.JumperDepth <= 0 Then
             errors.Add(StringTable.GetCachedString978())
         End If
-        If Not withPilot Then
-            errors.Add(StringTable.GetCachedString979())
-        End If
         If withPilot Then
             If Not clearance.HasPilot Then
                 errors.Add(StringTable.GetCachedString980())
