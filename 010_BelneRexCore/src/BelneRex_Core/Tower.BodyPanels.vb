@@ -211,10 +211,10 @@ Partial Public Class Tower
                     LIP.TopHeightZ = LIP.BaseHeightZ + CDbl(Worksheet.Cell(_rowCursor, 37).Value)
                     LIP.P4Length = P.P4Length
                     ' The If operator evaluates only the chosen branch. BasicNodes(3) is read only
-                    ' when P.P4Height is 0 and P has at least three basic nodes. Otherwise the
+                    ' when P.P4Height is 0 and P has at least four basic nodes. Otherwise the
                     ' value is P.PanelHeight - P.P4Height, e.g. 3 - 1 = 2. Both branches use the
                     ' parent panel's height, not the inner panel's.
-                    LIP.P4Height = If(P.P4Height <> 0 Or (P.P4Height = 0 And P.BasicNodes.Count < 3), P.PanelHeight - P.P4Height, P.PanelHeight - (P.BasicNodes(3).z - P.BaseHeightZ))
+                    LIP.P4Height = If(P.P4Height <> 0 Or (P.P4Height = 0 And P.BasicNodes.Count < 4), P.PanelHeight - P.P4Height, P.PanelHeight - (P.BasicNodes(3).z - P.BaseHeightZ))
                     ' A substring test, so any text containing 11 sets this, including longer
                     ' numbers that contain it.
                     LIP.WindLoadAtTip = TempWindLevel.Contains(CStr(11))
@@ -248,7 +248,7 @@ Partial Public Class Tower
 
                     RIP.TopHeightZ = RIP.BaseHeightZ + CDbl(Worksheet.Cell(_rowCursor, 40).Value)
                     RIP.P4Length = P.P4Length
-                    RIP.P4Height = If(P.P4Height <> 0 Or (P.P4Height = 0 And P.BasicNodes.Count < 3), P.PanelHeight - P.P4Height, P.PanelHeight - (P.BasicNodes(3).z - P.BaseHeightZ))
+                    RIP.P4Height = If(P.P4Height <> 0 Or (P.P4Height = 0 And P.BasicNodes.Count < 4), P.PanelHeight - P.P4Height, P.PanelHeight - (P.BasicNodes(3).z - P.BaseHeightZ))
                     RIP.WindLoadAtTip = TempWindLevel.Contains(CStr(11))
                     P.RightIP = RIP
                     BuildPanelGeometry(P.RightIP, StringTable.GetText184())
