@@ -555,7 +555,7 @@ Namespace BelneRex_Core
                 nodeName = lowerPanelTopNode.FullPLSName.Substring(0, lowerPanelTopNode.FullPLSName.Length - actualPanelPlsBaseName.Length)
                 Return True
             End If
-            Return True
+            Return False
         End Function
     End Class
 End Namespace
