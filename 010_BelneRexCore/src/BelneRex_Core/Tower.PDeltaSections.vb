@@ -99,8 +99,8 @@ Partial Public Class Tower
         Next j
 
         ' i is now one more than the highest section number assigned.
-        If GlobalProperties.MaxSection < CInt(i) Then
-            GlobalProperties.MaxSection = CInt(i)
+        If GlobalProperties.MaxSection < CInt(i - 1) Then
+            GlobalProperties.MaxSection = CInt(i - 1)
         End If
 
     End Sub
