@@ -1865,9 +1865,8 @@ Partial Public Class Tower
                                     If ifcm IsNot Nothing Then ifcm.Name = .Name
                                     If _slopes(PanelLevelCount).panels(PanelPartCount).BackIP_Arm.SameIP_Arm Then
                                         ' FrontIP_Arm takes the GroupName of the member at the
-                                        ' same index. Its own block is skipped further down when
-                                        ' this flag is set, and that skip leaves the panel pass
-                                        ' early.
+                                        ' same index. Its own numbering is skipped further down
+                                        ' when this flag is set.
                                         _slopes(PanelLevelCount).panels(PanelPartCount).FrontIP_Arm.Members(MemberCount).GroupName = .GroupName
                                     End If
 
@@ -1906,15 +1905,10 @@ Partial Public Class Tower
                                 OldGroupName = StringTable.GetText0()
                             End If
 
-                            ' Continue For here belongs to the panel loop, not to a member loop.
-                            ' When the back inner arm is marked SameIP_Arm, the rest of this
-                            ' panel's pass is skipped, and that includes the extension bookkeeping
-                            ' after the inner-part blocks. The front inner arm has already
-                            ' received its group names from the back inner arm block above.
-                            If _slopes(PanelLevelCount).panels(PanelPartCount).BackIP_Arm IsNot Nothing AndAlso _slopes(PanelLevelCount).panels(PanelPartCount).BackIP_Arm.SameIP_Arm Then
-                                ' Nothing after this point in the panel pass runs for this panel.
-                                Continue For
-                            End If
+                            ' When the back inner arm is marked SameIP_Arm, the front inner arm is
+                            ' not numbered on its own. It has already received its group names
+                            ' from the back inner arm block above.
+                            If _slopes(PanelLevelCount).panels(PanelPartCount).BackIP_Arm Is Nothing OrElse Not _slopes(PanelLevelCount).panels(PanelPartCount).BackIP_Arm.SameIP_Arm Then
 
                             Dim MemberNameMapWithRowIDStr As New Dictionary(Of Integer, String)
 
@@ -2020,6 +2014,8 @@ Partial Public Class Tower
                                 End With
 
                             Next
+
+                            End If
 
                         End If
 
