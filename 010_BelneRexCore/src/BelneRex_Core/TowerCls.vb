@@ -914,7 +914,7 @@ Partial Public Class Tower
                         pan.FrontArm.BasicNodes(2).FullPLSName = pan.BArmdict(StringTable.GetText276()) & StringTable.GetText13()
 
                         'ugly hack
-                        pan.FrontArm.Node3P = pan.BArmdict(StringTable.GetText276()) & StringTable.GetText12()
+                        pan.FrontArm.Node3P = pan.BArmdict(StringTable.GetText276()) & StringTable.GetText13()
 
                         _contextMapA.GetCell(cursor.RowIndex - 1 - density - IPLoc, 1).Value = pan.BArmdict(StringTable.GetText276())
                         pan.BackArm.BasicNodes(2).Symmetry = StringTable.GetText34()
@@ -981,8 +981,6 @@ Partial Public Class Tower
 
                             Else
                                 pan.FCAIPDict(StringTable.GetText284()) = StringTable.GetText309() & indexFCraip
-
-                                pan.FrontArm.Node3P = pan.FCAIPDict(StringTable.GetText284()) & StringTable.GetText2()
 
                                 pan.FrontIP_Arm.BasicNodes(1).PLSName = pan.FCAIPDict(StringTable.GetText284())
                                 pan.FrontIP_Arm.BasicNodes(1).FullPLSName = pan.FCAIPDict(StringTable.GetText284()) & StringTable.GetText2()
@@ -1424,7 +1422,7 @@ Partial Public Class Tower
                                 _contextMapA.GetCell(cursor.RowIndex, 1).Value = pan.dict(StringTable.GetText279())
                                 _contextMapA.GetCell(cursor.RowIndex, 2).Value = pan.BasicNodes(3).Symmetry
                                 _contextMapA.GetCell(cursor.RowIndex, 3).Value = -(pan.BasicNodes(3).y)
-                                _contextMapA.GetCell(cursor.RowIndex, 4).Value = -(_slopes(s).panels(p).BasicNodes(3).x)
+                                _contextMapA.GetCell(cursor.RowIndex, 4).Value = pan.BasicNodes(3).x
                                 _contextMapA.GetCell(cursor.RowIndex, 5).Value = pan.BasicNodes(3).z
                                 _contextMapA.GetCell(cursor.RowIndex, 6).Value = StringTable.GetText33()
                                 _contextMapA.GetCell(cursor.RowIndex, 7).Value = StringTable.GetText33()
@@ -2133,7 +2131,7 @@ Partial Public Class Tower
                                 ' Only panel 0 resolves or creates the node 2 and node 3 names;
                                 ' later panels copy them from panel 0.
                                 If p = 0 Then
-                                    Dim girderNodeAdded As Boolean
+                                    Dim girderNodeAdded As Boolean = False
                                     Dim flangeName As String = StringTable.GetText0()
                                     Dim slopeNodeName As String = StringTable.GetText0()
                                     Dim flangeFound As Boolean = TryResolveNodeName(girderPanel, _slopes(s).panels(p).BasicNodes(2), flangeName)
