@@ -1568,11 +1568,9 @@ Namespace BelneRex_Core
 
                         'Front insulator arm
                         If _slopes(iSlope).panels(iPanel).FrontIP_Arm IsNot Nothing Then
-                            ' A missing BackIP_Arm makes this test Nothing, which If treats as
-                            ' False.
-                            If _slopes(iSlope).panels(iPanel).BackIP_Arm?.SameIP_Arm Then
-                                Continue For
-                            End If
+                            ' If(..., False) turns a missing BackIP_Arm into False, so the front
+                            ' insulator arm is written unless the back one has SameIP_Arm.
+                            If Not If(_slopes(iSlope).panels(iPanel).BackIP_Arm?.SameIP_Arm, False) Then
                             Dim partMemberCounts As New Dictionary(Of String, Integer)
                             Dim partGroupCounts As New Dictionary(Of String, Integer)
                             For iMember = 0 To _slopes(iSlope).panels(iPanel).FrontIP_Arm.Members.Count - 1
@@ -1715,6 +1713,7 @@ Namespace BelneRex_Core
                                     End With
                                 End If
                             Next
+                            End If
                         End If
 
                         'Remember extension panels for later slopes
