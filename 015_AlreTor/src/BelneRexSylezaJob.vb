@@ -146,7 +146,7 @@ Public Class BelneRexSylezaJob
 		End If
 
 		' handle transmitting additional arguments 
-		If args IsNot Nothing Then
+		If args IsNot Nothing AndAlso args.Length > 0 Then
 
 			Dim index As Integer = 0
 			Dim myFirstCounter As Integer = 0
