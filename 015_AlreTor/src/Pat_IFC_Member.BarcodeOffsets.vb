@@ -43,7 +43,7 @@ Partial Public Class Pat_IFC_Member
 
             If IsBackToBackPair(CO_ConnectedMember, CommonNode) Then Continue For
 
-            If Me.Surface <> BLL_Constru_No.No_Surface _
+            If Me.Surface = BLL_Constru_No.No_Surface _
                OrElse IsSurfaceMatched(VClass_MemberConnection.Surface, Me.Surface) Then
                 ' The first connection to pass the filters wins, so the order of MemberConnections
                 ' decides the result.
