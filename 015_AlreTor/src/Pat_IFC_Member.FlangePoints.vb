@@ -323,7 +323,7 @@ Partial Public Class Pat_IFC_Member
         Dim backmark = member.DesignGroupData.TGProfile.FirstBM
         Dim segment = member.FindConnectionSegment(connection, node, lineStart, lineEnd)
         If segment IsNot Nothing Then
-            Dim flangeVector = Me.GetConnectionFlangeVector(connection, segment)
+            Dim flangeVector = member.GetConnectionFlangeVector(connection, segment)
             ' Example: FirstBM 35, flange vector (0,1,0) and StartP (1000,0,0) give (1000,35,0).
             backmarkStart = New Point3(segment.StartP.x + (backmark * flangeVector.X), segment.StartP.y + (backmark * flangeVector.Y), segment.StartP.z + (backmark * flangeVector.Z), hd.ij.A())
             backmarkEnd = New Point3(segment.EndP.x + (backmark * flangeVector.X), segment.EndP.y + (backmark * flangeVector.Y), segment.EndP.z + (backmark * flangeVector.Z), hd.ij.A())
