@@ -442,7 +442,7 @@ Partial Public Class Pat_IFC_Member
             If connected Is Nothing OrElse connected.DesignGroupData Is Nothing Then Continue For
             ' The connected member's start flag is read when its start node matches this node
             ' within 0.00002. Otherwise its end flag is read.
-            Dim connectedIncluded As Boolean = If(connected.PG_StartNode.IsEqual(node, 0.00002D),
+            Dim connectedIncluded As Boolean = If(connected.PG_StartNode IsNot Nothing AndAlso connected.PG_StartNode.IsEqual(node, 0.00002D),
                                    connected.Already_Start_CommonPoint_Offset_Included,
                                    connected.Already_End_CommonPoint_Offset_Included)
             If connectedIncluded Then Continue For
