@@ -192,7 +192,7 @@ Partial Public Class Pat_IFC_Member
                                 If Tk_Val < (OpFlange.DesignGroupData.TGProfile.Thickness + NodeExtension) Then Tk_Val = (OpFlange.DesignGroupData.TGProfile.Thickness + NodeExtension)
                             End If
                         End If
-                    ElseIf Surface = erS.BR And OpFlange.Surface.Contains(erS.BR) Then
+                    ElseIf Surface = erS.BR AndAlso OpFlange.Surface IsNot Nothing AndAlso OpFlange.Surface.Contains(erS.BR) Then
                         ' This is skipped only when a erS.cc member exists in the panel and the
                         ' opposite flange direction is neither ITPI nor OTPI.
                         If Not (IsConnectionSealAtGirt And Not (OpFlange.FlangeDirection = Flange.ITPI) And Not (OpFlange.FlangeDirection = Flange.OTPI)) Then
@@ -211,7 +211,7 @@ Partial Public Class Pat_IFC_Member
                             End If
                             N_T = -1 * If(OpFlange.MemDirection = erS.co, OpFlange.T_PlaneVector, OpFlange.L_PlaneVector)
                         End If
-                    ElseIf Surface.Contains(erS.Bg) And OpFlange.Surface.Contains(erS.Bg) Then
+                    ElseIf Surface IsNot Nothing AndAlso Surface.Contains(erS.Bg) AndAlso OpFlange.Surface IsNot Nothing AndAlso OpFlange.Surface.Contains(erS.Bg) Then
                         Dim myOrthoVector As Vector3D
                         If OpFlange.FlangeDirection Then
                             If InStr(If(OpFlange.MClass, erS.A), erS.aR) > 0 Then
