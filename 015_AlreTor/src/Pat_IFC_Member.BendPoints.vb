@@ -216,7 +216,7 @@ Partial Public Class Pat_IFC_Member
             If Me.FlangeSymmetrySide = MemberSymmetrySide.Left Then
                 Point_3 = New Point3(EndPoint.x + Auxilary_Offset_X, EndPoint.y + Auxilary_Offset_Y, EndPoint.z)
                 Point_2.x = EndPoint.x - Offset_X + Auxilary_Offset_X
-                Point_2.y = EndPoint.y - Offset_Y + Auxilary_Offset_Y
+                Point_2.y = EndPoint.y + Offset_Y + Auxilary_Offset_Y
                 ' Point_2 keeps the bent X and Y and takes its Z from the Point_1 to Point_3 line.
                 ' That Z is read at its Y for an auxiliary arm and at its X otherwise, the axis
                 ' each arm is bent along.
