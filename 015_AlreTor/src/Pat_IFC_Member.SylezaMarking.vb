@@ -254,8 +254,8 @@ Partial Public Class Pat_IFC_Member
             myConnBrace.Gusset_BEN = SylezaHelper.LBL_5mm_QU
             myConnBrace.Gusset_GraMode = SylezaHelper.LBL_ONE_C
         ElseIf _Conn.Name = SylezaHelper.WORDS_TO_DETECT_SPLICE Then
-            ' Requires a non-empty upper list. Its first group drives every splice value below.
-            Dim fDG As DesignGroup = _DGList_Upper(0)
+            ' The first group of the upper list, or else the single group, drives every splice value below.
+            Dim fDG As DesignGroup = If(_DGList_Upper?.FirstOrDefault(), _DG)
             ' The bolt diameter falls back to the single group, then to 16.
             Dim bDia = If(fDG IsNot Nothing, fDG.BoltDia, If(_DG IsNot Nothing, _DG.BoltDia, New Decimal(16)))
 
@@ -275,9 +275,9 @@ Partial Public Class Pat_IFC_Member
             myConnSpl.BoltSize = SylezaHelper.WORDS_TO_ASSIGN_BOLT_DIAMETER & bDia.ToString(SylezaHelper.FORMAT_DECIMAL_SIMPLE, CultureInfo.InvariantCulture)
             myConnSpl.BoltQuantity = bCount
             myConnSpl.GaugeQuantity = String.Format(SylezaHelper.FORMAT_INT_1, bGaugeCount)
-            If bGaugeCount = 1 Then
+            If bGaugeCount = 1 AndAlso fDG.TGProfile IsNot Nothing Then
                 myConnSpl.GaugeDistance1 = String.Format(SylezaHelper.FORMAT_INT_1, fDG.TGProfile.BM11)
-            ElseIf bGaugeCount = 2 Then
+            ElseIf bGaugeCount = 2 AndAlso fDG.TGProfile IsNot Nothing Then
                 myConnSpl.GaugeDistance1 = String.Format(SylezaHelper.FORMAT_INT_1, fDG.TGProfile.BM21)
                 myConnSpl.GaugeDistance2 = String.Format(SylezaHelper.FORMAT_INT_1, fDG.TGProfile.BM22)
             End If
@@ -360,8 +360,8 @@ Partial Public Class Pat_IFC_Member
             ' on the first segment and the end match on the last.
             If Not IsExternalBracing(mem) Then Continue For
 
-            Dim startColumn = GetSpliceMemConnectAtEnd(mem, verticalMembers)
-            Dim endColumn = GetSpliceMemConnectAtEnd(mem, verticalMembers, False)
+            Dim startColumn = GetSpliceMemConnectAtEnd(mem, verticalMembers.Where(Function(v) v IsNot mem))
+            Dim endColumn = GetSpliceMemConnectAtEnd(mem, verticalMembers.Where(Function(v) v IsNot mem), False)
 
             If startColumn IsNot Nothing Then mem.IFCSegments.First.StartSpliceMemConn = startColumn
             If endColumn IsNot Nothing Then mem.IFCSegments.Last.EndSpliceMemConn = endColumn
@@ -397,8 +397,8 @@ Partial Public Class Pat_IFC_Member
                     seg.EndSpliceMemConn = Nothing
                 Next
 
-                Dim startColumn = GetSpliceMemConnectAtEnd(mem, columnList)
-                Dim endColumn = GetSpliceMemConnectAtEnd(mem, columnList, False)
+                Dim startColumn = GetSpliceMemConnectAtEnd(mem, columnList.Where(Function(c) c IsNot mem))
+                Dim endColumn = GetSpliceMemConnectAtEnd(mem, columnList.Where(Function(c) c IsNot mem), False)
 
                 If startColumn IsNot Nothing Then mem.IFCSegments.First.StartSpliceMemConn = startColumn
                 If endColumn IsNot Nothing Then mem.IFCSegments.Last.EndSpliceMemConn = endColumn
