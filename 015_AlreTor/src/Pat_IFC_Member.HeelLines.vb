@@ -98,7 +98,7 @@ Partial Public Class Pat_IFC_Member
 
     ''' <summary>
     ''' Builds a key from leading digits plus a suffix, with none, A, B and C ranked 0–3 and other
-    ''' suffixes 9. For example, "12B" gives "12|2|B". Empty input gives "~". Digits that overflow
+    ''' suffixes 9. For example, "12B" gives "0000000012|2|B". Empty input gives "~". Digits that overflow
     ''' Integer or do not parse also fall to the "~" branch.
     ''' </summary>
     Private Shared Function GetNumberSuffixSortKey(ByVal label As String) As String
@@ -115,7 +115,7 @@ Partial Public Class Pat_IFC_Member
             If digitCount > 0 AndAlso Integer.TryParse(text.Substring(0, digitCount), number) Then
                 Dim suffix As String = text.Substring(digitCount).ToUpperInvariant()
                 Dim suffixRank As Integer = If(suffix = "", 0, If(suffix = "A", 1, If(suffix = "B", 2, If(suffix = "C", 3, 9))))
-                sortKey = String.Format(CultureInfo.InvariantCulture, "{0}|{1}|{2}", number, suffixRank, suffix)
+                sortKey = String.Format(CultureInfo.InvariantCulture, "{0:D10}|{1}|{2}", number, suffixRank, suffix)
             Else
                 sortKey = "~" & text.ToUpperInvariant()
             End If
