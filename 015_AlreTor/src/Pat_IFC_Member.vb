@@ -583,8 +583,8 @@ Partial Public Class Pat_IFC_Member
         If Me.MClass.Contains(_MClassTypeKey_Column) Then
             UI_FlangeDirectionList = New ObservableCollection(Of String)(New String() {_MClassTypeKey_Column})
         Else
-            UI_FlangeDirectionList = New ObservableCollection(Of String)(New String() {_Flange_IPIT,
-                                                                                         "IPIT"})
+            UI_FlangeDirectionList = New ObservableCollection(Of String)(New String() {Flange.ITPI.ToString,
+                                                                                         Flange.OTPO.ToString})
         End If
 
         SetDefaultPoints()
