@@ -736,6 +736,7 @@ Public Module Pat_Math
             If s = inputString.Length Then Exit Do
             ' Remove opening and closing brackets.
             Do
+                If inputString(s) = BracketOpen Then openingBracketsCount += 1
                 If inputString(s) = BracketClose Then openingBracketsCount -= 1
                 s += 1
             Loop While openingBracketsCount <> 0
@@ -790,8 +791,9 @@ Public Module Pat_Math
             Return PV
         ElseIf InStr(strExpr, Sub_) Then
             ' This part should handle both positive and negative subtraction
-            If Split(strExpr, Sub_)(0) = Z Then
-                Return Math.Abs(CDbl(strExpr))
+            If Split(strExpr, Sub_)(0) = "" Then
+                Dim Parts() As String = Split(strExpr, Sub_)
+                Return -CDec(Parts(1)) - If(Parts.Length > 2, CDec(Parts(2)), 0D)
             Else
                 Dim FD As Decimal = CDec(Split(strExpr, Sub_)(0))  ' First value (minuend)
                 Dim SD As Decimal = CDec(Split(strExpr, Sub_)(1))  ' Second value (subtrahend)
