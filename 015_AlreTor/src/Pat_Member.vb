@@ -277,8 +277,8 @@ Public Class Pat_Member
     ''' </summary>
     Public Function ComputeAngleWithHorizontal() As Decimal
         ' A vertical member has LenXY 0, so the division gives infinity and Atan returns pi/2. A
-        ' zero-length member gives 0/0, which is NaN.
-        AngleWithHorz = CDec(Pat_Math.ToDeg(Math.Atan(Math.Abs((EndNode.z - StartNode.z) / LenXY))))
+        ' zero-length member has neither rise nor run, so its angle is taken as 0.
+        AngleWithHorz = If(EndNode.z = StartNode.z AndAlso LenXY = 0, 0D, CDec(Pat_Math.ToDeg(Math.Atan(Math.Abs((EndNode.z - StartNode.z) / LenXY)))))
         Return AngleWithHorz
     End Function
 
