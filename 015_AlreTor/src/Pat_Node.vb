@@ -314,13 +314,9 @@ Public Class Point3
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        ' Long arithmetic with Mod Integer.MaxValue keeps each step inside the Integer range, so
-        ' CInt cannot overflow.
-        Dim hash As Long = 17
-        hash = (hash * 23 + x.GetHashCode()) Mod Integer.MaxValue
-        hash = (hash * 23 + y.GetHashCode()) Mod Integer.MaxValue
-        hash = (hash * 23 + z.GetHashCode()) Mod Integer.MaxValue
-        Return CInt(hash)
+        ' Equals compares each coordinate within a tolerance, so equal points may differ in their
+        ' exact coordinates. A constant hash keeps every pair of equal points in the same bucket.
+        Return 17
     End Function
 
     Public Shared Operator -(ByVal P1 As Point3, ByVal P2 As Point3) As System.Windows.Media.Media3D.Vector3D
