@@ -200,6 +200,7 @@ Partial Public Class Pat_Panel
 
         ' SurfacesData(0) is never read, so the array needs at least dr + 1 entries, each holding
         ' at least four Char_SemiColumn fields.
+        Dim ViewOffset As Integer = Views.Count
         For i As Integer = 1 To dr
 
             'SurfacesData format is: ViewNum -> Node2,Node1,Node3
@@ -221,10 +222,10 @@ Partial Public Class Pat_Panel
                 If viewnode3.Last = ExtraNodeletter Then viewnode3 = viewnode3.Replace(ExtraNodeletter, String.Empty)
             End If
 
-            ' The view number is offset by the views already in the list. Starting from an empty
-            ' list, entries numbered 1 and 2 become views 1 and 3. CInt throws if the first field
+            ' The view number is offset by the views already in the list before this call. Starting
+            ' from an empty list, entries numbered 1 and 2 become views 1 and 2. CInt throws if the first field
             ' is not numeric.
-            Views.Add(New Pat_View(FindNode(viewnode1, DefaultName, False), FindNode(viewnode2, DefaultName, False), FindNode(viewnode3, DefaultName, False), CInt(Split(SurfacesData(i), Char_SemiColumn)(0)) + Views.Count, False))
+            Views.Add(New Pat_View(FindNode(viewnode1, DefaultName, False), FindNode(viewnode2, DefaultName, False), FindNode(viewnode3, DefaultName, False), CInt(Split(SurfacesData(i), Char_SemiColumn)(0)) + ViewOffset, False))
         Next
 
         ' Views list contains Views for both Maxy Panel and Auxilary
