@@ -594,7 +594,7 @@ Partial Public Class Pat_Panel
             Node2.Symmetry = ij.Bw
             Node2.x = -TopWid / 2
             If PanelType = ij.GU Then
-                If UnequalPeak <> ij.A Then
+                If UnequalPeak <> ij.A And UnequalPeak <> ij.eW Then
                     Node2.x = If(InStr(UnequalPeak, ij.cP), -Split(UnequalPeak, ij.b)(0), -(TopWid - Split(UnequalPeak, ij.b)(0)))
                 End If
                 Node2.Symmetry = ij.By
@@ -735,7 +735,7 @@ Partial Public Class Pat_Panel
                 Node3.y = -BWTLen * If(IsAuxilary, -1, 1)
                 Node3.z = P4Height
             Else
-                Node3.y = -BaseLen / 2
+                Node3.y = -BaseLen / 2 * If(IsAuxilary, -1, 1)
                 Node3.z = BaseHg - P4Height
             End If
 
