@@ -124,7 +124,7 @@ Partial Public Class Pat_Panel
         ' A number is collected only if one to four characters sit between the brackets. Repeats
         ' are skipped because one Replace covers every occurrence.
         For index = 0 To ListofAnalysis.Length - 1
-            If CStr(ListofAnalysis(index)) = PanelTypeOpeningBracket AndAlso MemNum.Contains(CStr(ListofAnalysis(index + 1))) = False Then
+            If CStr(ListofAnalysis(index)) = PanelTypeOpeningBracket AndAlso MemNum.Contains(Split(ListofAnalysis.Substring(index + 1), PanelTypeClosingBracket)(0)) = False Then
                 If CStr(ListofAnalysis(index + 2)) = PanelTypeClosingBracket Then
                     MemNum.Add(CStr(ListofAnalysis(index + 1)))
                 ElseIf CStr(ListofAnalysis(index + 3)) = PanelTypeClosingBracket Then
