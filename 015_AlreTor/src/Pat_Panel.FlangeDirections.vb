@@ -297,7 +297,7 @@ Partial Public Class Pat_Panel
                         End If
                     End If
                 ElseIf InStr(connectedMember.MClass, Bkend.aS) Then '- ip215 case
-                    If connectedMember.Surface.Contains(Bkend.Bg) And Me.PanelType = Bkend.CR Or Me.PanelType = Bkend.fW Then
+                    If connectedMember.Surface.Contains(Bkend.Bg) And (Me.PanelType = Bkend.CR Or Me.PanelType = Bkend.fW) Then
                         connectedMember.FlangeDirection = Pat_IFC_Member.Flange.ITPI
                     Else
                         connectedMember.FlangeDirection = If(connectedMember.MemDirection = Bkend.co, Pat_IFC_Member.Flange.OTPO, Pat_IFC_Member.Flange.ITPI)
