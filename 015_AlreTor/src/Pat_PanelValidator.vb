@@ -115,7 +115,7 @@ Public NotInheritable Class PatGenPanelValidator
                         End If
                     End If
                     'Full center node check
-                    If .Symmetry = SymmetryXY AndAlso .x = 0 AndAlso .y = 0 Then
+                    If .Symmetry = SymmetryFull AndAlso .x = 0 AndAlso .y = 0 Then
                         errorMessages.Add("Node " & .Name & " contains a zero dimension value.")
                         .DuplicateCheck = True
                     End If
