@@ -55,12 +55,14 @@ Public Module StartSylezaAPI
 			pathFromArgs = argsList(idx + 1)
 		End If
 
-		_LastOpenErrorMessageInternal = String.Empty
-		_LastOpenStatus = StartUpStatus.Undefined
-		_ApiJobLocation = String.Empty
+		If _ApiStartUpStatus = StartUpStatus.Undefined Then
+			_LastOpenErrorMessageInternal = String.Empty
+			_LastOpenStatus = StartUpStatus.Undefined
+			If _ApiJobLocation Is Nothing Then _ApiJobLocation = String.Empty
 
-		If args IsNot Nothing AndAlso args.Length > 0 Then
-			_ApiJobLocation = args(0)
+			If args IsNot Nothing AndAlso args.Length > 0 Then
+				_ApiJobLocation = args(0)
+			End If
 		End If
 
 		L.Information("ApiStartUp(newJob={newJob}, location={location}, pathFromArgs={pathFromArgs}, pathExists={pathExists}, argsCount={argsCount}, argsList={argsJoined}, thread={ThreadId}, apartment={Apartment}, workdir={WorkDir}, x64={Is64Bit})", newJob, _ApiJobLocation, pathFromArgs, If(pathFromArgs <> String.Empty, Directory.Exists(pathFromArgs), False), argsList.Count, argsJoined, Thread.CurrentThread.ManagedThreadId, Thread.CurrentThread.GetApartmentState().ToString(), Environment.CurrentDirectory, Environment.Is64BitProcess)
@@ -247,9 +249,9 @@ Public Module StartSylezaAPI
 		Dim q3Path As String = pathFromArgs
 		If q3Path Is Nothing Then q3Path = String.Empty
 		q3Path = q3Path.Trim().TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
-		' "C:\App\bin" and "C:\App" both resolve to "C:\App\bin\" plus cQ3Exe. The "bin" test is
-		' case-sensitive, so "C:\App\Bin" gets a second bin segment.
-		Dim q3ExePath As String = If(String.Equals(Path.GetFileName(q3Path), "bin"), Path.Combine(q3Path, cQ3Exe), Path.Combine(q3Path, "bin", cQ3Exe))
+		' "C:\App\bin" and "C:\App" both resolve to "C:\App\bin\" plus cQ3Exe. The "bin" test
+		' ignores case, so "C:\App\Bin" is treated the same way.
+		Dim q3ExePath As String = If(String.Equals(Path.GetFileName(q3Path), "bin", StringComparison.OrdinalIgnoreCase), Path.Combine(q3Path, cQ3Exe), Path.Combine(q3Path, "bin", cQ3Exe))
 
 
 		Dim arg1 As String = startupJobLocation
@@ -271,10 +273,11 @@ Public Module StartSylezaAPI
 				Dim q3ProcessPath As String = p.MainModule.FileName
 				Dim q3Title As String = p.MainWindowTitle.Replace("\", "/")
 
-				' Both comparisons are case-sensitive. The title test is a substring match, so a
+				' The path comparison ignores case; the title comparison is case-sensitive. The
+				' title test is a substring match, so a
 				' job at "C:/Jobs/A" also matches an instance showing "C:/Jobs/AB", which yields
 				' several candidates.
-				If String.Equals(Path.GetFullPath(q3ProcessPath), Path.GetFullPath(q3ExePath)) Then
+				If String.Equals(Path.GetFullPath(q3ProcessPath), Path.GetFullPath(q3ExePath), StringComparison.OrdinalIgnoreCase) Then
 					' check path on disk
 
 					If q3Title.IndexOf(startupJobAsSearchTerm) >= 0 Then
