@@ -132,6 +132,7 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.LCAIP)
 
 					Catch ex As Exception
+						BlockHandlers = False
 						If lFlipped Then
 							c.LeftArm.TipHeight *= -1
 							c.LeftArm.OArmSlope.SlopeHeightShift *= -1
@@ -265,6 +266,7 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.RCAIP)
 
 					Catch ex As Exception
+						BlockHandlers = False
 						If rFlipped Then
 							c.RightArm.TipHeight *= -1
 							c.RightArm.OArmSlope.SlopeHeightShift *= -1
@@ -380,6 +382,7 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.BCAIP)
 
 					Catch ex As Exception
+						BlockHandlers = False
 						If bFlipped Then
 							c.BackArm.TipHeight *= -1
 							c.BackArm.OArmSlope.SlopeHeightShift *= -1
@@ -506,6 +509,7 @@ Partial Public Class MainWindow
 						Call UpdateCaipPanels(c, g, False, PanelPositionEnum.FCAIP)
 
 					Catch ex As Exception
+						BlockHandlers = False
 						If fFlipped Then
 							c.FrontArm.TipHeight *= -1
 							c.FrontArm.OArmSlope.SlopeHeightShift *= -1
