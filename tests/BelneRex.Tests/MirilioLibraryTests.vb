@@ -33,6 +33,18 @@ Public Class MirilioLibraryTests
     End Sub
 
     <Fact>
+    Public Sub RowKeysFillFieldsWhateverTheirCase()
+        Dim json = "{""fields"":[""Diameter"",""Pitch""],""groups"":[{""name"":""M12"",""items"":[" &
+                   "{""diameter"":12,""Pitch"":1.75},{""DIAMETER"":16,""PITCH"":2}]}]}"
+
+        Dim rows = MirilioLibraryEditor.LoadFromJson("Bolts", "b.json", json).SelectedGroup.Items
+
+        Assert.Equal(12D, rows(0)("Diameter"))
+        Assert.Equal(16D, rows(1)("Diameter"))
+        Assert.Equal(2D, rows(1)("Pitch"))
+    End Sub
+
+    <Fact>
     Public Sub InvalidLibraryIsRejected()
         Assert.Throws(Of InvalidDataException)(Sub() MirilioLibraryEditor.LoadFromJson("X", "x.json", "null"))
     End Sub
