@@ -31,6 +31,12 @@ Public Class GroupingTests
     End Sub
 
     <Fact>
+    Public Sub CommaListsKeepOneSpaceAfterEachComma()
+        Dim map As New Dictionary(Of Integer, Integer) From {{3, 1}}
+        Assert.Equal("1T, 5T, G6T", NodeRemapper.RemapCommaList("3T, 5T, G6T", map))
+    End Sub
+
+    <Fact>
     Public Sub AnUnchangedNumberingRewritesNothing()
         Dim nodesText As New List(Of String) From {"I;1T;2T;;;;3T;;;;"}
         Dim renumbering = NodeRemapper.BuildFromNodes({"1T", "2T"}, nodesText)
