@@ -139,7 +139,7 @@ Namespace BelneRex
                 'Draw panels
                 rowOffset = 5 + AppGlobals.ViewModel.nSlopes
                 col = 0
-                For j = 1 To AppGlobals.ViewModel.nSlopes
+                For j = 1 To Math.Min(AppGlobals.ViewModel.nSlopes, AppGlobals.ViewModel.SlopesList.Count)
                     ' Each slope's panel block starts four rows after the last panel of the
                     ' previous block, because col still holds the previous slope's panel count (0
                     ' before the first slope). Example: nSlopes = 2 with 3 and 2 panels. rowOffset
