@@ -1,41 +1,11 @@
 ' Members of Pat_IFC_Member that BelneRex (003: MemberTopology, RuleCatalog, the IFC viewer) calls.
-' The short names (A, B, C, F, G) are the class's scrambled aliases: each hands
+' The short names (B, C, F, G) are the class's scrambled aliases: each hands
 ' over to the named member that does the work.
 Imports System.Windows.Media.Media3D
 
 Partial Public Class Pat_IFC_Member
 
 #Region "Short names of named members"
-    ''' <summary>Rebuilds the flange connectivity of both ends (see RebuildFlangeConnectivity); True when it changed.</summary>
-    Friend Function A(ByVal candidateFinder As Func(Of IFCMemConnect, String, Pat_IFC_Member), ByVal commonNodeThreshold As Decimal, ByVal restrictToPreviousConnections As Boolean) As Boolean
-        Return RebuildFlangeConnectivity(candidateFinder, commonNodeThreshold, restrictToPreviousConnections)
-    End Function
-
-    ''' <summary>Records the leg connection and axis offset of one end (see ApplyResolvedThicknessRoutingOffset).</summary>
-    Friend Sub A(ByVal isStart As Boolean, ByVal resolvedSource As IFCMemConnect, ByVal value As Decimal, ByVal applyAutoAxisOffsets As Boolean)
-        ApplyResolvedThicknessRoutingOffset(isStart, resolvedSource, value, applyAutoAxisOffsets)
-    End Sub
-
-    ''' <summary>Copies of the mapped members with their references rewired (see CreateTopologyCopies).</summary>
-    Friend Shared Function A(ByVal sourceMap As IReadOnlyDictionary(Of Pat_IFC_Member, Pat_IFC_Member)) As IReadOnlyDictionary(Of Pat_IFC_Member, Pat_IFC_Member)
-        Return CreateTopologyCopies(sourceMap)
-    End Function
-
-    ''' <summary>Relinks the splice connections of the bracing members once the marks are set (see AssignSpliceJointToMember).</summary>
-    Friend Shared Sub A(ByVal members As IEnumerable(Of Pat_IFC_Member))
-        AssignSpliceJointToMember(members)
-    End Sub
-
-    ''' <summary>Puts back the automatic offsets taken by CaptureSnapshot (see ApplySnapshot).</summary>
-    Friend Sub A(ByVal snapshot As Tuple(Of Nullable(Of Decimal), Nullable(Of Decimal)))
-        ApplySnapshot(snapshot)
-    End Sub
-
-    ''' <summary>Groups of members joined by their connections (see FindJoinedMemberGroups).</summary>
-    Friend Shared Function A(ByVal memberList As IEnumerable(Of Pat_IFC_Member), ByVal connectionSource As Func(Of Pat_IFC_Member, Boolean, IEnumerable(Of IFCMemConnect))) As List(Of List(Of Pat_IFC_Member))
-        Return FindJoinedMemberGroups(memberList, connectionSource)
-    End Function
-
     ''' <summary>Whether the end has a resolved thickness routing source (see HasResolvedThicknessRoutingOffset).</summary>
     Friend Function B(ByVal isStart As Boolean) As Boolean
         Return HasResolvedThicknessRoutingOffset(isStart)

@@ -144,7 +144,7 @@ Partial Public Class Pat_IFC_Member
     End Function
 
     Private Function GetEndFlangeVector(atStart As Boolean) As Vector3D
-        Dim segment = Me.A(atStart)
+        Dim segment = Me.FindIFCSegmentAtSide(atStart)
         Return Me.GetSegmentFlangeVector(segment)
     End Function
 
@@ -177,7 +177,7 @@ Partial Public Class Pat_IFC_Member
     ''' Gets the flange direction of the start or end segment for a given connection.
     ''' </summary>
     Private Function GetConnectionFlangeVector(connection As IFCMemConnect, atStart As Boolean) As Vector3D
-        Dim segment = Me.A(atStart)
+        Dim segment = Me.FindIFCSegmentAtSide(atStart)
         Return Me.GetConnectionFlangeVector(connection, segment)
     End Function
 
@@ -402,7 +402,7 @@ Partial Public Class Pat_IFC_Member
             Dim memberStart As New Point3()
             Dim memberEnd As New Point3()
             Dim memberOffset As Decimal
-            Me.A(firstMember, memberStart, memberEnd, memberOffset)
+            Me.GetBackmarkEndpoints(firstMember, memberStart, memberEnd, memberOffset)
             ' Only a DivideByZeroException here falls back to fallbackStart/fallbackEnd. Other
             ' exceptions, and any from the fallback call, propagate.
             Try
@@ -566,7 +566,7 @@ Partial Public Class Pat_IFC_Member
         ' The point is aligned without offset first, so A is called with the unshifted point. The
         ' offset is applied afterwards from that result, and only for a non-zero direction.
         Me.AlignPointToSurfacePlane(point, planePoint, sourcePoint, direction, 0D, plane, member)
-        Me.A(members, member, point, direction, firstOption, secondOption, memberLookup)
+        Me.SnapPointToNodeElevation(members, member, point, direction, firstOption, secondOption, memberLookup)
         If offset <> 0D AndAlso direction.LengthSquared > ZeroTolerance Then
             Dim alignedPoint As New Point3(point)
             Me.AlignPointToSurfacePlane(point, planePoint, alignedPoint, direction, offset, plane, member)
@@ -575,7 +575,7 @@ Partial Public Class Pat_IFC_Member
 
 
     Private Sub ExtendLine(ByRef lineStart As Point3, ByRef lineEnd As Point3, atStart As Boolean, distance As Decimal)
-        Dim direction = A(lineStart, lineEnd)
+        Dim direction = GetUnitDirection(lineStart, lineEnd)
         ' A zero direction leaves both points unchanged. The shift equals distance only when the
         ' vector from A has unit length.
         If direction.LengthSquared <= ZeroTolerance Then

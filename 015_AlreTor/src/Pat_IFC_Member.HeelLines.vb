@@ -271,7 +271,7 @@ Partial Public Class Pat_IFC_Member
         If memberA.FlangeDirection <> memberB.FlangeDirection OrElse memberA.IsFlangeABSwapped <> memberB.IsFlangeABSwapped OrElse memberA.IsHorizontalFlangeDown <> memberB.IsHorizontalFlangeDown Then
             Return False
         End If
-        Return A(memberA.Surface, memberB.Surface) AndAlso String.Equals(memberA.MemDirection, memberB.MemDirection, StringComparison.Ordinal)
+        Return SurfacesMatch(memberA.Surface, memberB.Surface) AndAlso String.Equals(memberA.MemDirection, memberB.MemDirection, StringComparison.Ordinal)
     End Function
 
     Private Shared Sub RestoreHeelLineGroup(ByVal group As List(Of Pat_IFC_Member), ByVal groupPairs As HashSet(Of hp), ByVal endMembers As List(Of Pat_IFC_Member), ByVal pairsByMember As Dictionary(Of Pat_IFC_Member, List(Of hp)))
@@ -298,7 +298,7 @@ Partial Public Class Pat_IFC_Member
                         Dim ratios As New Dictionary(Of hp, Decimal)()
                         For Each pair As hp In groupPairs
                             Dim node As Pat_Node = pair.CommonNode
-                            Dim nodeRatio As Double = A(New Point3(node.x, node.y, node.z, ""), firstNodePoint, secondNodePoint, "")
+                            Dim nodeRatio As Double = ComputeProjectionRatio(New Point3(node.x, node.y, node.z, ""), firstNodePoint, secondNodePoint, "")
                             ' A pair whose common node projects outside the open span between the
                             ' two far nodes aborts the whole group before any coordinate is
                             ' touched.
@@ -334,7 +334,7 @@ Partial Public Class Pat_IFC_Member
                             Next
                         Next
                         For Each member As Pat_IFC_Member In group
-                            member.a(New List(Of Point3)() From {New Point3(member.StartX, member.StartY, member.StartZ, ""), New Point3(member.EndX, member.EndY, member.EndZ, "")})
+                            member.SetIFCSegments(New List(Of Point3)() From {New Point3(member.StartX, member.StartY, member.StartZ, ""), New Point3(member.EndX, member.EndY, member.EndZ, "")})
                             member.SyncMemberFromEndpoints()
                         Next
                     End If
@@ -363,10 +363,10 @@ Partial Public Class Pat_IFC_Member
             For Each copy As Pat_IFC_Member In copies.Values
                 Dim axis As New Vector3D(CDbl(copy.EndX - copy.StartX), CDbl(copy.EndY - copy.StartY), CDbl(copy.EndZ - copy.StartZ))
                 ' A zero-length or invalid copy axis stops the whole solve before the loop starts.
-                If Not A(axis) OrElse axis.LengthSquared <= Tolerance Then
+                If Not IsFiniteVector(axis) OrElse axis.LengthSquared <= Tolerance Then
                     Return
                 End If
-                copy.a(New List(Of Point3)() From {New Point3(copy.StartX, copy.StartY, copy.StartZ, ""), New Point3(copy.EndX, copy.EndY, copy.EndZ, "")})
+                copy.SetIFCSegments(New List(Of Point3)() From {New Point3(copy.StartX, copy.StartY, copy.StartZ, ""), New Point3(copy.EndX, copy.EndY, copy.EndZ, "")})
                 copy.SyncMemberFromEndpoints()
             Next
             ' Runs at most 33 passes. The pass with iteration 32 only tests for convergence and
@@ -374,18 +374,18 @@ Partial Public Class Pat_IFC_Member
             For iteration = 0 To 32
                 firstPoint = Nothing
                 secondPoint = Nothing
-                If Not A(copies(firstEnd), firstNode, firstPoint, lineParameter) OrElse Not A(copies(secondEnd), secondNode, secondPoint, lineParameter) Then
+                If Not TryGetHeelPointAtNode(copies(firstEnd), firstNode, firstPoint, lineParameter) OrElse Not TryGetHeelPointAtNode(copies(secondEnd), secondNode, secondPoint, lineParameter) Then
                     Exit For
                 End If
                 direction = secondPoint - firstPoint
-                If Not A(direction) OrElse direction.LengthSquared <= Tolerance Then
+                If Not IsFiniteVector(direction) OrElse direction.LengthSquared <= Tolerance Then
                     Exit For
                 End If
                 direction.Normalize()
                 converged = True
                 For Each copy As Pat_IFC_Member In copies.Values
                     Dim axis As New Vector3D(CDbl(copy.EndX - copy.StartX), CDbl(copy.EndY - copy.StartY), CDbl(copy.EndZ - copy.StartZ))
-                    If Not A(axis) OrElse axis.LengthSquared <= Tolerance Then
+                    If Not IsFiniteVector(axis) OrElse axis.LengthSquared <= Tolerance Then
                         Return
                     End If
                     axis.Normalize()
@@ -400,7 +400,7 @@ Partial Public Class Pat_IFC_Member
                 For Each pair As hp In groupPairs
                     Dim pointA As Point3 = Nothing
                     Dim pointB As Point3 = Nothing
-                    If Not A(copies(pair.MemberA), pair.CommonNode, pointA, lineParameter) OrElse Not A(copies(pair.MemberB), pair.CommonNode, pointB, lineParameter) Then
+                    If Not TryGetHeelPointAtNode(copies(pair.MemberA), pair.CommonNode, pointA, lineParameter) OrElse Not TryGetHeelPointAtNode(copies(pair.MemberB), pair.CommonNode, pointB, lineParameter) Then
                         Return
                     End If
                     deviation = pointA - pointB
@@ -421,7 +421,7 @@ Partial Public Class Pat_IFC_Member
                         member.EndX = copy.EndX
                         member.EndY = copy.EndY
                         member.EndZ = copy.EndZ
-                        member.a(New List(Of Point3)() From {New Point3(member.StartX, member.StartY, member.StartZ, ""), New Point3(member.EndX, member.EndY, member.EndZ, "")})
+                        member.SetIFCSegments(New List(Of Point3)() From {New Point3(member.StartX, member.StartY, member.StartZ, ""), New Point3(member.EndX, member.EndY, member.EndZ, "")})
                         member.SyncMemberFromEndpoints()
                     Next
                     Exit For
@@ -433,13 +433,13 @@ Partial Public Class Pat_IFC_Member
                 For Each member As Pat_IFC_Member In group
                     Dim copy As Pat_IFC_Member = copies(member)
                     Dim offset As Vector3D = copy.GetEndFlangeVector(True)
-                    If Not A(offset) OrElse offset.LengthSquared <= Tolerance Then
+                    If Not IsFiniteVector(offset) OrElse offset.LengthSquared <= Tolerance Then
                         Return
                     End If
                     offset.Normalize()
-                    ' The offset is the copy's own direction from a(True), scaled by that member's
-                    ' FirstBM. This lets members with different backmarks each sit their own
-                    ' distance from the shared heel line.
+                    ' The offset is the copy's own direction from GetEndFlangeVector(True), scaled by that
+                    ' member's FirstBM. This lets members with different backmarks each sit their own distance
+                    ' from the shared heel line.
                     offsets.Add(member, CDbl(copy.DesignGroupData.TGProfile.FirstBM) * offset)
                 Next
                 For Each pair As hp In groupPairs
@@ -465,10 +465,10 @@ Partial Public Class Pat_IFC_Member
                 Next
                 For Each copy As Pat_IFC_Member In copies.Values
                     Dim axis As New Vector3D(CDbl(copy.EndX - copy.StartX), CDbl(copy.EndY - copy.StartY), CDbl(copy.EndZ - copy.StartZ))
-                    If Not A(axis) OrElse axis.LengthSquared <= Tolerance Then
+                    If Not IsFiniteVector(axis) OrElse axis.LengthSquared <= Tolerance Then
                         Return
                     End If
-                    copy.a(New List(Of Point3)() From {New Point3(copy.StartX, copy.StartY, copy.StartZ, ""), New Point3(copy.EndX, copy.EndY, copy.EndZ, "")})
+                    copy.SetIFCSegments(New List(Of Point3)() From {New Point3(copy.StartX, copy.StartY, copy.StartZ, ""), New Point3(copy.EndX, copy.EndY, copy.EndZ, "")})
                     copy.SyncMemberFromEndpoints()
                 Next
             Next

@@ -88,10 +88,6 @@ Partial Public Class Pat_IFC_Member
         Return GetOrderedIFCPathPoints()
     End Function
 
-    Private Shared Function A(ByVal lineStart As Point3, ByVal lineEnd As Point3) As Vector3D
-        Return GetUnitDirection(lineStart, lineEnd)
-    End Function
-
     Private Function GetEndSegment(ByVal isStart As Boolean) As IFCMemberSegment
         Return FindIFCSegmentAtSide(isStart)
     End Function
@@ -213,13 +209,6 @@ Partial Public Class Pat_IFC_Member
     Friend Function IsAttachedAtNode(ByVal member As Pat_IFC_Member, ByVal node As Pat_Node) As Boolean
         Return IsMemberAtNode(member, node)
     End Function
-
-    ''' <summary>
-    ''' Sets the member's segments along the given path points (see SetIFCSegments).
-    ''' </summary>
-    Friend Sub a(ByVal points As List(Of Point3))
-        SetIFCSegments(points)
-    End Sub
 
     Private Function cZ(ByVal connection As IFCMemConnect) As Boolean
         Return connection IsNot Nothing AndAlso PanelID = connection.PanelID AndAlso MemberNum = connection.MemberNum
@@ -607,7 +596,7 @@ Partial Public Class Pat_IFC_Member
         Return False
     End Function
 
-    Private Shared Function SurfacesMatch(ByVal first As String, ByVal second As String) As Boolean
+    Friend Shared Function SurfacesMatch(ByVal first As String, ByVal second As String) As Boolean
         Return String.Equals(If(first, "").Trim(), If(second, "").Trim(), StringComparison.OrdinalIgnoreCase)
     End Function
 
@@ -728,7 +717,7 @@ Partial Public Class Pat_IFC_Member
     End Function
 #End Region
 
-#Region "Short names the callers use for members the class holds"
+#Region "Mark number, trial copies and heel points"
     ' Backing field of SylezaMarkNo.
     Private _SylezaMarkNo As Integer
 
@@ -759,32 +748,11 @@ Partial Public Class Pat_IFC_Member
         Me.SetIFCSegments(New List(Of Point3) From {New Point3(StartX, StartY, StartZ), New Point3(EndX, EndY, EndZ)})
     End Sub
 
-    ' Also reached from other parts under these short names.
-    Public Shared Function A(ByVal first As String, ByVal second As String) As Boolean
-        Return SurfacesMatch(first, second)
-    End Function
-
-    Public Shared Function A(ByVal point As Point3, ByVal segmentStart As Point3, ByVal segmentEnd As Point3, ByVal plane As String) As Double
-        Return ComputeProjectionRatio(point, segmentStart, segmentEnd, plane)
-    End Function
-
-    Public Shared Sub A(ByVal connection As SylezaConnection, Optional ByVal designGroup As DesignGroup = Nothing, Optional ByVal upperGroups As List(Of DesignGroup) = Nothing, Optional ByVal lowerGroups As List(Of DesignGroup) = Nothing)
-        InitializeBracingBySegmentBrace(connection, designGroup, upperGroups, lowerGroups)
-    End Sub
-
-    Public Shared Sub A(ByVal members As IEnumerable(Of Pat_IFC_Member), ByVal startingNumber As Integer)
-        AssignSylezaMark(members, startingNumber)
-    End Sub
-
-    Private Shared Function A(ByVal vector As Vector3D) As Boolean
-        Return IsFiniteVector(vector)
-    End Function
-
     ''' <summary>
     ''' Heel point of a member at a node: its end there moved by its first backmark along its
     ''' backmark direction. lineParameter tells the end (0 start, 1 end).
     ''' </summary>
-    Private Shared Function A(ByVal member As Pat_IFC_Member, ByVal node As Pat_Node, ByRef point As Point3, ByRef lineParameter As Decimal) As Boolean
+    Private Shared Function TryGetHeelPointAtNode(ByVal member As Pat_IFC_Member, ByVal node As Pat_Node, ByRef point As Point3, ByRef lineParameter As Decimal) As Boolean
         point = Nothing
         Dim isStart As Boolean
         If member Is Nothing OrElse member.DesignGroupData?.TGProfile Is Nothing OrElse Not member.TryGetMemberSideAtCommonNode(node, isStart) Then Return False
@@ -797,18 +765,6 @@ Partial Public Class Pat_IFC_Member
         lineParameter = If(isStart, 0D, 1D)
         Return True
     End Function
-
-    Private Function A(ByVal atStart As Boolean) As IFCMemberSegment
-        Return FindIFCSegmentAtSide(atStart)
-    End Function
-
-    Private Sub A(ByVal target As Pat_IFC_Member, ByRef startPoint As Point3, ByRef endPoint As Point3, ByRef backmark As Decimal)
-        GetBackmarkEndpoints(target, startPoint, endPoint, backmark)
-    End Sub
-
-    Private Sub A(ByVal members As ObservableCollection(Of Pat_IFC_Member), ByVal target As Pat_IFC_Member, ByRef point As Point3, ByVal direction As Vector3D, ByVal skipSnap As Boolean, ByVal isStart As Boolean, Optional ByVal findMember As Func(Of IFCMemConnect, Pat_IFC_Member) = Nothing)
-        SnapPointToNodeElevation(members, target, point, direction, skipSnap, isStart, findMember)
-    End Sub
 #End Region
 
 #Region "Backmarks, working points and arm tips"

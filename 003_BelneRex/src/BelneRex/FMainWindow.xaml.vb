@@ -81,7 +81,7 @@ Partial Public Class MainWindow
         Dim bBrC As New SylezaBraceConnection(ResourceStrings.Lq())
         Dim groupsA = connectedAParts.Select(Function(kv) kv.Value.DesignGroupData).ToList()
         Dim groupsB = connectedBParts.Select(Function(kv) kv.Value.DesignGroupData).ToList()
-        Pat_IFC_Member.A(bBrC, memberPart.DesignGroupData, groupsA, groupsB)
+        Pat_IFC_Member.InitializeBracingBySegmentBrace(bBrC, memberPart.DesignGroupData, groupsA, groupsB)
         ' Any blank value here drops the whole report. Gauge, stagger and distance values are not
         ' checked and may be blank.
         If String.IsNullOrWhiteSpace(bBrC.BoltSize) OrElse String.IsNullOrWhiteSpace(bBrC.BoltQuantity) OrElse
@@ -191,7 +191,7 @@ Partial Public Class MainWindow
         If bolt_cnnctns.Contains(cnntnInfoLbl) Then Return False
 
         Dim bSpC As New SylezaSpliceConnection(ResourceStrings.Py())
-        Pat_IFC_Member.A(bSpC, Nothing, New List(Of DesignGroup) From {grDsgn}, Nothing)
+        Pat_IFC_Member.InitializeBracingBySegmentBrace(bSpC, Nothing, New List(Of DesignGroup) From {grDsgn}, Nothing)
         ' Only these four settings are required. The remaining splice, filler and cover values may
         ' be blank and are formatted as they are.
         If String.IsNullOrWhiteSpace(bSpC.BoltSize) OrElse String.IsNullOrWhiteSpace(bSpC.BoltQuantity) OrElse

@@ -246,8 +246,8 @@ Partial Public Class MainWindow
 
             progressUpdate?.Invoke(92, Resources2.ResourceStrings.ag(), Resources2.ResourceStrings.aH())
 
-            AlreTor.Pat_IFC_Member.A(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers, MemberTopology.AppGlobals.ViewModel.FirstSylezaMarkNo)
-            AlreTor.Pat_IFC_Member.A(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers)
+            AlreTor.Pat_IFC_Member.AssignSylezaMark(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers, MemberTopology.AppGlobals.ViewModel.FirstSylezaMarkNo)
+            AlreTor.Pat_IFC_Member.AssignSpliceJointToMember(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers)
 
             ' The map starts from the pre-change members and is then overwritten by the current
             ' ones. A node ID the operation dropped still maps to its earlier member. Lookups

@@ -269,7 +269,7 @@ Partial Public Class MainWindow
             For Each entry As KeyValuePair(Of Pat_IFC_Member, MemberDesignSettings) In _memberInputs
                 entry.Key.DesignGroupData = _memberDesignGroups(entry.Key)
                 ConnectionBuilder.ApplyMemberData(entry.Value, entry.Key, False)
-                entry.Key.A(_memberOffsets(entry.Key))
+                entry.Key.ApplySnapshot(_memberOffsets(entry.Key))
             Next
         End Sub
 

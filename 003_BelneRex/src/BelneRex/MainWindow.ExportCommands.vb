@@ -338,7 +338,7 @@ Partial Public Class MainWindow
             CommandManager.InvalidateRequerySuggested()
         Else
             ' Reset out-of-range mark nos
-            Pat_IFC_Member.A(AppGlobals.ViewModel.TowerIFCMembers, AppGlobals.ViewModel.FirstSylezaMarkNo)
+            Pat_IFC_Member.AssignSylezaMark(AppGlobals.ViewModel.TowerIFCMembers, AppGlobals.ViewModel.FirstSylezaMarkNo)
 
             UpdateSylezaModelProgress.ShowDialog(Me)
         End If

@@ -335,8 +335,8 @@ Partial Public Class MainWindow
         Dim liveProjectionReady As Boolean = TryReplayMemberTopology(liveContext, applySnapshot.ProgressSink, context)
         ApplyBoltParameters(AppGlobals.ViewModel.TowerIFCMembers)
         ProcessMembers(applySnapshot.ProgressSink, Nothing)
-        Pat_IFC_Member.A(AppGlobals.ViewModel.TowerIFCMembers, AppGlobals.ViewModel.FirstSylezaMarkNo)
-        Pat_IFC_Member.A(AppGlobals.ViewModel.TowerIFCMembers)
+        Pat_IFC_Member.AssignSylezaMark(AppGlobals.ViewModel.TowerIFCMembers, AppGlobals.ViewModel.FirstSylezaMarkNo)
+        Pat_IFC_Member.AssignSpliceJointToMember(AppGlobals.ViewModel.TowerIFCMembers)
         ' With commitResult False, the incremental context and replay cache are left as they were.
         If commitResult Then
             UpdateIncrementalContext(applySnapshot.SolveSpec, dependencyGraph)

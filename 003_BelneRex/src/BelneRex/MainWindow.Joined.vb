@@ -607,7 +607,7 @@ Partial Public Class MainWindow
             Return member IsNot Nothing AndAlso _visited IsNot Nothing AndAlso _visited.Contains(member)
         End Function
 
-        ''' <summary>The connections the resolver finds at one end of a member (the form Pat_IFC_Member.A groups by).</summary>
+        ''' <summary>The connections the resolver finds at one end of a member (the form Pat_IFC_Member.FindJoinedMemberGroups groups by).</summary>
         Public Function ConnectionsAtEnd(member As Pat_IFC_Member, isStart As Boolean) As IEnumerable(Of IFCMemConnect)
             If member Is Nothing OrElse _source Is Nothing Then Return Enumerable.Empty(Of IFCMemConnect)()
             Return _source.GetConnections(member, isStart)

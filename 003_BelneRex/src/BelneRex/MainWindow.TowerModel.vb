@@ -211,9 +211,9 @@ Partial Public Class MainWindow
             scope._context._logger?.Invoke(85, ResourceStrings.ProcessStepTitle(), ResourceStrings.ProcessStepDetail())
             ProcessMembers(scope._context._logger, Nothing)
             scope._context._logger?.Invoke(92, ResourceStrings.MarkNumberStepTitle(), ResourceStrings.MarkNumberStepDetail())
-            Pat_IFC_Member.A(AppGlobals.ViewModel.TowerIFCMembers, AppGlobals.ViewModel.FirstSylezaMarkNo)
+            Pat_IFC_Member.AssignSylezaMark(AppGlobals.ViewModel.TowerIFCMembers, AppGlobals.ViewModel.FirstSylezaMarkNo)
             scope._context._logger?.Invoke(94, ResourceStrings.FinalizeStepTitle(), ResourceStrings.FinalizeStepDetail())
-            Pat_IFC_Member.A(AppGlobals.ViewModel.TowerIFCMembers)
+            Pat_IFC_Member.AssignSpliceJointToMember(AppGlobals.ViewModel.TowerIFCMembers)
             ' UpdateIncrementalContext catches its own errors, so a failure there does not fail
             ' the rebuild. It only leaves the context invalidated.
             UpdateIncrementalContext(scope._scope, dependencyGraph)
@@ -301,7 +301,7 @@ Partial Public Class MainWindow
         Next
         ' Groups are taken from all tower members, then cut down to active ones. Groups left with
         ' fewer than two members add nothing.
-        For Each connectedGroup As List(Of Pat_IFC_Member) In Pat_IFC_Member.A(scope._source.TowerMembers, AddressOf scope.ConnectionsAtEnd)
+        For Each connectedGroup As List(Of Pat_IFC_Member) In Pat_IFC_Member.FindJoinedMemberGroups(scope._source.TowerMembers, AddressOf scope.ConnectionsAtEnd)
             Dim connectedMembers As List(Of Pat_IFC_Member) = connectedGroup.Where(AddressOf scope.IsVisited).Distinct(IdentityComparer(Of Pat_IFC_Member).Instance).ToList()
             If connectedMembers.Count > 1 Then
                 graph.AddConnectedMembers(connectedMembers)

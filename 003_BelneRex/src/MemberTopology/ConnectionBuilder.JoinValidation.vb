@@ -341,7 +341,7 @@ Namespace MemberTopology
             Dim firstPort As IFCMemberTopologyPort
             Dim secondPort As IFCMemberTopologyPort
 
-            If Not Pat_IFC_Member.a(DirectCast(first, Pat_Member).Surface, DirectCast(second, Pat_Member).Surface) Then
+            If Not Pat_IFC_Member.SurfacesMatch(DirectCast(first, Pat_Member).Surface, DirectCast(second, Pat_Member).Surface) Then
                 Return Resources2.ResourceStrings.SurfaceMismatch()
             End If
 

@@ -10,7 +10,7 @@ Friend NotInheritable Class ConnectionSolver
         Dim pool As List(Of Pat_IFC_Member) = If(members, Enumerable.Empty(Of Pat_IFC_Member)()).Where(Function(n) n IsNot Nothing).Distinct().ToList()
         Dim changed As Boolean = False
         For Each member As Pat_IFC_Member In pool
-            If member.A(cloneFactory, extendLimit, False) Then changed = True
+            If member.RebuildFlangeConnectivity(cloneFactory, extendLimit, False) Then changed = True
         Next
         ' When the first pass changes nothing, reconnect is never called.
         If changed Then
@@ -18,7 +18,7 @@ Friend NotInheritable Class ConnectionSolver
                 reconnect()
                 changed = False
                 For Each member2 As Pat_IFC_Member In pool
-                    If member2.A(cloneFactory, extendLimit, True) Then changed = True
+                    If member2.RebuildFlangeConnectivity(cloneFactory, extendLimit, True) Then changed = True
                 Next
                 If Not changed Then Return
             Next

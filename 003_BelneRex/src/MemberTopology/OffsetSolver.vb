@@ -644,7 +644,7 @@ Namespace MemberTopology
             If member.IsBackToBackPair(other, If(isStart, member.PG_StartNode, member.PG_EndNode)) Then Return False
 
             Dim otherSurface As String = If(String.IsNullOrWhiteSpace(DirectCast(other, Pat_Member).Surface), otherConnection.Surface, DirectCast(other, Pat_Member).Surface)
-            Return Pat_IFC_Member.a(surface, otherSurface)
+            Return Pat_IFC_Member.SurfacesMatch(surface, otherSurface)
         End Function
 
         Private Shared Function GetSymmetrySuffix(ByVal memberName As String) As String
@@ -1122,10 +1122,10 @@ Namespace MemberTopology
                 workingPoint = New Point3(CDec(CDbl(workingPoint.x) - applied.X), CDec(CDbl(workingPoint.y) - applied.Y), CDec(CDbl(workingPoint.z) - applied.Z), ResourceStrings.c())
             End If
 
-            ' The result of Pat_IFC_Member.A is compared with 0..1 and scaled by legLength, so it
-            ' is used as a fraction along the segment. The 0.001 slack is converted to that scale:
-            ' a 2000 long segment gives a tolerance of 0.0000005.
-            Dim parameter As Double = Pat_IFC_Member.A(workingPoint, segment.StartP, segment.EndP, ResourceStrings.c())
+            ' The result of Pat_IFC_Member.ComputeProjectionRatio is compared with 0..1 and scaled by
+            ' legLength, so it is used as a fraction along the segment. The 0.001 slack is converted to
+            ' that scale: a 2000 long segment gives a tolerance of 0.0000005.
+            Dim parameter As Double = Pat_IFC_Member.ComputeProjectionRatio(workingPoint, segment.StartP, segment.EndP, ResourceStrings.c())
             Dim tolerance As Double = 0.001R / legLength
             If parameter < -tolerance OrElse parameter > 1.0R + tolerance Then Return False
 
@@ -1238,7 +1238,7 @@ Namespace MemberTopology
         ''' The parameter is clamped, so points beyond the segment are measured to its nearest end.
         ''' </summary>
         Private Shared Function SquaredDistanceToSegment(ByVal point As Point3, ByVal segmentStart As Point3, ByVal segmentEnd As Point3) As Double
-            Dim parameter As Double = Math.Max(0R, Math.Min(1.0R, Pat_IFC_Member.A(point, segmentStart, segmentEnd, ResourceStrings.c())))
+            Dim parameter As Double = Math.Max(0R, Math.Min(1.0R, Pat_IFC_Member.ComputeProjectionRatio(point, segmentStart, segmentEnd, ResourceStrings.c())))
             Dim closestX As Double = CDbl(segmentStart.x) + parameter * CDbl(segmentEnd.x - segmentStart.x)
             Dim closestY As Double = CDbl(segmentStart.y) + parameter * CDbl(segmentEnd.y - segmentStart.y)
             Dim closestZ As Double = CDbl(segmentStart.z) + parameter * CDbl(segmentEnd.z - segmentStart.z)
@@ -1267,7 +1267,7 @@ Namespace MemberTopology
                         ' SolveClearanceOffsets re-solves exactly those groups, so a group with
                         ' any manual side must keep its planned value during the probe.
                         Dim offset As Decimal = If(allGenerated, 0D, side.AxisOffset)
-                        side.Member.A(side.IsStartSide, side.LegConnection, offset, side.IsGeneratedOffset)
+                        side.Member.ApplyResolvedThicknessRoutingOffset(side.IsStartSide, side.LegConnection, offset, side.IsGeneratedOffset)
                     Next
                 Next
             Next
@@ -1765,7 +1765,7 @@ Namespace MemberTopology
                 Return False
             End If
 
-            Dim parameter As Double = Pat_IFC_Member.A(workingPoint, segment.StartP, segment.EndP, ResourceStrings.c())
+            Dim parameter As Double = Pat_IFC_Member.ComputeProjectionRatio(workingPoint, segment.StartP, segment.EndP, ResourceStrings.c())
             Dim tolerance As Double = 0.001R / legLength
             If parameter < -tolerance OrElse parameter > 1.0R + tolerance Then
                 reason = String.Format(ResourceStrings.yQ(), parameter)
@@ -1808,7 +1808,7 @@ Namespace MemberTopology
                         Continue For
                     End If
 
-                    Dim neighborParameter As Double = Pat_IFC_Member.A(neighborPoint, segment.StartP, segment.EndP, ResourceStrings.c())
+                    Dim neighborParameter As Double = Pat_IFC_Member.ComputeProjectionRatio(neighborPoint, segment.StartP, segment.EndP, ResourceStrings.c())
                     If Not (neighborParameter < -tolerance) AndAlso Not (neighborParameter > 1.0R + tolerance) Then
                         Dim neighborPosition As Double = Math.Max(0R, Math.Min(1.0R, neighborParameter)) * legLength
                         Dim pitch As Decimal = If(neighbor.DesignGroupData Is Nothing, 0D, neighbor.DesignGroupData.BoltParameters.Pitch)
@@ -1833,7 +1833,7 @@ Namespace MemberTopology
             For Each plan As ClearancePlan In plans
                 SetEqualLengthWarning(plan.Members, ResourceStrings.c())
                 For Each side As SidePlan In plan.SidePlans
-                    side.Member.A(side.IsStartSide, side.LegConnection, side.AxisOffset, side.IsGeneratedOffset)
+                    side.Member.ApplyResolvedThicknessRoutingOffset(side.IsStartSide, side.LegConnection, side.AxisOffset, side.IsGeneratedOffset)
                 Next
             Next
         End Sub

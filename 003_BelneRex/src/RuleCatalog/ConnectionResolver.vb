@@ -27,7 +27,7 @@ Namespace RuleCatalog
             Next
 
             For Each phaseMapping In currentSession._phaseMappings
-                _phaseMappings.Add(phaseMapping.Key, Pat_IFC_Member.A(phaseMapping.Value))
+                _phaseMappings.Add(phaseMapping.Key, Pat_IFC_Member.CreateTopologyCopies(phaseMapping.Value))
             Next
         End Sub
 
@@ -141,7 +141,7 @@ Namespace RuleCatalog
             Next
 
             Try
-                _phaseMappings(geometryReferenceKey) = Pat_IFC_Member.A(referencedMembers)
+                _phaseMappings(geometryReferenceKey) = Pat_IFC_Member.CreateTopologyCopies(referencedMembers)
             Catch ex As InvalidOperationException When _passParticipants Is Nothing
                 _invalidMessage = ex.Message
                 _phaseMappings.Clear()
