@@ -1,26 +1,11 @@
 ' Members of Pat_IFC_Member that BelneRex (003: MemberTopology, RuleCatalog, the IFC viewer) calls.
-' The short names (B, C, F, G) are the class's scrambled aliases: each hands
+' The short names (F, G) are the class's scrambled aliases: each hands
 ' over to the named member that does the work.
 Imports System.Windows.Media.Media3D
 
 Partial Public Class Pat_IFC_Member
 
 #Region "Short names of named members"
-    ''' <summary>Whether the end has a resolved thickness routing source (see HasResolvedThicknessRoutingOffset).</summary>
-    Friend Function B(ByVal isStart As Boolean) As Boolean
-        Return HasResolvedThicknessRoutingOffset(isStart)
-    End Function
-
-    ''' <summary>The member that owns this member's logical geometry (see GetResolvedLogicalGeometryOwner).</summary>
-    Friend Function B() As Pat_IFC_Member
-        Return GetResolvedLogicalGeometryOwner()
-    End Function
-
-    ''' <summary>The resolved thickness routing source of the end (see GetResolvedThicknessRoutingSource).</summary>
-    Friend Function C(ByVal isStart As Boolean) As IFCMemConnect
-        Return GetResolvedThicknessRoutingSource(isStart)
-    End Function
-
     ''' <summary>Resets the automatic offsets, flange connectivity and warnings (see ResetAutomaticOffsets).</summary>
     Friend Sub F()
         ResetAutomaticOffsets()
@@ -36,7 +21,7 @@ Partial Public Class Pat_IFC_Member
     ' Each takes the view model's member collection, which may be Nothing (then empty).
 
     ''' <summary>The members as a list, in their order (Nothing items kept: callers skip them).</summary>
-    Public Shared Function B(ByVal members As IEnumerable(Of Pat_IFC_Member)) As List(Of Pat_IFC_Member)
+    Public Shared Function ToMemberList(ByVal members As IEnumerable(Of Pat_IFC_Member)) As List(Of Pat_IFC_Member)
         Return If(members Is Nothing, New List(Of Pat_IFC_Member), New List(Of Pat_IFC_Member)(members))
     End Function
 

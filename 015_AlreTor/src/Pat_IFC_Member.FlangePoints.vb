@@ -197,7 +197,7 @@ Partial Public Class Pat_IFC_Member
     End Function
 
     Private Function FindSteepestSegmentAtNode(node As Pat_Node) As IFCMemberSegment
-        If Not Me.IsLegSlopeChange OrElse InStr(If(Me.MClass, hd.ij.A()), hd.ij.aR()) = 0 OrElse node Is Nothing OrElse Not Me.c(node) OrElse Me.IFCSegments Is Nothing Then
+        If Not Me.IsLegSlopeChange OrElse InStr(If(Me.MClass, hd.ij.A()), hd.ij.aR()) = 0 OrElse node Is Nothing OrElse Not Me.HasMemberNode(node) OrElse Me.IFCSegments Is Nothing Then
             Return Nothing
         End If
 

@@ -262,7 +262,7 @@ Partial Public Class Pat_IFC_Member
             If member.HasUserTopologyPath OrElse member.IsLegSlopeChange OrElse member.IFCSegments Is Nothing OrElse member.IFCSegments.Count <> 1 OrElse member.IFCSegments(0) Is Nothing Then
                 Return False
             End If
-            If checkNode AndAlso Not member.B(pair.CommonNode) Then
+            If checkNode AndAlso Not member.HasMemberNode(pair.CommonNode) Then
                 Return False
             End If
         Next

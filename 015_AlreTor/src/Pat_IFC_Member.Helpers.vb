@@ -194,14 +194,6 @@ Partial Public Class Pat_IFC_Member
         Return IsMemberAtNode(Me, node)
     End Function
 
-    Friend Function B(ByVal node As Pat_Node) As Boolean
-        Return IsMemberAtNode(Me, node)
-    End Function
-
-    Private Function c(ByVal node As Pat_Node) As Boolean
-        Return IsMemberAtNode(Me, node)
-    End Function
-
     Private Shared Function IsConnectedAtNode(ByVal member As Pat_IFC_Member, ByVal node As Pat_Node) As Boolean
         Return member IsNot Nothing AndAlso node IsNot Nothing AndAlso (member.PG_StartNode IsNot Nothing AndAlso member.PG_StartNode.IsEqual(node, 0.00002D) OrElse member.PG_EndNode IsNot Nothing AndAlso member.PG_EndNode.IsEqual(node, 0.00002D))
     End Function

@@ -80,7 +80,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
     ''' </summary>
     Private Sub ApplyBackmarkToAllMembers(enabled As Boolean)
         If AppGlobals.ViewModel?.TowerIFCMembers Is Nothing Then Return
-        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers)
+        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers)
         For Each member As Pat_IFC_Member In members
             If member IsNot Nothing Then
                 member.IsBackmarkEnabled = enabled
@@ -111,7 +111,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
             End Try
             Return
         End If
-        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers).Where(Function(m) DelegateCache.SharedInstance.IsNonNull(m)).ToList()
+        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers).Where(Function(m) DelegateCache.SharedInstance.IsNonNull(m)).ToList()
         ' All returns True on an empty list, so the Any check keeps the global toggle off when no
         ' non-null members exist.
         Dim allEnabled As Boolean = members.Any() AndAlso members.All(Function(m) DelegateCache.SharedInstance.IsBackmarkOn(m))
@@ -159,7 +159,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
     Private Sub AppendAngleGroupReport(ByRef report As StringBuilder)
         If report Is Nothing Then Return
         If AppGlobals.ViewModel?.TowerIFCMembers Is Nothing Then Return
-        Dim angleGroups As List(Of IGrouping(Of String, Pat_IFC_Member)) = Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers) _
+        Dim angleGroups As List(Of IGrouping(Of String, Pat_IFC_Member)) = Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers) _
             .Where(Function(m) DelegateCache.SharedInstance.HasTgProfile(m)) _
             .GroupBy(Function(m) DelegateCache.SharedInstance.AngleDescription(m)) _
             .OrderBy(Function(g) DelegateCache.SharedInstance.GroupKeyName(g)) _
@@ -216,7 +216,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
             report.AppendLine(ResourceStrings.aig())
             Return
         End If
-        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers)
+        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers)
         For Each member As Pat_IFC_Member In members
             If member Is Nothing Then Continue For
             Dim memberLength As Decimal = member.GetLengthMillimeters()
@@ -241,7 +241,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
         ' The whole report is skipped unless CheckSymmetryMemberLengthDifference is on. Otherwise,
         ' when the non-redundant option is off, only designated members are compared.
         If AppGlobals.ViewModel?.TowerIFCMembers Is Nothing OrElse Not AppGlobals.ViewModel.CheckSymmetryMemberLengthDifference Then Return
-        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers)
+        Dim members As List(Of Pat_IFC_Member) = Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers)
         If Not AppGlobals.ViewModel.CheckNonRedundantSymmetryMemberLengthDifference Then
             members = members.Where(Function(m) DelegateCache.SharedInstance.IsDesignated(m)).ToList()
         End If
@@ -287,7 +287,7 @@ Partial Public Class IFCViewerWindow : Inherits Fluent.RibbonWindow
         If report Is Nothing Then Return
         ' Alignment warnings are reported only in IFC_ConnectionsMode.
         If AppGlobals.ViewModel?.TowerIFCMembers Is Nothing OrElse Not AppGlobals.ViewModel.IFC_ConnectionsMode Then Return
-        For Each member As Pat_IFC_Member In Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers)
+        For Each member As Pat_IFC_Member In Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers)
             If member Is Nothing Then Continue For
             ' A null warning becomes ResourceStrings.c() before Trim, so Trim never runs on
             ' Nothing.

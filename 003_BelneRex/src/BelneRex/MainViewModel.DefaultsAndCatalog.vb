@@ -754,7 +754,7 @@ Partial Public Class MainViewModel
 
         If TowerIFCMembers IsNot Nothing Then
 
-            v_ActiveIFCMemberCount = AlreTor.Pat_IFC_Member.B(TowerIFCMembers).Count
+            v_ActiveIFCMemberCount = AlreTor.Pat_IFC_Member.ToMemberList(TowerIFCMembers).Count
 
         End If
 

@@ -213,7 +213,7 @@ Partial Public Class MainWindow
                 Dim boundaryEvidenceBeforeFit = MemberTopology.MemberSignatureSet.Create(boundaryEvidenceMembers, 0.001D)
                 Dim mainGeometryOptions = New RuleCatalog.ConnectionResolver(
                     MemberTopology.AppGlobals.ViewModel.TowerIFCMembers,
-                    AddressOf AlreTor.Pat_IFC_Member.B,
+                    AddressOf AlreTor.Pat_IFC_Member.ToMemberList,
                     False)
                 ' The resolver is built from all live members. The affected ones are taken out and
                 ' passed to the pass separately.
@@ -268,7 +268,7 @@ Partial Public Class MainWindow
                 currentOperationKey,
                 topologyOperation,
                 replayNodeEntries,
-                AlreTor.Pat_IFC_Member.B(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers))
+                AlreTor.Pat_IFC_Member.ToMemberList(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers))
             ' State is stored under OperationGroupID. The catch block uses the presence of this
             ' key to tell a fully recorded change from a partly applied one.
             _ifcMemberTopologyRollbackStates(transformation.OperationGroupID) = New RollbackState(
@@ -299,7 +299,7 @@ Partial Public Class MainWindow
                 _mirilioInputSession.SetVariantTopology(
                     currentOperationKey,
                     priorInputSnapshot,
-                    AlreTor.Pat_IFC_Member.B(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers))
+                    AlreTor.Pat_IFC_Member.ToMemberList(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers))
             Else
                 ReplaceTowerMembers(rollbackSnapshot)
             End If
@@ -358,7 +358,7 @@ Partial Public Class MainWindow
         _mirilioInputSession.SetVariantTopology(
             rollbackState.VariantKey,
             rollbackState.TopologySnapshot,
-            AlreTor.Pat_IFC_Member.B(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers))
+            AlreTor.Pat_IFC_Member.ToMemberList(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers))
         ' Nothing means the variant had no replay members before the operation. Removing the entry
         ' restores that.
         If rollbackState.ReplayMembersByNodeID Is Nothing Then

@@ -239,7 +239,7 @@ Namespace BelneRex
                 End If
                 ' Signatures are taken from the view model's current members after the run, with a
                 ' tolerance of 0.001.
-                Return MemberTopology.MemberSignatureSet.Create(Pat_IFC_Member.B(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers), 0.001D)
+                Return MemberTopology.MemberSignatureSet.Create(Pat_IFC_Member.ToMemberList(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers), 0.001D)
             End Function
 
             Friend Sub StoreSnapshot(plan As RuleCatalog.CalculationPlan)
@@ -252,7 +252,7 @@ Namespace BelneRex
                 End If
                 Dim reporter As Action(Of Integer, String, String) = PrefixedReporter
                 Owner.RebuildTowerModel(reporter, Options)
-                Return MemberTopology.MemberSignatureSet.Create(Pat_IFC_Member.B(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers), 0.001D)
+                Return MemberTopology.MemberSignatureSet.Create(Pat_IFC_Member.ToMemberList(MemberTopology.AppGlobals.ViewModel.TowerIFCMembers), 0.001D)
             End Function
 
             ''' <summary>

@@ -109,7 +109,7 @@ Partial Public Class MainWindow
         ' list already holds this edit's IDs and a rollback keeps them pending.
         CollectPendingChangedNodeIDs(topologySnapshot.Changes.GeometryChangedMembers)
         ConnectionBuilder.EnsureTopologyIds(AppGlobals.ViewModel.TowerIFCMembers)
-        Dim freshMembers As List(Of Pat_IFC_Member) = Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers)
+        Dim freshMembers As List(Of Pat_IFC_Member) = Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers)
         ' The model signature joins the topology signature and the settings signature; a change to
         ' either gives a new signature.
         Dim modelSignature As String = CurrentTopologySignature() & Resources2.ResourceStrings.SignatureSeparator() & CurrentGeometrySettingsSignature()
@@ -137,7 +137,7 @@ Partial Public Class MainWindow
                 ' Live tower members are switched to canonical members before CalculateCore; if it
                 ' throws, the catch puts the projected members back.
                 ReplaceTowerMembers(projectionContext.CanonicalMembers)
-                calculationState.Members = Pat_IFC_Member.B(projectionContext.CanonicalMembers)
+                calculationState.Members = Pat_IFC_Member.ToMemberList(projectionContext.CanonicalMembers)
                 incrementalSnapshot = _MirilioIncrementalModelContext.CalculateCore(modelProjection, topologySnapshot.CalculationMode, calculationState.Members, New MemberExpander(AddressOf calculationState.FilterByDesignGroup), projectionContext.ProjectedMemberNamesByCanonicalNodeID)
                 LogCalculationSummary(incrementalSnapshot, calculationState.Members.Count)
             Catch ex As Exception
@@ -184,7 +184,7 @@ Partial Public Class MainWindow
         Dim canonicalMembers As List(Of Pat_IFC_Member) = GetCanonicalMembers(GetSelectedTowerId())
         If canonicalMembers Is Nothing Then Return Resources2.ResourceStrings.MissingCanonicalMembersReason()
         Dim validationError As String = Resources2.ResourceStrings.EmptyValue()
-        If Not _MirilioIncrementalModelContext.TryValidate(Pat_IFC_Member.B(canonicalMembers), validationError) Then Return validationError
+        If Not _MirilioIncrementalModelContext.TryValidate(Pat_IFC_Member.ToMemberList(canonicalMembers), validationError) Then Return validationError
         ' An empty reason means incremental calculation may run.
         Return Resources2.ResourceStrings.EmptyValue()
     End Function
@@ -263,7 +263,7 @@ Partial Public Class MainWindow
             compareResult = New RuleCatalog.VerificationResult(IFCApplyVerificationStatus.NotCompared, Nothing, New Nullable(Of Long)(rebuildStopwatch.ElapsedMilliseconds), 0, If(_MirilioIncrementalModelContext?.OrderedMembers.Count, snapshot.AffectedMembers.Count), snapshot.FallbackReason)
             LogReplayReport(compareResult, Nothing, Nothing)
         End If
-        Return New RecalculationResult(snapshot, True, Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers), snapshot.DisplayChangedMembers, True, snapshot.FallbackReason, compareResult)
+        Return New RecalculationResult(snapshot, True, Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers), snapshot.DisplayChangedMembers, True, snapshot.FallbackReason, compareResult)
     End Function
 
     ''' <summary>
@@ -282,7 +282,7 @@ Partial Public Class MainWindow
         Dim liveWriteAction As Action = New Action(AddressOf baseSnapshot.RunFinalizeAndReset)
         ' totalSteps is the canonical member count, which is also used as the count for an
         ' unavailable expansion.
-        Dim totalSteps As Integer = Pat_IFC_Member.B(baseSnapshot.Options.CanonicalMembers).Count
+        Dim totalSteps As Integer = Pat_IFC_Member.ToMemberList(baseSnapshot.Options.CanonicalMembers).Count
         Dim verification As VerificationOutcome = VerificationRunner.Run(freshAction, incrementalAction, liveWriteAction, 0, totalSteps, New Func(Of Integer)(AddressOf baseSnapshot.CountAffectedMembers))
         Dim applyVerification As RuleCatalog.VerificationResult = verification.Verification
         ' A mismatch disables incremental use, with the mismatch detail as the reason.
@@ -308,7 +308,7 @@ Partial Public Class MainWindow
         applySnapshot.ProgressSink = progressAction
         applySnapshot.ResultCallback = commitProgressAction
         Dim rejectionReason As String = Resources2.ResourceStrings.EmptyValue()
-        applySnapshot.OrderedMembers = Pat_IFC_Member.B(context.CanonicalMembers)
+        applySnapshot.OrderedMembers = Pat_IFC_Member.ToMemberList(context.CanonicalMembers)
         ' Both validations throw before this method writes any tower state; ApplyChanges catches
         ' that and falls back to a full rebuild.
         If Not _MirilioIncrementalModelContext.IsResultValid(applySnapshot.ResultBase, applySnapshot.OrderedMembers, rejectionReason) Then Throw New InvalidOperationException(rejectionReason)
@@ -343,7 +343,7 @@ Partial Public Class MainWindow
             ClearStaleReplayState(liveContext, liveProjectionReady)
         End If
         DebugLog.WriteDebug(AppGlobals.LoggerFor(Resources2.ResourceStrings.IncrementalResultLogContext()), Resources2.ResourceStrings.IncrementalResultTemplate(), New Object() {handler.CalculatedMembers.Count, applySnapshot.ResultBase.AffectedMembers.Count, handler.PassCount, applySnapshot.OrderedMembers.Count, liveProjectionReady, commitResult})
-        Return New RecalculationResult(liveApplySnapshot, True, Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers), Nothing, True, Resources2.ResourceStrings.EmptyValue(), Nothing)
+        Return New RecalculationResult(liveApplySnapshot, True, Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers), Nothing, True, Resources2.ResourceStrings.EmptyValue(), Nothing)
     End Function
 
     ''' <summary>

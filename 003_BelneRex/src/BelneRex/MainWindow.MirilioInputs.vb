@@ -124,7 +124,7 @@ Namespace BelneRex
 
         Friend Sub SaveTowerMemberFields()
             If AppGlobals.ViewModel?.TowerIFCMembers Is Nothing Then Return
-            _mirilioInputSession.WriteWorkingVariant(GetSelectedTowerId(), Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers), BuildTopologyNodeIndex())
+            _mirilioInputSession.WriteWorkingVariant(GetSelectedTowerId(), Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers), BuildTopologyNodeIndex())
             RefreshMirilioDirtyState()
         End Sub
 

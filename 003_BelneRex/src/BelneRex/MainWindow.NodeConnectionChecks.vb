@@ -342,7 +342,7 @@ Partial Public Class MainWindow
         End Function
 
         Friend Function IsMemberValid(member As Pat_IFC_Member) As Boolean
-            ' The result comes entirely from Pat_IFC_Member.b.
+            ' The result comes entirely from Pat_IFC_Member.IsValid.
             Return member.IsValid
         End Function
 

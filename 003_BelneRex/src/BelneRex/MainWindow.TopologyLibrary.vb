@@ -440,9 +440,9 @@ Partial Public Class MainWindow
 
         Try
             InitializeBoltParameters()
-            ' When Pat_IFC_Member.B yields no members, the refresh ends here and the progress
+            ' When Pat_IFC_Member.ToMemberList yields no members, the refresh ends here and the progress
             ' dialog is never shown.
-            If Not Pat_IFC_Member.B(AppGlobals.ViewModel.TowerIFCMembers).Any() Then
+            If Not Pat_IFC_Member.ToMemberList(AppGlobals.ViewModel.TowerIFCMembers).Any() Then
                 mirilioSettingsWindow.SetRefreshState(False, FV())
                 Return
             End If

@@ -195,7 +195,7 @@ Partial Public Class MainWindow
             ' Null entries are dropped before the resolver is built, so the resolver, solver and
             ' graph see only real members.
             Dim activeMembers As List(Of Pat_IFC_Member) = AppGlobals.ViewModel.TowerIFCMembers.Where(AddressOf DelegateCache.Instance.IsNotNullMember).ToList()
-            scope._scope = New ConnectionResolver(activeMembers, AddressOf Pat_IFC_Member.B, False)
+            scope._scope = New ConnectionResolver(activeMembers, AddressOf Pat_IFC_Member.ToMemberList, False)
             Dim solver As New OffsetSolver(scope._scope.TowerMembers, AddressOf scope.Resolve, AddressOf scope.GetOrderedMembers, scope._context._logger, AppGlobals.ViewModel.FlangeClearanceGap, AddressOf scope._scope.FindMemberByConnection, AddressOf scope._scope.GetMembersAt, Nothing)
             Try
                 scope._scope.ResetPassCounts()
@@ -274,7 +274,7 @@ Partial Public Class MainWindow
         For Each member As Pat_IFC_Member In orderedMembers
             AddRawConnectionEdges(graph, scope._source, member)
             AddSpecialSurfaceAnchorEdges(graph, member, scope._visited)
-            Dim owner As Pat_IFC_Member = member.B()
+            Dim owner As Pat_IFC_Member = member.GetResolvedLogicalGeometryOwner()
             If owner IsNot Nothing AndAlso Not ReferenceEquals(owner, member) AndAlso scope._visited.Contains(owner) Then
                 ' Edges run from the member depended on to the dependent member, here from the
                 ' owner to the owned member.

@@ -95,7 +95,7 @@ Partial Public Class MainWindow
             ' a 0.001 tolerance. Any difference means the reload leaked into members it was not
             ' meant to touch.
             Dim previousSignature = MemberSignatureSet.Create(untouchedMembers, 0.001D)
-            Dim replayGeometryPass = New ConnectionResolver(AppGlobals.ViewModel.TowerIFCMembers, AddressOf Pat_IFC_Member.B, False)
+            Dim replayGeometryPass = New ConnectionResolver(AppGlobals.ViewModel.TowerIFCMembers, AddressOf Pat_IFC_Member.ToMemberList, False)
             replayGeometryPass.RemoveMembers(reanchoredPanels)
             RefreshIFCGeometry(replayGeometryPass,
                 New ProgressReport(IFCGeometryPassReason.MemberTopologyReplay, "Reloading edited member panels...", 70, 84, True, True),

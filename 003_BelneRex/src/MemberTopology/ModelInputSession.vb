@@ -790,7 +790,7 @@ Friend NotInheritable Class ModelInputSession
     Private Shared Function CreateMemberRecords(ByVal members As IEnumerable(Of AlreTor.Pat_IFC_Member)) As List(Of BelneRex.MirilioMemberInputRecord)
         Dim result As List(Of BelneRex.MirilioMemberInputRecord) = New List(Of BelneRex.MirilioMemberInputRecord)()
         Dim exactKeys As HashSet(Of String) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For Each member As AlreTor.Pat_IFC_Member In AlreTor.Pat_IFC_Member.B(members)
+        For Each member As AlreTor.Pat_IFC_Member In AlreTor.Pat_IFC_Member.ToMemberList(members)
             If member Is Nothing OrElse Not HasMemberIdentity(member.PanelID, member.MemberNum) Then
                 Continue For
             End If

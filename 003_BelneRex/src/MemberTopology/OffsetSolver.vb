@@ -458,8 +458,8 @@ Namespace MemberTopology
 
                 For Each side As SidePlan In plan.SidePlans
                     If side?.Member Is Nothing OrElse side.LegConnection Is Nothing Then Return False
-                    If Not side.Member.b(side.IsStartSide) Then Return False
-                    If Not SameConnection(side.Member.C(side.IsStartSide), side.LegConnection) Then Return False
+                    If Not side.Member.HasResolvedThicknessRoutingOffset(side.IsStartSide) Then Return False
+                    If Not SameConnection(side.Member.GetResolvedThicknessRoutingSource(side.IsStartSide), side.LegConnection) Then Return False
                     If Math.Abs(If(side.IsStartSide, side.Member.UI_AxisStartOffset, side.Member.UI_AxisEndOffset) - side.AxisOffset) > 0.000001D Then Return False
                 Next
             Next
@@ -1705,11 +1705,11 @@ Namespace MemberTopology
                     Return False
                 End If
                 Dim description As String = String.Format(ResourceStrings.yL(), If(side.Member.Name, ResourceStrings.c()), If(side.Member.PanelID, ResourceStrings.c()), If(side.Member.MemberNum, ResourceStrings.c()), If(side.IsStartSide, ResourceStrings.ap(), ResourceStrings.aQ()))
-                If Not side.Member.b(side.IsStartSide) Then
+                If Not side.Member.HasResolvedThicknessRoutingOffset(side.IsStartSide) Then
                     reason = String.Format(ResourceStrings.yl(), description)
                     Return False
                 End If
-                If Not SameConnection(side.Member.C(side.IsStartSide), side.LegConnection) Then
+                If Not SameConnection(side.Member.GetResolvedThicknessRoutingSource(side.IsStartSide), side.LegConnection) Then
                     reason = String.Format(ResourceStrings.yM(), description)
                     Return False
                 End If

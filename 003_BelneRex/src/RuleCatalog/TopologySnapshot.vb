@@ -41,7 +41,7 @@ Friend NotInheritable Class TopologySnapshot
         m_EndZ = x.EndZ
         m_StartNode = CloneNode(x.PG_StartNode)
         m_EndNode = CloneNode(x.PG_EndNode)
-        Dim primary = x.B()
+        Dim primary = x.GetResolvedLogicalGeometryOwner()
         ' A member that is its own primary is stored as Nothing, and Restore hands that Nothing
         ' back to SetLogicalGeometryOwner.
         m_OwnerRefPrimMem = If(ReferenceEquals(primary, x), Nothing, primary)
