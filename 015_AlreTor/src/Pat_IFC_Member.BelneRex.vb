@@ -1,21 +1,7 @@
 ' Members of Pat_IFC_Member that BelneRex (003: MemberTopology, RuleCatalog, the IFC viewer) calls.
-' The short names (F, G) are the class's scrambled aliases: each hands
-' over to the named member that does the work.
 Imports System.Windows.Media.Media3D
 
 Partial Public Class Pat_IFC_Member
-
-#Region "Short names of named members"
-    ''' <summary>Resets the automatic offsets, flange connectivity and warnings (see ResetAutomaticOffsets).</summary>
-    Friend Sub F()
-        ResetAutomaticOffsets()
-    End Sub
-
-    ''' <summary>Clears the flange connectivity of both ends (see ClearFlangeConnectivityCache).</summary>
-    Friend Sub G()
-        ClearFlangeConnectivityCache()
-    End Sub
-#End Region
 
 #Region "Member lists of the viewer"
     ' Each takes the view model's member collection, which may be Nothing (then empty).

@@ -24,7 +24,7 @@ Friend NotInheritable Class ConnectionSolver
             Next
             ' Reached only when the third round still changed something.
             For Each member3 As Pat_IFC_Member In pool
-                member3.G()
+                member3.ClearFlangeConnectivityCache()
             Next
             reconnect()
         End If

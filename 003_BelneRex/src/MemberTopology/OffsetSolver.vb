@@ -138,12 +138,12 @@ Namespace MemberTopology
             ' untouched.
             If scopedFamilies Is Nothing Then
                 For Each member As Pat_IFC_Member In Me._members
-                    member?.f()
+                    member?.ResetAutomaticOffsets()
                 Next
             Else
                 Dim resetMembers As New HashSet(Of Pat_IFC_Member)(IdentityComparer(Of Pat_IFC_Member).Instance)
                 For Each member As Pat_IFC_Member In scopedFamilies.SelectMany(Function(family As List(Of Pat_IFC_Member)) family)
-                    If member IsNot Nothing AndAlso resetMembers.Add(member) Then member.f()
+                    If member IsNot Nothing AndAlso resetMembers.Add(member) Then member.ResetAutomaticOffsets()
                 Next
             End If
             Me.RunGeometryPass(BelneRex.IFCGeometryPassReason.Baseline, ResourceStrings.xv(), 5, 35, scopedFamilies IsNot Nothing)
