@@ -202,12 +202,8 @@ Partial Public Class Pat_IFC_Member
         Return IsMemberAtNode(member, node)
     End Function
 
-    Private Function cZ(ByVal connection As IFCMemConnect) As Boolean
+    Private Function IsMemberOfConnection(ByVal connection As IFCMemConnect) As Boolean
         Return connection IsNot Nothing AndAlso PanelID = connection.PanelID AndAlso MemberNum = connection.MemberNum
-    End Function
-
-    Private Function hk(ByVal connection As IFCMemConnect) As Boolean
-        Return cZ(connection)
     End Function
 #End Region
 

@@ -44,7 +44,7 @@ Partial Public Class Pat_IFC_Member
         If IsOnPresetPlane OrElse IsSpecialSurface Then
             'Check for Open End
             For Each myConnect As IFCMemConnect In ConnectingMems
-                Dim CntrlMem As Pat_IFC_Member = PanelMems.FirstOrDefault(Function(x) x.cZ(myConnect))
+                Dim CntrlMem As Pat_IFC_Member = PanelMems.FirstOrDefault(Function(x) x.IsMemberOfConnection(myConnect))
                 If CntrlMem IsNot Nothing Then
                     If CntrlMem.DesignGroupData?.TGProfile IsNot Nothing Then
                         If Not HasAPair OrElse IsPairMemberOK(CntrlMem) Then    'ignore members which are not a part of pair
@@ -64,12 +64,12 @@ Partial Public Class Pat_IFC_Member
 
         IsFlangeOffsetUpdated = False
         For Each myConnect As IFCMemConnect In ConnectingMems
-            Dim OtherMem As Pat_IFC_Member = PanelMems.FirstOrDefault(Function(x) x.cZ(myConnect))
+            Dim OtherMem As Pat_IFC_Member = PanelMems.FirstOrDefault(Function(x) x.IsMemberOfConnection(myConnect))
             If HasAPair AndAlso OtherMem IsNot Nothing AndAlso Not IsPairMemberOK(OtherMem) Then  'ignore member which is a part of the pair but at a different location
                 Continue For
             End If
             If Not IsBackToBackPair(OtherMem, myNode) Then
-                Dim OpFlange As Pat_IFC_Member = PanelMems.FirstOrDefault(Function(x) x.hk(myConnect))
+                Dim OpFlange As Pat_IFC_Member = PanelMems.FirstOrDefault(Function(x) x.IsMemberOfConnection(myConnect))
                 Dim FlangesFacingSame As Boolean = False
                 Dim IsFlangeSame2Beam As Boolean = False
                 If OpFlange IsNot Nothing Then
