@@ -108,7 +108,7 @@ Partial Public Class Pat_IFC_Member
     End Property
 
     ''' <summary>Reassigns the member's slope (its angle with the horizontal) from its present end nodes.</summary>
-    Public Sub H()
+    Public Sub ReassignSlope()
         If StartNode Is Nothing OrElse EndNode Is Nothing Then Return
         ComputeLengths()
         ' A member without length has no slope (the angle would be 0/0).

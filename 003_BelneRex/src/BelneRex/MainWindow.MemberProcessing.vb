@@ -142,7 +142,7 @@ Partial Public Class MainWindow
             If updateprogress IsNot Nothing Then
                 updateprogress(Progress, Resources2.ResourceStrings.Re, $"{i + 1} of {SelectedAndMainMembers.Count} - {member.Name}")
             End If
-            member.H()
+            member.ReassignSlope()
         Next
         If updateprogress IsNot Nothing Then
             ' Reports 91 even when no member was processed.
