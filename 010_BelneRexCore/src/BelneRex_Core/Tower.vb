@@ -541,7 +541,7 @@ Namespace BelneRex_Core
                         AndAlso (SameGeometry OrElse AreAdjacent(HeadGeometry, CurGeometry)) _
                         AndAlso ShareGhostNodes(HeadNode, CurNode) Then
 
-                     HeadNode.A(CurNode)
+                     HeadNode.LinkBothWays(CurNode)
                   End If
                Next
             Next

@@ -6,7 +6,7 @@ Namespace DecimalPoints
 
 ''' <summary>
 ''' One part of a panel (body, IP, arm, IP arm) with its nodes, as the ghost-node resolver sees it.
-''' Order is its position in the tower's context list; A links two contexts that share nodes.
+''' Order is its position in the tower's context list; LinkBothWays links two contexts that share nodes.
 ''' </summary>
 Friend NotInheritable Class ContextItem
     Friend ReadOnly Property Name As String
@@ -36,7 +36,7 @@ Friend NotInheritable Class ContextItem
     End Sub
 
     ''' <summary>Links the two contexts both ways.</summary>
-    Friend Sub A(other As ContextItem)
+    Friend Sub LinkBothWays(other As ContextItem)
         If other Is Nothing OrElse other Is Me Then Return
         If Not ConnectedContexts.Contains(other) Then ConnectedContexts.Add(other)
         If Not other.ConnectedContexts.Contains(Me) Then other.ConnectedContexts.Add(Me)
