@@ -133,11 +133,7 @@ Partial Public Class MainWindow
 
 					Catch ex As Exception
 						BlockHandlers = False
-						If lFlipped Then
-							c.LeftArm.TipHeight *= -1
-							c.LeftArm.OArmSlope.SlopeHeightShift *= -1
-							c.LeftArm.OArmSlope.SlopeHeight *= -1
-						End If
+						If lFlipped Then NegateArmHeights(c.LeftArm)
 						' An OPEN_CROSS_ARM error is passed over without a message only when both
 						' body names are equal. Any other failure is logged, shown to the user,
 						' and clears the pattern, so the next call skips this arm until a pattern
@@ -267,11 +263,7 @@ Partial Public Class MainWindow
 
 					Catch ex As Exception
 						BlockHandlers = False
-						If rFlipped Then
-							c.RightArm.TipHeight *= -1
-							c.RightArm.OArmSlope.SlopeHeightShift *= -1
-							c.RightArm.OArmSlope.SlopeHeight *= -1
-						End If
+						If rFlipped Then NegateArmHeights(c.RightArm)
 						' Same error handling as the left arm, with the right-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.RightCABody1P <> c.RightCABody2P Then
 							Dim s = String.Format(pMsg_RightCrossArm_Panel_Error, g.ID, c.ID, c.RightArm.PanelPattern, pBCA, pBCA, ex.Message)
@@ -383,11 +375,7 @@ Partial Public Class MainWindow
 
 					Catch ex As Exception
 						BlockHandlers = False
-						If bFlipped Then
-							c.BackArm.TipHeight *= -1
-							c.BackArm.OArmSlope.SlopeHeightShift *= -1
-							c.BackArm.OArmSlope.SlopeHeight *= -1
-						End If
+						If bFlipped Then NegateArmHeights(c.BackArm)
 						' Same error handling as the left arm, with the back-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.BackCABody1P <> c.BackCABody2P Then
 							Dim s = String.Format(pMsg_BackCrossArm_Panel_Error, g.ID, c.ID, c.BackArm.PanelPattern, pBCA, pBCA, ex.Message)
@@ -510,11 +498,7 @@ Partial Public Class MainWindow
 
 					Catch ex As Exception
 						BlockHandlers = False
-						If fFlipped Then
-							c.FrontArm.TipHeight *= -1
-							c.FrontArm.OArmSlope.SlopeHeightShift *= -1
-							c.FrontArm.OArmSlope.SlopeHeight *= -1
-						End If
+						If fFlipped Then NegateArmHeights(c.FrontArm)
 						' Same error handling as the left arm, with the front-arm message.
 						If ex.Message <> OPEN_CROSS_ARM OrElse c.FrontCABody1P <> c.FrontCABody2P Then
 							Dim s = String.Format(pMsg_FrontCrossArm_Panel_Error, g.ID, c.ID, c.FrontArm.PanelPattern, pBCA, pBCA, ex.Message)
@@ -542,6 +526,16 @@ Partial Public Class MainWindow
 		' The drawing is refreshed once after all requested arms. Callers pass False to skip it.
 		If refreshdrawing Then Me.RefreshDrawing(True, True)
 
+	End Sub
+
+	''' <summary>
+	''' Negates the three heights that BuildCrossArms flips while the first body node is higher than
+	''' the second; an arm whose rebuild throws between the two flips is put back with it.
+	''' </summary>
+	Private Shared Sub NegateArmHeights(ByVal arm As Pat_Arm)
+		arm.TipHeight *= -1
+		arm.OArmSlope.SlopeHeightShift *= -1
+		arm.OArmSlope.SlopeHeight *= -1
 	End Sub
 End Class
 End Namespace
