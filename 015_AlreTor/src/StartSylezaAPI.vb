@@ -274,9 +274,8 @@ Public Module StartSylezaAPI
 				Dim q3Title As String = p.MainWindowTitle.Replace("\", "/")
 
 				' The path comparison ignores case; the title comparison is case-sensitive. The
-				' title test is a substring match, so a
-				' job at "C:/Jobs/A" also matches an instance showing "C:/Jobs/AB", which yields
-				' several candidates.
+				' title test is a substring match, so a job at "C:/Jobs/A" also matches an instance
+				' showing "C:/Jobs/AB", which yields several candidates.
 				If String.Equals(Path.GetFullPath(q3ProcessPath), Path.GetFullPath(q3ExePath), StringComparison.OrdinalIgnoreCase) Then
 					' check path on disk
 
