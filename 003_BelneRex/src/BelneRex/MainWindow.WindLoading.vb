@@ -194,7 +194,7 @@ Partial Public Class MainWindow
                 ElseIf currentPosition = PanelPositionEnum.BCAIP And
                     .WithBackCAIP Then
 
-                    AppGlobals.ViewModel.IsBackCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.BackCAIPGrid.BasicNodes.Any AndAlso Not .BackCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
+                    AppGlobals.ViewModel.IsBackCAIPWindEnabled = (.WindLoadLevel = Resources2.ResourceStrings.TopWindLoadLevel() AndAlso currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing))) And (.BackCAIPGrid.BasicNodes.Any AndAlso Not .BackCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
 
                     If AppGlobals.ViewModel.IsBackCAIPWindEnabled = False Then
                         SetPanelWithWind(currentPanel, currentPosition, False)
@@ -228,7 +228,7 @@ Partial Public Class MainWindow
                 ElseIf currentPosition = PanelPositionEnum.FCAIP And
                     .WithFrontCAIP Then
 
-                    AppGlobals.ViewModel.IsFrontCAIPWindEnabled = currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing)) And (.FrontCAIPGrid.BasicNodes.Any AndAlso Not .FrontCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
+                    AppGlobals.ViewModel.IsFrontCAIPWindEnabled = (.WindLoadLevel = Resources2.ResourceStrings.TopWindLoadLevel() AndAlso currentPanel Is (If(TowerPanels.Any, TowerPanels.Last, Nothing))) And (.FrontCAIPGrid.BasicNodes.Any AndAlso Not .FrontCAIPGrid.BasicNodes(1).Z < .TopHeightZ)
 
                     If AppGlobals.ViewModel.IsFrontCAIPWindEnabled = False Then
                         SetPanelWithWind(currentPanel, currentPosition, False)
