@@ -57,6 +57,7 @@ Partial Public Class MainWindow
                 ' When the panel ID has no grid entry the index is -1 and both view limits keep
                 ' their default of zero.
                 Dim panelIndex1 = TowerPanels.FindIndex(Function(p) p.PanelID = generalArrangementList(index))
+                Dim panelID As String = generalArrangementList(index)
                 If panelIndex1 <> -1 Then
                     ' Advancing the loop counter here steps over the next distinct panel ID as
                     ' well as the normal step.
@@ -89,7 +90,7 @@ Partial Public Class MainWindow
 
                 ' e.Argument is passed on through CStr, so the worker must be started with an
                 ' argument that converts to String.
-                DrawingExporter.CreateDrawing(Localization.Resources.croppedViewPrefix & generalArrangementList(index), AppGlobals.ViewModel.AutoExportPDF, CStr(e.Argument), frontViewPoint1, frontViewPoint2, AppGlobals.ViewModel.TowerIFCMembers.Where(Function(member) member.PanelID = generalArrangementList(index)).ToList())
+                DrawingExporter.CreateDrawing(Localization.Resources.croppedViewPrefix & panelID, AppGlobals.ViewModel.AutoExportPDF, CStr(e.Argument), frontViewPoint1, frontViewPoint2, AppGlobals.ViewModel.TowerIFCMembers.Where(Function(member) member.PanelID = panelID).ToList())
             Next
 
             ' Restore the user working plane
