@@ -122,11 +122,11 @@ Partial Public Class MainWindow
                                                          0,
                                                          BackDownDropAngle))
         StrainPlateLB.AddLine(New Vector3(CSng(Centerline.x),
-                                        CSng(-Centerline.y),
+                                        CSng(Centerline.y),
                                         CSng(Centerline.z)),
                                FrontInsulatorHangar)
         StrainPlateLB.AddLine(New Vector3(CSng(Centerline.x),
-                                        CSng(Centerline.y),
+                                        CSng(-Centerline.y),
                                         CSng(Centerline.z)),
                                BackInsulatorHangar)
 
