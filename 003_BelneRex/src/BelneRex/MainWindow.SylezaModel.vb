@@ -56,8 +56,8 @@ Partial Public Class MainWindow
 
                 ' When the panel ID has no grid entry the index is -1 and both view limits keep
                 ' their default of zero.
-                Dim panelIndex1 = TowerPanels.FindIndex(Function(p) p.PanelID = generalArrangementList(index))
                 Dim panelID As String = generalArrangementList(index)
+                Dim panelIndex1 = TowerPanels.FindIndex(Function(p) p.PanelID = panelID)
                 If panelIndex1 <> -1 Then
                     ' Advancing the loop counter here steps over the next distinct panel ID as
                     ' well as the normal step.
