@@ -185,9 +185,9 @@ Partial Public Class Tower
             clr.PilotInslWindArea = If(Worksheet.Cell(i, 54).GetString = "", 0D, Worksheet.Cell(i, 54).Value) 'column BB
             clr.PilotInslTensionCapacity = If(Worksheet.Cell(i, 55).GetString = "", 0D, Worksheet.Cell(i, 55).Value) 'column BC
             clr.PilotInslHardwareCapacity = If(Worksheet.Cell(i, 57).GetString = "", 0D, Worksheet.Cell(i, 57).Value) 'column BE
-            ' Column AT wins over column BG, so a row flagged for both becomes BonnetPlate. Both
-            ' cells must hold text CBool accepts, such as TRUE or FALSE.
-            clr.ClearanceType = If(CBool(Worksheet.Cell(i, 46).GetString), Pat_Enums.ClearanceTypeEnum.Vstring, If(CBool(Worksheet.Cell(i, 59).GetString), Pat_Enums.ClearanceTypeEnum.Ystring, Pat_Enums.ClearanceTypeEnum.Istring)) 'column AT, column BG
+            ' Column AT wins over column BG, so a row flagged for both becomes Vstring. A blank
+            ' cell counts as False; otherwise it must hold text CBool accepts, such as TRUE or FALSE.
+            clr.ClearanceType = If(Worksheet.Cell(i, 46).GetString <> "" AndAlso CBool(Worksheet.Cell(i, 46).GetString), Pat_Enums.ClearanceTypeEnum.Vstring, If(Worksheet.Cell(i, 59).GetString <> "" AndAlso CBool(Worksheet.Cell(i, 59).GetString), Pat_Enums.ClearanceTypeEnum.Ystring, Pat_Enums.ClearanceTypeEnum.Istring)) 'column AT, column BG
             clr.VStringInsulator = New Pat_Arm.Clearance.Insulator("") With {
                 .HangarLength = If(Worksheet.Cell(i, 47).GetString = "", 0D, Worksheet.Cell(i, 47).Value), 'column AU
                 .MinInsulatorLength = If(Worksheet.Cell(i, 48).GetString = "", 0D, Worksheet.Cell(i, 48).Value), 'column AV
