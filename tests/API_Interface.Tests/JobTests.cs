@@ -142,6 +142,12 @@ namespace API_Interface.Tests
         }
 
         [Fact]
+        public void GridCreationReturnsWithoutAGrid()
+        {
+            Assert.False(new Syleza.Api.DOM.Job().CreateGrid("G1", "0 5000", "", "A", "0 4000", "1", "0 3000", "L1", 0, 0.0, 0.0));
+        }
+
+        [Fact]
         public void ExistingJobCannotBeOpenedFromAMissingFolder()
         {
             var job = new JobFunctionality(dir, "en", 0);

@@ -316,12 +316,11 @@ namespace Syleza.Api.DOM
 
 
         /// <summary>
-        /// The call goes back to this same overload with the same arguments. Invoking it recurses
-        /// until StackOverflowException.
+        /// No grid is created here, so it returns false.
         /// </summary>
         public bool CreateGrid(string gridName, string axesValues, string innerRadiusValues, string axesName, string rowValues, string rowName, string levelValues, string levelNames, int gridType, double xOffset, double yOffset)
         {
-            return CreateGrid(gridName,axesValues,innerRadiusValues,axesName, rowValues,rowName, levelValues, levelNames, gridType, xOffset,yOffset);
+            return false;
         }
 
 
