@@ -119,6 +119,26 @@ namespace API_Interface.Tests
         }
 
         [Fact]
+        public void ReversedPlateScriptClosesItsPointRange()
+        {
+            var job = OpenNewJob();
+            var data = new ProfileCreationData { ReverseDirection = true };
+            data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(500, 0, 0), new Point3D(500, 500, 0) });
+            // the job hands out its next ident (100001) under the key CstM/cOut/default
+            Syleza.Core.CStore.SetRscString("0 0 CstM cOut default  0 0", "-100001");
+            try
+            {
+                new ProfileCreationFunctionality(data, job).CreatePlate(7, "P1", "PL10", "S355", new Plane3D(), useFFEIN: true);
+            }
+            finally
+            {
+                Syleza.Core.CStore.SetRscString("0 0 CstM cOut default  0 0", "");
+            }
+
+            Assert.Contains(",[<P1-1+nPoints,P1,-1>],", Syleza.Core.Layer.CStoreLayer.ExecutedCommands.Last());
+        }
+
+        [Fact]
         public void PhaseSearchBelowOneFindsNothing()
         {
             var job = OpenNewJob();

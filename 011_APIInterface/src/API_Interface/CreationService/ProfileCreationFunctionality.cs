@@ -584,7 +584,7 @@ namespace API_Interface.CreationService
                 if (!MyCreationData.ReverseDirection)
                     MyJob.Commands.CommandList.Add("[<P1,P1-1+nPoints>],");
                 else
-                    MyJob.Commands.CommandList.Add("[<P1-1+nPoints,P1,-1],");
+                    MyJob.Commands.CommandList.Add("[<P1-1+nPoints,P1,-1>],");
             }
 
             MyJob.Commands.CommandList.Add(CPointHor + "(" + MyCreationData.CDeltaY.ToString(CultureInfo.InvariantCulture) + ")," +
