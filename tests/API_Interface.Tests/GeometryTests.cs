@@ -90,6 +90,21 @@ namespace API_Interface.Tests
         }
 
         [Fact]
+        public void SingleVectorFloorNeedsNoSecondVector()
+        {
+            var info = new NormalizedInformation3D();
+            Assert.True(info.SetVector(new Line3D(new Point3D(100, 100, 0), new Point3D(1100, 100, 0))));
+            var floor = new Plane3D();
+
+            Assert.True(info.GetNormalizedConstructionPlane(ref floor));
+
+            Assert.Equal(new Point3D(100, 100, 0), floor.P0());
+            Assert.Equal(new Point3D(1100, 100, 0), floor.P1());
+            Assert.Equal(0.0, floor.P2().Z, 6);
+            Assert.Equal(NormalizationType.SingleVector, info.GetNormalizationType());
+        }
+
+        [Fact]
         public void GlobalZXPlaneTakesZFromSecondPointAndXFromThird()
         {
             var plane = new Plane3D(new Point3D(100, 200, 300), new Point3D(100, 200, 1300), new Point3D(1100, 200, 300), Plane3DType.GlobalZX);

@@ -686,10 +686,11 @@ namespace API_Interface.Geometry
 
             // A nonzero result covers both degenerate cases: a zero-length vector (-1, -2) and an
             // identical or parallel pair (-3, 1). None of these gives a usable second direction,
-            // so the two-vector types are refused here.
+            // so TwoVectors is refused here. SingleVector needs no second direction.
             if (AreVectorsParallel() != 0)
             {
-                if (solution != NormalizationType.TwoParallelVectors &&
+                if (solution != NormalizationType.SingleVector &&
+                   solution != NormalizationType.TwoParallelVectors &&
                    solution != NormalizationType.TwoInLineVectors &&
                    solution != NormalizationType.Automatic)
                     return false;
@@ -782,8 +783,9 @@ namespace API_Interface.Geometry
             // After the plane is built, quadrant0 is tested for lying on its X axis. If it does
             // not, the vectors are parallel but offset (2). If it does, they are in line (3). The
             // numbers are compared with the type asked for, (int)myType, so they must match the
-            // enum values of TwoParallelVectors and TwoInLineVectors.
-            if (sol == -2)
+            // enum values of TwoParallelVectors and TwoInLineVectors. SingleVector asks for no
+            // second vector, so it is not tested and keeps -2.
+            if (sol == -2 && myType != NormalizationType.SingleVector)
             {
                 Point3D localQuadrant0 = new Point3D(quadrant0);
                 temp.TransformIntoLocalPlane(ref localQuadrant0);
@@ -853,7 +855,7 @@ namespace API_Interface.Geometry
             }
             // A parallel or in-line result is written back as the detected type. Otherwise the
             // resolved type, such as TwoVectors, is stored.
-            if (sol != -1)
+            if (sol > 0)
                 myType = (NormalizationType)sol;
             else
                 myType = solution;
