@@ -103,7 +103,7 @@ Partial Public Class Pat_IFC_Member
         End If
 
         'Action: Set primary and Secondary Connect member collection
-        Dim TranBraceMembers = GetConnectionCache(_TranBraceConnDict, _LongBraceConnDict, _DiaBraceConnDict)
+        Dim TranBraceMembers = GetConnectionCache(_LongBraceConnDict, _DiaBraceConnDict, _TranBraceConnDict)
         ' These are reset first so that results from an earlier call never survive. After this
         ' call the secondary lists are empty, never Nothing.
         PrimStartConnBeamID = Nothing
