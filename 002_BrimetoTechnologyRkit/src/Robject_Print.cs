@@ -201,7 +201,7 @@ namespace Brimeto.Technology.Rkit {
         // Multiform values are recursive (i.e. one multiform attritbutes may
         // have another multiform attribute inside it)
 
-        for (i = 0; d != null && i < values.Count - 1; i++) {
+        for (i = 0; d != null && i < values.Count; i++) {
           if (MatchDomain(d, key, values, out _)) {
             AttributeToBytes(bytes, d.Type, key, values);
             return;

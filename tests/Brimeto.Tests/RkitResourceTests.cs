@@ -22,6 +22,7 @@ namespace Brimeto.Tests
                     new AttributeList("HEIGHT", new Domain(ValueType.Double, null, null, "d"), Aflag.None, -1, -1d, null),
                     new AttributeList("COUNT", new Domain(ValueType.Int, null, null, "i"), Aflag.None, -1, -1d, null),
                     new AttributeList("LABEL", new Domain(ValueType.String, null, null, "s"), Aflag.Repeatable, -1, -1d, null),
+                    new AttributeList("TAGS", new Domain(ValueType.List, new Domain(ValueType.Name, null, null, "n"), null, "l"), Aflag.None, -1, -1d, null),
                 }, null);
             }
         }
@@ -74,6 +75,19 @@ namespace Brimeto.Tests
             Assert.Equal(4, (int)again.Find("part", "leg1").GetAttribute("COUNT"));
             Assert.Equal("leg1", again.Find("part", "leg1").GetAttribute("LABEL", 1));
             Assert.Equal(12.75, (double)again.Find("part", "leg1").GetAttribute("HEIGHT"));
+        }
+
+        [Fact]
+        public void ListWithOneValueIsSavedInBinaryForm()
+        {
+            var resource = new Resource();
+            resource.SetGrammar(new PartGrammar());
+            resource.Load(Encoding.ASCII.GetBytes("RES 1.0\n4 part\0leg1\0TAGS\0top\0O1 2 a3 N4 o$"));
+            Assert.True(resource.Save(out byte[] bytes));
+            var again = new Resource();
+            again.SetGrammar(new PartGrammar());
+            again.Load(bytes);
+            Assert.Equal("top", again.Find("part", "leg1").GetAttribute("TAGS"));
         }
 
         [Fact]
