@@ -28,6 +28,22 @@ namespace Brimeto.Tests
         }
 
         [Fact]
+        public void SavedTextWithQuotesIsReadBack()
+        {
+            var file = TempFile(".ail");
+            var strings = new Dictionary<string, Dictionary<string, string>>
+            {
+                ["albl_Leg"] = new Dictionary<string, string> { ["english"] = "Leg \"A\" in C:\\temp" },
+            };
+            new MsgLib().MsgSaveAil(file, strings);
+
+            var lib = new MsgLib();
+            lib.MsgReadAil(file);
+
+            Assert.Equal("Leg \"A\" in C:\\temp", lib.GetString("albl_Leg", "english"));
+        }
+
+        [Fact]
         public void NoLanguageSelectedGivesEmptyText()
         {
             var file = TempFile(".ail");

@@ -293,8 +293,8 @@ namespace Brimeto.Technology {
 				var i = 0;
 				foreach (var key2 in strings[key.Key]) {
 					// Each value becomes one ENTRY list value ("language", "text") at index i;
-					// quotes inside the values are not escaped.
-					obj.SetAttribute(Daa.Entry, string.Format("(\"{0}\", \"{1}\")", key2.Key, key2.Value), i++);
+					// backslashes and quotes inside the text are escaped.
+					obj.SetAttribute(Daa.Entry, string.Format("(\"{0}\", \"{1}\")", key2.Key, key2.Value?.Replace(@"\", @"\\").Replace("\"", "\\\"")), i++);
 				}
 			}
 			resource.SaveAsText(filename, Encoding);
