@@ -124,7 +124,7 @@ Partial Public Class MainWindow
         Dim _Changed As Boolean = False
 
         'Only different values are taken
-        If AppGlobals.ViewModel.TowCombsList(TowCombSelectedID).Count <> NewValue Then
+        If AppGlobals.ViewModel.TowCombsList.Any AndAlso AppGlobals.ViewModel.TowCombsList(TowCombSelectedID).Count <> NewValue Then
             AppGlobals.ViewModel.IsSaveChanges = False
             _Changed = True
         End If
