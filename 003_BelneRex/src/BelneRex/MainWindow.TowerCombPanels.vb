@@ -25,6 +25,11 @@ Partial Public Class MainWindow
         ' still be reached. A code containing TowerString is a leg combination; any other
         ' non-blank code is an extension panel.
         For Each _tcp As MainViewModel.TowCombPanelsGrid In AppGlobals.ViewModel.TowCombsList(idx).TowCPanelsList
+            If _tcp.TowSlope <> IGlobal.BlankString Then
+                Dim founds = (From s As MainViewModel.SlopeGrid In AppGlobals.ViewModel.ExtnSlopesList
+                              Where s.ID = _tcp.TowSlope).FirstOrDefault
+                If Not IsNothing(founds) Then founds.UsingFlag -= 1
+            End If
             If InStr(_tcp.TowPanel, IGlobal.TowerString, CompareMethod.Binary) Then
                 Dim foundlc = (From lc As MainViewModel.LegCombGrid In AppGlobals.ViewModel.LegCombsList
                                Where lc.LegCode = _tcp.TowPanel).FirstOrDefault
