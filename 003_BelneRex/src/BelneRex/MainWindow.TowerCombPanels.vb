@@ -168,6 +168,7 @@ Partial Public Class MainWindow
 
                         If AppGlobals.ViewModel.ExtnSlopeNamesList.Any Then
                             AppGlobals.ViewModel.TowCombsList(TowCombSelectedID).TowCPanelsList(i - 1).TowSlope = AppGlobals.ViewModel.ExtnSlopeNamesList(0)
+                            AppGlobals.ViewModel.ExtnSlopesList(0).UsingFlag += 1
                         End If
 
                         ' Only the new last row gets the full wind-load lookup.
