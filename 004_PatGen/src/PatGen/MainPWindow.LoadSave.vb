@@ -121,14 +121,17 @@ Partial Public Class MainPWindow
                     NodesString = Split(PatternString, StringTable.GetString532())(5 + NumberOfNodes + 2 + MemberNumber + 1 + iSurfaceRun) 'Start with member 0
                     If InStr(NodesString, StringTable.GetString537()) = 0 Then 'Short Elevation. Ignore elevation string 
                         ' SNum and the name suffix come from the loop index, and field 0 of the
-                        ' line is not read. Points are found by node name, matching the names
-                        ' SavePanelToLibrary writes after the SNum.
+                        ' line is not read. Points are found by node name. SavePanelToLibrary
+                        ' writes the names mirrored back for a symmetric type, so they are mirrored
+                        ' again here to match the geometry, which was built from mirrored text.
+                        Dim viewNames() As String = Split(NodesString, StringTable.GetString12())
+                        If IsSymmetric Then Pat_Panel.Replace_X_Y_Symmetry(viewNames(1), viewNames(2), viewNames(3))
                         Dim NewView As New Pat_View With {
                                         .SNum = iSurfaceRun,
                                         .Name = StringTable.GetString138() & iSurfaceRun,
-                                        .Point1 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(1), Pat_Enums.NodeNameEnum.DefaultName, False),
-                                        .Point2 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(2), Pat_Enums.NodeNameEnum.DefaultName, False),
-                                        .Point3 = CADPanel.FindNode(Split(NodesString, StringTable.GetString12())(3), Pat_Enums.NodeNameEnum.DefaultName, False),
+                                        .Point1 = CADPanel.FindNode(viewNames(1), Pat_Enums.NodeNameEnum.DefaultName, False),
+                                        .Point2 = CADPanel.FindNode(viewNames(2), Pat_Enums.NodeNameEnum.DefaultName, False),
+                                        .Point3 = CADPanel.FindNode(viewNames(3), Pat_Enums.NodeNameEnum.DefaultName, False),
                                         .IsDefault = False}
                         AddSurfacesFromString(NewView, IgnoredSurface)
                     End If
