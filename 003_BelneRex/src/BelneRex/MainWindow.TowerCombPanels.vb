@@ -15,6 +15,15 @@ Partial Public Class MainWindow
 
     '!!+++++++++++++++++++++++++++++++++++++++++++++++++
 
+    ' Adds delta to the usage count of the extension slope with this ID. A blank or unknown ID
+    ' changes nothing.
+    Private Sub ChangeSlopeUsage(slopeID As String, delta As Integer)
+        If slopeID = IGlobal.BlankString Then Exit Sub
+        Dim founds = (From s As MainViewModel.SlopeGrid In AppGlobals.ViewModel.ExtnSlopesList
+                      Where s.ID = slopeID).FirstOrDefault
+        If Not IsNothing(founds) Then founds.UsingFlag += delta
+    End Sub
+
     Private Sub cmnTowCombDelete_Executed(sender As Object, e As Windows.Input.ExecutedRoutedEventArgs)
 
         FlyOutTowCombInputs.IsOpen = False
@@ -25,11 +34,7 @@ Partial Public Class MainWindow
         ' still be reached. A code containing TowerString is a leg combination; any other
         ' non-blank code is an extension panel.
         For Each _tcp As MainViewModel.TowCombPanelsGrid In AppGlobals.ViewModel.TowCombsList(idx).TowCPanelsList
-            If _tcp.TowSlope <> IGlobal.BlankString Then
-                Dim founds = (From s As MainViewModel.SlopeGrid In AppGlobals.ViewModel.ExtnSlopesList
-                              Where s.ID = _tcp.TowSlope).FirstOrDefault
-                If Not IsNothing(founds) Then founds.UsingFlag -= 1
-            End If
+            ChangeSlopeUsage(_tcp.TowSlope, -1)
             If InStr(_tcp.TowPanel, IGlobal.TowerString, CompareMethod.Binary) Then
                 Dim foundlc = (From lc As MainViewModel.LegCombGrid In AppGlobals.ViewModel.LegCombsList
                                Where lc.LegCode = _tcp.TowPanel).FirstOrDefault

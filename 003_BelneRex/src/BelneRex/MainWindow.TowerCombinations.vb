@@ -84,12 +84,7 @@ Partial Public Class MainWindow
                 ' Releases the usage counts of the panels being removed. Codes with TowerString are
                 ' leg combinations, BlankString an empty slot, and anything else an extension panel.
                 For Each PRow In AppGlobals.ViewModel.TowCombsList(i).TowCPanelsList
-                    If PRow.TowSlope <> IGlobal.BlankString Then
-                        Dim SRow = AppGlobals.ViewModel.ExtnSlopesList.
-                                   Where(Function(X) X.ID = PRow.TowSlope).
-                                   FirstOrDefault
-                        If SRow IsNot Nothing Then SRow.UsingFlag -= 1
-                    End If
+                    ChangeSlopeUsage(PRow.TowSlope, -1)
                     If InStr(PRow.TowPanel, IGlobal.TowerString) Then
                         Dim LRow = AppGlobals.ViewModel.LegCombsList.
                                    Where(Function(X) X.LegCode = PRow.TowPanel).
@@ -239,12 +234,7 @@ Partial Public Class MainWindow
 
         ' Releases usage counts the same way as shrinking the count does.
         For Each PRow In AppGlobals.ViewModel.TowCombsList(selectedIndex).TowCPanelsList
-            If PRow.TowSlope <> IGlobal.BlankString Then
-                Dim SRow = AppGlobals.ViewModel.ExtnSlopesList.
-                       Where(Function(X) X.ID = PRow.TowSlope).
-                       FirstOrDefault
-                If SRow IsNot Nothing Then SRow.UsingFlag -= 1
-            End If
+            ChangeSlopeUsage(PRow.TowSlope, -1)
             If InStr(PRow.TowPanel, IGlobal.TowerString) Then
                 Dim LRow = AppGlobals.ViewModel.LegCombsList.
                        Where(Function(X) X.LegCode = PRow.TowPanel).
@@ -325,12 +315,7 @@ Partial Public Class MainWindow
         For Each PRow In AppGlobals.ViewModel.TowCombsList(iTow - 1).TowCPanelsList
             ' Pasted panels add to the usage counts, mirroring the decrements done by cut and
             ' remove.
-            If PRow.TowSlope <> IGlobal.BlankString Then
-                Dim SRow = AppGlobals.ViewModel.ExtnSlopesList.
-                Where(Function(X) X.ID = PRow.TowSlope).
-                FirstOrDefault
-                If SRow IsNot Nothing Then SRow.UsingFlag += 1
-            End If
+            ChangeSlopeUsage(PRow.TowSlope, 1)
             If InStr(PRow.TowPanel, IGlobal.TowerString) Then
                 Dim compRow = AppGlobals.ViewModel.LegCombsList.
                 Where(Function(X) X.LegCode = PRow.TowPanel).
