@@ -445,7 +445,7 @@ Partial Public Class Pat_IFC_Member
     ''' (see GetConnectionCache).
     ''' </summary>
     Private Function GetDict_BraceConn(ByVal tran As Dictionary(Of String, List(Of IFCMemConnect)), ByVal lng As Dictionary(Of String, List(Of IFCMemConnect)), ByVal dia As Dictionary(Of String, List(Of IFCMemConnect))) As Dictionary(Of String, List(Of IFCMemConnect))
-        Return If(GetConnectionCache(lng, dia, tran), New Dictionary(Of String, List(Of IFCMemConnect)))
+        Return SelectConnectionMap(tran, lng, dia)
     End Function
 
     Friend Shared Function OrderMembers(ByVal members As IEnumerable(Of Pat_IFC_Member)) As List(Of Pat_IFC_Member)
