@@ -1483,14 +1483,13 @@ Partial Public Class Tower
                 line_orig_Z = left_orig_Z
                 line_end_X = left_end_X
                 line_end_Z = left_end_Z
-                ' Order matters here: the inverted state sets the flag first, then IsReversed
-                ' toggles it. Example: a non-inverted, reversed left arm ends up False, so
-                ' ArrowDirection is 1. Left and back arms are forced True when not inverted; right
-                ' and front arms are forced True when inverted.
+                ' The inverted state sets the flag first, then IsReversed inverts the direction it
+                ' gives, without changing the stored flag. Example: a non-inverted, reversed left
+                ' arm gives True Xor True, so ArrowDirection is 1. Left and back arms are forced
+                ' True when not inverted; right and front arms are forced True when inverted.
                 If Not q.LeftArm.IsInverted Then q.LeftArm.Views(i).ReverseDirection = True
-                If q.LeftArm.IsReversed Then q.LeftArm.Views(i).ReverseDirection = Not q.LeftArm.Views(i).ReverseDirection
                 If q.LeftArm.Views(i).IsDefault Then IsDefaultView = True
-                ArrowDirection = If(q.LeftArm.Views(i).ReverseDirection, -1, 1)
+                ArrowDirection = If(q.LeftArm.Views(i).ReverseDirection Xor q.LeftArm.IsReversed, -1, 1)
             End If
         ElseIf r.PanelPattern <> StringTable.GetText169() Then
             If SecondaryViewName = StringTable.GetText286() Then
@@ -1515,9 +1514,8 @@ Partial Public Class Tower
                 line_end_X = right_end_X
                 line_end_Z = right_end_Z
                 If r.RightArm.IsInverted Then r.RightArm.Views(i).ReverseDirection = True
-                If r.RightArm.IsReversed Then r.RightArm.Views(i).ReverseDirection = Not r.RightArm.Views(i).ReverseDirection
                 If r.RightArm.Views(i).IsDefault Then IsDefaultView = True
-                ArrowDirection = If(r.RightArm.Views(i).ReverseDirection, -1, 1)
+                ArrowDirection = If(r.RightArm.Views(i).ReverseDirection Xor r.RightArm.IsReversed, -1, 1)
             End If
         ElseIf s.PanelPattern <> StringTable.GetText169() Then
             ' Back and front arms lie along Y, so Y becomes the drawing X, shifted by
@@ -1536,9 +1534,8 @@ Partial Public Class Tower
                 line_end_X = back_end_Y + ArmOffset
                 line_end_Z = back_end_Z
                 If Not s.BackArm.IsInverted Then s.BackArm.Views(i).ReverseDirection = True
-                If s.BackArm.IsReversed Then s.BackArm.Views(i).ReverseDirection = Not s.BackArm.Views(i).ReverseDirection
                 If s.BackArm.Views(i).IsDefault Then IsDefaultView = True
-                ArrowDirection = If(s.BackArm.Views(i).ReverseDirection, -1, 1)
+                ArrowDirection = If(s.BackArm.Views(i).ReverseDirection Xor s.BackArm.IsReversed, -1, 1)
             End If
         ElseIf t.PanelPattern <> StringTable.GetText169() Then
             ArmOffset = MaxHalfBaseWidthX + MaxHalfBaseWidthY
@@ -1555,9 +1552,8 @@ Partial Public Class Tower
                 line_end_X = front_end_Y + ArmOffset
                 line_end_Z = front_end_Z
                 If t.FrontArm.IsInverted Then t.FrontArm.Views(i).ReverseDirection = True
-                If t.FrontArm.IsReversed Then t.FrontArm.Views(i).ReverseDirection = Not t.FrontArm.Views(i).ReverseDirection
                 If t.FrontArm.Views(i).IsDefault Then IsDefaultView = True
-                ArrowDirection = If(t.FrontArm.Views(i).ReverseDirection, -1, 1)
+                ArrowDirection = If(t.FrontArm.Views(i).ReverseDirection Xor t.FrontArm.IsReversed, -1, 1)
             End If
         End If
 
