@@ -488,10 +488,9 @@ Partial Public Class Tower
             left_end_Y = q.LeftIP_Arm.Views(i).AngleEndPoint.y
             left_end_Z = q.LeftIP_Arm.Views(i).AngleEndPoint.z
 
-            ' viewArrow is not set for the left IP arm, so its arrows are drawn with an angle of
-            ' 0.
             ViewXAng = q.LeftIP_Arm.Views(i).XAng
             ViewZAng = q.LeftIP_Arm.Views(i).ZAng
+            viewArrow = q.LeftIP_Arm.Views(i).ViewArrowAng
 
         ElseIf r.PanelPattern <> StringTable.GetText169() And SecondaryViewName = StringTable.GetCachedString783() Then
             'case Rt IParm
@@ -499,8 +498,8 @@ Partial Public Class Tower
                 If CStr(r.RightIP_Arm.Views(i).SNum) = ViewName Then Exit For
             Next
 
-            ' The right IP arm lookup reads XAng, ZAng and ViewArrowAng, as the right IP lookup
-            ' does.
+            ' The right IP arm lookup reads XAng, ZAng and ViewArrowAng, as the right IP and left
+            ' IP arm lookups do.
             right_orig_X = -1 * r.RightIP_Arm.Views(i).AngleStartPoint.x
             right_orig_Y = r.RightIP_Arm.Views(i).AngleStartPoint.y
             right_orig_Z = r.RightIP_Arm.Views(i).AngleStartPoint.z
