@@ -138,6 +138,34 @@ namespace API_Interface.Tests
             Assert.Contains(",[<P1-1+nPoints,P1,-1>],", Syleza.Core.Layer.CStoreLayer.ExecutedCommands.Last());
         }
 
+        private static string CreateScriptedProfile(ProfileCreationFunctionality service, CardinalPoint cPoint)
+        {
+            // the job hands out its next ident (100001) under the key CstM/cOut/default
+            Syleza.Core.CStore.SetRscString("0 0 CstM cOut default  0 0", "-100001");
+            try
+            {
+                service.CreateProfile(7, "D1", "L80x8", "S355", new Plane3D(), CoordinateType.Global,
+                    cPoint, ProfileView.Front, 0.0, false, "", true);
+            }
+            finally
+            {
+                Syleza.Core.CStore.SetRscString("0 0 CstM cOut default  0 0", "");
+            }
+            return Syleza.Core.Layer.CStoreLayer.ExecutedCommands.Last();
+        }
+
+        [Fact]
+        public void RightCardinalPointKeepsTheOffsetSignOnEveryScriptedProfile()
+        {
+            var job = OpenNewJob();
+            var data = new ProfileCreationData { CDeltaY = 10 };
+            data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(3000, 0, 0) });
+            var service = new ProfileCreationFunctionality(data, job);
+
+            Assert.Contains("LI(-10),", CreateScriptedProfile(service, CardinalPoint.MiddleRight));
+            Assert.Contains("LI(-10),", CreateScriptedProfile(service, CardinalPoint.MiddleRight));
+        }
+
         [Fact]
         public void PhaseSearchBelowOneFindsNothing()
         {

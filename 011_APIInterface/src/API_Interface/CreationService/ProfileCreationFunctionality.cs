@@ -458,9 +458,8 @@ namespace API_Interface.CreationService
 
         /// <summary>
         /// Generates the command script that creates the elements and sets their attributes, then
-        /// runs it. Its side effects are the sign flips of CDeltaY and CDeltaZ on MyCreationData,
-        /// which happen on every call, so reusing the data without resetting the offsets alternates
-        /// their sign.
+        /// runs it. Its side effect is the sign flip of CDeltaZ on MyCreationData, which happens on
+        /// every call, so reusing the data without resetting the offset alternates its sign.
         /// </summary>
         private void CreateProfileOrPlate(bool createPlate, Plane3D workingPlane = null,
             CoordinateType pointReference = CoordinateType.Global, string undoMessage = "")
@@ -477,6 +476,7 @@ namespace API_Interface.CreationService
             if (NumberOfPoints < 1) return;
 
             string CPointHor = "MI";
+            double cDeltaY = MyCreationData.CDeltaY;
             if ((MyCreationData.CPoint == CardinalPoint.TopLeft) || (MyCreationData.CPoint == CardinalPoint.MiddleLeft)
                                                                  || (MyCreationData.CPoint == CardinalPoint.BottomLeft))
                 CPointHor = "RE";
@@ -484,7 +484,7 @@ namespace API_Interface.CreationService
                                                                   || (MyCreationData.CPoint == CardinalPoint.BottomRight))
             {
                 CPointHor = "LI";
-                MyCreationData.CDeltaY = MyCreationData.CDeltaY * (-1.0);
+                cDeltaY = cDeltaY * (-1.0);
             }
 
             string CPointVert = "MI";
@@ -587,7 +587,7 @@ namespace API_Interface.CreationService
                     MyJob.Commands.CommandList.Add("[<P1-1+nPoints,P1,-1>],");
             }
 
-            MyJob.Commands.CommandList.Add(CPointHor + "(" + MyCreationData.CDeltaY.ToString(CultureInfo.InvariantCulture) + ")," +
+            MyJob.Commands.CommandList.Add(CPointHor + "(" + cDeltaY.ToString(CultureInfo.InvariantCulture) + ")," +
                                            ViewComponent + "(" + MyCreationData.RotationX.ToString(CultureInfo.InvariantCulture) + ")," +
                                            CPointVert + "(" + MyCreationData.CDeltaZ.ToString(CultureInfo.InvariantCulture) + ");");
             MyJob.Commands.CommandList.Add("%zIdent=%fNTLI(0),IdBeam0=IdBeam0+1,IdBeam[IdBeam0]=Ident;");
