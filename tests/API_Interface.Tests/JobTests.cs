@@ -167,6 +167,18 @@ namespace API_Interface.Tests
         }
 
         [Fact]
+        public void TopCardinalPointKeepsTheOffsetSignOnEveryScriptedProfile()
+        {
+            var job = OpenNewJob();
+            var data = new ProfileCreationData { CDeltaZ = 5 };
+            data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(3000, 0, 0) });
+            var service = new ProfileCreationFunctionality(data, job);
+
+            Assert.Contains(",HI(-5);", CreateScriptedProfile(service, CardinalPoint.TopCenter));
+            Assert.Contains(",HI(-5);", CreateScriptedProfile(service, CardinalPoint.TopCenter));
+        }
+
+        [Fact]
         public void PhaseSearchBelowOneFindsNothing()
         {
             var job = OpenNewJob();

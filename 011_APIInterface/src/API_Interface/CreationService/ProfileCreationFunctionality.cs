@@ -458,8 +458,7 @@ namespace API_Interface.CreationService
 
         /// <summary>
         /// Generates the command script that creates the elements and sets their attributes, then
-        /// runs it. Its side effect is the sign flip of CDeltaZ on MyCreationData, which happens on
-        /// every call, so reusing the data without resetting the offset alternates its sign.
+        /// runs it.
         /// </summary>
         private void CreateProfileOrPlate(bool createPlate, Plane3D workingPlane = null,
             CoordinateType pointReference = CoordinateType.Global, string undoMessage = "")
@@ -488,6 +487,7 @@ namespace API_Interface.CreationService
             }
 
             string CPointVert = "MI";
+            double cDeltaZ = MyCreationData.CDeltaZ;
             if (createPlate)
             {
                 // compute, based on the cardinal point and the cardinal edge, whether a shifting in z-direction is required
@@ -498,7 +498,7 @@ namespace API_Interface.CreationService
                     CPointVert = "HI";
                     // At the top edge the z offset is negated, so a positive dz keeps the same
                     // direction for every edge.
-                    MyCreationData.CDeltaZ = MyCreationData.CDeltaZ * (-1.0);
+                    cDeltaZ = cDeltaZ * (-1.0);
                 }
                 else if (MyCreationData.CEdge == CardinalEdge.Bottom)
                 {
@@ -512,7 +512,7 @@ namespace API_Interface.CreationService
                     || (MyCreationData.CPoint == CardinalPoint.TopRight))
                 {
                     CPointVert = "HI";
-                    MyCreationData.CDeltaZ = MyCreationData.CDeltaZ * (-1.0);
+                    cDeltaZ = cDeltaZ * (-1.0);
                 }
                 if ((MyCreationData.CPoint == CardinalPoint.BottomLeft) ||
                     (MyCreationData.CPoint == CardinalPoint.BottomCenter)
@@ -589,7 +589,7 @@ namespace API_Interface.CreationService
 
             MyJob.Commands.CommandList.Add(CPointHor + "(" + cDeltaY.ToString(CultureInfo.InvariantCulture) + ")," +
                                            ViewComponent + "(" + MyCreationData.RotationX.ToString(CultureInfo.InvariantCulture) + ")," +
-                                           CPointVert + "(" + MyCreationData.CDeltaZ.ToString(CultureInfo.InvariantCulture) + ");");
+                                           CPointVert + "(" + cDeltaZ.ToString(CultureInfo.InvariantCulture) + ");");
             MyJob.Commands.CommandList.Add("%zIdent=%fNTLI(0),IdBeam0=IdBeam0+1,IdBeam[IdBeam0]=Ident;");
 
             MyJob.Commands.CommandList.Add("#WENN,Ident<NextIdnr,%zIdent=0;");
