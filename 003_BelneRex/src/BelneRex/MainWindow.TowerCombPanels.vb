@@ -80,6 +80,9 @@ Partial Public Class MainWindow
                 AppGlobals.ViewModel.TowCombSelected = AppGlobals.ViewModel.TowCombsList(0)
                 RibBtnTowerComb.Header = AppGlobals.ViewModel.TowCombSelected.TCName
             End If
+        ElseIf idx < TowCombSelectedID Then
+            ' Deleting a combination before the selected one moves the selected one up a place.
+            TowCombSelectedID -= 1
         End If
         ' With no combinations left, the drop-down is disabled so nothing can be selected.
         If AppGlobals.ViewModel.nTowCombs = 0 Then RibBtnTowerComb.IsEnabled = False
@@ -95,6 +98,9 @@ Partial Public Class MainWindow
             CType(RibBtnTowerComb.Items(i), Fluent.MenuItem).Header = IGlobal.TowerCombString & CStr(i + 1)
 
             CType(RibBtnTowerComb.Items(i), Fluent.MenuItem).Tag = i
+
+            ' The ribbon header follows the selected combination's new name.
+            If i = TowCombSelectedID Then RibBtnTowerComb.Header = IGlobal.TowerCombString & CStr(i + 1)
 
         Next
 
