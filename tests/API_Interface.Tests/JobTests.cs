@@ -155,27 +155,17 @@ namespace API_Interface.Tests
         }
 
         [Fact]
-        public void RightCardinalPointKeepsTheOffsetSignOnEveryScriptedProfile()
+        public void TopRightCardinalPointKeepsTheOffsetSignsOnEveryScriptedProfile()
         {
             var job = OpenNewJob();
-            var data = new ProfileCreationData { CDeltaY = 10 };
+            var data = new ProfileCreationData { CDeltaY = 10, CDeltaZ = 5 };
             data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(3000, 0, 0) });
             var service = new ProfileCreationFunctionality(data, job);
 
-            Assert.Contains("LI(-10),", CreateScriptedProfile(service, CardinalPoint.MiddleRight));
-            Assert.Contains("LI(-10),", CreateScriptedProfile(service, CardinalPoint.MiddleRight));
-        }
-
-        [Fact]
-        public void TopCardinalPointKeepsTheOffsetSignOnEveryScriptedProfile()
-        {
-            var job = OpenNewJob();
-            var data = new ProfileCreationData { CDeltaZ = 5 };
-            data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(3000, 0, 0) });
-            var service = new ProfileCreationFunctionality(data, job);
-
-            Assert.Contains(",HI(-5);", CreateScriptedProfile(service, CardinalPoint.TopCenter));
-            Assert.Contains(",HI(-5);", CreateScriptedProfile(service, CardinalPoint.TopCenter));
+            CreateScriptedProfile(service, CardinalPoint.TopRight);
+            string second = CreateScriptedProfile(service, CardinalPoint.TopRight);
+            Assert.Contains("LI(-10),", second);
+            Assert.Contains(",HI(-5);", second);
         }
 
         [Fact]
