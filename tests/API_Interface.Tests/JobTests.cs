@@ -118,34 +118,13 @@ namespace API_Interface.Tests
             Assert.Equal("%aPUNKTE:MITZ", Syleza.Core.Layer.CStoreLayer.ExecutedCommands.Last());
         }
 
-        [Fact]
-        public void ReversedPlateScriptClosesItsPointRange()
-        {
-            var job = OpenNewJob();
-            var data = new ProfileCreationData { ReverseDirection = true };
-            data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(500, 0, 0), new Point3D(500, 500, 0) });
-            // the job hands out its next ident (100001) under the key CstM/cOut/default
-            Syleza.Core.CStore.SetRscString("0 0 CstM cOut default  0 0", "-100001");
-            try
-            {
-                new ProfileCreationFunctionality(data, job).CreatePlate(7, "P1", "PL10", "S355", new Plane3D(), useFFEIN: true);
-            }
-            finally
-            {
-                Syleza.Core.CStore.SetRscString("0 0 CstM cOut default  0 0", "");
-            }
-
-            Assert.Contains(",[<P1-1+nPoints,P1,-1>],", Syleza.Core.Layer.CStoreLayer.ExecutedCommands.Last());
-        }
-
-        private static string CreateScriptedProfile(ProfileCreationFunctionality service, CardinalPoint cPoint)
+        private static string RunScript(Action create)
         {
             // the job hands out its next ident (100001) under the key CstM/cOut/default
             Syleza.Core.CStore.SetRscString("0 0 CstM cOut default  0 0", "-100001");
             try
             {
-                service.CreateProfile(7, "D1", "L80x8", "S355", new Plane3D(), CoordinateType.Global,
-                    cPoint, ProfileView.Front, 0.0, false, "", true);
+                create();
             }
             finally
             {
@@ -155,15 +134,29 @@ namespace API_Interface.Tests
         }
 
         [Fact]
+        public void ReversedPlateScriptClosesItsPointRange()
+        {
+            var job = OpenNewJob();
+            var data = new ProfileCreationData { ReverseDirection = true };
+            data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(500, 0, 0), new Point3D(500, 500, 0) });
+
+            string script = RunScript(() => new ProfileCreationFunctionality(data, job).CreatePlate(7, "P1", "PL10", "S355", new Plane3D(), useFFEIN: true));
+
+            Assert.Contains(",[<P1-1+nPoints,P1,-1>],", script);
+        }
+
+        [Fact]
         public void TopRightCardinalPointKeepsTheOffsetSignsOnEveryScriptedProfile()
         {
             var job = OpenNewJob();
             var data = new ProfileCreationData { CDeltaY = 10, CDeltaZ = 5 };
             data.Points.AddRange(new[] { new Point3D(0, 0, 0), new Point3D(3000, 0, 0) });
             var service = new ProfileCreationFunctionality(data, job);
+            Action createProfile = () => service.CreateProfile(7, "D1", "L80x8", "S355", new Plane3D(), CoordinateType.Global,
+                CardinalPoint.TopRight, ProfileView.Front, 0.0, false, "", true);
 
-            CreateScriptedProfile(service, CardinalPoint.TopRight);
-            string second = CreateScriptedProfile(service, CardinalPoint.TopRight);
+            RunScript(createProfile);
+            string second = RunScript(createProfile);
             Assert.Contains("LI(-10),", second);
             Assert.Contains(",HI(-5);", second);
         }
